@@ -1,0 +1,24 @@
+Option Strict Off
+Option Explicit On
+
+Imports MG2S_ClassLib
+Imports MG2S_SBOClass
+Imports MG2S_SBOClass.Document
+Imports SD_One.Document_Localization_New.DocumentLocalStruct
+Imports SD_One.DocumentStructures
+Imports SD_One.DocumentData
+Imports SD_One.Tools
+Imports MG2S_Waiter
+
+Partial Public Class frmDossier
+
+    ''' <summary>
+    ''' An unassigned variable of this type holds 0, which is All rather than None.
+    ''' </summary>
+    Private Enum en_ModeAppyCodeDossierHeader2Lines
+        All = 0
+        None = 1
+        WithoutCodeOnly = 2
+    End Enum
+
+End Class

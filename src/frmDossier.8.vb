@@ -1,0 +1,149 @@
+Imports System.IO
+Imports IXVINOR_ClassLib.Objets
+Imports SD_One_Tools
+
+Partial Public Class frmDossier
+
+    Private Sub AddPJ()
+        Try
+            Dim startime As Date = Now
+            Dim frmProg As New frmMessageBulle
+
+            Dim Dossier As String = DirectCast(SboFormItems.Item("tCodeDos").Specific, SAPbouiCOM.EditText).Value.ToString
+            Dim LitD As SAPbobsCOM.Recordset = DirectCast(SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset), SAPbobsCOM.Recordset)
+
+            Dim Utable As SAPbobsCOM.UserTable = SBOcomp.UserTables.Item("IXVINOR_DOSSIER_PJ")
+
+            frmProg.frmMessageBulle_Load(Nothing, Nothing)
+            frmProg.OpaciteNominale = 128
+            frmProg.SetOpacite(0)
+
+            frmProg.Top = System.Windows.Forms.Screen.PrimaryScreen.WorkingArea.Height - frmProg.Height - 100
+            ' The bubble starts 200 px left of the centred position that BackGround_Move is given
+            ' next.
+            frmProg.Left = (System.Windows.Forms.Screen.PrimaryScreen.WorkingArea.Width - frmProg.Width) / 2 - 200
+            frmProg.SetInfos("Veuillez sélectionner une pièce jointe")
+            frmProg.BackGround_Move((System.Windows.Forms.Screen.PrimaryScreen.WorkingArea.Width - frmProg.Width) / 2, System.Windows.Forms.Screen.PrimaryScreen.WorkingArea.Height - frmProg.Height - 100, 3)
+            frmProg.GoUp()
+            frmProg.TopMost = True
+            frmProg.Show()
+
+            ' Pumps messages for about 0.9 s (91 × 10 ms) so the bubble is drawn before the modal
+            ' file dialog blocks the thread.
+            For i As Integer = 0 To 90
+                Application.DoEvents()
+                Threading.Thread.Sleep(10)
+            Next
+
+            Dim SelectExport As OpenFileDialog = New OpenFileDialog
+            SelectExport.Title = "Sélection de la pièce jointe"
+            SelectExport.InitialDirectory = LocalGetSetting("SD-One", "Config", "RepertoireEtat", System.Windows.Forms.Application.StartupPath)
+            SelectExport.Filter = "Tous les fichiers (*.*)|*.*"
+            SelectExport.AutoUpgradeEnabled = False
+
+            Dim FilePath As String
+            Dim FileExt As String
+            Dim FileName As String
+            If SelectExport.ShowDialog = Windows.Forms.DialogResult.OK Then
+                FilePath = SelectExport.FileName
+                ' The extension is what follows the last dot, and the name is what follows the
+                ' last backslash. For example, "C:\Docs\rapport.v2.pdf" gives "pdf" and
+                ' "rapport.v2.pdf". A path with no dot gives the whole path as the extension.
+                FileExt = FilePath.Substring(FilePath.LastIndexOf(".") + 1, FilePath.Length - (FilePath.LastIndexOf(".") + 1))
+                FileName = FilePath.Substring(FilePath.LastIndexOf("\") + 1, FilePath.Length - (FilePath.LastIndexOf("\") + 1))
+                ' The chosen folder becomes the dialog's starting folder next time.
+                LocalSaveSetting("SD-One", "Config", "RepertoireEtat", FilePath.Substring(0, FilePath.LastIndexOf("\")))
+            Else
+                SelectExport.Dispose()
+                frmProg.Close()
+                Exit Sub
+            End If
+            SelectExport.Dispose()
+
+            If File.Exists(SBOcomp.AttachMentPath & "\" & Dossier & "_" & FileName) = False Then
+                File.Copy(FilePath, SBOcomp.AttachMentPath & "\" & Dossier & "_" & FileName)
+            End If
+
+            Dim tmpCode As Integer = clsDossierPJ.GetNextCode
+
+            Utable.Code = tmpCode.ToString
+            Utable.Name = Utable.Code
+            Utable.UserFields.Fields.Item("U_Dossier").Value = Dossier
+            Utable.UserFields.Fields.Item("U_FileName").Value = FileName
+            Utable.UserFields.Fields.Item("U_FileExt").Value = FileExt
+            Utable.UserFields.Fields.Item("U_FileAccess").Value = SBOcomp.AttachMentPath & "\" & Dossier & "_" & FileName
+
+            If Utable.Add() <> 0 Then
+                SBOapp.MessageBox("Impossible d'affecter la pièce jointe au dossier. " & SBOcomp.GetLastErrorDescription)
+            End If
+
+            frmProg.BackGround_Move(System.Windows.Forms.Screen.PrimaryScreen.WorkingArea.Width + 5, System.Windows.Forms.Screen.PrimaryScreen.WorkingArea.Height - frmProg.Height - 100, 3)
+            frmProg.GoAway()
+
+            ' About 0.2 s of message pumping before the bubble is closed.
+            For i As Integer = 0 To 20
+                Application.DoEvents()
+                Threading.Thread.Sleep(10)
+            Next
+
+            frmProg.Close()
+
+            LoadPJ()
+        Catch ex As Exception
+            LogError("frmDossier.AddPJ", ex, "")
+        End Try
+    End Sub
+
+    Private Sub RemovePJ()
+        Try
+            Dim startime As Date = Now
+            Dim GChoix As SAPbouiCOM.Grid = SboFormItems.Item("ZeGridPJ").Specific
+            ' Only the first selected row, in row order, is used.
+            Dim Row As Integer = GChoix.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)
+            Dim Code As String = GChoix.DataTable.GetValue("Code", Row)
+
+            Dim UType As SAPbobsCOM.UserTable = SBOcomp.UserTables.Item("IXVINOR_DOSSIER_PJ")
+
+            If UType.GetByKey(Code) Then
+                ' The path is read before Remove, while the record is still loaded.
+                Dim FilePath As String = UType.UserFields.Fields.Item("U_FileAccess").Value.ToString
+
+                ' The file is deleted only after the record is removed, so a failed removal leaves
+                ' both in place.
+                If UType.Remove <> 0 Then
+                    SBOapp.MessageBox("Impossible de supprimer la pièce jointe sélectionner : " & SBOcomp.GetLastErrorDescription)
+                Else
+                    If File.Exists(FilePath) Then
+                        File.Delete(FilePath)
+                    End If
+                End If
+            End If
+
+            LoadPJ()
+        Catch ex As Exception
+            LogError("frmDossier.RemovePJ", ex, "")
+        End Try
+    End Sub
+
+    Private Sub OpenPJ()
+        Try
+            Dim startime As Date = Now
+            Dim GChoix As SAPbouiCOM.Grid = SboFormItems.Item("ZeGridPJ").Specific
+            Dim Row As Integer = GChoix.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)
+            Dim Code As String = GChoix.DataTable.GetValue("Code", Row)
+
+            Dim UType As SAPbobsCOM.UserTable = SBOcomp.UserTables.Item("IXVINOR_DOSSIER_PJ")
+
+            If UType.GetByKey(Code) Then
+                Dim FilePath As String = UType.UserFields.Fields.Item("U_FileAccess").Value.ToString
+
+                Dim myProcess As New Process
+                ' The file opens in whatever application the shell associates with it.
+                myProcess = Process.Start(FilePath)
+            End If
+        Catch ex As Exception
+            LogError("frmDossier.OpenPJ", ex, "")
+        End Try
+    End Sub
+
+End Class
