@@ -1,7 +1,7 @@
 Public Class FrmLiensTaches
     ''' <summary>
-    ''' The shared counter gives each opened form its own uid, for example MG2S_Lnk0, then
-    ''' MG2S_Lnk1.
+    ''' The shared counter gives each opened form its own uid, for example IXVINOR_Lnk0, then
+    ''' IXVINOR_Lnk1.
     ''' </summary>
     Private Shared MG2S_TachesLink As Integer = 0
     Public Shared Sub Load()
@@ -12,7 +12,7 @@ Public Class FrmLiensTaches
         Dim sUID As String
 
         Try
-            MG2S_RUid = "MG2S_Lnk" & MG2S_TachesLink.ToString()
+            MG2S_RUid = "IXVINOR_Lnk" & MG2S_TachesLink.ToString()
             MG2S_TachesLink = MG2S_TachesLink + 1
 
             'Chargement du formulaire
@@ -69,11 +69,11 @@ Public Class FrmLiensTaches
         ' type is not shown. Service and Responsable are cast to varchar to match the combo keys
         ' filled below.
         Dim MG2S_CFL_Sql As String = "SELECT T2.""Code"" as ""Code Tache"",T1.""U_Ordre"" as ""Ordre"", COALESCE(T3.""Code"", T2.""Code"") as ""Tache Supérieure"", T2.""U_Description"" as ""Titre Tache"", T2.""U_Commentaire"" as ""Description"", T2.""U_Partenaire"" as ""Partenaire"", cast(T2.""U_Service"" as varchar) as ""Service"", cast(T2.""U_Responsable"" as varchar) as ""Responsable"" " &
-                "FROM ""@MG2S_DOSSIERSTYPE""  T0 " &
-                "Inner join  ""@MG2S_TACHESDOSSIERS""  T1 on T1.""U_TypeDossier""=T0.""Code"" " &
-                "Inner Join ""@MG2S_TACHE""  T2 on T2.""Code""=T1.""U_IdTache"" " &
-                "Left Join ""@MG2S_TACHE""  T3 on T3.""Code""=T2.""U_TacheSup"" " &
-                "inner join (Select Cast(Row_Number() OVER (ORDER BY T0.""U_Ordre"") as varchar) as ""OrdreSup"",""U_IdTache"" from ""@MG2S_TACHESDOSSIERS"" T0 inner Join ""@MG2S_TACHE"" T1 on T1.""Code""=""U_IdTache"" where ""U_TypeDossier""={TYPEDOSSIER} and (""U_TacheSup"" is null or ""U_TacheSup""=''))v " &
+                "FROM ""@IXVINOR_DOSSIERSTYPE""  T0 " &
+                "Inner join  ""@IXVINOR_TACHESDOSSIERS""  T1 on T1.""U_TypeDossier""=T0.""Code"" " &
+                "Inner Join ""@IXVINOR_TACHE""  T2 on T2.""Code""=T1.""U_IdTache"" " &
+                "Left Join ""@IXVINOR_TACHE""  T3 on T3.""Code""=T2.""U_TacheSup"" " &
+                "inner join (Select Cast(Row_Number() OVER (ORDER BY T0.""U_Ordre"") as varchar) as ""OrdreSup"",""U_IdTache"" from ""@IXVINOR_TACHESDOSSIERS"" T0 inner Join ""@IXVINOR_TACHE"" T1 on T1.""Code""=""U_IdTache"" where ""U_TypeDossier""={TYPEDOSSIER} and (""U_TacheSup"" is null or ""U_TacheSup""=''))v " &
                 "On v.""U_IdTache""=COALESCE(T3.""Code"", T2.""Code"") " &
                 "where T0.""Code""={TYPEDOSSIER} " &
                 "Order by cast(v.""OrdreSup"" as integer), " &
@@ -152,7 +152,7 @@ Public Class FrmLiensTaches
                     If MG2S_oGrid.DataTable.GetValue("Code Tache", MG2S_i).ToString.Length > 0 AndAlso Integer.TryParse(MG2S_oGrid.DataTable.GetValue("Ordre", MG2S_i).ToString.Trim(), MG2S_Ordre) Then
                         ' The update matches on U_IdTache alone, so it applies to that task's rows
                         ' for every case type.
-                        rSetFillInfo.DoQuery("Update ""@MG2S_TACHESDOSSIERS"" set ""U_Ordre""=" & MG2S_Ordre.ToString(System.Globalization.CultureInfo.InvariantCulture) & " where ""U_IdTache""='" & MG2S_oGrid.DataTable.GetValue("Code Tache", MG2S_i).ToString.Replace("'", "''") & "'")
+                        rSetFillInfo.DoQuery("Update ""@IXVINOR_TACHESDOSSIERS"" set ""U_Ordre""=" & MG2S_Ordre.ToString(System.Globalization.CultureInfo.InvariantCulture) & " where ""U_IdTache""='" & MG2S_oGrid.DataTable.GetValue("Code Tache", MG2S_i).ToString.Replace("'", "''") & "'")
                     End If
                 Next
             End If
@@ -162,7 +162,7 @@ Public Class FrmLiensTaches
     End Sub
 
     Private Shared Sub LoadComboInfos(ByVal pformuid As String)
-        Dim sSql As String = "Select * FROM ""@MG2S_DOSSIERSTYPE""  T0"
+        Dim sSql As String = "Select * FROM ""@IXVINOR_DOSSIERSTYPE""  T0"
         Dim myCombo As SAPbouiCOM.ComboBox
         Dim rset3 As SAPbobsCOM.Recordset
         Dim sVal As String
@@ -192,7 +192,7 @@ Public Class FrmLiensTaches
             SBOforms.Item(pformuid).DataSources.UserDataSources.Item("TypeDoss").ValueEx = sVal
             ' This lists top-level tasks whose family is not yet linked to the case type. A parent
             ' is excluded when it is linked itself or when any of its subtasks is linked.
-            sSql = "Select * from ""@MG2S_TACHE"" where (""U_TacheSup"" is null or ""U_TacheSup""='') and ""Code"" not in (Select Case when T1.""U_TacheSup"" is null or T1.""U_TacheSup"" ='' then T1.""Code"" else T1.""U_TacheSup"" end  from ""@MG2S_TACHE"" T1 inner join ""@MG2S_TACHESDOSSIERS"" T2 on T2.""U_IdTache""=T1.""Code"" where T2.""U_TypeDossier""='" & Replace(SBOforms.Item(pformuid).DataSources.UserDataSources.Item("TypeDoss").ValueEx, "'", "''") & "') "
+            sSql = "Select * from ""@IXVINOR_TACHE"" where (""U_TacheSup"" is null or ""U_TacheSup""='') and ""Code"" not in (Select Case when T1.""U_TacheSup"" is null or T1.""U_TacheSup"" ='' then T1.""Code"" else T1.""U_TacheSup"" end  from ""@IXVINOR_TACHE"" T1 inner join ""@IXVINOR_TACHESDOSSIERS"" T2 on T2.""U_IdTache""=T1.""Code"" where T2.""U_TypeDossier""='" & Replace(SBOforms.Item(pformuid).DataSources.UserDataSources.Item("TypeDoss").ValueEx, "'", "''") & "') "
 
             sVal = SBOforms.Item(pformuid).DataSources.UserDataSources.Item("TacheSup").ValueEx
             rset3.DoQuery(sSql)
@@ -215,7 +215,7 @@ Public Class FrmLiensTaches
             End While
 
             ' This lists subtasks that are not yet linked to this case type.
-            sSql = "Select * from ""@MG2S_TACHE"" where ""U_TacheSup"" is not null and COALESCE(""U_TacheSup"",'')<>'' and ""Code"" not in (Select ""U_IdTache"" from ""@MG2S_TACHESDOSSIERS"" where ""U_TypeDossier""='" & Replace(SBOforms.Item(pformuid).DataSources.UserDataSources.Item("TypeDoss").ValueEx, "'", "''") & "')"
+            sSql = "Select * from ""@IXVINOR_TACHE"" where ""U_TacheSup"" is not null and COALESCE(""U_TacheSup"",'')<>'' and ""Code"" not in (Select ""U_IdTache"" from ""@IXVINOR_TACHESDOSSIERS"" where ""U_TypeDossier""='" & Replace(SBOforms.Item(pformuid).DataSources.UserDataSources.Item("TypeDoss").ValueEx, "'", "''") & "')"
 
             sVal = SBOforms.Item(pformuid).DataSources.UserDataSources.Item("Tache").ValueEx
             rset3.DoQuery(sSql)
@@ -311,18 +311,18 @@ Public Class FrmLiensTaches
 
             ' This returns the parent itself plus all of its subtasks, in U_Ordre order, so they
             ' are appended in that order.
-            rSetTache.DoQuery("Select * from ""@MG2S_TACHE"" where ""U_TacheSup""='" & sTach & "' or ""Code""='" & sTach & "' order by ""U_Ordre""")
+            rSetTache.DoQuery("Select * from ""@IXVINOR_TACHE"" where ""U_TacheSup""='" & sTach & "' or ""Code""='" & sTach & "' order by ""U_Ordre""")
             While Not rSetTache.EoF
 
                 ' The maximum is read again on each pass, so every inserted row lands after the
                 ' one before it (for example 40, 50, 60).
-                rSetFillInfo.DoQuery("Select Max(""U_Ordre"") from ""@MG2S_TACHESDOSSIERS"" where ""U_TypeDossier""='" & sTypeDoss & "'")
+                rSetFillInfo.DoQuery("Select Max(""U_Ordre"") from ""@IXVINOR_TACHESDOSSIERS"" where ""U_TypeDossier""='" & sTypeDoss & "'")
                 If rSetFillInfo.EoF Then
-                    rSetFillInfo.DoQuery("Insert into ""@MG2S_TACHESDOSSIERS"" (""Code"",""Name"",""U_Ordre"", ""U_IdTache"",""U_TypeDossier"") select cast(coalesce(max(cast(""Code"" as integer)+1),'0') as varchar(10)),cast(coalesce(max(cast(""Code"" as integer)+1),'0') as varchar(10)), 10,'" & rSetTache.Fields.Item("U_IdTache").Value.ToString() & "''" & sTypeDoss & "'  from ""@MG2S_TACHESDOSSIERS""")
+                    rSetFillInfo.DoQuery("Insert into ""@IXVINOR_TACHESDOSSIERS"" (""Code"",""Name"",""U_Ordre"", ""U_IdTache"",""U_TypeDossier"") select cast(coalesce(max(cast(""Code"" as integer)+1),'0') as varchar(10)),cast(coalesce(max(cast(""Code"" as integer)+1),'0') as varchar(10)), 10,'" & rSetTache.Fields.Item("U_IdTache").Value.ToString() & "''" & sTypeDoss & "'  from ""@IXVINOR_TACHESDOSSIERS""")
                 Else
                     ' The new Code and Name are the highest numeric Code plus one, or 0 when the
                     ' table is empty. Each row's order is the current maximum plus 10.
-                    rSetFillInfo.DoQuery("Insert into ""@MG2S_TACHESDOSSIERS"" (""Code"",""Name"",""U_Ordre"", ""U_IdTache"",""U_TypeDossier"") select cast(coalesce(max(cast(""Code"" as integer)+1),'0') as varchar(10)),cast(coalesce(max(cast(""Code"" as integer)+1),'0') as varchar(10)), " & rSetFillInfo.Fields.Item(0).Value + 10 & ",'" & rSetTache.Fields.Item("Code").Value.ToString() & "','" & sTypeDoss & "' from ""@MG2S_TACHESDOSSIERS""")
+                    rSetFillInfo.DoQuery("Insert into ""@IXVINOR_TACHESDOSSIERS"" (""Code"",""Name"",""U_Ordre"", ""U_IdTache"",""U_TypeDossier"") select cast(coalesce(max(cast(""Code"" as integer)+1),'0') as varchar(10)),cast(coalesce(max(cast(""Code"" as integer)+1),'0') as varchar(10)), " & rSetFillInfo.Fields.Item(0).Value + 10 & ",'" & rSetTache.Fields.Item("Code").Value.ToString() & "','" & sTypeDoss & "' from ""@IXVINOR_TACHESDOSSIERS""")
                 End If
 
                 rSetTache.MoveNext()
@@ -354,31 +354,31 @@ Public Class FrmLiensTaches
             rSetTache = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             rSetFillInfo = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
-            rSetTache.DoQuery("Select * from ""@MG2S_TACHE"" where ""Code""='" & sTach & "' ")
+            rSetTache.DoQuery("Select * from ""@IXVINOR_TACHE"" where ""Code""='" & sTach & "' ")
             While Not rSetTache.EoF
 
-                rSetFillInfo.DoQuery("Select Max(""U_Ordre"") from ""@MG2S_TACHESDOSSIERS"" where ""U_TypeDossier""='" & sTypeDoss & "' ")
+                rSetFillInfo.DoQuery("Select Max(""U_Ordre"") from ""@IXVINOR_TACHESDOSSIERS"" where ""U_TypeDossier""='" & sTypeDoss & "' ")
                 If rSetFillInfo.EoF Then
                     ' The subtask's parent is linked first when it is not yet linked to this case
                     ' type, so the subtask has a parent to sit under in the grid.
-                    rSetFillInfo.DoQuery("Select 1 from ""@MG2S_TACHESDOSSIERS"" where ""U_IdTache""='" & rSetTache.Fields.Item("U_TacheSup").Value.ToString & "' and ""U_TypeDossier""='" & sTypeDoss & "'")
+                    rSetFillInfo.DoQuery("Select 1 from ""@IXVINOR_TACHESDOSSIERS"" where ""U_IdTache""='" & rSetTache.Fields.Item("U_TacheSup").Value.ToString & "' and ""U_TypeDossier""='" & sTypeDoss & "'")
                     If rSetFillInfo.EoF Then
-                        rSetFillInfo.DoQuery("Insert into ""@MG2S_TACHESDOSSIERS"" (""Code"",""Name"",""U_Ordre"", ""U_IdTache"",""U_TypeDossier"") select cast(coalesce(max(cast(""Code"" as integer)+1),'0') as varchar(10)),cast(coalesce(max(cast(""Code""as integer)+1),'0') as varchar(10)), 10,'" & rSetTache.Fields.Item("U_TacheSup").Value.ToString() & "','" & sTypeDoss & "' from ""@MG2S_TACHESDOSSIERS""")
+                        rSetFillInfo.DoQuery("Insert into ""@IXVINOR_TACHESDOSSIERS"" (""Code"",""Name"",""U_Ordre"", ""U_IdTache"",""U_TypeDossier"") select cast(coalesce(max(cast(""Code"" as integer)+1),'0') as varchar(10)),cast(coalesce(max(cast(""Code""as integer)+1),'0') as varchar(10)), 10,'" & rSetTache.Fields.Item("U_TacheSup").Value.ToString() & "','" & sTypeDoss & "' from ""@IXVINOR_TACHESDOSSIERS""")
                     End If
 
-                    rSetFillInfo.DoQuery("Insert into ""@MG2S_TACHESDOSSIERS"" (""Code"",""Name"",""U_Ordre"", ""U_IdTache"",""U_TypeDossier"") select cast(coalesce(max(cast(""Code"" as integer)+1),'0') as varchar(10)),cast(coalesce(max(cast(""Code"" as integer)+1),'0') as varchar(10)), 20,'" & rSetTache.Fields.Item("Code").Value.ToString() & "''" & sTypeDoss & "' from ""@MG2S_TACHESDOSSIERS""")
+                    rSetFillInfo.DoQuery("Insert into ""@IXVINOR_TACHESDOSSIERS"" (""Code"",""Name"",""U_Ordre"", ""U_IdTache"",""U_TypeDossier"") select cast(coalesce(max(cast(""Code"" as integer)+1),'0') as varchar(10)),cast(coalesce(max(cast(""Code"" as integer)+1),'0') as varchar(10)), 20,'" & rSetTache.Fields.Item("Code").Value.ToString() & "''" & sTypeDoss & "' from ""@IXVINOR_TACHESDOSSIERS""")
 
                 Else
                     ' New rows go after the current highest order. With a maximum of 30, a missing
                     ' parent is inserted at 40 and the subtask at 50. If the parent is already
                     ' linked, the subtask goes at 40.
                     iStart = rSetFillInfo.Fields.Item(0).Value + 10
-                    rSetFillInfo.DoQuery("Select 1 from ""@MG2S_TACHESDOSSIERS"" where ""U_IdTache""='" & rSetTache.Fields.Item("U_TacheSup").Value.ToString & "' and ""U_TypeDossier""='" & sTypeDoss & "'")
+                    rSetFillInfo.DoQuery("Select 1 from ""@IXVINOR_TACHESDOSSIERS"" where ""U_IdTache""='" & rSetTache.Fields.Item("U_TacheSup").Value.ToString & "' and ""U_TypeDossier""='" & sTypeDoss & "'")
                     If rSetFillInfo.EoF Then
-                        rSetFillInfo.DoQuery("Insert into ""@MG2S_TACHESDOSSIERS"" (""Code"",""Name"",""U_Ordre"", ""U_IdTache"",""U_TypeDossier"") select cast(coalesce(max(cast(""Code"" as integer)+1),'0') as varchar(10)),cast(coalesce(max(cast(""Code"" as integer)+1),'0') as varchar(10)), " & iStart.ToString() & ",'" & rSetTache.Fields.Item("U_TacheSup").Value.ToString() & "','" & sTypeDoss & "' from ""@MG2S_TACHESDOSSIERS""")
+                        rSetFillInfo.DoQuery("Insert into ""@IXVINOR_TACHESDOSSIERS"" (""Code"",""Name"",""U_Ordre"", ""U_IdTache"",""U_TypeDossier"") select cast(coalesce(max(cast(""Code"" as integer)+1),'0') as varchar(10)),cast(coalesce(max(cast(""Code"" as integer)+1),'0') as varchar(10)), " & iStart.ToString() & ",'" & rSetTache.Fields.Item("U_TacheSup").Value.ToString() & "','" & sTypeDoss & "' from ""@IXVINOR_TACHESDOSSIERS""")
                         iStart = iStart + 10
                     End If
-                    rSetFillInfo.DoQuery("Insert into ""@MG2S_TACHESDOSSIERS"" (""Code"",""Name"",""U_Ordre"", ""U_IdTache"",""U_TypeDossier"") select cast(coalesce(max(cast(""Code"" as integer)+1),'0') as varchar(10)),cast(coalesce(max(cast(""Code"" as integer)+1),'0') as varchar(10)), " & iStart.ToString() & ",'" & rSetTache.Fields.Item("Code").Value.ToString() & "','" & sTypeDoss & "' from ""@MG2S_TACHESDOSSIERS""")
+                    rSetFillInfo.DoQuery("Insert into ""@IXVINOR_TACHESDOSSIERS"" (""Code"",""Name"",""U_Ordre"", ""U_IdTache"",""U_TypeDossier"") select cast(coalesce(max(cast(""Code"" as integer)+1),'0') as varchar(10)),cast(coalesce(max(cast(""Code"" as integer)+1),'0') as varchar(10)), " & iStart.ToString() & ",'" & rSetTache.Fields.Item("Code").Value.ToString() & "','" & sTypeDoss & "' from ""@IXVINOR_TACHESDOSSIERS""")
 
                 End If
 
@@ -406,9 +406,9 @@ Public Class FrmLiensTaches
                 ' This deletes the selected task and every subtask of it, but only for the current
                 ' case type. The grid row is mapped through GetDataTableRowIndex before its code
                 ' is read.
-                rSetFillInfo.DoQuery("Delete from ""@MG2S_TACHESDOSSIERS"" " &
+                rSetFillInfo.DoQuery("Delete from ""@IXVINOR_TACHESDOSSIERS"" " &
                                      "where (""U_IdTache""='" & Replace(CStr(oGrid.DataTable.GetValue("Code Tache", oGrid.GetDataTableRowIndex(oGrid.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)))), "'", "''") &
-                                     "' or ""U_IdTache"" in (Select ""Code"" From ""@MG2S_TACHE"" Where ""U_TacheSup""='" & Replace(CStr(oGrid.DataTable.GetValue("Code Tache", oGrid.GetDataTableRowIndex(oGrid.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)))), "'", "''") &
+                                     "' or ""U_IdTache"" in (Select ""Code"" From ""@IXVINOR_TACHE"" Where ""U_TacheSup""='" & Replace(CStr(oGrid.DataTable.GetValue("Code Tache", oGrid.GetDataTableRowIndex(oGrid.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)))), "'", "''") &
                                      "') ) and ""U_TypeDossier""='" & Replace(SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("TypeDoss").ValueEx, "'", "''") & "'")
             End If
 

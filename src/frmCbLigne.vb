@@ -1,6 +1,6 @@
 Imports System.Windows.Forms
 Imports System.Xml
-Imports MG2S_SBOClass
+Imports IXVINOR_SBOClass
 
 Public Class frmCbLigne
     ''' <summary>
@@ -13,10 +13,10 @@ Public Class frmCbLigne
         Try
             Dim sTempFormUID As String
             ' The UID is built before the counter is incremented, so the first dialog is
-            ' "MG2S_CBL0".
-            sTempFormUID = "MG2S_CBL" & MG2S_CbL.ToString
+            ' "IXVINOR_CBL0".
+            sTempFormUID = "IXVINOR_CBL" & MG2S_CbL.ToString
             MG2S_CbL += 1
-            oXml = MG2S_SBOClass.SBOTools.LoadAndCleanSRF(AppPath & "frmCbLigne.srf")
+            oXml = IXVINOR_SBOClass.SBOTools.LoadAndCleanSRF(AppPath & "frmCbLigne.srf")
             ' The uid in the form XML is replaced before loading. SBOforms.Item below finds the
             ' form by this UID.
             oXml.SelectSingleNode("/Application/forms/action/form/@uid").Value = sTempFormUID

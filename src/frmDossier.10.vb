@@ -1,14 +1,14 @@
 Option Strict Off
 Option Explicit On
 
-Imports MG2S_ClassLib
-Imports MG2S_SBOClass
-Imports MG2S_SBOClass.Document
+Imports IXVINOR_ClassLib
+Imports IXVINOR_SBOClass
+Imports IXVINOR_SBOClass.Document
 Imports SD_One.Document_Localization_New.DocumentLocalStruct
 Imports SD_One.DocumentStructures
 Imports SD_One.DocumentData
 Imports SD_One.Tools
-Imports MG2S_Waiter
+Imports IXVINOR_Waiter
 
 Partial Public Class frmDossier
 

@@ -1,8 +1,8 @@
 Imports SAPbouiCOM
 Imports System.Xml
-Imports MG2S_ClassLib.Objets
-Imports MG2S_SBOClass.SBOTools
-Imports MG2S_Waiter
+Imports IXVINOR_ClassLib.Objets
+Imports IXVINOR_SBOClass.SBOTools
+Imports IXVINOR_Waiter
 Partial Public Class frmDossier
 
     Public Sub LoadInThread()
@@ -15,10 +15,10 @@ Partial Public Class frmDossier
 
         Try
             ' Each opened case form gets its own UID from the running counter, for example counter
-            ' 3 gives "MG2S_Dos3" and the next form "MG2S_Dos4". The UID is also the key in
+            ' 3 gives "IXVINOR_Dos3" and the next form "IXVINOR_Dos4". The UID is also the key in
             ' ColForms, so it must not repeat.
-            FormUid = "MG2S_Dos" & MG2S_Dossiers
-            MG2S_Dossiers += 1
+            FormUid = "IXVINOR_Dos" & IXVINOR_Dossiers
+            IXVINOR_Dossiers += 1
             xmlDoc = LoadAndCleanSRF(AppPath & "FicheDossier.srf")
             ' Field sizes are written into the layout XML before the form is created, because the
             ' user data sources are built from this XML by AddEx.
@@ -266,17 +266,17 @@ Partial Public Class frmDossier
             End With
             ' Only parameter tables flagged visible get a menu entry, one per row. If there are no
             ' rows, only the activity-details entry below is added.
-            Dim qryString As String = "Select ""Code"", ""U_Name"" as ""Table"", ""U_DisplayName"" from ""@MG2S_PARAMTAB"" where ""U_Visible""='Y'"
+            Dim qryString As String = "Select ""Code"", ""U_Name"" as ""Table"", ""U_DisplayName"" from ""@IXVINOR_PARAMTAB"" where ""U_Visible""='Y'"
             Dim tmpRec As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             tmpRec.DoQuery(qryString)
             While tmpRec.EoF = False
-                ' Menu IDs carry the form number and the row Code, for example "MG2S_TB-3-<Code>",
-                ' so the handler can find both the form and the parameter table. The "MG2S_Dos"
+                ' Menu IDs carry the form number and the row Code, for example "IXVINOR_TB-3-<Code>",
+                ' so the handler can find both the form and the parameter table. The "IXVINOR_Dos"
                 ' prefix is stripped, so this must match the UID format set above.
-                UI.Menus.Add(SboForm.Menu, "MG2S_TB-" + FormUid.Replace("MG2S_Dos", "") + "-" + tmpRec.Fields.Item("Code").Value, tmpRec.Fields.Item("U_DisplayName").Value, BoMenuType.mt_STRING, 0, True, False, "")
+                UI.Menus.Add(SboForm.Menu, "IXVINOR_TB-" + FormUid.Replace("IXVINOR_Dos", "") + "-" + tmpRec.Fields.Item("Code").Value, tmpRec.Fields.Item("U_DisplayName").Value, BoMenuType.mt_STRING, 0, True, False, "")
                 tmpRec.MoveNext()
             End While
-            UI.Menus.Add(SboForm.Menu, "MG2S_DetAct-" & SboForm.UniqueID.Replace("MG2S_Dos", "") & "-", "Détails activités", BoMenuType.mt_STRING, 0, True, False, "")
+            UI.Menus.Add(SboForm.Menu, "IXVINOR_DetAct-" & SboForm.UniqueID.Replace("IXVINOR_Dos", "") & "-", "Détails activités", BoMenuType.mt_STRING, 0, True, False, "")
             ' An existing case is loaded only when a code was given. Otherwise the form stays in
             ' find mode.
             If Not CodeDossier Is Nothing Then LoadDossier(CodeDossier, True)

@@ -4,8 +4,8 @@ Imports System.Collections.Generic
 Imports SAPbobsCOM
 Imports SAPbouiCOM
 Imports Microsoft.VisualBasic.DateAndTime
-Imports MG2S_SBOClass
-Imports MG2S_ClassLib
+Imports IXVINOR_SBOClass
+Imports IXVINOR_ClassLib
 #End Region
 
 
@@ -27,20 +27,20 @@ Partial Public Class frmDossier
             Select Case pMenuUID
                 Case "1291"
                     ' Only records whose U_Service matches the user's department count, unless
-                    ' U_MG2S_AllDossier is 'Y'. Quotes in the name are doubled for the SQL
+                    ' U_IXVINOR_AllDossier is 'Y'. Quotes in the name are doubled for the SQL
                     ' literal.
-                    oRecSet.DoQuery("select max(""Code"")  from ""@MG2S_DOSSIER"" inner join OUSR on OUSR.""USER_CODE""='" & Replace(SBOcomp.UserName, "'", "''") & "' where (OUSR.""Department""=""@MG2S_DOSSIER"".""U_Service"" or OUSR.""U_MG2S_AllDossier""='Y')")
+                    oRecSet.DoQuery("select max(""Code"")  from ""@IXVINOR_DOSSIER"" inner join OUSR on OUSR.""USER_CODE""='" & Replace(SBOcomp.UserName, "'", "''") & "' where (OUSR.""Department""=""@IXVINOR_DOSSIER"".""U_Service"" or OUSR.""U_IXVINOR_AllDossier""='Y')")
                 Case "1289"
                     ' Returns the highest Code below the current one. If the current code is
                     ' empty, the length test is true, so it acts like the max query. IsB1HVersion
                     ' picks LEN or LENGTH to match the database dialect.
-                    oRecSet.DoQuery("select Max(""Code"")  from ""@MG2S_DOSSIER"" inner join OUSR on OUSR.""USER_CODE""='" & Replace(SBOcomp.UserName, "'", "''") & "' where (OUSR.""Department""=""@MG2S_DOSSIER"".""U_Service"" or OUSR.""U_MG2S_AllDossier""='Y')and (""Code""<'" & Replace(SboUserDataSources.Item("CodeDos").ValueEx, "'", "''") & "' or " & IIf(SBOTools.IsB1HVersion, "LENGTH", "LEN") & "('" & Replace(SboUserDataSources.Item("CodeDos").ValueEx, "'", "''") & "')=0)")
+                    oRecSet.DoQuery("select Max(""Code"")  from ""@IXVINOR_DOSSIER"" inner join OUSR on OUSR.""USER_CODE""='" & Replace(SBOcomp.UserName, "'", "''") & "' where (OUSR.""Department""=""@IXVINOR_DOSSIER"".""U_Service"" or OUSR.""U_IXVINOR_AllDossier""='Y')and (""Code""<'" & Replace(SboUserDataSources.Item("CodeDos").ValueEx, "'", "''") & "' or " & IIf(SBOTools.IsB1HVersion, "LENGTH", "LEN") & "('" & Replace(SboUserDataSources.Item("CodeDos").ValueEx, "'", "''") & "')=0)")
                 Case "1288"
-                    oRecSet.DoQuery("select min(""Code"")  from ""@MG2S_DOSSIER"" inner join OUSR on OUSR.""USER_CODE""='" & Replace(SBOcomp.UserName, "'", "''") & "' where (OUSR.""Department""=""@MG2S_DOSSIER"".""U_Service"" or OUSR.""U_MG2S_AllDossier""='Y') and (""Code"">'" & Replace(SboUserDataSources.Item("CodeDos").ValueEx, "'", "''") & "' or " & IIf(SBOTools.IsB1HVersion, "LENGTH", "LEN") & "('" & Replace(SboUserDataSources.Item("CodeDos").ValueEx, "'", "''") & "')=0)")
+                    oRecSet.DoQuery("select min(""Code"")  from ""@IXVINOR_DOSSIER"" inner join OUSR on OUSR.""USER_CODE""='" & Replace(SBOcomp.UserName, "'", "''") & "' where (OUSR.""Department""=""@IXVINOR_DOSSIER"".""U_Service"" or OUSR.""U_IXVINOR_AllDossier""='Y') and (""Code"">'" & Replace(SboUserDataSources.Item("CodeDos").ValueEx, "'", "''") & "' or " & IIf(SBOTools.IsB1HVersion, "LENGTH", "LEN") & "('" & Replace(SboUserDataSources.Item("CodeDos").ValueEx, "'", "''") & "')=0)")
 
                 Case "1290"
 
-                    oRecSet.DoQuery("select min(""Code"")  from ""@MG2S_DOSSIER"" inner join OUSR on OUSR.""USER_CODE""='" & Replace(SBOcomp.UserName, "'", "''") & "' where (OUSR.""Department""=""@MG2S_DOSSIER"".""U_Service"" or OUSR.""U_MG2S_AllDossier""='Y')")
+                    oRecSet.DoQuery("select min(""Code"")  from ""@IXVINOR_DOSSIER"" inner join OUSR on OUSR.""USER_CODE""='" & Replace(SBOcomp.UserName, "'", "''") & "' where (OUSR.""Department""=""@IXVINOR_DOSSIER"".""U_Service"" or OUSR.""U_IXVINOR_AllDossier""='Y')")
 
 
             End Select

@@ -53,8 +53,8 @@ Public Class frmDossierZU
             ' Fields never saved get order 0, 'N', 'N' and tab 'ZU'. The column aliases are
             ' the names the grid code and UpdateParams look up.
             Dim strSQL As String = "select T1.""AliasID"" as ""Nom ZU"",T1.""Descr"" as ""Description ZU"", COALESCE(T2.""U_PosX"",0) ""Ordre"", COALESCE(T2.""U_IsDisplayed"",'N') as ""Affichée dans dossier"",COALESCE(T2.""U_IsReadOnly"",'N') as ""Lecture " &
-                "Seule"", COALESCE(T2.""U_DisplayType"",'ZU') as ""Onglet d'affichage"" from (select ""AliasID"",""Descr"" from CUFD where ""TableID""='@IXVINOR_DOSSIER' and left(""AliasID"",5)<>'IXVINOR_' and Upper(""AliasID"") not in(" & clsDossier.FieldNameList.ToUpper & ") union select ""U_FieldID"",""U_Description"" from " &
-                """@IXVINOR_DOSSIERZU"" WHERE left(""U_FieldID"",5)<>'IXVINOR_' and Upper(""U_FieldID"") not in(" & clsDossier.FieldNameList.ToUpper & ") )v INNER join CUFD T1 on T1.""AliasID""=v.""AliasID"" and T1.""Descr""=v.""Descr""" &
+                "Seule"", COALESCE(T2.""U_DisplayType"",'ZU') as ""Onglet d'affichage"" from (select ""AliasID"",""Descr"" from CUFD where ""TableID""='@IXVINOR_DOSSIER' and left(""AliasID"",8)<>'IXVINOR_' and Upper(""AliasID"") not in(" & clsDossier.FieldNameList.ToUpper & ") union select ""U_FieldID"",""U_Description"" from " &
+                """@IXVINOR_DOSSIERZU"" WHERE left(""U_FieldID"",8)<>'IXVINOR_' and Upper(""U_FieldID"") not in(" & clsDossier.FieldNameList.ToUpper & ") )v INNER join CUFD T1 on T1.""AliasID""=v.""AliasID"" and T1.""Descr""=v.""Descr""" &
                 "left join ""@IXVINOR_DOSSIERZU"" T2 on T1.""AliasID""=T2.""U_FieldID"" and T1.""Descr""=T2.""U_Description"" group by T1.""AliasID"",T1.""Descr"" ,COALESCE(T2.""U_PosX"",0) , COALESCE(T2.""U_IsDispla" &
                 "yed"",'N') , COALESCE(T2.""U_IsReadOnly"",'N') , COALESCE(T2.""U_DisplayType"",'ZU') "
 

@@ -54,7 +54,7 @@ Public Class frmOptionSaisieRapide
                          "SELECT ""AliasID"", ""Descr"" " &
                          "FROM CUFD " &
                          "WHERE ""TableID"" = 'OCLG' " &
-                         "AND LEFT(""AliasID"", 5) <> 'IXVINOR_' " &
+                         "AND LEFT(""AliasID"", 8) <> 'IXVINOR_' " &
                          "UNION " &
                          "SELECT ""U_FieldID"", ""U_Description"" FROM ""@IXVINOR_OPTSAISIE""" &
                      ") ""v"" " &

@@ -1,5 +1,5 @@
 Imports System.Xml
-Imports MG2S_ClassLib.Objets
+Imports IXVINOR_ClassLib.Objets
 
 Public Class frmUpdateLinesDoc
 
@@ -14,18 +14,18 @@ Public Class frmUpdateLinesDoc
         Try
 
             ' The shared counter gives each opened instance its own form UID, starting at
-            ' MG2S_Upd0, so several copies can be open at once.
-            IDH_FORM = "MG2S_Upd" & MG2S_UpdateLines.ToString
+            ' IXVINOR_Upd0, so several copies can be open at once.
+            IDH_FORM = "IXVINOR_Upd" & MG2S_UpdateLines.ToString
             MG2S_UpdateLines = MG2S_UpdateLines + 1
 
-            oXmlDoc = MG2S_SBOClass.SBOTools.LoadAndCleanSRF(AppPath & "frmUpdateLinesDoc.srf")
+            oXmlDoc = IXVINOR_SBOClass.SBOTools.LoadAndCleanSRF(AppPath & "frmUpdateLinesDoc.srf")
 
             oFP = SBOapp.CreateObject(SAPbouiCOM.BoCreatableObjectType.cot_FormCreationParams)
             oFP.XmlData = oXmlDoc.InnerXml
             oFP.UniqueID = IDH_FORM
             SBOforms.AddEx(oFP)
 
-            MG2S_SBOClass.SBOTools.FormLoadSettings("SD-One", IDH_FORM, True, False, "")
+            IXVINOR_SBOClass.SBOTools.FormLoadSettings("SD-One", IDH_FORM, True, False, "")
 
         Catch ex As Exception
             LogError("frmUpdateLinesDoc.Load", ex, "")
@@ -136,7 +136,7 @@ Public Class frmUpdateLinesDoc
             Dim MG2S_Form As New Form1 'bidouille pour mettre watting devant sapbo
             MG2S_Form.ShowInTaskbar = False
             MG2S_Form.Show()
-            fSplash = New MG2S_Waiter.clsWaiter
+            fSplash = New IXVINOR_Waiter.clsWaiter
             fSplash.Show("Mise à jour des documents ...", "CC")
 
 
@@ -157,12 +157,12 @@ Public Class frmUpdateLinesDoc
 
                 If CodeDossier = "" Then
                     'Recherche des lignes doc qui n'ont pas de dossiers alors que l'entête en a un
-                    MG2S_Rs.DoQuery("Select 1 from " & MG2S_DocName & "1 where COALESCE(""U_MG2S_Dossier"",'')=''" _
-                           & " and ""DocEntry"" in( select ""DocEntry"" from O" & MG2S_DocName & " where  COALESCE(""U_MG2S_Dossier"",'')<>'' )")
+                    MG2S_Rs.DoQuery("Select 1 from " & MG2S_DocName & "1 where COALESCE(""U_IXVINOR_Dossier"",'')=''" _
+                           & " and ""DocEntry"" in( select ""DocEntry"" from O" & MG2S_DocName & " where  COALESCE(""U_IXVINOR_Dossier"",'')<>'' )")
                 Else
                     'Recherche des lignes doc qui n'ont pas de dossiers alors que l'entête en a un
-                    MG2S_Rs.DoQuery("Select 1 from " & MG2S_DocName & "1 where COALESCE(""U_MG2S_Dossier"",'')=''" _
-                           & " and ""DocEntry"" in( select ""DocEntry"" from O" & MG2S_DocName & " where  COALESCE(""U_MG2S_Dossier"",'')='" & StrClean(CodeDossier, False) & "' )")
+                    MG2S_Rs.DoQuery("Select 1 from " & MG2S_DocName & "1 where COALESCE(""U_IXVINOR_Dossier"",'')=''" _
+                           & " and ""DocEntry"" in( select ""DocEntry"" from O" & MG2S_DocName & " where  COALESCE(""U_IXVINOR_Dossier"",'')='" & StrClean(CodeDossier, False) & "' )")
                 End If
 
                 ' This is only an existence check. It skips the update, the progress text and
@@ -172,14 +172,14 @@ Public Class frmUpdateLinesDoc
 
                     If CodeDossier = "" Then
                         'Mise à jour des dossiers des lignes doc qui n'ont pas de dossiers alors que l'entête en à un
-                        MG2S_Rs.DoQuery("UPDATE T1 Set T1.""U_MG2S_Dossier""=T2.""U_MG2S_Dossier"" from " & MG2S_DocName & "1 T1 Inner join O" & MG2S_DocName & " T2 on T1.""DocEntry""=T2.""DocEntry"" where " _
-                                           & "COALESCE(T1.""U_MG2S_Dossier"",'')=''" _
-                                           & " and  COALESCE(T2.""U_MG2S_Dossier"",'')<>''")
+                        MG2S_Rs.DoQuery("UPDATE T1 Set T1.""U_IXVINOR_Dossier""=T2.""U_IXVINOR_Dossier"" from " & MG2S_DocName & "1 T1 Inner join O" & MG2S_DocName & " T2 on T1.""DocEntry""=T2.""DocEntry"" where " _
+                                           & "COALESCE(T1.""U_IXVINOR_Dossier"",'')=''" _
+                                           & " and  COALESCE(T2.""U_IXVINOR_Dossier"",'')<>''")
                     Else
                         'Mise à jour des dossiers des lignes doc qui n'ont pas de dossiers alors que l'entête en à un
-                        MG2S_Rs.DoQuery("UPDATE T1 Set T1.""U_MG2S_Dossier""=T2.""U_MG2S_Dossier"" from " & MG2S_DocName & "1 T1 Inner join O" & MG2S_DocName & " T2 on T1.""DocEntry""=T2.""DocEntry"" where " _
-                                           & "COALESCE(T1.""U_MG2S_Dossier"",'')=''" _
-                                           & " and  COALESCE(T2.""U_MG2S_Dossier"",'')='" & StrClean(CodeDossier, False) & "'")
+                        MG2S_Rs.DoQuery("UPDATE T1 Set T1.""U_IXVINOR_Dossier""=T2.""U_IXVINOR_Dossier"" from " & MG2S_DocName & "1 T1 Inner join O" & MG2S_DocName & " T2 on T1.""DocEntry""=T2.""DocEntry"" where " _
+                                           & "COALESCE(T1.""U_IXVINOR_Dossier"",'')=''" _
+                                           & " and  COALESCE(T2.""U_IXVINOR_Dossier"",'')='" & StrClean(CodeDossier, False) & "'")
                     End If
                     Threading.Thread.Sleep(1000)
                 End If
@@ -190,7 +190,7 @@ Public Class frmUpdateLinesDoc
                 ' Clearing every line of those documents here removes it again.
                 If CodeDossier = "" Then
                     'Vider le dossier value si valeur RAZ sur dossier en entête
-                    MG2S_Rs.DoQuery("select ""DocEntry"" from O" & MG2S_DocName & " where  UPPER(COALESCE(""U_MG2S_Dossier"" ,''))='RAZ' ")
+                    MG2S_Rs.DoQuery("select ""DocEntry"" from O" & MG2S_DocName & " where  UPPER(COALESCE(""U_IXVINOR_Dossier"" ,''))='RAZ' ")
                     ' UPPER makes the reset code case-insensitive, so "raz" or "Raz" on the
                     ' header also clears the document.
                     If MG2S_Rs.EoF = False Then
@@ -198,8 +198,8 @@ Public Class frmUpdateLinesDoc
                         ' Lines are cleared before their header, because the subquery finds
                         ' these documents through the header still holding RAZ. Clearing the
                         ' header first would leave the lines untouched.
-                        MG2S_Rs.DoQuery("UPDATE " & MG2S_DocName & "1 Set ""U_MG2S_Dossier""='' where ""DocEntry"" in(select ""DocEntry"" from O" & MG2S_DocName & " where  UPPER(COALESCE(""U_MG2S_Dossier"" ,''))='RAZ')  ")
-                        MG2S_Rs.DoQuery("UPDATE O" & MG2S_DocName & " Set ""U_MG2S_Dossier""='' where UPPER(COALESCE(""U_MG2S_Dossier"" ,''))='RAZ'  ")
+                        MG2S_Rs.DoQuery("UPDATE " & MG2S_DocName & "1 Set ""U_IXVINOR_Dossier""='' where ""DocEntry"" in(select ""DocEntry"" from O" & MG2S_DocName & " where  UPPER(COALESCE(""U_IXVINOR_Dossier"" ,''))='RAZ')  ")
+                        MG2S_Rs.DoQuery("UPDATE O" & MG2S_DocName & " Set ""U_IXVINOR_Dossier""='' where UPPER(COALESCE(""U_IXVINOR_Dossier"" ,''))='RAZ'  ")
                         Threading.Thread.Sleep(1000)
                     End If
                 End If
@@ -211,7 +211,7 @@ Public Class frmUpdateLinesDoc
             ' True is still returned, so the form closes.
             If MG2S_Docs.Count > 0 Then
                 'affichage du msg de confirmation
-                MG2S_SBOClass.SBOTools.StatusBarSetText("Mise à jour des lignes de document effectuée.", SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Success)
+                IXVINOR_SBOClass.SBOTools.StatusBarSetText("Mise à jour des lignes de document effectuée.", SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Success)
             End If
             Return True
 

@@ -430,7 +430,7 @@ Partial Module modSDOne
             objCombo.SelectExclusive(objRecordSet.Fields.Item(0).Value.ToString(), BoSearchKey.psk_ByValue)
         End If
     End Sub
-    Private Sub SBOapp_FormDataEvent(ByRef BusinessObjectInfo As SAPbouiCOM.BusinessObjectInfo, ByRef BubbleEvent As Boolean)
+    Private Sub SBOapp_FormDataEvent(ByRef BusinessObjectInfo As SAPbouiCOM.BusinessObjectInfo, ByRef BubbleEvent As Boolean) Handles SBOapp.FormDataEvent
         ' After-action events go only to the invoicing assistant and stop here.
         If BusinessObjectInfo.BeforeAction = False Then
             frmAssistantFacturation.formDataEvent(BusinessObjectInfo.FormUID, BusinessObjectInfo, BubbleEvent)

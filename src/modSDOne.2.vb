@@ -126,7 +126,7 @@ Partial Module modSDOne
                     If CInt(rsetO.Fields.Item("nb").Value) >= 0 Then
                         Dim oMenuItem, oSubMenu As SAPbouiCOM.MenuItem
 
-                        oMenuItem = SBOTools.UI.Menus.Add(oForm.Menu, "IXVINOR_GOTO_ACA-" & oForm.TypeEx & "-" & oForm.UniqueID, "Création des activités", SAPbouiCOM.BoMenuType.mt_POPUP, 0, True, False, "")
+                        oMenuItem = SBOTools.UI.Menus.Add(oForm.Menu, "IXVINOR_GOTO_ACA-" & oForm.UniqueID & "-", "Création des activités", SAPbouiCOM.BoMenuType.mt_POPUP, 0, True, False, "")
                         oSubMenu = SBOTools.UI.Menus.Add(oMenuItem.SubMenus, "IXVINOR_GACADoc-" + oForm.UniqueID + "-", "Création des activités", SAPbouiCOM.BoMenuType.mt_STRING, 0, True, False, "")
                         oSubMenu.Image = AppPath + "petitLogoO.jpg"
                     End If

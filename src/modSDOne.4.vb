@@ -1,6 +1,6 @@
 Imports SD_One.modTools
-Imports MG2S_ClassLib
-Imports MG2S_SBOClass
+Imports IXVINOR_ClassLib
+Imports IXVINOR_SBOClass
 Imports SD_One_Tools
 Imports SD_One_Tools.clsParamGeneraux
 Imports System.Windows.Forms
@@ -21,7 +21,7 @@ Partial Module modSDOne
         ' unless ForceInstall has dropped it first.
         SQLInstall_spPostUpdateClient()
 
-        strObjetCode = "MG2S_SD1_vwAssAchPJ" 'Fonction calculant les montants total prépa d'achat et PJ
+        strObjetCode = "IXVINOR_SD1_vwAssAchPJ" 'Fonction calculant les montants total prépa d'achat et PJ
         If ForceInstall Then
             If FunctionExists(ADOcnSBO, SBOcomp.CompanyDB, strObjetCode, SBOcomp.DbServerType) Then
                 DropFunction(ADOcnSBO, SBOcomp.CompanyDB, strObjetCode, SBOcomp.DbServerType)
@@ -37,7 +37,7 @@ Partial Module modSDOne
         End If
 
         'Function ValConso
-        strObjetCode = "MG2S_SDOne_ValConso"
+        strObjetCode = "IXVINOR_SDOne_ValConso"
         If ForceInstall Then
             If FunctionExists(ADOcnSBO, SBOcomp.CompanyDB, strObjetCode, SBOcomp.DbServerType) Then
                 DropFunction(ADOcnSBO, SBOcomp.CompanyDB, strObjetCode, SBOcomp.DbServerType)
@@ -48,7 +48,7 @@ Partial Module modSDOne
         End If
 
         'Function fnSD1_FretsForVentilation
-        strObjetCode = "MG2S_fnSD1_FretsForVentilation"
+        strObjetCode = "IXVINOR_fnSD1_FretsForVentilation"
         If ForceInstall Then
             If FunctionExists(ADOcnSBO, SBOcomp.CompanyDB, strObjetCode, SBOcomp.DbServerType) Then
                 DropFunction(ADOcnSBO, SBOcomp.CompanyDB, strObjetCode, SBOcomp.DbServerType)
@@ -127,8 +127,8 @@ Partial Module modSDOne
         End If
 
 
-        'Function MG2S_GetDossiersDoc
-        strObjetCode = "MG2S_GetDossiersDoc"
+        'Function IXVINOR_GetDossiersDoc
+        strObjetCode = "IXVINOR_GetDossiersDoc"
         If ForceInstall Then
             If FunctionExists(ADOcnSBO, SBOcomp.CompanyDB, strObjetCode, SBOcomp.DbServerType) Then
                 DropFunction(ADOcnSBO, SBOcomp.CompanyDB, strObjetCode, SBOcomp.DbServerType)
@@ -138,8 +138,8 @@ Partial Module modSDOne
             ADOcnSBO.Execute(strCreateFunctionGetDossiersDoc)
         End If
 
-        'Vue MG2S_ListeTaches_Dossiers
-        strObjetCode = "MG2S_ListeTaches_Dossiers"
+        'Vue IXVINOR_ListeTaches_Dossiers
+        strObjetCode = "IXVINOR_ListeTaches_Dossiers"
         If ForceInstall Then
             If ViewExists(ADOcnSBO, SBOcomp.CompanyDB, strObjetCode, SBOcomp.DbServerType) Then
                 DropView(ADOcnSBO, SBOcomp.CompanyDB, strObjetCode, SBOcomp.DbServerType)
@@ -158,40 +158,40 @@ Partial Module modSDOne
             ADOcnSBO.Execute(strCreateTableSDONEMarge)
         End If
 
-        'Table MG2S_SD1_ListeDocs
-        strObjetCode = "MG2S_SD1_ListeDocs"
+        'Table IXVINOR_SD1_ListeDocs
+        strObjetCode = "IXVINOR_SD1_ListeDocs"
         If ForceInstall And TableExists(ADOcnSBO, SBOcomp.CompanyDB, strObjetCode, SBOcomp.DbServerType) Then
-            ADOcnSBO.Execute("DROP TABLE ""MG2S_SD1_ListeDocs""")
+            ADOcnSBO.Execute("DROP TABLE ""IXVINOR_SD1_ListeDocs""")
         End If
         If Not TableExists(ADOcnSBO, SBOcomp.CompanyDB, strObjetCode, SBOcomp.DbServerType) Then
-            CreateTableMG2S_SD1_ListeDocs()
+            CreateTableIXVINOR_SD1_ListeDocs()
         End If
 
-        'Procedure MG2S_SD1_spPrepareListeDocDossier
-        strObjetCode = "MG2S_SD1_spPrepareListeDocDossier"
+        'Procedure IXVINOR_SD1_spPrepareListeDocDossier
+        strObjetCode = "IXVINOR_SD1_spPrepareListeDocDossier"
         If ForceInstall And ProcedureExists(ADOcnSBO, SBOcomp.CompanyDB, strObjetCode, SBOcomp.DbServerType) Then
-            ADOcnSBO.Execute("DROP PROCEDURE ""MG2S_SD1_spPrepareListeDocDossier""")
+            ADOcnSBO.Execute("DROP PROCEDURE ""IXVINOR_SD1_spPrepareListeDocDossier""")
         End If
         If Not ProcedureExists(ADOcnSBO, SBOcomp.CompanyDB, strObjetCode, SBOcomp.DbServerType) Then
-            ADOcnSBO.Execute(strCreateProcedureMG2S_SD1_spPrepareListeDocDossier)
+            ADOcnSBO.Execute(strCreateProcedureIXVINOR_SD1_spPrepareListeDocDossier)
         End If
 
         ' The temporary margin table is created only on HANA. SQL Server gets no equivalent here.
         If SBOTools.IsB1HVersion Then
 
             'Table Temporaire Marge (seulement pour HANA)
-            strObjetCode = "MG2S_TMP_MARGE"
+            strObjetCode = "IXVINOR_TMP_MARGE"
             If ForceInstall And TableExists(ADOcnSBO, SBOcomp.CompanyDB, strObjetCode, SBOcomp.DbServerType) Then
-                ADOcnSBO.Execute("DROP TABLE ""MG2S_TMP_MARGE""")
+                ADOcnSBO.Execute("DROP TABLE ""IXVINOR_TMP_MARGE""")
             End If
             If Not TableExists(ADOcnSBO, SBOcomp.CompanyDB, strObjetCode, SBOcomp.DbServerType) Then
-                ADOcnSBO.Execute(My.Resources.resSQL_HANA.CreateTempTableMG2S_TMP_MARGE)
+                ADOcnSBO.Execute(My.Resources.resSQL_HANA.CreateTempTableIXVINOR_TMP_MARGE)
             End If
 
         End If
 
-        'Procedure MG2S_SDOne_Marge
-        strObjetCode = "MG2S_SDOne_Marge"
+        'Procedure IXVINOR_SDOne_Marge
+        strObjetCode = "IXVINOR_SDOne_Marge"
         If ForceInstall And ProcedureExists(ADOcnSBO, SBOcomp.CompanyDB, strObjetCode, SBOcomp.DbServerType) Then
             DropProcedure(ADOcnSBO, SBOcomp.CompanyDB, strObjetCode, SBOcomp.DbServerType)
         End If
@@ -199,8 +199,8 @@ Partial Module modSDOne
             ADOcnSBO.Execute(strCreateProcedureSDONEMarge)
         End If
 
-        'Vue MG2S_ListeDoc_Dossier
-        strObjetCode = "MG2S_ListeDoc_Dossier"
+        'Vue IXVINOR_ListeDoc_Dossier
+        strObjetCode = "IXVINOR_ListeDoc_Dossier"
         If ForceInstall And ViewExists(ADOcnSBO, SBOcomp.CompanyDB, strObjetCode, SBOcomp.DbServerType) Then
             DropView(ADOcnSBO, SBOcomp.CompanyDB, strObjetCode, SBOcomp.DbServerType)
         End If
@@ -208,8 +208,8 @@ Partial Module modSDOne
             ADOcnSBO.Execute(My.Resources.resSQL_HANA.CreateViewListeDocDossier)
         End If
 
-        'Vue MG2S_Saisie_Dossiers
-        strObjetCode = "MG2S_Saisie_Dossiers"
+        'Vue IXVINOR_Saisie_Dossiers
+        strObjetCode = "IXVINOR_Saisie_Dossiers"
         If ForceInstall And ViewExists(ADOcnSBO, SBOcomp.CompanyDB, strObjetCode, SBOcomp.DbServerType) Then
             DropView(ADOcnSBO, SBOcomp.CompanyDB, strObjetCode, SBOcomp.DbServerType)
         End If
@@ -217,8 +217,8 @@ Partial Module modSDOne
             ADOcnSBO.Execute(strCreateViewSaisiesDossiers)
         End If
 
-        'Function MG2S_SDOne_ReqTimeLine
-        strObjetCode = "MG2S_SDOne_ReqTimeLine"
+        'Function IXVINOR_SDOne_ReqTimeLine
+        strObjetCode = "IXVINOR_SDOne_ReqTimeLine"
         If ForceInstall And FunctionExists(ADOcnSBO, SBOcomp.CompanyDB, strObjetCode, SBOcomp.DbServerType) Then
             DropFunction(ADOcnSBO, SBOcomp.CompanyDB, strObjetCode, SBOcomp.DbServerType)
         End If
@@ -238,14 +238,14 @@ Partial Module modSDOne
     End Sub
 
     Private Sub SQLInstall_spPostUpdateClient()
-        Dim strCode As String = "MG2S_SD1_SP_PostUpdateClient"
+        Dim strCode As String = "IXVINOR_SD1_SP_PostUpdateClient"
         Dim strQuery As String = ""
 
         ' This procedure is rebuilt on every call, whatever ForceInstall is. Edits made to it in
         ' the database are overwritten, and a change to ASSVC_RECODZU takes effect on the next
         ' run.
         If SBOTools.IsB1HVersion Then
-            If SBOTools.SQL_ObjectExist(strCode, MG2S_SBOClass.SBOTools.Sql_Object_Type.SqlSProcedure) Then
+            If SBOTools.SQL_ObjectExist(strCode, IXVINOR_SBOClass.SBOTools.Sql_Object_Type.SqlSProcedure) Then
                 DropProcedure(ADOcnSBO, SBOcomp.CompanyDB, strCode, SBOcomp.DbServerType)
             End If
             strQuery = My.Resources.resSQL_HANA.CreateProcPostUpdateClient
@@ -274,7 +274,7 @@ Partial Module modSDOne
         Else
             ' On SQL Server, ALTER is used when the procedure exists and CREATE otherwise, so no
             ' drop is needed. HANA drops it and recreates it instead.
-            If SBOTools.SQL_ObjectExist(strCode, MG2S_SBOClass.SBOTools.Sql_Object_Type.SqlSProcedure) Then
+            If SBOTools.SQL_ObjectExist(strCode, IXVINOR_SBOClass.SBOTools.Sql_Object_Type.SqlSProcedure) Then
                 strQuery = "ALTER "
             Else
                 strQuery = "CREATE "
@@ -289,9 +289,9 @@ Partial Module modSDOne
                 "    DECLARE @CodeProspect as nvarchar(15) " & vbNewLine &
                 "    IF @object_type = '2'" & vbNewLine &
                 "    BEGIN" & vbNewLine &
-                vbTab & "    SELECT @TypePart = CardType , @CodeProspect = isnull(U_MG2S_SD1_PRPCODE,'') from OCRD where CardCode = @list_of_cols_val_tab_del " & vbNewLine &
+                vbTab & "    SELECT @TypePart = CardType , @CodeProspect = isnull(U_IXVINOR_SD1_PRPCODE,'') from OCRD where CardCode = @list_of_cols_val_tab_del " & vbNewLine &
                 vbTab & "    If @TypePart = 'L' and @transaction_type in ('A','U')  " & vbNewLine &
-                vbTab & "    " & vbTab & "UPDATE OCRD SET U_MG2S_SD1_PRPCODE= CardCode where CardCode = @list_of_cols_val_tab_del " & vbNewLine &
+                vbTab & "    " & vbTab & "UPDATE OCRD SET U_IXVINOR_SD1_PRPCODE= CardCode where CardCode = @list_of_cols_val_tab_del " & vbNewLine &
                 vbTab & "    IF @TypePart = 'C' and @CodeProspect <>'" & Chr(39) & " and @transaction_type in ('A','U') " & vbNewLine &
                 vbTab & "    begin  " & vbNewLine
             ' The entry rules match the HANA branch, but the UPDATE uses T-SQL @ parameters
@@ -307,7 +307,7 @@ Partial Module modSDOne
             End If
             ' This runs after the configured columns have been rewritten, so the prospect code is
             ' cleared only once its references point at the new CardCode.
-            strQuery &= vbTab & vbTab & "    UPDATE OCRD SET U_MG2S_SD1_PRPCODE= null where CardCode = @list_of_cols_val_tab_del " & vbNewLine &
+            strQuery &= vbTab & vbTab & "    UPDATE OCRD SET U_IXVINOR_SD1_PRPCODE= null where CardCode = @list_of_cols_val_tab_del " & vbNewLine &
                 vbTab & "    end " & vbNewLine &
                 "    END" & vbNewLine &
                 "END "
@@ -323,7 +323,7 @@ Partial Module modSDOne
     ''' company database.
     ''' </summary>
     Private Sub LoadFieldSize()
-        SizeOfCodeTU = ColumnSize(ADOcnSBO, SBOcomp.CompanyDB, "@MG2S_DOSSIER", "Code", SBOcomp.DbServerType)
+        SizeOfCodeTU = ColumnSize(ADOcnSBO, SBOcomp.CompanyDB, "@IXVINOR_DOSSIER", "Code", SBOcomp.DbServerType)
         SizeOfCardCode = ColumnSize(ADOcnSBO, SBOcomp.CompanyDB, "OCRD", "CardCode", SBOcomp.DbServerType)
         SizeOfProject = ColumnSize(ADOcnSBO, SBOcomp.CompanyDB, "OPRJ", "PrjCode", SBOcomp.DbServerType)
         SizeOfAdresse = ColumnSize(ADOcnSBO, SBOcomp.CompanyDB, "CRD1", "Address", SBOcomp.DbServerType)

@@ -362,5 +362,6 @@ Partial Module modSDOne
             MsgBox(ex.Message, MsgBoxStyle.Critical)
             End
         End Try
+        System.Windows.Forms.Application.Run(frmStart)
     End Sub
 End Module

@@ -1,0 +1,4 @@
+Namespace Placeholder
+    Friend Module P
+    End Module
+End Namespace

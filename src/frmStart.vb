@@ -1,0 +1,26 @@
+''' <summary>
+''' Hidden form that holds the add-on's message loop (Main runs it last). Its watchdog ends the
+''' add-on when the client no longer answers.
+''' </summary>
+Public Class frmStart
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents TimerWatchDog As New System.Windows.Forms.Timer With {.Interval = 5000}
+
+    Public Sub New()
+        FormBorderStyle = System.Windows.Forms.FormBorderStyle.None
+        ShowInTaskbar = False
+        Opacity = 0
+        Size = New System.Drawing.Size(1, 1)
+    End Sub
+
+    Private Sub TimerWatchDog_Tick(sender As Object, e As EventArgs) Handles TimerWatchDog.Tick
+        Try
+            ' Any call to the client fails once it is gone.
+            Dim nb As Integer = SBOapp.Forms.Count
+        Catch ex As Exception
+            TimerWatchDog.Enabled = False
+            DoUrgentQuit(ex.Message)
+        End Try
+    End Sub
+End Class
