@@ -180,8 +180,8 @@ Public Class FrmLiensTaches
             SBOforms.Item(pformuid).Items.Item("cDossier").DisplayDesc = True
             myCombo = SBOforms.Item(pformuid).Items.Item("cDossier").Specific
             If myCombo.ValidValues.Count > 0 Then
-                For Each item2 In myCombo.ValidValues
-                    myCombo.ValidValues.Remove(item2.Value, SAPbouiCOM.BoSearchKey.psk_Index)
+                For iVV As Integer = myCombo.ValidValues.Count - 1 To 0 Step -1
+                    myCombo.ValidValues.Remove(iVV, SAPbouiCOM.BoSearchKey.psk_Index)
                 Next
             End If
             While rset3.EoF = False
@@ -199,8 +199,8 @@ Public Class FrmLiensTaches
             myCombo = SBOforms.Item(pformuid).Items.Item("cTacheSup").Specific
             SBOforms.Item(pformuid).Items.Item("cTacheSup").DisplayDesc = True
             If myCombo.ValidValues.Count > 0 Then
-                For Each item In myCombo.ValidValues
-                    myCombo.ValidValues.Remove(item.Value, SAPbouiCOM.BoSearchKey.psk_Index)
+                For iVV As Integer = myCombo.ValidValues.Count - 1 To 0 Step -1
+                    myCombo.ValidValues.Remove(iVV, SAPbouiCOM.BoSearchKey.psk_Index)
                 Next
             End If
             While rset3.EoF = False
@@ -221,8 +221,8 @@ Public Class FrmLiensTaches
             rset3.DoQuery(sSql)
             myCombo = SBOforms.Item(pformuid).Items.Item("cTache").Specific
             If myCombo.ValidValues.Count > 0 Then
-                For Each item2 In myCombo.ValidValues
-                    myCombo.ValidValues.Remove(item2.Value, SAPbouiCOM.BoSearchKey.psk_Index)
+                For iVV As Integer = myCombo.ValidValues.Count - 1 To 0 Step -1
+                    myCombo.ValidValues.Remove(iVV, SAPbouiCOM.BoSearchKey.psk_Index)
                 Next
             End If
             SBOforms.Item(pformuid).Items.Item("cTache").DisplayDesc = True

@@ -241,6 +241,7 @@ Partial Public Class FrmSaisieTempsRapide
                     LoadDefault(SBOTools.SboActiveForm.UniqueID, CType(oGrid.DataTable, SAPbouiCOM.DataTable).Rows.Count - 1)
                 Case "1293"
                     If oGrid.Rows.SelectedRows.Count = 0 Then
+                        SBOTools.SboActiveForm.Freeze(False)
                         Exit Sub
                     End If
                     ' The grid row is turned into a data-table index before any row is added, so
@@ -354,8 +355,8 @@ Partial Public Class FrmSaisieTempsRapide
                 oActivity.Recontact = CType(oGrid.DataTable.GetValue("Date début", RowId), Date)
                 oActivity.EndDuedate = CType(oGrid.DataTable.GetValue("Date fin", RowId), Date)
                 ' Hours are HHMM integers, e.g. 1430 gives 14:30.
-                oActivity.StartTime = New Date(1900, 1, 1, CInt(oGrid.DataTable.GetValue("Hr début", RowId) / 100), oGrid.DataTable.GetValue("Hr début", RowId) Mod 100, 0)
-                oActivity.EndTime = New Date(1900, 1, 1, CInt(oGrid.DataTable.GetValue("Hr fin", RowId) / 100), oGrid.DataTable.GetValue("Hr fin", RowId) Mod 100, 0)
+                oActivity.StartTime = New Date(1900, 1, 1, oGrid.DataTable.GetValue("Hr début", RowId) \ 100, oGrid.DataTable.GetValue("Hr début", RowId) Mod 100, 0)
+                oActivity.EndTime = New Date(1900, 1, 1, oGrid.DataTable.GetValue("Hr fin", RowId) \ 100, oGrid.DataTable.GetValue("Hr fin", RowId) Mod 100, 0)
 
                 If oGrid.DataTable.GetValue("Terminé", RowId) = "Y" Then
                     ' Confirmation for closed activities is asked once per save. Answer 2 is
@@ -701,10 +702,10 @@ Partial Public Class FrmSaisieTempsRapide
                 ' is dropped. E.g. with a 09:00 schedule, 8 h effective and a 1400 start, the gap
                 ' is 5 h > 4 h, leaving 3 h effective and no pause.
                 If oDate = StartDate And (params.HeureDebut <> hrDeb) Then
-                    Dim tmpdate As Date = oDate.AddHours(CInt(hrDeb / 100))
+                    Dim tmpdate As Date = oDate.AddHours(hrDeb \ 100)
                     Dim oHeureDebut As Date = tmpdate.AddMinutes(hrDeb Mod 100)
 
-                    tmpdate = oDate.AddHours(CInt(params.HeureDebut / 100))
+                    tmpdate = oDate.AddHours(params.HeureDebut \ 100)
                     Dim Param_heureDebut As Date = tmpdate.AddMinutes(params.HeureDebut Mod 100)
 
                     If (DateDiff(DateInterval.Minute, Param_heureDebut, oHeureDebut) / 60 > (Effectif / 2)) Then
@@ -714,10 +715,10 @@ Partial Public Class FrmSaisieTempsRapide
                     Effectif -= (DateDiff(DateInterval.Minute, Param_heureDebut, oHeureDebut) / 60)
                 End If
                 If oDate = EndDate And (params.HeureFin <> hrFin) Then
-                    Dim tmpdate As Date = oDate.AddHours(CInt(hrFin / 100))
+                    Dim tmpdate As Date = oDate.AddHours(hrFin \ 100)
                     Dim oHeureFin As Date = tmpdate.AddMinutes(hrFin Mod 100)
 
-                    tmpdate = oDate.AddHours(CInt(params.HeureFin / 100))
+                    tmpdate = oDate.AddHours(params.HeureFin \ 100)
                     Dim Param_heureFin As Date = tmpdate.AddMinutes(params.HeureFin Mod 100)
                     ' This compares against half of the running total, which on a multi-day span
                     ' includes earlier days. At most one pause is dropped per day, since end_pause

@@ -187,7 +187,7 @@ Partial Public Class FrmTaches
         Catch ex As Exception
             LogError("frmTaches.itemEvent", ex, "")
         End Try
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(orecordset)
+        orecordset = Nothing
     End Sub
 
     Private Shared Sub DeleteTaches(ByVal pFormUID As String)
@@ -432,8 +432,8 @@ Partial Public Class FrmTaches
             rs = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
             If Not ocombobox.ValidValues.Count < 1 Then
-                For Each okpv As SAPbouiCOM.ValidValue In ocombobox.ValidValues
-                    ocombobox.ValidValues.Remove(okpv.Value, SAPbouiCOM.BoSearchKey.psk_ByValue)
+                For iVV As Integer = ocombobox.ValidValues.Count - 1 To 0 Step -1
+                    ocombobox.ValidValues.Remove(iVV, SAPbouiCOM.BoSearchKey.psk_Index)
                 Next
 
             End If
@@ -458,8 +458,8 @@ Partial Public Class FrmTaches
             rs = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
             If Not ocombobox.ValidValues.Count < 1 Then
-                For Each okpv As SAPbouiCOM.ValidValue In ocombobox.ValidValues
-                    ocombobox.ValidValues.Remove(okpv.Value, SAPbouiCOM.BoSearchKey.psk_ByValue)
+                For iVV As Integer = ocombobox.ValidValues.Count - 1 To 0 Step -1
+                    ocombobox.ValidValues.Remove(iVV, SAPbouiCOM.BoSearchKey.psk_Index)
                 Next
             End If
             rs.DoQuery("Select ""Code"", ""U_Description"" from ""@IXVINOR_TACHE"" where COALESCE(""U_TacheSup"",'')=''")

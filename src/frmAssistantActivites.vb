@@ -621,13 +621,13 @@ Partial Public Class frmAssistantActivites
             Next
         Catch ex As Exception
             SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
-            Marshal.ReleaseComObject(oRecordSet)
+            oRecordSet = Nothing
             SBOTools.StatusBarSetText(ex.Message, SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Success)
             Exit Sub
         End Try
 
         SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit, True, 3, False, "Opération annulée")
-        Marshal.ReleaseComObject(oRecordSet)
+        oRecordSet = Nothing
         frmWait.Close()
         SBOTools.StatusBarSetText("Les activités ont été créés.", SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Success)
 
@@ -787,7 +787,7 @@ Partial Public Class frmAssistantActivites
                         SBOTools.StatusBarSetText("Mise à jour de l'activité " & oGridGRID4.DataTable.GetValue("Code activité", row) & " impossible", SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Success)
                     End If
                 End If
-                Marshal.ReleaseComObject(oActivity)
+                oActivity = Nothing
             End If
 
         End If
@@ -872,11 +872,11 @@ Partial Public Class frmAssistantActivites
                 End If
 
             Next
-            Marshal.ReleaseComObject(oRecordSet)
+            oRecordSet = Nothing
 
         Catch ex As Exception
             modSDOne.Fatal("Assistant Création Activités : loadChampsFiltre : " & ex.Message)
-            Marshal.ReleaseComObject(oRecordSet)
+            oRecordSet = Nothing
         End Try
     End Sub
 
@@ -1086,10 +1086,10 @@ Partial Public Class frmAssistantActivites
                 Next
                 oRecordSet.MoveNext()
             End While
-            Marshal.ReleaseComObject(oRecordSet)
+            oRecordSet = Nothing
         Catch ex As Exception
             modSDOne.LogError("frmAssistantActivites.remplissageGR_2", ex, "")
-            Marshal.ReleaseComObject(oRecordSet)
+            oRecordSet = Nothing
         End Try
     End Sub
 
@@ -1128,7 +1128,7 @@ Partial Public Class frmAssistantActivites
             SBOforms.Item(pFormUID).Freeze(True)
 
             Select Case pEvent.ColUID
-                Case "Taux horaire", "Heures effectives", "Heures de déplacement", "Heure de pause"
+                Case "Taux horaire", "Heures effectives", "Heures de déplacement", "Heures de pause"
                     RecalculTotal(pFormUID, pEvent.Row)
                 Case "Date de début"
                     UpdateDuration(pFormUID, pEvent.Row, True, False, True)
@@ -1264,10 +1264,10 @@ Partial Public Class frmAssistantActivites
                     ' Cas ou on a modifié les heures de début et fin de façon à ce qu'ils ne correspondent pas à ceux par defaut
                     Dim mDtDeb As DateTime
                     Dim mDtFin As DateTime
-                    mDtDeb = d.AddHours(CType(hrDeb / 100, Integer))
+                    mDtDeb = d.AddHours(hrDeb \ 100)
                     mDtDeb = mDtDeb.AddMinutes(hrDeb Mod 100)
 
-                    mDtFin = EndDate.AddHours(CType(hrFin / 100, Integer))
+                    mDtFin = EndDate.AddHours(hrFin \ 100)
                     mDtFin = mDtFin.AddMinutes(hrFin Mod 100)
                     Dim x As Double = DateDiff(DateInterval.Minute, mDtDeb, mDtFin) / 60
                     If x <= CType(oParamsH.Effectif / 2, Double) Then
@@ -1297,10 +1297,10 @@ Partial Public Class frmAssistantActivites
                     Dim paramDtDeb As DateTime
                     Dim paramHeureDeb As DateTime
 
-                    mDtDeb = d.AddHours(CType(hrDeb / 100, Integer))
+                    mDtDeb = d.AddHours(hrDeb \ 100)
                     mHeureDeb = mDtDeb.AddMinutes(hrDeb Mod 100)
 
-                    paramDtDeb = d.AddHours(CType(oParamsH.HeureDebut / 100, Integer))
+                    paramDtDeb = d.AddHours(oParamsH.HeureDebut \ 100)
                     paramHeureDeb = paramDtDeb.AddMinutes(oParamsH.HeureDebut Mod 100)
 
                     Dim minute As Double = DateDiff(DateInterval.Minute, paramHeureDeb, mHeureDeb) / 60
@@ -1319,10 +1319,10 @@ Partial Public Class frmAssistantActivites
                     Dim paramDtFin As DateTime
                     Dim paramHeureFin As DateTime
 
-                    mDtFin = d.AddHours(CType(hrFin / 100, Integer))
+                    mDtFin = d.AddHours(hrFin \ 100)
                     mHeureFin = mDtFin.AddMinutes(hrFin Mod 100)
 
-                    paramDtFin = d.AddHours(CType(oParamsH.HeureFin / 100, Integer))
+                    paramDtFin = d.AddHours(oParamsH.HeureFin \ 100)
                     paramHeureFin = paramDtFin.AddMinutes(oParamsH.HeureFin Mod 100)
 
                     Dim minute As Double = DateDiff(DateInterval.Minute, mHeureFin, paramHeureFin) / 60
@@ -1597,11 +1597,11 @@ Partial Public Class frmAssistantActivites
 
             End While
             oDT3 = Nothing
-            Marshal.ReleaseComObject(oRecordSet3)
+            oRecordSet3 = Nothing
 
         Catch ex As Exception
             modSDOne.LogError("frmAssistantActivites.affectationDocGR_3", ex, "")
-            Marshal.ReleaseComObject(oRecordSet3)
+            oRecordSet3 = Nothing
         End Try
     End Sub
 

@@ -1150,7 +1150,7 @@ Partial Public Class frmAssistantFacturation
         For iCpt As Integer = 0 To gLignesModeles.DataTable.Rows.Count - 1
             If gLignesModeles.DataTable.GetValue("Clôturer la ligne", iCpt) = "Y" Then
                 Dim oCmdModeles As SAPbobsCOM.Documents = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oOrders)
-                oCmdModeles.GetByKey(clsDocs.GetDocEntry("ORDR", gLignesModeles.DataTable.GetValue("Commande Modèle + Client", iCpt).ToString.Split("-")(0)))
+                oCmdModeles.GetByKey(clsDocs.GetDocEntry("RDR", gLignesModeles.DataTable.GetValue("Commande Modèle + Client", iCpt).ToString.Split("-")(0)))
                 'Recherche du numéro de ligne
                 Dim oLines As SAPbobsCOM.Document_Lines = oCmdModeles.Lines
                 For iCptL As Integer = 0 To oLines.Count - 1

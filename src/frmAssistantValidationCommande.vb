@@ -62,7 +62,7 @@ Partial Public Class frmAssistantValidationCommande
                                 Try
                                     ' The card type is changed on the Business Partner form
                                     ' itself, so the save goes through that form's own checks.
-                                    DirectCast(oForm.Items().Item("40").Specific, SAPbouiCOM.ComboBox).SelectExclusive("C", BoSearchKey.psk_Index)
+                                    DirectCast(oForm.Items().Item("40").Specific, SAPbouiCOM.ComboBox).SelectExclusive("C", BoSearchKey.psk_ByValue)
 
                                     If .Recode_prospect Then
                                         ' $[CardCode] in the configured SQL is replaced by the
@@ -252,10 +252,10 @@ Partial Public Class frmAssistantValidationCommande
         Dim VV As SAPbouiCOM.ValidValue
 
         If cbo.ValidValues.Count > 0 Then
-            For Each VV In cbo.ValidValues
+            Do While cbo.ValidValues.Count > 0
                 'Retirer props adh de la liste
-                cbo.ValidValues.Remove(VV.Value, BoSearchKey.psk_Index)
-            Next
+                cbo.ValidValues.Remove(0, BoSearchKey.psk_Index)
+            Loop
         End If
 
         Dim projects As Dictionary(Of String, String) = clsOPRJ.ProjectsActiveOrInDossier
@@ -267,10 +267,10 @@ Partial Public Class frmAssistantValidationCommande
         cbo = SBOforms.Item(pFormUid).Items.Item("cTypeDoss").Specific
 
         If cbo.ValidValues.Count > 0 Then
-            For Each VV In cbo.ValidValues
+            Do While cbo.ValidValues.Count > 0
                 'Retirer props adh de la liste
-                cbo.ValidValues.Remove(VV.Value, BoSearchKey.psk_Index)
-            Next
+                cbo.ValidValues.Remove(0, BoSearchKey.psk_Index)
+            Loop
         End If
 
         Dim typesDossiers As Dictionary(Of String, String) = clsDossierType.DossierTypes
@@ -286,7 +286,7 @@ Partial Public Class frmAssistantValidationCommande
         cbo.ValidValues.LoadSeries("17", SAPbouiCOM.BoSeriesMode.sf_Add)
         Try
             ' A failed removal is ignored when that entry is not present.
-            cbo.ValidValues.Remove("-1", SAPbouiCOM.BoSearchKey.psk_Index)
+            cbo.ValidValues.Remove("-1", SAPbouiCOM.BoSearchKey.psk_ByValue)
         Catch
 
         End Try
@@ -417,10 +417,10 @@ Partial Public Class frmAssistantValidationCommande
             ' A negative CalculCredit or CalculDebt means the limit is exceeded. Its absolute
             ' value is what appears in the message.
             licQry = "SELECT ""CardCode"", ""CardName"", COALESCE(""CalculCredit"", 0) AS ""CalculCredit"", COALESCE(""CalculDebt"", 0) AS ""CalculDebt"" FROM ""OPT1_fn_SD1_AssValidationCmd_MsgRestrictions""(" & ValClean(pQUTDocEntry, False, True, True) & ")"
-            Dim restrictionsInfo As DataTable = ADOTools.QueryToDataTable(ADOcnSBO, licQry, "")
+            Dim restrictionsInfo As System.Data.DataTable = ADOTools.QueryToDataTable(ADOcnSBO, licQry, "")
 
             licQry = "SELECT ""CardCode"", ""CardName"", ""DocCur"" FROM ""OQUT"" WHERE ""DocEntry"" = " & ValClean(pQUTDocEntry, False, True, True)
-            Dim quotationInfos As DataTable = ADOTools.QueryToDataTable(ADOcnSBO, licQry, "")
+            Dim quotationInfos As System.Data.DataTable = ADOTools.QueryToDataTable(ADOcnSBO, licQry, "")
 
             ' The check applies only when the function returns exactly one row. In every other
             ' case the order goes ahead.
@@ -514,7 +514,7 @@ Partial Public Class frmAssistantValidationCommande
 
                     ' The recordset is released after the Try block, so it is freed even when the
                     ' query fails.
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(rstSQL)
+                    rstSQL = Nothing
                 End If
             End Using
         End If

@@ -169,12 +169,12 @@ Partial Public Class frmChangAffectationActivite
             oRecordSet.DoQuery(sqlQuery)
             Dim nRecordCount As Integer = oRecordSet.RecordCount
             ' Released before returning, since the method exits on the next line.
-            Marshal.ReleaseComObject(oRecordSet)
+            oRecordSet = Nothing
 
             Return nRecordCount
 
         Catch ex As Exception
-            Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
+            oRecordSet = Nothing
             SetStatusBarMessage("SD-One : frmChangAffectationActivite.commandeExistante : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", BoMessageTime.bmt_Long, True)
         End Try
 
@@ -203,7 +203,7 @@ Partial Public Class frmChangAffectationActivite
             If oRecordSet.RecordCount = 0 Then
                 '---------------------------------------------- FIN PATIENTEZ -----------------------------
                 SBOforms.Item(sFormUID).Freeze(False)
-                Marshal.ReleaseComObject(oRecordSet)
+                oRecordSet = Nothing
                 Exit Sub
             End If
 
@@ -219,10 +219,10 @@ Partial Public Class frmChangAffectationActivite
             '---------------------------------------------- FIN PATIENTEZ -----------------------------
             SBOforms.Item(sFormUID).Freeze(False)
 
-            Marshal.ReleaseComObject(oRecordSet)
+            oRecordSet = Nothing
 
         Catch ex As Exception
-            Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
+            oRecordSet = Nothing
             SetStatusBarMessage("SD-One : frmChangAffectationActivite.loadCommandes : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", BoMessageTime.bmt_Long, True)
         End Try
 
@@ -320,10 +320,10 @@ Partial Public Class frmChangAffectationActivite
 
             Next
 
-            Marshal.ReleaseComObject(oRecordSet)
+            oRecordSet = Nothing
 
         Catch ex As Exception
-            Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
+            oRecordSet = Nothing
             SetStatusBarMessage("SD-One : frmChangAffectationActivite.changementAffectationActivites : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", BoMessageTime.bmt_Long, True)
         End Try
 

@@ -156,7 +156,7 @@ Public Class frmCreationTacheDossier
             oCombo.ValidValues.Add(Rs.Fields.Item("Tache").Value.ToString(), Rs.Fields.Item("Description").Value.ToString())
             rs.MoveNext()
         End While
-        Runtime.InteropServices.Marshal.ReleaseComObject(oCombo)
+        oCombo = Nothing
 
         oCombo = SBOforms.Item(sFormUID).Items.Item("cbStatus").Specific
         sQuery = "SELECT ""Code"", ""Name"" FROM ""@IXVINOR_TACHESTATUS"""
@@ -353,11 +353,11 @@ Public Class frmCreationTacheDossier
             End If
             ' Code and Name are numeric text from the query above, so they are not quoted. The
             ' three dates are sent as yyyyMMdd strings, for example 20240315.
-            sql += ") VALUES (" + rs.Fields.Item("Code").Value.ToString + ", " + rs.Fields.Item("Name").Value.ToString + ",  '" + SBOforms.Item(sFormUID).DataSources.UserDataSources.Item("CodeDoss").ValueEx.Replace("'", "''") + "',  '" + sTache.Replace("'", "''") + "', '" + Objets.StrClean(Libelle, False) + "', '" + Objets.StrClean(Commentaire, False) + "', '" + Partenaire.Replace("'", "''") + "', '" + Contact.Replace("'", "''") + "', '" + Format(DateDebPrev, "yyyyMMdd") + "', '" + Format(DateFinPrev, "yyyyMMdd") + "', '" + Format(DateFinPrevPr, "yyyyMMdd") + "',"
+            sql += ") VALUES (" + rs.Fields.Item("Code").Value.ToString + ", " + rs.Fields.Item("Name").Value.ToString + ",  '" + SBOforms.Item(sFormUID).DataSources.UserDataSources.Item("codeDoss").ValueEx.Replace("'", "''") + "',  '" + sTache.Replace("'", "''") + "', '" + Objets.StrClean(Libelle, False) + "', '" + Objets.StrClean(Commentaire, False) + "', '" + Partenaire.Replace("'", "''") + "', '" + Contact.Replace("'", "''") + "', '" + Format(DateDebPrev, "yyyyMMdd") + "', '" + Format(DateFinPrev, "yyyyMMdd") + "', '" + Format(DateFinPrevPr, "yyyyMMdd") + "',"
             If Status = "" Then
                 sql += " NULL,"
             Else
-                sql += " " + Status + ","
+                sql += " '" + Status.Replace("'", "''") + "',"
             End If
             ' Service, Responsable, Ordre and NbActivites go in unquoted, each with a "0" in
             ' front. An empty value still gives a valid literal ("" becomes 0), and "20" becomes
@@ -365,14 +365,14 @@ Public Class frmCreationTacheDossier
             sql += " '" + Objets.StrClean(Contenu, False) + "', 0" + Ordre.ToString + ", 0" + Service + ", 0" + Responsable + ", 0" + NbActivites.ToString + ","
             ' U_LineNum counts within this case only: its highest line plus 1, or 0 for the case's
             ' first line.
-            rs.DoQuery("SELECT CAST(COALESCE(MAX(CAST(""U_LineNum"" AS INTEGER) + 1), '0') AS VARCHAR(8)) AS ""LineNumMax"" FROM ""@IXVINOR_SUIVITACHE"" WHERE ""U_Dossier""= '" + SBOforms.Item(sFormUID).DataSources.UserDataSources.Item("CodeDoss").ValueEx.Replace("'", "''") + "'")
+            rs.DoQuery("SELECT CAST(COALESCE(MAX(CAST(""U_LineNum"" AS INTEGER) + 1), '0') AS VARCHAR(8)) AS ""LineNumMax"" FROM ""@IXVINOR_SUIVITACHE"" WHERE ""U_Dossier""= '" + SBOforms.Item(sFormUID).DataSources.UserDataSources.Item("codeDoss").ValueEx.Replace("'", "''") + "'")
             sql += " 0" + rs.Fields.Item("LineNumMax").Value.ToString + ","
             sql += " 0" + TypeAct.ToString
             If Sujet <> -1 Then
                 sql += ", 0" + Sujet.ToString
             End If
             sql += ")"
-            Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+            rs = Nothing
             ' This runs only after UTab.Add returned 0, so a task that failed to save gets no
             ' follow-up row.
             ADOcnSBO.Execute(sql)
@@ -382,8 +382,8 @@ Public Class frmCreationTacheDossier
         Catch ex As Exception
             LogError("frmCreationTacheDossier.CreationTache", ex, "")
         End Try
-        Runtime.InteropServices.Marshal.ReleaseComObject(rs)
-        Runtime.InteropServices.Marshal.ReleaseComObject(rsimp)
+        rs = Nothing
+        rsimp = Nothing
     End Sub
 
     Private Shared Sub LoadSujet(ByVal sFormUID As String)

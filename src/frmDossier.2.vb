@@ -54,7 +54,8 @@ Partial Public Class frmDossier
             ' Still modal after the wait: the form is not created and the counter has already
             ' moved on.
             If SboActiveForm.Modal Then
-                SetStatusBarMessage("Message système actif, impossible de charger la fenêtre", 20, True)
+                SetStatusBarMessage("Message système actif, impossible de charger la fenêtre", BoMessageTime.bmt_Long, True)
+                tWait.Close()
                 Exit Sub
             End If
             ' The filter is cleared only while the form is created and loaded.
@@ -229,29 +230,29 @@ Partial Public Class frmDossier
             oCon.BracketCloseNum = 2
             SboForm.ChooseFromLists.Item("CFL_Part").SetConditions(oCons)
             With SboFormItems
-                ' Each mode number is set one by one rather than with afm_All. tLibCli and
-                ' tCodeDos are editable only under 0, tNewDos under none, cProjet under all four,
-                ' and cService under 3 and 0.
-                .Item("tLibCli").SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, 2, BoModeVisualBehavior.mvb_False)
-                .Item("tLibCli").SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, 3, BoModeVisualBehavior.mvb_False)
-                .Item("tLibCli").SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, 1, BoModeVisualBehavior.mvb_False)
-                .Item("tLibCli").SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, 0, BoModeVisualBehavior.mvb_True)
-                .Item("tCodeDos").SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, 2, BoModeVisualBehavior.mvb_False)
-                .Item("tCodeDos").SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, 3, BoModeVisualBehavior.mvb_False)
-                .Item("tCodeDos").SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, 1, BoModeVisualBehavior.mvb_False)
-                .Item("tCodeDos").SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, 0, BoModeVisualBehavior.mvb_True)
-                .Item("tNewDos").SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, 2, BoModeVisualBehavior.mvb_False)
-                .Item("tNewDos").SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, 3, BoModeVisualBehavior.mvb_False)
-                .Item("tNewDos").SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, 1, BoModeVisualBehavior.mvb_False)
-                .Item("tNewDos").SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, 0, BoModeVisualBehavior.mvb_False)
-                .Item("cProjet").SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, 2, BoModeVisualBehavior.mvb_True)
-                .Item("cProjet").SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, 3, BoModeVisualBehavior.mvb_True)
-                .Item("cProjet").SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, 1, BoModeVisualBehavior.mvb_True)
-                .Item("cProjet").SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, 0, BoModeVisualBehavior.mvb_True)
-                .Item("cService").SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, 2, BoModeVisualBehavior.mvb_False)
-                .Item("cService").SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, 3, BoModeVisualBehavior.mvb_True)
-                .Item("cService").SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, 1, BoModeVisualBehavior.mvb_False)
-                .Item("cService").SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, 0, BoModeVisualBehavior.mvb_True)
+                ' Each mode is set one by one rather than with afm_All (update goes with OK).
+                ' tLibCli and tCodeDos are editable only in find mode, tNewDos in none, cProjet in
+                ' all, and cService in add and find modes.
+                .Item("tLibCli").SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, BoAutoFormMode.afm_Ok, BoModeVisualBehavior.mvb_False)
+                .Item("tLibCli").SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, BoAutoFormMode.afm_Add, BoModeVisualBehavior.mvb_False)
+                .Item("tLibCli").SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, BoAutoFormMode.afm_Ok, BoModeVisualBehavior.mvb_False)
+                .Item("tLibCli").SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, BoAutoFormMode.afm_Find, BoModeVisualBehavior.mvb_True)
+                .Item("tCodeDos").SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, BoAutoFormMode.afm_Ok, BoModeVisualBehavior.mvb_False)
+                .Item("tCodeDos").SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, BoAutoFormMode.afm_Add, BoModeVisualBehavior.mvb_False)
+                .Item("tCodeDos").SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, BoAutoFormMode.afm_Ok, BoModeVisualBehavior.mvb_False)
+                .Item("tCodeDos").SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, BoAutoFormMode.afm_Find, BoModeVisualBehavior.mvb_True)
+                .Item("tNewDos").SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, BoAutoFormMode.afm_Ok, BoModeVisualBehavior.mvb_False)
+                .Item("tNewDos").SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, BoAutoFormMode.afm_Add, BoModeVisualBehavior.mvb_False)
+                .Item("tNewDos").SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, BoAutoFormMode.afm_Ok, BoModeVisualBehavior.mvb_False)
+                .Item("tNewDos").SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, BoAutoFormMode.afm_Find, BoModeVisualBehavior.mvb_False)
+                .Item("cProjet").SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, BoAutoFormMode.afm_Ok, BoModeVisualBehavior.mvb_True)
+                .Item("cProjet").SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, BoAutoFormMode.afm_Add, BoModeVisualBehavior.mvb_True)
+                .Item("cProjet").SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, BoAutoFormMode.afm_Ok, BoModeVisualBehavior.mvb_True)
+                .Item("cProjet").SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, BoAutoFormMode.afm_Find, BoModeVisualBehavior.mvb_True)
+                .Item("cService").SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, BoAutoFormMode.afm_Ok, BoModeVisualBehavior.mvb_False)
+                .Item("cService").SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, BoAutoFormMode.afm_Add, BoModeVisualBehavior.mvb_True)
+                .Item("cService").SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, BoAutoFormMode.afm_Ok, BoModeVisualBehavior.mvb_False)
+                .Item("cService").SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, BoAutoFormMode.afm_Find, BoModeVisualBehavior.mvb_True)
                 .Item("bAssCreaAc").FromPane = 4
             End With
             With SboForm.DataSources.UserDataSources

@@ -106,7 +106,7 @@ Partial Public Class frmDossier
                             If ZeGridFrais.Rows.SelectedRows.Count > 0 Then
                                 ' Only the first selected row in row order is removed. Switching
                                 ' to update mode lets the change be saved.
-                                ZeGridFrais.DataTable.Rows.Remove(ZeGridFrais.Rows.SelectedRows.Item(0, BoOrderType.ot_RowOrder))
+                                ZeGridFrais.DataTable.Rows.Remove(ZeGridFrais.GetDataTableRowIndex(ZeGridFrais.Rows.SelectedRows.Item(0, BoOrderType.ot_RowOrder)))
                                 SboForm.Mode = BoFormMode.fm_UPDATE_MODE
                             End If
                             pBubbleEvent = False
@@ -163,25 +163,25 @@ Partial Public Class frmDossier
                 For i As Integer = 0 To CType(pevent, ChooseFromListEvent).SelectedObjects.Rows.Count - 1
                     Select Case pevent.ItemUID
                         Case "ZeGridSui"
-                            ' Grid row numbers are mapped to DataTable rows here. ZeGridTemp below
-                            ' writes to pevent.Row directly.
+                            ' Grid row numbers are mapped to DataTable rows, here and for ZeGridTemp
+                            ' below (grouped by cTmpG1..3).
                             ZeGrid.DataTable.SetValue(pevent.ColUID, ZeGrid.GetDataTableRowIndex(pevent.Row), CType(pevent, ChooseFromListEvent).SelectedObjects.GetValue(0, i))
                             ZeGrid.DataTable.SetValue("Nom Partenaire", ZeGrid.GetDataTableRowIndex(pevent.Row), CType(pevent, ChooseFromListEvent).SelectedObjects.GetValue("CardName", i))
                             If SboForm.Mode = BoFormMode.fm_OK_MODE Then SboForm.Mode = BoFormMode.fm_UPDATE_MODE
                         Case "ZeGridTemp"
                             If pevent.ColUID = "Code" Then
-                                ZeGrid.DataTable.SetValue(pevent.ColUID, pevent.Row, CType(pevent, ChooseFromListEvent).SelectedObjects.GetValue("empID", i))
-                                ZeGrid.DataTable.SetValue("Salarié", pevent.Row, CType(pevent, ChooseFromListEvent).SelectedObjects.GetValue("firstName", i).ToString() + " " + CType(pevent, ChooseFromListEvent).SelectedObjects.GetValue("lastName", i))
+                                ZeGrid.DataTable.SetValue(pevent.ColUID, ZeGrid.GetDataTableRowIndex(pevent.Row), CType(pevent, ChooseFromListEvent).SelectedObjects.GetValue("empID", i))
+                                ZeGrid.DataTable.SetValue("Salarié", ZeGrid.GetDataTableRowIndex(pevent.Row), CType(pevent, ChooseFromListEvent).SelectedObjects.GetValue("firstName", i).ToString() + " " + CType(pevent, ChooseFromListEvent).SelectedObjects.GetValue("lastName", i))
                                 ' The employee ID goes through CInt before it is joined into the
                                 ' query, so only a number reaches the SQL.
                                 Rs.DoQuery("Select * from OHEM where ""empID""=" + CInt(CType(pevent, ChooseFromListEvent).SelectedObjects.GetValue("empID", i)).ToString())
                                 If Not Rs.EoF Then
                                     ' The hourly rate is set only when the employee row exists.
                                     ' Otherwise the column keeps its old value.
-                                    ZeGrid.DataTable.SetValue("Taux horaire", pevent.Row, Rs.Fields.Item("U_IXVINOR_Taux").Value)
+                                    ZeGrid.DataTable.SetValue("Taux horaire", ZeGrid.GetDataTableRowIndex(pevent.Row), Rs.Fields.Item("U_IXVINOR_Taux").Value)
                                 End If
                             Else
-                                ZeGrid.DataTable.SetValue(pevent.ColUID, pevent.Row, CType(pevent, ChooseFromListEvent).SelectedObjects.GetValue(0, i))
+                                ZeGrid.DataTable.SetValue(pevent.ColUID, ZeGrid.GetDataTableRowIndex(pevent.Row), CType(pevent, ChooseFromListEvent).SelectedObjects.GetValue(0, i))
                             End If
 
                     End Select

@@ -170,7 +170,7 @@ Partial Public Class frmDossier
                         End If
                     End If
                 Catch ex As Exception
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(RcSet)
+                    RcSet = Nothing
                     Throw
                 End Try
             End If

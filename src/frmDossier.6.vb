@@ -31,6 +31,7 @@ Partial Public Class frmDossier
                 ' No row means the dossier is not in the table yet, so nothing is checked or
                 ' saved.
                 If Not RsLister.EoF Then
+                    Dim AncienStatut As String = RsLister.Fields.Item(0).Value.ToString
                     'Si le statut de la liste est inchangé, on ne fait rien
                     If RsLister.Fields.Item(0).Value.ToString = CType(SboFormItems.Item("cStatDos").Specific, SAPbouiCOM.ComboBox).Selected.Value Then
                         Exit Try
@@ -40,13 +41,13 @@ Partial Public Class frmDossier
                     ' status starting with A counts as a cancel.
                     If Not SBOTools.HasAuth("IXVINOR_CancelDos") = "F" AndAlso Left(CType(SboFormItems.Item("cStatDos").Specific, SAPbouiCOM.ComboBox).Selected.Value, 1) = "A" Then
                         SBOTools.SetStatusBarMessage("Vous n'avez pas l'autorisation d'annuler le dossier")
-                        CType(SboFormItems.Item("cStatDos").Specific, SAPbouiCOM.ComboBox).SelectExclusive(RsLister.Fields.Item(0).Value.ToString(), BoSearchKey.psk_Index)
+                        CType(SboFormItems.Item("cStatDos").Specific, SAPbouiCOM.ComboBox).SelectExclusive(RsLister.Fields.Item(0).Value.ToString(), BoSearchKey.psk_ByValue)
                         Exit Try
                     End If
 
                     If Not SBOTools.HasAuth("IXVINOR_CloseDos") = "F" AndAlso Left(CType(SboFormItems.Item("cStatDos").Specific, SAPbouiCOM.ComboBox).Selected.Value, 1) = "C" Then
                         SBOTools.SetStatusBarMessage("Vous n'avez pas l'autorisation de cloturer le dossier")
-                        CType(SboFormItems.Item("cStatDos").Specific, SAPbouiCOM.ComboBox).SelectExclusive(RsLister.Fields.Item(0).Value.ToString(), BoSearchKey.psk_Index)
+                        CType(SboFormItems.Item("cStatDos").Specific, SAPbouiCOM.ComboBox).SelectExclusive(RsLister.Fields.Item(0).Value.ToString(), BoSearchKey.psk_ByValue)
                         Exit Try
                     End If
 
@@ -74,7 +75,7 @@ Partial Public Class frmDossier
                                 End Try
                                 If Not AccesOk Then
                                     SetStatusBarMessage("Vous n'avez pas l'autorisation de changer le statut du dossier en " & CType(SboFormItems.Item("cStatDos").Specific, SAPbouiCOM.ComboBox).Selected.Description)
-                                    CType(SboFormItems.Item("cStatDos").Specific, SAPbouiCOM.ComboBox).SelectExclusive(RsLister.Fields.Item(0).Value.ToString(), BoSearchKey.psk_Index)
+                                    CType(SboFormItems.Item("cStatDos").Specific, SAPbouiCOM.ComboBox).SelectExclusive(RsLister.Fields.Item(0).Value.ToString(), BoSearchKey.psk_ByValue)
                                     Exit Try
                                 End If
                             End If
@@ -137,9 +138,10 @@ Partial Public Class frmDossier
                                         If Not RsLister.EoF Then
                                             SBOapp.MessageBox("Impossible d'annuler ce dossier, des factures et/ou des BL ont été générés")
                                             CType(SboFormItems.Item("cStatDos").Specific, SAPbouiCOM.ComboBox).SelectExclusive("O")
+                                        Else
+                                            SboUserDataSources.Item("FinDos").ValueEx = Format(Now(), "yyyyMMdd")
+                                            SboForm.Mode = BoFormMode.fm_UPDATE_MODE
                                         End If
-                                        SboUserDataSources.Item("FinDos").ValueEx = Format(Now(), "yyyyMMdd")
-                                        SboForm.Mode = BoFormMode.fm_UPDATE_MODE
                                     Else
                                         CType(SboFormItems.Item("cStatDos").Specific, SAPbouiCOM.ComboBox).SelectExclusive("O")
                                     End If
@@ -161,10 +163,11 @@ Partial Public Class frmDossier
                                         RsLister.DoQuery("Select '1' from ""IXVINOR_SD1_ListeDocs""  where ""U_IXVINOR_Dossier""='" & Replace(CType(SboFormItems.Item("tCodeDos").Specific, SAPbouiCOM.EditText).Value, "'", "''") & "' and ""ObjType"" in('24','18','204','15','13','203')")
                                         If Not RsLister.EoF Then
                                             SBOapp.MessageBox("Impossible d'annuler ce dossier, des factures et/ou des BL ont été générés")
-                                            CType(SboFormItems.Item("cStatDos").Specific, SAPbouiCOM.ComboBox).SelectExclusive("O")
+                                            CType(SboFormItems.Item("cStatDos").Specific, SAPbouiCOM.ComboBox).SelectExclusive("C")
+                                        Else
+                                            SboUserDataSources.Item("FinDos").ValueEx = Format(Now(), "yyyyMMdd")
+                                            SboForm.Mode = BoFormMode.fm_UPDATE_MODE
                                         End If
-                                        SboUserDataSources.Item("FinDos").ValueEx = Format(Now(), "yyyyMMdd")
-                                        SboForm.Mode = BoFormMode.fm_UPDATE_MODE
                                     Else
                                         CType(SboFormItems.Item("cStatDos").Specific, SAPbouiCOM.ComboBox).SelectExclusive("C")
                                         SboForm.Mode = BoFormMode.fm_VIEW_MODE
@@ -191,7 +194,7 @@ Partial Public Class frmDossier
                     ' This is reached after every branch, including those that only reset the
                     ' combo, so SaveDossier always runs with whatever the combo now holds.
                     If Not SaveDossier() Then
-                        CType(SboFormItems.Item("cStatDos").Specific, SAPbouiCOM.ComboBox).SelectExclusive(RsLister.Fields.Item(0).Value.ToString(), BoSearchKey.psk_Index)
+                        CType(SboFormItems.Item("cStatDos").Specific, SAPbouiCOM.ComboBox).SelectExclusive(AncienStatut, BoSearchKey.psk_ByValue)
                     End If
                 End If
             End If

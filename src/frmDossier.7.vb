@@ -27,10 +27,10 @@ Partial Public Class frmDossier
                 For j As Integer = 0 To ZeGridTache.DataTable.Rows.Count - 1
                     ' Rows with an empty task are skipped and never written.
                     If ZeGridTache.DataTable.GetValue("Tache", j) <> "" Then
-                        ' An empty end date passes the check; otherwise the start must not be
+                        ' An empty end date (30/12/1899 in the grid) passes the check; otherwise the start must not be
                         ' after the end. On the first failing row the message shows and False is
                         ' returned, and the rows already saved stay written.
-                        If ZeGridTache.DataTable.GetValue("Date fin", j) = Nothing _
+                        If ZeGridTache.DataTable.GetValue("Date fin", j) < #1/1/1900# _
                             OrElse ZeGridTache.DataTable.GetValue("Date début", j) <= ZeGridTache.DataTable.GetValue("Date fin", j) Then
                             ' Each row is deleted by its Code and inserted again, so it gets a new
                             ' Code on every save.
@@ -67,7 +67,7 @@ Partial Public Class frmDossier
                             request = request & " From ""@IXVINOR_SUIVITACHE"""
                             oRecordSetTache.DoQuery(request)
                             ' The line-number recordset is created for each row and released here.
-                            System.Runtime.InteropServices.Marshal.ReleaseComObject(lineRs)
+                            lineRs = Nothing
                         Else
                             SBOapp.MessageBox("La date de fin doit être supérieure à la date de début")
                             Return False
@@ -148,11 +148,11 @@ Partial Public Class frmDossier
             Dim dateFin As DateTime = ZeGridTache.DataTable.GetValue("Date fin", row)
             ' An end date before the start is cleared rather than refused. An empty end date is
             ' not compared. Errors in this check are silently ignored.
-            If Not ZeGridTache.DataTable.GetValue("Date fin", row) = Nothing And dateDeb > dateFin Then
+            If Not ZeGridTache.DataTable.GetValue("Date fin", row) < #1/1/1900# And dateDeb > dateFin Then
                 ZeGridTache.DataTable.SetValue("Date fin", row, "")
                 SBOapp.SetStatusBarMessage("La date de début doit être inférieure à la date de fin", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
             End If
-            If Not ZeGridTache.DataTable.GetValue("Date fin prévue", row) = Nothing And dateDeb > datePrev Then
+            If Not ZeGridTache.DataTable.GetValue("Date fin prévue", row) < #1/1/1900# And dateDeb > datePrev Then
                 ZeGridTache.DataTable.SetValue("Date fin prévue", row, "")
                 SBOapp.SetStatusBarMessage("La date de début doit être inférieure à la date de fin prévue", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
             End If

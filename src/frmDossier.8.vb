@@ -100,7 +100,7 @@ Partial Public Class frmDossier
             Dim GChoix As SAPbouiCOM.Grid = SboFormItems.Item("ZeGridPJ").Specific
             ' Only the first selected row, in row order, is used.
             Dim Row As Integer = GChoix.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)
-            Dim Code As String = GChoix.DataTable.GetValue("Code", Row)
+            Dim Code As String = GChoix.DataTable.GetValue("Code", GChoix.GetDataTableRowIndex(Row))
 
             Dim UType As SAPbobsCOM.UserTable = SBOcomp.UserTables.Item("IXVINOR_DOSSIER_PJ")
 
@@ -130,7 +130,7 @@ Partial Public Class frmDossier
             Dim startime As Date = Now
             Dim GChoix As SAPbouiCOM.Grid = SboFormItems.Item("ZeGridPJ").Specific
             Dim Row As Integer = GChoix.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)
-            Dim Code As String = GChoix.DataTable.GetValue("Code", Row)
+            Dim Code As String = GChoix.DataTable.GetValue("Code", GChoix.GetDataTableRowIndex(Row))
 
             Dim UType As SAPbobsCOM.UserTable = SBOcomp.UserTables.Item("IXVINOR_DOSSIER_PJ")
 

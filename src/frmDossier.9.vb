@@ -376,7 +376,7 @@ Partial Public Class frmDossier
                 ' without FROM is accepted as is.
                 oRSC.DoQuery("SELECT " + sRequeteI + IIf(SBOTools.IsB1HVersion, " FROM DUMMY ", ""))
                 ' Reads the first column only. A NULL result makes CDec throw. The Catch then logs
-                ' it, the fields filled earlier keep their values, and the pane stays at 10.
+                ' it, the fields filled earlier keep their values, and the pane goes back to 7.
                 SboUserDataSources.Item("IndSup").Value = Math.Round(CDec(oRSC.Fields.Item(0).Value), 2).ToString().Replace(",", DecSep).Replace(".", DecSep)
                 SboFormItems.Item("lIndSup").Specific.caption = IndSup & " : "
                 SboFormItems.Item("lIndSup").Visible = True
@@ -404,6 +404,7 @@ Partial Public Class frmDossier
             ' Errors are logged and not rethrown. The caller gets no sign that the summary is
             ' incomplete.
             LogError("frmDossier.LoadSynthese", ex, "")
+            SboForm.PaneLevel = 7
         End Try
         ' Runs after success and after a logged exception alike, so the form is never left frozen.
         ' The init path exits earlier and unfreezes on its own.

@@ -39,9 +39,9 @@ Public Partial Class frmDossier
         Get
             ' The user name goes through StrClean before it is joined into the query text.
             Dim DefFolder As String = SBOTools.GetSelect("Select OUDP.""U_IXVINOR_DefFolder"" from OUDP inner join OUSR on OUDP.""Code"" = OUSR.""Department"" where OUSR.""USER_CODE"" = '" & StrClean(modSDOne.SBOcomp.UserName, False) & "'")
-            ' A result of "-1" counts as no department folder, and the folder then falls back to
-            ' "1".
-            If DefFolder <> "-1" Then Return DefFolder
+            ' A result of "-1", or none (a user without department), counts as no department folder,
+            ' and the folder then falls back to "1".
+            If DefFolder <> "-1" AndAlso DefFolder <> "" Then Return DefFolder
             Return "1"
         End Get
     End Property

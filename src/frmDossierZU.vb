@@ -7,14 +7,15 @@ Public Class frmDossierZU
 
     ''' <summary>
     ''' Shared counter that keeps form UIDs unique. Each Load uses the current value and then
-    ''' adds 1, so the first form is IXVINOR_OptSR0, the next IXVINOR_OptSR1, and so on.
+    ''' adds 1, so the first form is IXVINOR_OptSRZU0, the next IXVINOR_OptSRZU1, and so on (the
+    ''' router sends "IXVINOR_OptSR" forms of type IXVINOR_DossierZU here).
     ''' </summary>
     Private Shared IXVINOR_DossierZU As Integer = 0
 
     Public Shared Sub Load()
         Dim g_Doc As Xml.XmlDocument = New Xml.XmlDocument()
         Try
-            Dim FormUID As String = "IXVINOR_OptSR" & IXVINOR_DossierZU.ToString
+            Dim FormUID As String = "IXVINOR_OptSRZU" & IXVINOR_DossierZU.ToString
             IXVINOR_DossierZU += 1
 
             g_Doc = SBOTools.LoadAndCleanSRF(AppPath & "frmOptionSaisieRapide.srf")
@@ -39,7 +40,7 @@ Public Class frmDossierZU
             LoadSelect(FormUID)
 
         Catch ex As Exception
-            LogError("frmOptionSaisieRapide.Load", ex)
+            LogError("frmDossierZU.Load", ex)
         End Try
     End Sub
 

@@ -278,11 +278,11 @@ Partial Public Class frmDossier
 
             'Pour chaque ligne de frais crée un enregistrement
             For r = 0 To ZeGridFrais.Rows.Count - 1
-                If ZeGridFrais.DataTable.GetValue("Descriptif", r) IsNot Nothing Then 'Permet de savoir que la ligne est le pas vide
+                If ZeGridFrais.DataTable.GetValue("Descriptif", ZeGridFrais.GetDataTableRowIndex(r)).ToString <> "" Then 'Permet de savoir que la ligne est le pas vide
                     oFrais = New clsFrais
                     oFrais.Dossier = CodeDossier
                     ' A row without a date is saved with the current date and time.
-                    If ZeGridFrais.DataTable.GetValue("Date", ZeGridFrais.GetDataTableRowIndex(r)) IsNot Nothing Then
+                    If ZeGridFrais.DataTable.GetValue("Date", ZeGridFrais.GetDataTableRowIndex(r)) > #1/1/1900# Then
                         oFrais.DateFrais = CType(ZeGridFrais.DataTable.GetValue("Date", ZeGridFrais.GetDataTableRowIndex(r)), Date)
                     Else : oFrais.DateFrais = Now()
                     End If

@@ -42,7 +42,7 @@ Public Class frmMoreTab
                     Case "Dossier"
                         ' Sizes the Dossier source to the case code length so the value is not
                         ' cut.
-                        actionnode.Attributes("size").Value = SizeOfCodeTU()
+                        actionnode.Attributes("size").Value = SizeOfCodeTU
                 End Select
             Next
 
@@ -188,8 +188,8 @@ Public Class frmMoreTab
 
                     End If
 
-                    ' Appui UPDATE
-                    If pevent.ItemUID = "1" AndAlso SBOforms.Item(pFormUID).Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE Then
+                    ' Appui UPDATE (or ADD, the mode of a card not saved yet)
+                    If pevent.ItemUID = "1" AndAlso (SBOforms.Item(pFormUID).Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE OrElse SBOforms.Item(pFormUID).Mode = SAPbouiCOM.BoFormMode.fm_ADD_MODE) Then
                         pBubbleEvent = False
                         UpdateTab(pFormUID)
                     End If
@@ -227,8 +227,9 @@ Public Class frmMoreTab
                     Select Case pevent.ItemUID
                         Case "bAdd"
 
-                            ' Adds one empty row; the form mode is not changed here.
+                            ' Adds one empty row and marks the form as changed so "1" saves it.
                             CType(CType(SBOforms.Item(pFormUID).Items.Item("ZeGrid").Specific, SAPbouiCOM.Grid).DataTable, SAPbouiCOM.DataTable).Rows.Add(1)
+                            SBOforms.Item(pFormUID).Mode = BoFormMode.fm_UPDATE_MODE
 
                         Case "bRemove"
 

@@ -607,7 +607,7 @@ Public Class frmParamGeneraux
         Catch ex As Exception
             LogError("frmParamGeneraux.AddImpressions", ex)
         End Try
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(QR)
+        QR = Nothing
     End Sub
 
     ''' <summary>

@@ -110,8 +110,8 @@ Partial Module modSDOne
 
         DefaultManual = SD_One_Tools.clsParamGeneraux.isManualDossier
 
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(objCompRS)
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(objCompBob)
+        objCompRS = Nothing
+        objCompBob = Nothing
     End Sub
     Private Sub loadRecherches(ByRef tbtmp As SAPbobsCOM.Recordset, ByVal QueryCategorieID As String, _
                   ByVal FormUID As String, ByVal Table As String, ByVal type As String, Optional ByVal IsAchat As Boolean = False, Optional ByVal isStock As Boolean = False, Optional ByVal HasLine As Boolean = True, _

@@ -38,7 +38,7 @@ Partial Module modSDOne
             End If
             Return True
         Else
-            Marshal.ReleaseComObject(oUDF)
+            oUDF = Nothing
             Return False
         End If
     End Function
@@ -52,7 +52,7 @@ Partial Module modSDOne
             ' Values must be copied before the source field is removed, because removal drops its
             ' column. Every row is overwritten, including rows whose source value is empty.
             oRS.DoQuery("UPDATE " & StrClean(pTableNameForValueTransfert, False) & " SET ""U_" & pUDFNameToWriteValue & """ = ""U_" & pUDFNameToRemove & """")
-            Marshal.ReleaseComObject(oRS)
+            oRS = Nothing
 
             If SBOTools.RemoveUDF(pTableName, pUDFNameToRemove) <> 0 Then
                 Fatal("Impossible de supprimer le champ '" & pUDFNameToRemove & "' pour la table '" & pTableName & "' : " & SBOcomp.GetLastErrorDescription)
@@ -94,7 +94,7 @@ Partial Module modSDOne
             If oUDF.Add <> 0 Then
                 Fatal("Impossible de créer le champ 'IXVINOR_SD1_PRPCODE' pour la table 'OCRD' : " & SBOcomp.GetLastErrorDescription)
             End If
-            Marshal.ReleaseComObject(oUDF)
+            oUDF = Nothing
             ' The flag is only ever set to True, so the caller's value builds up across checks.
             modif = True
             ' This runs only right after the field is created, so later runs never overwrite

@@ -28,7 +28,7 @@ Partial Module modSDOne
             If oUDTMD.Add() <> 0 Then Fatal("Impossible de créer le champ 'IXVINOR_Taux' pour la table 'OCLG' : " & SBOcomp.GetLastErrorDescription)
             ' Released at once, because the DI API refuses further user-field metadata operations
             ' while a metadata object is still referenced.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDTMD)
+            oUDTMD = Nothing
             modif = True
         ElseIf IXVINOR_SBOClass.SBOTools.GetUDFDescription("OCLG", "IXVINOR_Taux") <> "SD-One : Taux horaire" Then
             If IXVINOR_SBOClass.SBOTools.RenameUDF("OCLG", "IXVINOR_Taux", "SD-One : Taux horaire") <> 0 Then Fatal("Impossible de modifier le champ 'IXVINOR_Taux' pour la table 'OCLG' : " & SBOcomp.GetLastErrorDescription)
@@ -42,7 +42,7 @@ Partial Module modSDOne
             oUDTMD.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDTMD.Size = 8
             If oUDTMD.Add() <> 0 Then Fatal("Impossible de créer le champ 'IXVINOR_Dossier' pour la table 'OCLG' : " & SBOcomp.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDTMD)
+            oUDTMD = Nothing
             modif = True
         Else
             If IXVINOR_SBOClass.SBOTools.GetUDFDescription("OCLG", "IXVINOR_Dossier") <> "SD-One : Dossier" Then
@@ -64,7 +64,7 @@ Partial Module modSDOne
             oUDTMD.Type = SAPbobsCOM.BoFieldTypes.db_Float
             oUDTMD.SubType = SAPbobsCOM.BoFldSubTypes.st_Quantity
             If oUDTMD.Add() <> 0 Then Fatal("Impossible de créer le champ 'IXVINOR_Trajet' pour la table 'OCLG' : " & SBOcomp.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDTMD)
+            oUDTMD = Nothing
             modif = True
         ElseIf IXVINOR_SBOClass.SBOTools.GetUDFDescription("OCLG", "IXVINOR_Trajet") <> "SD-One : Trajet (H)" Then
             If IXVINOR_SBOClass.SBOTools.RenameUDF("OCLG", "IXVINOR_Trajet", "SD-One : Trajet (H)") <> 0 Then Fatal("Impossible de modifier le champ 'IXVINOR_Trajet' pour la table 'OCLG' : " & SBOcomp.GetLastErrorDescription)
@@ -78,7 +78,7 @@ Partial Module modSDOne
             oUDTMD.Type = SAPbobsCOM.BoFieldTypes.db_Float
             oUDTMD.SubType = SAPbobsCOM.BoFldSubTypes.st_Quantity
             If oUDTMD.Add() <> 0 Then Fatal("Impossible de créer le champ 'IXVINOR_Effectif' pour la table 'OCLG' : " & SBOcomp.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDTMD)
+            oUDTMD = Nothing
             modif = True
         ElseIf IXVINOR_SBOClass.SBOTools.GetUDFDescription("OCLG", "IXVINOR_Effectif") <> "SD-One : Travail effectif (H)" Then
             If IXVINOR_SBOClass.SBOTools.RenameUDF("OCLG", "IXVINOR_Effectif", "SD-One : Travail effectif (H)") <> 0 Then Fatal("Impossible de modifier le champ 'IXVINOR_Effectif' pour la table 'OCLG' : " & SBOcomp.GetLastErrorDescription)
@@ -92,7 +92,7 @@ Partial Module modSDOne
             oUDTMD.Type = SAPbobsCOM.BoFieldTypes.db_Float
             oUDTMD.SubType = SAPbobsCOM.BoFldSubTypes.st_Quantity
             If oUDTMD.Add() <> 0 Then Fatal("Impossible de créer le champ 'IXVINOR_Pause' pour la table 'OCLG' : " & SBOcomp.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDTMD)
+            oUDTMD = Nothing
             modif = True
         ElseIf IXVINOR_SBOClass.SBOTools.GetUDFDescription("OCLG", "IXVINOR_Pause") <> "SD-One : Pause déjeuner (H)" Then
             If IXVINOR_SBOClass.SBOTools.RenameUDF("OCLG", "IXVINOR_Pause", "SD-One : Pause déjeuner (H)") <> 0 Then Fatal("Impossible de modifier le champ 'IXVINOR_Pause' pour la table 'OCLG' : " & SBOcomp.GetLastErrorDescription)
@@ -109,7 +109,7 @@ Partial Module modSDOne
             oUDTMD.SubType = SAPbobsCOM.BoFldSubTypes.st_None
             oUDTMD.Size = 20
             If oUDTMD.Add() <> 0 Then Fatal("Impossible de créer le champ 'IXVINOR_LinkedOrder' pour la table 'OCLG' : " & SBOcomp.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDTMD)
+            oUDTMD = Nothing
             modif = True
         ElseIf IXVINOR_SBOClass.SBOTools.GetUDFDescription("OCLG", "IXVINOR_LinkedOrder") <> "SD-One : Document lié" Then
             If IXVINOR_SBOClass.SBOTools.RenameUDF("OCLG", "IXVINOR_LinkedOrder", "SD-One : Document lié") <> 0 Then Fatal("Impossible de renommer le champ 'IXVINOR_LinkedOrder' de la table 'OCLG' : " & SBOcomp.GetLastErrorDescription)
@@ -142,7 +142,7 @@ Partial Module modSDOne
             ' The default must be one of the valid values added above.
             oUDTMD.DefaultValue = "-"
             If oUDTMD.Add() <> 0 Then Fatal("Impossible de créer le champ 'IXVINOR_LinkedObj' pour la table 'OCLG' : " & SBOcomp.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDTMD)
+            oUDTMD = Nothing
             modif = True
         Else
             oUDTMD = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -167,7 +167,7 @@ Partial Module modSDOne
             End If
             ' Released before RenameUDF and whether or not GetByKey found the field, for the same
             ' reason as in the creation branches.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDTMD)
+            oUDTMD = Nothing
             If IXVINOR_SBOClass.SBOTools.GetUDFDescription("OCLG", "IXVINOR_LinkedObj") <> "SD-One : Type de document" Then
                 If IXVINOR_SBOClass.SBOTools.RenameUDF("OCLG", "IXVINOR_LinkedObj", "SD-One : Type de document") <> 0 Then Fatal("Impossible de modifier le champ 'IXVINOR_LinkedObj' pour la table 'OCLG' : " & SBOcomp.GetLastErrorDescription)
                 modif = True
@@ -187,7 +187,7 @@ Partial Module modSDOne
                 oUDTMD.Type = SAPbobsCOM.BoFieldTypes.db_Numeric
                 oUDTMD.SubType = SAPbobsCOM.BoFldSubTypes.st_Quantity
                 If oUDTMD.Add() <> 0 Then Fatal("Impossible de créer le champ 'IXVINOR_LinkedOrderLine' pour la table 'OCLG' : " & SBOcomp.GetLastErrorDescription)
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDTMD)
+                oUDTMD = Nothing
                 modif = True
             ElseIf IXVINOR_SBOClass.SBOTools.GetUDFDescription("OCLG", "IXVINOR_LinkOrdrL") <> "SD-One : Ligne de document" Then
                 If IXVINOR_SBOClass.SBOTools.RenameUDF("OCLG", "IXVINOR_LinkOrdrL", "SD-One : Ligne de document") <> 0 Then Fatal("Impossible de renommer le champ 'IXVINOR_LinkOrdrL' de la table 'OCLG' : " & SBOcomp.GetLastErrorDescription)
@@ -207,7 +207,7 @@ Partial Module modSDOne
                 oUDTMD.SubType = SAPbobsCOM.BoFldSubTypes.st_None
                 oUDTMD.Size = 20
                 If oUDTMD.Add() <> 0 Then Fatal("Impossible de créer le champ 'IXVINOR_LinkedTache' pour la table 'OCLG' : " & SBOcomp.GetLastErrorDescription)
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDTMD)
+                oUDTMD = Nothing
                 modif = True
             ElseIf IXVINOR_SBOClass.SBOTools.GetUDFDescription("OCLG", "IXVINOR_LinkedTache") <> "SD-One : Tâche liée" Then
                 If IXVINOR_SBOClass.SBOTools.RenameUDF("OCLG", "IXVINOR_LinkedTache", "SD-One : Tâche liée") <> 0 Then Fatal("Impossible de renommer le champ 'IXVINOR_LinkedTache' de la table 'OCLG' : " & SBOcomp.GetLastErrorDescription)
@@ -234,7 +234,7 @@ Partial Module modSDOne
                 oUDTMD.ValidValues.Description = "Non"
                 oUDTMD.ValidValues.Add()
                 If oUDTMD.Add() <> 0 Then Fatal("Impossible de créer le champ 'IXVINOR_Facturabl' pour la table 'OCLG' : " & SBOcomp.GetLastErrorDescription)
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDTMD)
+                oUDTMD = Nothing
                 modif = True
             ElseIf IXVINOR_SBOClass.SBOTools.GetUDFDescription("OCLG", "IXVINOR_Facturabl") <> "SD-One : Facturable" Then
                 If IXVINOR_SBOClass.SBOTools.RenameUDF("OCLG", "IXVINOR_Facturabl", "SD-One : Facturable") <> 0 Then Fatal("Impossible de renommer le champ 'IXVINOR_Facturabl' de la table 'OCLG' : " & SBOcomp.GetLastErrorDescription)
@@ -253,7 +253,7 @@ Partial Module modSDOne
                 oUDTMD.Type = SAPbobsCOM.BoFieldTypes.db_Float
                 oUDTMD.SubType = SAPbobsCOM.BoFldSubTypes.st_Price
                 If oUDTMD.Add() <> 0 Then Fatal("Impossible de créer le champ 'IXVINOR_FactuHT' pour la table 'OCLG' : " & SBOcomp.GetLastErrorDescription)
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDTMD)
+                oUDTMD = Nothing
                 modif = True
             ElseIf IXVINOR_SBOClass.SBOTools.GetUDFDescription("OCLG", "IXVINOR_FactuHT") <> "SD-One : Facturation HT" Then
                 If IXVINOR_SBOClass.SBOTools.RenameUDF("OCLG", "IXVINOR_FactuHT", "SD-One : Facturation HT") <> 0 Then Fatal("Impossible de renommer le champ 'IXVINOR_FactuHT' de la table 'OCLG' : " & SBOcomp.GetLastErrorDescription)

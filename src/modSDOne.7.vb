@@ -25,7 +25,7 @@ Partial Module modSDOne
 
             ' A DI API metadata object must be released before the next one is requested through
             ' GetBusinessObject, otherwise the next field creation can fail.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            oUserFieldsMD = Nothing
 
             modif = True
         ElseIf SBOTools.GetUDFDescription("OHEM", "IXVINOR_Taux") <> "SD-One : Taux horaire" Then
@@ -37,7 +37,7 @@ Partial Module modSDOne
         End If
 
 
-        If SBOTools.UDFExists("OHEM", " IXVINOR_ForTemps") = False Then
+        If SBOTools.UDFExists("OHEM", "IXVINOR_ForTemps") = False Then
             Dim oUserFieldsMD As SAPbobsCOM.UserFieldsMD
 
             oUserFieldsMD = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -62,7 +62,7 @@ Partial Module modSDOne
                 Fatal("Impossible de créer le champ 'IXVINOR_ForTemps' pour la table 'OHEM' : " & SBOcomp.GetLastErrorDescription)
             End If
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            oUserFieldsMD = Nothing
 
             modif = True
         ElseIf SBOTools.GetUDFDescription("OHEM", "IXVINOR_ForTemps") <> "SD-One : Saisie de temps" Then
@@ -96,7 +96,7 @@ Partial Module modSDOne
                 Fatal("Impossible de créer le champ 'IXVINOR_Dossier' pour la table 'OINV' : " & SBOcomp.GetLastErrorDescription)
             End If
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            oUserFieldsMD = Nothing
 
             modif = True
         ElseIf SBOTools.GetUDFDescription("OINV", "IXVINOR_Dossier") <> "SD-One : Dossier" Then
@@ -129,7 +129,7 @@ Partial Module modSDOne
                 Fatal("Impossible de créer le champ 'IXVINOR_TypeDossier' pour la table 'OINV' : " & SBOcomp.GetLastErrorDescription)
             End If
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            oUserFieldsMD = Nothing
 
             modif = True
         ElseIf SBOTools.GetUDFDescription("OINV", "IXVINOR_TypeDossier") <> "SD-One : Type de dossier" Then
@@ -161,7 +161,7 @@ Partial Module modSDOne
                 Fatal("Impossible de créer le champ 'IXVINOR_Dossier' pour la table 'INV1' : " & SBOcomp.GetLastErrorDescription)
             End If
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            oUserFieldsMD = Nothing
 
             modif = True
 
@@ -182,7 +182,7 @@ Partial Module modSDOne
             Dim oRC As SAPbobsCOM.Recordset
             oRC = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             oRC.DoQuery("UPDATE IGE1 SET ""U_IXVINOR_BaseAchat"" = ""U_IXVINOR_BasePrice""")
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRC)
+            oRC = Nothing
 
             ' Reached only after the copy query has run, so the old field is removed last.
             If SBOTools.RemoveUDF("INV1", "IXVINOR_BasePrice") <> 0 Then
@@ -208,7 +208,7 @@ Partial Module modSDOne
                 Fatal("Impossible de créer le champ 'IXVINOR_BaseAchat' pour la table 'INV1' : " & SBOcomp.GetLastErrorDescription)
             End If
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            oUserFieldsMD = Nothing
 
             modif = True
         End If
@@ -226,7 +226,7 @@ Partial Module modSDOne
                 Fatal("Impossible de créer le champ 'IXVINOR_BaseTime' pour la table 'INV1' : " & SBOcomp.GetLastErrorDescription)
             End If
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            oUserFieldsMD = Nothing
 
             modif = True
         End If
@@ -253,7 +253,7 @@ Partial Module modSDOne
                 Fatal("Impossible de créer le champ 'IXVINOR_Four' pour la table 'INV1' : " & SBOcomp.GetLastErrorDescription)
             End If
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            oUserFieldsMD = Nothing
 
             modif = True
 
@@ -279,7 +279,7 @@ Partial Module modSDOne
                 Fatal("Impossible de créer le champ 'IXVINOR_FourName' pour la table 'INV1' : " & SBOcomp.GetLastErrorDescription)
             End If
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            oUserFieldsMD = Nothing
 
             modif = True
 
@@ -305,7 +305,7 @@ Partial Module modSDOne
                 Fatal("Impossible de créer le champ 'IXVINOR_LinkedAct' pour la table 'INV1' : " & SBOcomp.GetLastErrorDescription)
             End If
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            oUserFieldsMD = Nothing
 
             modif = True
         ElseIf SBOTools.GetUDFDescription("INV1", "IXVINOR_LinkAct") <> "SD-One : Activité(s) liée(s)" Then
@@ -331,7 +331,7 @@ Partial Module modSDOne
                 Fatal("Impossible de créer le champ 'IXVINOR_TacheDossier' pour la table 'INV1' : " & SBOcomp.GetLastErrorDescription)
             End If
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            oUserFieldsMD = Nothing
 
             modif = True
         ElseIf SBOTools.GetUDFDescription("INV1", "IXVINOR_TacheDossier") <> "SD-One : Tâche liée" Then
@@ -364,7 +364,7 @@ Partial Module modSDOne
                 Fatal("Impossible de créer le champ 'IXVINOR_Dossier' pour la table 'ORCT' : " & SBOcomp.GetLastErrorDescription)
             End If
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            oUserFieldsMD = Nothing
 
             modif = True
 
@@ -418,7 +418,7 @@ Partial Module modSDOne
                 Fatal("Impossible de créer le champ 'Effectif' pour la table 'OUSR' : " & SBOcomp.GetLastErrorDescription)
             End If
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            oUserFieldsMD = Nothing
 
             modif = True
         ElseIf SBOTools.GetUDFDescription("OUSR", "IXVINOR_AllDossier") <> "SD-One : Accés total" Then

@@ -35,7 +35,7 @@ Partial Module modSDOne
             If oUserField.Add <> 0 Then
                 Fatal("Impossible de créer le champ 'IXVINOR_Next' pour la table 'OUDP' : " & SBOcomp.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            oUserField = Nothing
             modif = True
         End If
 
@@ -55,7 +55,7 @@ Partial Module modSDOne
             If oUserField.Add <> 0 Then
                 Fatal("Impossible de créer le champ 'IXVINOR_Cpt' pour la table 'OUDP' : " & SBOcomp.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            oUserField = Nothing
             modif = True
         End If
 
@@ -104,7 +104,7 @@ Partial Module modSDOne
             If oUserField.Add <> 0 Then
                 Fatal("Impossible de créer le champ 'IXVINOR_DefFolder' pour la table 'OUDP' : " & SBOcomp.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            oUserField = Nothing
             modif = True
         End If
     End Sub
@@ -128,7 +128,7 @@ Partial Module modSDOne
             If oUserField.Add <> 0 Then
                 Fatal("Impossible de créer le champ 'IXVINOR_Temps' pour la table 'OITB' : " & SBOcomp.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            oUserField = Nothing
             modif = True
         Else
             ' An existing field whose description differs is renamed, so a reinstall updates the

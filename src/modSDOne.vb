@@ -225,6 +225,7 @@ Partial Module modSDOne
             If FormUID.StartsWith("IXVINOR_Upd") Then frmUpdateLinesDoc.ItemEvent(FormUID, pVal)
             If FormUID.StartsWith("IXVINOR_FP") Then frmAskForParams.ItemEvent(FormUID, pVal, BubbleEvent)
             If FormUID.StartsWith("IXVINOR_SelImp") Then frmSelectImpression.ItemEvent(FormUID, pVal, BubbleEvent)
+            If FormUID.StartsWith("IXVINOR_VCom") OrElse (pVal.FormTypeEx = "134" AndAlso (frmAssistantValidationCommande.OpeningBP OrElse frmAssistantValidationCommande.SavingBP)) Then frmAssistantValidationCommande.ItemEvent(FormUID, pVal, BubbleEvent)
             If pVal.BeforeAction Then
                 If FormUID.StartsWith("IXVINOR_Dos") Then frmDossier.Shared_BeforeItemEvent(FormUID, pVal, BubbleEvent)
                 If FormUID.StartsWith("IXVINOR_Tmp") Then FrmSaisieTempsRapide.beforeItemEvent(FormUID, pVal, BubbleEvent)

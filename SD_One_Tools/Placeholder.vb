@@ -1,4 +1,0 @@
-Namespace Placeholder
-    Friend Module P
-    End Module
-End Namespace

@@ -1,0 +1,245 @@
+' Stand-in ERP client: the one running SAP Business One client the add-on connects to, and its user, the
+' console. One action per line (README "The console"); each raises what the real client raises and prints
+' what it shows (status bar, message boxes, forms, `show`). End of input is the client shutting down.
+Imports System.IO
+Imports System.Threading
+Imports SAPbouiCOM
+Namespace StandIn
+    Public Class Client
+        ''' <summary>When True, the client reads standard input once the add-on's message loop is idle.</summary>
+        Public Shared ReadConsole As Boolean = True
+        ''' <summary>Where everything the client shows is printed.</summary>
+        Public Shared Output As TextWriter = Console.Out
+        Friend Shared App As SAPbouiCOM.Application
+        Private Shared ctx As SynchronizationContext
+        Private Shared uiThread As Integer = -1
+        Private Shared capture As StringWriter
+        Private Shared ReadOnly lk As New Object
+
+        ''' <summary>The running client (any connection string is accepted).</summary>
+        Public Shared Function Connect(connectionString As String) As SAPbouiCOM.Application
+            SyncLock lk
+                If App Is Nothing Then
+                    App = New SAPbouiCOM.Application
+                    Try
+                        AddHandler System.Windows.Forms.Application.Idle, AddressOf OnIdle
+                    Catch ex As TypeInitializationException
+                        Show("[error] no message loop: " & ex.InnerException?.Message)
+                    End Try
+                End If
+                Return App
+            End SyncLock
+        End Function
+
+        Private Shared Sub OnIdle(sender As Object, e As EventArgs)
+            RemoveHandler System.Windows.Forms.Application.Idle, AddressOf OnIdle
+            ctx = SynchronizationContext.Current
+            uiThread = Thread.CurrentThread.ManagedThreadId
+            If Not ReadConsole Then Return
+            Dim t As New Thread(Sub()
+                                    Dim line = Console.In.ReadLine()
+                                    While line IsNot Nothing
+                                        Dim l = line
+                                        ctx.Send(Sub(o) Run(l, True), Nothing)
+                                        line = Console.In.ReadLine()
+                                    End While
+                                    ctx.Send(Sub(o) App.RaiseApp(BoAppEventTypes.aet_ShutDown), Nothing)
+                                End Sub) With {.IsBackground = True, .Name = "StandIn.Client console"}
+            t.Start()
+        End Sub
+
+        Friend Shared Sub Show(text As String)
+            Dim l = If(text, "").Replace(vbCrLf, " | ").Replace(vbLf, " | ").Replace(vbCr, " | ")
+            SyncLock lk
+                Output.WriteLine(l)
+                Output.Flush()
+                capture?.WriteLine(l)
+            End SyncLock
+        End Sub
+
+        ''' <summary>Runs one console action in-process (on the add-on's UI thread once it runs) and returns what the client printed for it.</summary>
+        Public Shared Function Execute(line As String) As String
+            If App Is Nothing Then Connect("")
+            Dim res As String = Nothing
+            Dim work = Sub()
+                           Dim prev = capture
+                           capture = New StringWriter
+                           Try
+                               Run(line, False)
+                           Finally
+                               res = capture.ToString
+                               capture = prev
+                               prev?.Write(res)
+                           End Try
+                       End Sub
+            If ctx IsNot Nothing AndAlso Thread.CurrentThread.ManagedThreadId <> uiThread Then ctx.Send(Sub(o) work(), Nothing) Else work()
+            Return res
+        End Function
+
+        Private Shared Sub Run(line As String, echo As Boolean)
+            If line Is Nothing OrElse line.Trim = "" OrElse line.TrimStart.StartsWith("#") Then Return
+            If echo Then Show("> " & line)
+            Try
+                Act(Tokens(line))
+            Catch ex As Exception
+                Show("[error] " & ex.Message)
+            End Try
+        End Sub
+
+        Private Shared Function Tokens(line As String) As List(Of String)
+            Dim res As New List(Of String), sb As New Text.StringBuilder, inQ = False, has = False
+            Dim i = 0
+            While i < line.Length
+                Dim c = line(i)
+                If inQ Then
+                    If c = """"c AndAlso i + 1 < line.Length AndAlso line(i + 1) = """"c Then
+                        sb.Append(""""c) : i += 1
+                    ElseIf c = """"c Then
+                        inQ = False
+                    Else
+                        sb.Append(c)
+                    End If
+                ElseIf c = """"c Then
+                    inQ = True : has = True
+                ElseIf Char.IsWhiteSpace(c) Then
+                    If has OrElse sb.Length > 0 Then res.Add(sb.ToString) : sb.Clear() : has = False
+                Else
+                    sb.Append(c)
+                End If
+                i += 1
+            End While
+            If has OrElse sb.Length > 0 Then res.Add(sb.ToString)
+            Return res
+        End Function
+
+        ''' <summary>A form given as its UID, its type (the last opened of that type) or "active".</summary>
+        Private Shared Function FindForm(s As String) As Form
+            Dim fs = App.Forms.L
+            If s.ToLower = "active" Then Return If(App.Forms.ActiveForm, Throw1(Of Form)("no active form"))
+            Dim f = If(fs.FirstOrDefault(Function(x) x.UniqueID = s), fs.Where(Function(x) x.TypeEx = s).OrderBy(Function(x) x.Z).LastOrDefault())
+            Return If(f, Throw1(Of Form)("no form " & s))
+        End Function
+        Private Shared Function Throw1(Of T)(msg As String) As T
+            Throw New Exception(msg)
+        End Function
+
+        Private Shared Function IsTable(it As Item) As Boolean
+            Return TypeOf it.Specific Is Grid OrElse TypeOf it.Specific Is Matrix
+        End Function
+        Private Shared Function ColUid(it As Item, c As String) As String
+            Dim g = TryCast(it.Specific, Grid)
+            Dim n As Integer
+            If g IsNot Nothing AndAlso Integer.TryParse(c, n) AndAlso g.DataTable.T.Columns.IndexOf(c) < 0 Then Return g.Columns.Item(n).UniqueID
+            If g IsNot Nothing AndAlso g.DataTable.T.Columns.IndexOf(c) >= 0 Then Return g.DataTable.T.Columns(c).ColumnName
+            Return c
+        End Function
+
+        Private Shared Sub Act(t As List(Of String))
+            Dim verb = t(0).ToLower
+            Dim a = t.Skip(1).ToList()
+            Select Case verb
+                Case "answer" : App.Answers.Enqueue(CInt(a(0))) : Return
+                Case "forms"
+                    For Each f In App.Forms.L.OrderBy(Function(x) x.Z)
+                        Show("[forms] " & f.UniqueID & " (" & f.TypeEx & ") """ & f.Title & """" & If(f Is App.Forms.ActiveForm, " *", ""))
+                    Next
+                    Return
+                Case "menu"
+                    Dim m = If(App.FindMenu(a(0)), Throw1(Of MenuItem)("no menu " & a(0)))
+                    Dim f = App.Forms.ActiveForm
+                    Dim st As Boolean
+                    If Not m.Enabled OrElse (f IsNot Nothing AndAlso f.MenuStates.TryGetValue(a(0), st) AndAlso Not st) Then Throw New Exception("menu " & a(0) & " is disabled")
+                    m.Activate()
+                    Return
+                Case "open" : SystemForms.Open(App, a(0), If(a.Count > 1, a(1), "")) : Return
+            End Select
+            Dim fm = FindForm(a(0))
+            Select Case verb
+                Case "show" : ShowForm(fm) : Return
+                Case "close" : fm.CloseForm(True) : Return
+                Case "rightclick"
+                    If a.Count = 1 Then Ui.RightClick(fm, Nothing, "", -1) : Return
+            End Select
+            Dim it = fm.Items.Item(a(1))
+            Dim col = "", row = -1, k = 2
+            If IsTable(it) AndAlso a.Count > 3 Then col = ColUid(it, a(2)) : row = CInt(a(3)) : k = 4
+            Dim rest = String.Join(" ", a.Skip(k))
+            Select Case verb
+                Case "set"
+                    Dim s = CellSpecific(it, col, row)
+                    If TypeOf s Is ComboBox OrElse TypeOf it.Specific Is Grid AndAlso TypeOf CType(it.Specific, Grid).Columns.Item(col) Is ComboBoxColumn Then
+                        Ui.Choose(it, col, row, rest)
+                    ElseIf TypeOf s Is CheckBox Then
+                        If CType(s, CheckBox).Checked <> (rest = CType(s, CheckBox).ValOn OrElse rest.ToLower = "true") Then Ui.Press(it, col, row)
+                    Else
+                        Ui.TypeIn(it, col, row, rest)
+                    End If
+                Case "select" : Ui.Choose(it, col, row, rest)
+                Case "check", "press", "click" : Ui.Press(it, col, row)
+                Case "dblclick" : Ui.DoubleClick(it, col, row)
+                Case "key" : Ui.Key(it, col, row, CInt(rest))
+                Case "link" : Ui.Link(it, col, row)
+                Case "rightclick" : Ui.RightClick(fm, it, col, row)
+                Case "cfl" : Ui.ChooseFromList(it, col, row, a.Skip(k).ToList())
+                Case Else : Throw New Exception("unknown action " & verb)
+            End Select
+        End Sub
+
+        Private Shared Function CellSpecific(it As Item, col As String, row As Integer) As Object
+            If TypeOf it.Specific Is Matrix Then Return CType(it.Specific, Matrix).Columns.Item(col).Cells.Item(row).Specific
+            Return it.Specific
+        End Function
+
+        Private Shared Function Text(s As Object) As String
+            Select Case True
+                Case TypeOf s Is EditText : Return CType(s, EditText).String
+                Case TypeOf s Is ComboBox
+                    Dim c = CType(s, ComboBox)
+                    Return c.Value & If(c.Selected IsNot Nothing AndAlso c.Selected.Description <> "" AndAlso c.Selected.Description <> c.Value, " (" & c.Selected.Description & ")", "")
+                Case TypeOf s Is CheckBox : Return If(CType(s, CheckBox).Checked, "[x] ", "[ ] ") & CType(s, CheckBox).Caption
+                Case TypeOf s Is OptionBtn : Return If(CType(s, OptionBtn).Selected, "(o) ", "( ) ") & CType(s, OptionBtn).Caption
+                Case TypeOf s Is StaticText : Return CType(s, StaticText).Caption
+            End Select
+            Return ""
+        End Function
+        Private Shared Function Cell(v As Object) As String
+            If TypeOf v Is Date Then Return If(CDate(v) = New Date(1899, 12, 30), "", CDate(v).ToString("dd/MM/yyyy"))
+            Return Ui.Canon(v)
+        End Function
+
+        ''' <summary>Prints the form: every item shown on its pane with its value; grids and matrices with their rows.</summary>
+        Private Shared Sub ShowForm(f As Form)
+            Show("[show] " & f.UniqueID & " (" & f.TypeEx & ") """ & f.Title & """ mode=" & f.Mode.ToString & " pane=" & f.PaneLevel)
+            For Each it In f.Items.L.Where(Function(x) x.OnPane AndAlso x.Type <> BoFormItemTypes.it_RECTANGLE)
+                Dim s = it.Specific
+                Dim head = "  " & it.UniqueID & " [" & s.GetType.Name & "]" & If(it.Enabled, "", " (disabled)")
+                If TypeOf s Is Grid Then
+                    Dim g = CType(s, Grid)
+                    Dim cols = g.Columns.List().Where(Function(c) c.Visible).ToList()
+                    Show(head & " rows=" & g.Rows.Count & " : " & String.Join(" | ", cols.Select(Function(c) c.TitleObject.Caption)))
+                    Dim lay = g.Layout(), hidden = -1
+                    For r = 0 To lay.Count - 1
+                        Dim l = lay(r)
+                        If hidden >= 0 AndAlso l(0) > hidden Then Continue For
+                        hidden = If(l(1) < 0 AndAlso g.Collapsed.Contains(r), l(0), -1)
+                        Dim sel = If(g.Rows.SelectedRows.IsSelected(r), "*", "")
+                        If l(1) < 0 Then
+                            Show("    " & r & sel & ": " & New String(">"c, l(0) + 1) & " " & Cell(g.DataTable.GetValue(l(0), lay.Skip(r).First(Function(x) x(1) >= 0)(1))))
+                        Else
+                            Show("    " & r & sel & ": " & String.Join(" | ", cols.Select(Function(c) Cell(g.DataTable.GetValue(c.UniqueID, l(1))))))
+                        End If
+                    Next
+                ElseIf TypeOf s Is Matrix Then
+                    Dim m = CType(s, Matrix)
+                    Dim cols = m.Columns.L.Where(Function(c) c.Visible).ToList()
+                    Show(head & " rows=" & m.RowCount & " : " & String.Join(" | ", cols.Select(Function(c) c.UniqueID)))
+                    For r = 1 To m.RowCount
+                        Show("    " & r & ": " & String.Join(" | ", cols.Select(Function(c) Text(c.Cells.Item(r).Specific))))
+                    Next
+                Else
+                    Show(head & " = " & Text(s))
+                End If
+            Next
+        End Sub
+    End Class
+End Namespace
