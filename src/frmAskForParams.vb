@@ -46,8 +46,11 @@ Class frmAskForParams
 
         SBOapp.LoadBatchActions(CreateFormFP_XML(SBOcomp.CompanyDB & "_" & SBOcomp.UserSignature & "_" & rptFile, FormUID, CDbl(Width_for_Calc), Height_for_Calc, title))
         SBOForm = CType(SBOforms.Item(FormUID), SAPbouiCOM.Form)
+        SBOForm.DataSources.UserDataSources.Item("RPT").ValueEx = rptFile
+        ListenItemPressed(SBOForm.TypeEx)
         'Stockage de la liste des paramétres
-        ParamList = paramType
+        ' Keyed by the UID of each parameter field, with the report parameter name as value.
+        ParamList = New Hashtable
         ' The parameter file holds lines of name;type;label. Lines without ';' are skipped, and
         ' names are trimmed and upper-cased. The type field is converted with CType to BoDataType,
         ' so it must be the numeric enum value. A duplicate name makes Add throw, and only the
@@ -81,6 +84,9 @@ Class frmAskForParams
             ' DataBind.Alias.
             Dim tmpDS As SAPbouiCOM.UserDataSource = SBOForm.DataSources.UserDataSources.Add(_param, CType(ParamValidValues.Item(_param.ToUpper), SAPbouiCOM.BoDataType))
             CType(newitem.Specific, EditText).DataBind.SetBound(True, "", _param)
+            ParamList.Add(newitem.UniqueID, _param)
+            ' From a case card, the case code parameter comes filled.
+            If dossier <> "" AndAlso _param = "CodeDos" Then tmpDS.ValueEx = dossier
 
             newitem.DisplayDesc = True
 
@@ -141,10 +147,9 @@ Class frmAskForParams
                     If ParamList.ContainsKey(_Item.UniqueID) Then
                         Select Case SBOForm.DataSources.UserDataSources.Item(_Item.Specific.DataBind.Alias).DataType
                             Case BoDataType.dt_SUM
-                                ' A zero amount counts as not filled and is omitted. An empty
-                                ' string makes CDbl throw, and then nothing prints. Commas become
-                                ' dots for Val, so "12,5" gives 12.5.
-                                If CDbl(CType(_Item.Specific, EditText).String) <> 0 Then _ParamList.Add(ParamList(_Item.UniqueID), Val(CType(_Item.Specific, EditText).Value.Replace(",", ".")))
+                                ' A zero or empty amount counts as not filled and is omitted.
+                                ' Commas become dots for Val, so "12,5" gives 12.5.
+                                If Val(CType(_Item.Specific, EditText).Value.Replace(",", ".")) <> 0 Then _ParamList.Add(ParamList(_Item.UniqueID), Val(CType(_Item.Specific, EditText).Value.Replace(",", ".")))
                             Case BoDataType.dt_DATE
                                 If CType(_Item.Specific, EditText).String <> "" Then
                                     _ParamList.Add(ParamList(_Item.UniqueID), oBob.Format_StringToDate(CType(_Item.Specific, EditText).String).Fields.Item(0).Value)

@@ -231,8 +231,8 @@ Public Class frmRechercheArticle
             growsinfos.DoQuery("SELECT OMRC.""FirmCode"", OMRC.""FirmName"" FROM OMRC")
             oCombo = SBOforms.Item(pformUID).Items.Item("cFabricant").Specific
             If oCombo.ValidValues.Count > 0 Then
-                For Each MyValue As SAPbouiCOM.ValidValue In oCombo.ValidValues
-                    oCombo.ValidValues.Remove(MyValue.Value, SAPbouiCOM.BoSearchKey.psk_Index)
+                For iValue As Integer = oCombo.ValidValues.Count - 1 To 0 Step -1
+                    oCombo.ValidValues.Remove(iValue, SAPbouiCOM.BoSearchKey.psk_Index)
                 Next
             End If
             ' The empty value is the "no filter" entry. The family queries test for Length > 0, so
@@ -252,8 +252,8 @@ Public Class frmRechercheArticle
             growsinfos.DoQuery(oSQL)
             oCombo = SBOforms.Item(pformUID).Items.Item("cFam1").Specific
             If oCombo.ValidValues.Count > 0 Then
-                For Each MyValue As SAPbouiCOM.ValidValue In oCombo.ValidValues
-                    oCombo.ValidValues.Remove(MyValue.Value, SAPbouiCOM.BoSearchKey.psk_Index)
+                For iValue As Integer = oCombo.ValidValues.Count - 1 To 0 Step -1
+                    oCombo.ValidValues.Remove(iValue, SAPbouiCOM.BoSearchKey.psk_Index)
                 Next
             End If
             oCombo.ValidValues.Add(String.Empty, "Pas de filtre")
@@ -276,8 +276,8 @@ Public Class frmRechercheArticle
                 sValue = SBOforms.Item(pformUID).DataSources.UserDataSources.Item("Fam2").ValueEx
                 oCombo = SBOforms.Item(pformUID).Items.Item("cFam2").Specific
                 If oCombo.ValidValues.Count > 0 Then
-                    For Each MyValue As SAPbouiCOM.ValidValue In oCombo.ValidValues
-                        oCombo.ValidValues.Remove(MyValue.Value, SAPbouiCOM.BoSearchKey.psk_Index)
+                    For iValue As Integer = oCombo.ValidValues.Count - 1 To 0 Step -1
+                        oCombo.ValidValues.Remove(iValue, SAPbouiCOM.BoSearchKey.psk_Index)
                     Next
                 End If
                 ' With 0 or 1 matching rows the combo stays empty, without even the "Pas de
@@ -308,8 +308,8 @@ Public Class frmRechercheArticle
                 growsinfos.DoQuery(oSQL & " GROUP BY T2.""Code"", T2.""U_Famille3"" ")
                 oCombo = SBOforms.Item(pformUID).Items.Item("cFam3").Specific
                 If oCombo.ValidValues.Count > 0 Then
-                    For Each MyValue As SAPbouiCOM.ValidValue In oCombo.ValidValues
-                        oCombo.ValidValues.Remove(MyValue.Value, SAPbouiCOM.BoSearchKey.psk_Index)
+                    For iValue As Integer = oCombo.ValidValues.Count - 1 To 0 Step -1
+                        oCombo.ValidValues.Remove(iValue, SAPbouiCOM.BoSearchKey.psk_Index)
                     Next
                 End If
                 If growsinfos.RecordCount > 1 Then
@@ -340,8 +340,8 @@ Public Class frmRechercheArticle
                 growsinfos.DoQuery(oSQL & " GROUP BY T3.""Code"", T3.""U_Famille4"" ")
                 oCombo = SBOforms.Item(pformUID).Items.Item("cFam4").Specific
                 If oCombo.ValidValues.Count > 0 Then
-                    For Each MyValue As SAPbouiCOM.ValidValue In oCombo.ValidValues
-                        oCombo.ValidValues.Remove(MyValue.Value, SAPbouiCOM.BoSearchKey.psk_Index)
+                    For iValue As Integer = oCombo.ValidValues.Count - 1 To 0 Step -1
+                        oCombo.ValidValues.Remove(iValue, SAPbouiCOM.BoSearchKey.psk_Index)
                     Next
                 End If
                 If growsinfos.RecordCount > 1 Then

@@ -277,6 +277,7 @@ Partial Module modSDOne
                     If pVal.FormTypeEx = "IXVINOR_DossierZU" Then frmDossierZU.itemEvent(FormUID, pVal) Else frmOptionSaisieRapide.itemEvent(FormUID, pVal)
                 End If
                 If pVal.EventType = SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED Then ClsImpressions.ItemPressed(FormUID, pVal.ItemUID)
+                If pVal.EventType = SAPbouiCOM.BoEventTypes.et_FORM_LOAD AndAlso SD_One_Tools.clsSDImpr.FormTypes.Contains(pVal.FormTypeEx) Then ClsImpressions.addButtonForPrint(FormUID)
             End If
         Catch ex As Exception
             LogError("SBOapp_ItemEvent", ex)

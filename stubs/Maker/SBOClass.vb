@@ -254,11 +254,11 @@ Namespace IXVINOR_SBOClass
 #End Region
 
 #Region "Forms, status bar"
-        ''' <summary>The form description of a .srf file, without its XML declaration and comments.</summary>
+        ''' <summary>The form description of a .srf file, without its XML declaration (often not the file's real encoding) and comments.</summary>
         Public Shared Function LoadAndCleanSRF(pPath As String) As XmlDocument
             Dim doc As New XmlDocument()
-            doc.Load(Objets.LocalPath(pPath))
-            For Each n As XmlNode In doc.SelectNodes("//comment()").Cast(Of XmlNode)().Concat(doc.ChildNodes.OfType(Of XmlDeclaration)()).ToList()
+            doc.LoadXml(Text.RegularExpressions.Regex.Replace(IO.File.ReadAllText(Objets.LocalPath(pPath)), "^\s*<\?xml[^>]*\?>", ""))
+            For Each n As XmlNode In doc.SelectNodes("//comment()").Cast(Of XmlNode)().ToList()
                 n.ParentNode.RemoveChild(n)
             Next
             Return doc

@@ -11,8 +11,9 @@ Namespace StandIn
         ''' <summary>Where everything the client shows is printed.</summary>
         Public Shared Output As TextWriter = Console.Out
         Friend Shared App As SAPbouiCOM.Application
-        Private Shared ctx As SynchronizationContext
-        Private Shared uiThread As Integer = -1
+        ' Marshals the console's actions to the add-on's UI thread (its handle is made on that thread).
+        Private Shared ctx As System.Windows.Forms.Control
+        Private Shared uiThread As Integer = -1, connectThread As Integer = -1
         Private Shared capture As StringWriter
         Private Shared ReadOnly lk As New Object
 
@@ -21,6 +22,7 @@ Namespace StandIn
             SyncLock lk
                 If App Is Nothing Then
                     App = New SAPbouiCOM.Application
+                    connectThread = Thread.CurrentThread.ManagedThreadId
                     Try
                         AddHandler System.Windows.Forms.Application.Idle, AddressOf OnIdle
                     Catch ex As TypeInitializationException
@@ -32,18 +34,23 @@ Namespace StandIn
         End Function
 
         Private Shared Sub OnIdle(sender As Object, e As EventArgs)
+            ' The user acts once the add-on has started: in the message loop of the thread that connected
+            ' (not in DoEvents, nor in the loop of a wait window's thread).
+            If Thread.CurrentThread.ManagedThreadId <> connectThread OrElse Not System.Windows.Forms.Application.MessageLoop Then Return
             RemoveHandler System.Windows.Forms.Application.Idle, AddressOf OnIdle
-            ctx = SynchronizationContext.Current
+            ctx = New System.Windows.Forms.Control
+            ctx.CreateControl()
+            Dim h = ctx.Handle
             uiThread = Thread.CurrentThread.ManagedThreadId
             If Not ReadConsole Then Return
             Dim t As New Thread(Sub()
                                     Dim line = Console.In.ReadLine()
                                     While line IsNot Nothing
                                         Dim l = line
-                                        ctx.Send(Sub(o) Run(l, True), Nothing)
+                                        ctx.Invoke(New Action(Sub() Run(l, True)))
                                         line = Console.In.ReadLine()
                                     End While
-                                    ctx.Send(Sub(o) App.RaiseApp(BoAppEventTypes.aet_ShutDown), Nothing)
+                                    ctx.Invoke(New Action(Sub() App.RaiseApp(BoAppEventTypes.aet_ShutDown)))
                                 End Sub) With {.IsBackground = True, .Name = "StandIn.Client console"}
             t.Start()
         End Sub
@@ -72,7 +79,7 @@ Namespace StandIn
                                prev?.Write(res)
                            End Try
                        End Sub
-            If ctx IsNot Nothing AndAlso Thread.CurrentThread.ManagedThreadId <> uiThread Then ctx.Send(Sub(o) work(), Nothing) Else work()
+            If ctx IsNot Nothing AndAlso Thread.CurrentThread.ManagedThreadId <> uiThread Then ctx.Invoke(work) Else work()
             Return res
         End Function
 

@@ -1,0 +1,160 @@
+Imports System.Reflection
+
+''' <summary>J5-J9, the case card (frmDossier): cases, tasks, times, documents, expenses, attachments.</summary>
+<Collection("AddOn")>
+Public Class DossierTests
+    Private ReadOnly F As AddOnFixture
+    Private Const D As String = "IXVINOR_Dossier"
+
+    Public Sub New(fixture As AddOnFixture)
+        F = fixture
+        For Each sSql As String In {"INSERT INTO ""@IXVINOR_DOSSIERSTYPE"" (""Code"", ""Name"") VALUES ('CHA', 'Chantier')",
+                         "INSERT INTO ""@IXVINOR_TACHESTATUS"" (""Code"", ""Name"", ""U_Retard"", ""U_UpdateDate"") VALUES ('1', 'En cours', 'Y', 'N'), ('2', 'Terminée', 'N', 'Y')",
+                         "INSERT INTO ""@IXVINOR_FRAISTYPE"" (""Code"", ""Name"", ""U_Description"", ""U_PrixBase"") VALUES ('KM', 'KM', 'Kilomètres', 0.5)",
+                         "INSERT INTO ""@IXVINOR_DOSSIER"" (""Code"", ""Name"", ""U_Libelle"", ""U_CardCode"", ""U_Status"", ""U_Service"", ""U_Responsable"", ""U_Commercial"", ""U_TypeDossier"", ""U_DateDebut"") " &
+                         "VALUES ('TST001', 'TST001', 'Essai 1', 'C0001', 'O', 1, 1, 1, 'CHA', '20240101'), ('TST002', 'TST002', 'Essai 2', 'C0001', 'O', 1, 1, 1, 'CHA', '20240101'), " &
+                         "('TST003', 'TST003', 'Essai 3', 'C0001', 'O', 1, 1, 1, 'CHA', '20240101')"}
+            If F.Scalar("SELECT COUNT(*) FROM """ & sSql.Split(""""c)(1) & """ WHERE ""Code"" IN ('CHA', '1', 'KM', 'TST001')").ToString = "0" Then StandIn.Db.Execute(sSql)
+        Next
+    End Sub
+
+    ''' <summary>Opens a new card (its loader thread done), then runs the actions on it.</summary>
+    Private Function Carte(ParamArray actions() As String) As String
+        Dim sOut As String = F.Run("menu IXVINOR_SD-One_Dossiers")
+        CType(GetType(frmDossier).GetField("T", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing), Threading.Thread)?.Join()
+        Return sOut & F.Run(actions)
+    End Function
+
+    Private Function Uds(sName As String) As String
+        Return modSDOne.SBOforms.Cast(Of SAPbouiCOM.Form).Last(Function(x) x.TypeEx = D).DataSources.UserDataSources.Item(sName).ValueEx
+    End Function
+
+    <Fact>
+    Public Sub J5_NouveauDossierNumeroteParLeServiceEtEnregistre()
+        Dim sNext As String = F.Scalar("SELECT ""U_IXVINOR_Next"" FROM OUDP WHERE ""Code"" = 1").ToString
+        Carte("menu 1282", "set " & D & " tLibDos Chantier A", "select " & D & " cTypeDoss CHA", "cfl " & D & " tCodeCli C0001", "select " & D & " cComercial 1", "press " & D & " 1")
+        Assert.Equal("Dir" & sNext, F.Scalar("SELECT ""Code"" FROM ""@IXVINOR_DOSSIER"" WHERE ""U_Libelle"" = 'Chantier A'"))
+        Assert.Equal((CInt(sNext) + 1).ToString("00000"), F.Scalar("SELECT ""U_IXVINOR_Next"" FROM OUDP WHERE ""Code"" = 1"))
+        Assert.Equal(SAPbouiCOM.BoFormMode.fm_OK_MODE, modSDOne.SBOforms.Item(modSDOne.SBOapp.Forms.ActiveForm.UniqueID).Mode)
+    End Sub
+
+    <Fact>
+    Public Sub J5_SaisieIncompleteRefusee()
+        Dim sOut As String = Carte("menu 1282", "select " & D & " cTypeDoss CHA", "press " & D & " 1")
+        Assert.Contains("'Code client' est obligatoire", sOut)
+        Assert.Equal(SAPbouiCOM.BoFormMode.fm_ADD_MODE, modSDOne.SBOapp.Forms.ActiveForm.Mode)
+    End Sub
+
+    <Fact>
+    Public Sub J5_RechercheAvecPlusieursDossiersOuvreLaListeDeChoix()
+        Dim sOut As String = Carte("set " & D & " tCodeDos TST*", "press " & D & " 1")
+        Assert.Contains("IXVINOR_SelDossier", sOut)
+        F.Run("dblclick IXVINOR_SelDossier ZeGrid Code 1")
+        Assert.Equal("TST002", Uds("CodeDos"))
+        Assert.Equal("Essai 2", Uds("Libelle"))
+    End Sub
+
+    <Fact>
+    Public Sub J5_NavigationSurLesDossiersDuService()
+        Carte("set " & D & " tCodeDos TST001", "press " & D & " 1", "menu 1288")
+        Assert.Equal("TST002", Uds("CodeDos"))
+        F.Run("menu 1289")
+        Assert.Equal("TST001", Uds("CodeDos"))
+    End Sub
+
+    <Fact>
+    Public Sub J5_ClientDonneContactEtAdresseDeLivraison()
+        Carte("menu 1282", "cfl " & D & " tCodeCli C0001")
+        Assert.Equal("1", Uds("Contact"))
+        F.Run("select " & D & " cAdresDos " & F.Scalar("SELECT ""Address"" FROM CRD1 WHERE ""CardCode"" = 'C0001' AND ""AdresType"" = 'S'").ToString)
+        Assert.StartsWith(F.Scalar("SELECT ""Street"" FROM CRD1 WHERE ""CardCode"" = 'C0001' AND ""AdresType"" = 'S'").ToString, Uds("Adresse"))
+    End Sub
+
+    <Fact>
+    Public Sub J5_UnDossierClotureNeRepassePasEnNonAccepte()
+        Carte("set " & D & " tCodeDos TST003", "press " & D & " 1", "select " & D & " cStatDos C")
+        Assert.Equal("C", F.Scalar("SELECT ""U_Status"" FROM ""@IXVINOR_DOSSIER"" WHERE ""Code"" = 'TST003'"))
+        Assert.Equal(Today, CDate(F.Scalar("SELECT ""U_DateFin"" FROM ""@IXVINOR_DOSSIER"" WHERE ""Code"" = 'TST003'")))
+        Assert.False(modSDOne.SBOapp.Forms.ActiveForm.Items.Item("tLibDos").Enabled)
+        Dim sOut As String = F.Run("select " & D & " cStatDos W")
+        Assert.Contains("Non accepté", sOut)
+        Assert.Equal("C", Uds("Status"))
+        Assert.Equal("C", F.Scalar("SELECT ""U_Status"" FROM ""@IXVINOR_DOSSIER"" WHERE ""Code"" = 'TST003'"))
+    End Sub
+
+    <Fact>
+    Public Sub J6_TacheSaisieDatesEtStatutPuisSuppression()
+        Carte("set " & D & " tCodeDos TST002", "press " & D & " 1", "press " & D & " Fold2", "menu 1292",
+              "set " & D & " ZeGridSui Tache 1 Réunion", "set " & D & " ZeGridSui ""Date début"" 1 10/01/2024", "set " & D & " ZeGridSui ""Date fin"" 1 05/01/2024")
+        Assert.True(CDate(GrilleTaches().DataTable.GetValue("Date fin", 0)) < #1/1/1900#)
+        F.Run("select " & D & " ZeGridSui Statut 1 2")
+        Assert.Equal(Today, CDate(GrilleTaches().DataTable.GetValue("Date fin", 0)).Date)
+        F.Run("press " & D & " 1")
+        Assert.Equal("Réunion", F.Scalar("SELECT ""U_ShortDesc"" FROM ""@IXVINOR_SUIVITACHE"" WHERE ""U_Dossier"" = 'TST002'"))
+        F.Run("click " & D & " ZeGridSui RowsHeader 1", "menu 1293")
+        Assert.Equal("0", F.Scalar("SELECT COUNT(*) FROM ""@IXVINOR_SUIVITACHE"" WHERE ""U_Dossier"" = 'TST002'").ToString)
+    End Sub
+
+    Private Function GrilleTaches() As SAPbouiCOM.Grid
+        Return modSDOne.SBOapp.Forms.ActiveForm.Items.Item("ZeGridSui").Specific
+    End Function
+
+    <Fact>
+    Public Sub J7_ActiviteClientEtRegroupementDesTemps()
+        Carte("set " & D & " tCodeDos TST001", "press " & D & " 1", "press " & D & " Fold4", "press " & D & " bActCli")
+        Assert.Equal("C0001", F.Scalar("SELECT MAX(""CardCode"") FROM OCLG WHERE ""U_IXVINOR_Dossier"" = 'TST001'"))
+        Dim oForm = modSDOne.SBOforms.Cast(Of SAPbouiCOM.Form).Last(Function(x) x.TypeEx = D)
+        F.Run("select " & oForm.UniqueID & " cTmpG1 CardCode")
+        Dim oGrid As SAPbouiCOM.Grid = oForm.Items.Item("ZeGridTemp").Specific
+        Assert.Equal(1, oGrid.CollapseLevel)
+        Assert.Equal("Partenaire", oGrid.DataTable.GetColumnName(0))
+        Assert.Equal("C0001", oGrid.DataTable.GetValue(0, 0))
+    End Sub
+
+    <Fact>
+    Public Sub J9_FraisSaisisEnregistresPuisSupprimes()
+        Carte("set " & D & " tCodeDos TST001", "press " & D & " 1", "press " & D & " Fold5", "menu 1292",
+              "select " & D & " ZeGridFrai Type 0 KM", "set " & D & " ZeGridFrai Descriptif 0 Trajet", "press " & D & " 1")
+        Assert.Equal(0.5, CDbl(F.Scalar("SELECT ""U_Prix"" FROM ""@IXVINOR_FRAIS"" WHERE ""U_Dossier"" = 'TST001'")))
+        F.Run("click " & D & " ZeGridFrai RowsHeader 0", "menu 1293", "press " & D & " 1")
+        Assert.Equal("0", F.Scalar("SELECT COUNT(*) FROM ""@IXVINOR_FRAIS"" WHERE ""U_Dossier"" = 'TST001'").ToString)
+    End Sub
+
+    <Fact>
+    Public Sub J9_PieceJointeSupprimeeAvecSonFichier()
+        Dim sFichier As String = IO.Path.GetTempFileName()
+        StandIn.Db.Execute("INSERT INTO ""@IXVINOR_DOSSIER_PJ"" (""Code"", ""Name"", ""U_Dossier"", ""U_FileName"", ""U_FileExt"", ""U_FileAccess"") VALUES ('900', '900', 'TST001', 'a.tmp', 'tmp', ?)", sFichier)
+        Carte("set " & D & " tCodeDos TST001", "press " & D & " 1", "press " & D & " Fold6", "click " & D & " ZeGridPJ RowsHeader 0", "press " & D & " bDeletePJ")
+        Assert.Equal("0", F.Scalar("SELECT COUNT(*) FROM ""@IXVINOR_DOSSIER_PJ"" WHERE ""Code"" = '900'").ToString)
+        Assert.False(IO.File.Exists(sFichier))
+    End Sub
+
+    <Fact>
+    Public Sub J8_DocumentsFiltresSyntheseEtDocumentsDeMarge()
+        StandIn.Db.Execute("UPDATE RDR1 SET ""U_IXVINOR_Dossier"" = 'TST002' WHERE ""DocEntry"" = 1")
+        Carte("set " & D & " tCodeDos TST002", "press " & D & " 1", "press " & D & " Fold3", "set " & D & " chDocVtes Y", "set " & D & " cOpenDoc Y",
+              "set " & D & " cClosedDoc N", "select " & D & " cTypeDoc 17")
+        Dim oGrid As SAPbouiCOM.Grid = modSDOne.SBOapp.Forms.ActiveForm.Items.Item("ZeGridDoc").Specific
+        Assert.Equal("Commande client", oGrid.DataTable.GetValue("Type", 0))
+        F.Run("set " & D & " cOpenDoc N", "set " & D & " cClosedDoc Y")
+        Assert.Equal(0, oGrid.DataTable.Rows.Count)
+        Assert.Equal("Y", IXVINOR_ClassLib.Objets.LocalGetSetting("SD-One", "frmDossier.SavedData", "DocClosed", ""))
+        F.Run("press " & D & " Fold7")
+        Assert.NotEqual("0", Uds("Commande"))
+        Assert.Equal(Uds("Commande"), Uds("TotVentes"))
+        F.Run("press " & D & " Fold9", "cfl " & D & " tDocMgEnt 1")
+        Assert.Equal("1", F.Scalar("SELECT ""U_DocEntry"" FROM ""@IXVINOR_MARGES_PARAMS"" WHERE ""U_Dossier"" = 'TST002'").ToString)
+        Assert.Equal(F.Scalar("SELECT ""DocNum"" FROM ORDR WHERE ""DocEntry"" = 1").ToString, Uds("DocMgEnt"))
+    End Sub
+
+    <Fact>
+    Public Sub J9_ZoneUtilisateurDefinieAfficheeEtEnregistree()
+        Dim oUF As SAPbobsCOM.UserFieldsMD = modSDOne.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
+        oUF.TableName = "@IXVINOR_DOSSIER" : oUF.Name = "Chef" : oUF.Description = "Chef de chantier" : oUF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha : oUF.EditSize = 30
+        Assert.Equal(0, oUF.Add())
+        F.Run("menu IXVINOR_DefZUDossier", "check IXVINOR_DossierZU ZeGrid ""Affichée dans dossier"" 0", "press IXVINOR_DossierZU 1")
+        Assert.Equal("Y", F.Scalar("SELECT ""U_IsDisplayed"" FROM ""@IXVINOR_DOSSIERZU"" WHERE ""U_FieldID"" = 'Chef'"))
+        Carte("set " & D & " tCodeDos TST001", "press " & D & " 1", "press " & D & " Fold8", "set " & D & " EDITChef Dupont", "press " & D & " 1")
+        Assert.Equal("Dupont", F.Scalar("SELECT ""U_Chef"" FROM ""@IXVINOR_DOSSIER"" WHERE ""Code"" = 'TST001'"))
+    End Sub
+End Class

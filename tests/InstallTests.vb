@@ -1,0 +1,77 @@
+''' <summary>J8, the install: what a manager start creates, the reinstall menus, the formatted searches, a case's document list.</summary>
+<Collection("AddOn")>
+Public Class InstallTests
+    Private ReadOnly F As AddOnFixture
+
+    Public Sub New(fixture As AddOnFixture)
+        F = fixture
+    End Sub
+
+    ''' <summary>Routines (T-SQL kept by the stand-in marked so), tables and views, user fields, their values and tables.</summary>
+    Private Function Installed() As String
+        Return String.Join("|", F.Scalar("SELECT string_agg(proname || CASE WHEN obj_description(oid, 'pg_proc') LIKE 'T-SQL%' THEN '(T-SQL)' ELSE '' END, ',' ORDER BY proname) FROM pg_proc WHERE pronamespace = 'public'::regnamespace"),
+            F.Scalar("SELECT string_agg(table_name, ',' ORDER BY table_name) FROM information_schema.tables WHERE table_schema = 'public'"),
+            F.Scalar("SELECT COUNT(*) FROM CUFD"), F.Scalar("SELECT COUNT(*) FROM UFD1"), F.Scalar("SELECT COUNT(*) FROM OUTB"))
+    End Function
+
+    <Fact>
+    Public Sub ManagerStartInstallsTheObjectsAndASecondStartChangesNothing()
+        Dim before = Installed(), parts = before.Split("|"c)
+        ' Each is PostgreSQL that runs, not the stand-in's T-SQL stub left by a failed creation.
+        For Each r In {"ixvinor_sd1_vwassachpj", "ixvinor_sdone_valconso", "ixvinor_fnsd1_fretsforventilation", "opt1_sd1_spprepareventilationfret",
+                       "opt1_sd1_spinitventilationfret", "opt1_sd1_sptransactionnotification", "ixvinor_getdossiersdoc", "ixvinor_sd1_sppreparelistedocdossier",
+                       "ixvinor_sdone_marge", "ixvinor_sdone_reqtimeline", "opt1_fn_sd1_assvalidationcmd_msgrestrictions"}
+            Assert.Contains("," & r & ",", "," & parts(0) & ",")
+        Next
+        For Each t In {"@ixvinor_dossier", "@ixvinor_suivitache", "ixvinor_sd1_listedocs", "sdone_marge", "sdone_ventilationfret", "sdone_ventilationfret_params",
+                       "ixvinor_listetaches_dossiers", "ixvinor_listedoc_dossier", "ixvinor_saisie_dossiers"}
+            Assert.Contains("," & t & ",", "," & parts(1) & ",")
+        Next
+        Assert.Equal(2L, CLng(F.Scalar("SELECT COUNT(*) FROM SDOne_VentilationFret_Params")))
+        modSDOne.CheckInstall()
+        modSDOne.SQLInstall(False)
+        modSDOne.CheckSpecificInstall()
+        Assert.Equal(before, Installed())
+    End Sub
+
+    <Fact>
+    Public Sub SqlReinstallMenuDropsAndRebuildsEveryObject()
+        Dim before = Installed()
+        Assert.Contains("ré-installées", F.Run("answer 1", "menu IXVINOR_SD1-SQL-Install"))
+        Assert.Equal(before, Installed())
+    End Sub
+
+    <Fact>
+    Public Sub FmsMenuInstallsTheCaseSearchesAndTheFilterListensToTheSavedSearch()
+        F.Run("answer 1", "menu IXVINOR_SD1-FMS-Install")
+        ' Header and both line matrices of an order, the header only of a payment, the header and matrix 23 of a transfer.
+        Assert.Equal(3L, CLng(F.Scalar("SELECT COUNT(*) FROM CSHS WHERE FormID = '139'")))
+        Assert.Equal(1L, CLng(F.Scalar("SELECT COUNT(*) FROM CSHS WHERE FormID = '170'")))
+        Assert.Equal(1L, CLng(F.Scalar("SELECT COUNT(*) FROM CSHS WHERE FormID = '940' AND ItemID = '23'")))
+        Assert.Equal("SELECT $[ORDR.U_IXVINOR_Dossier]", F.Scalar("SELECT QString FROM OUQR WHERE QName = 'Recherche_Dossiers_139Ligne'").ToString.Trim)
+        Dim key = modSDOne.GetInternalKeyQuery("IXVINOR_Dossiers", "Recherche_Dossiers")
+        Assert.NotEqual("", key)
+        modSDOne.LoadFilters()
+        Assert.Equal(key & "-U-R", modSDOne.FormType_Recherche_Dossier)
+    End Sub
+
+    <Fact>
+    Public Sub DocumentListOfACaseGivesItsLinesByTypeItsActivitiesAndExpenses()
+        For Each s In {"INSERT INTO ORDR (DocEntry, DocNum, CardCode) VALUES (7101, 7101, 'C0001')",
+                       "INSERT INTO RDR1 (DocEntry, LineNum, ItemCode, Quantity, LineTotal, U_IXVINOR_Dossier) VALUES (7101, 0, 'MAT-001', 2, 300, 'INS1'), (7101, 1, 'SERV-H', 3, 180, 'INS1')",
+                       "UPDATE OITM SET LastPurPrc = 80 WHERE ItemCode = 'MAT-001'",
+                       "INSERT INTO ORIN (DocEntry, DocNum, CardCode) VALUES (7101, 7101, 'C0001')",
+                       "INSERT INTO RIN1 (DocEntry, LineNum, ItemCode, Quantity, LineTotal, BaseType, U_IXVINOR_Dossier) VALUES (7101, 0, 'SERV-H', 1, 50, 203, 'INS1')",
+                       "INSERT INTO OPDN (DocEntry, DocNum, CardCode) VALUES (7101, 7101, 'F0001')",
+                       "INSERT INTO PDN1 (DocEntry, LineNum, ItemCode, Quantity, LineTotal, LineStatus, U_IXVINOR_Dossier) VALUES (7101, 0, 'MAT-001', 1, 70, 'C', 'INS1')",
+                       "INSERT INTO OCLG (ClgCode, CardCode, Closed, U_IXVINOR_Dossier, U_IXVINOR_Effectif, U_IXVINOR_Trajet, U_IXVINOR_Taux) VALUES (7101, 'C0001', 'N', 'INS1', 2, 1, 40)",
+                       "INSERT INTO ""@IXVINOR_FRAIS"" (Code, Name, U_Dossier, U_Prix) VALUES ('7101', '7101', 'INS1', 25)"}
+            StandIn.Db.Execute(s)
+        Next
+        ' Run twice: the list of the case is rebuilt, not added to.
+        modSDOne.Exec_PrepareListDocDossier("INS1")
+        modSDOne.Exec_PrepareListDocDossier("INS1")
+        Assert.Equal("-3:25,14-Acp:50,20DC:70,-2:120,-1:160,17:180,17:300",
+                     F.Scalar("SELECT string_agg(ObjType || ':' || CAST(LineTotal AS INTEGER), ',' ORDER BY LineTotal) FROM IXVINOR_SD1_ListeDocs WHERE U_IXVINOR_Dossier = 'INS1'"))
+    End Sub
+End Class
