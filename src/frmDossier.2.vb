@@ -221,7 +221,7 @@ Partial Public Class frmDossier
             oCon.Operation = BoConditionOperation.co_EQUAL
             oCon.CondVal = "C"
             oCon.BracketCloseNum = 1
-            oCon.Relationship = 99
+            oCon.Relationship = BoConditionRelationship.cr_OR
             oCon = oCons.Add()
             oCon.BracketOpenNum = 1
             oCon.Alias = "CardType"

@@ -85,7 +85,9 @@ Partial Public Class frmDossier
                         Case "Fold1", "Fold2", "Fold3", "Fold4", "Fold5", "Fold6", "Fold7", "Fold8", "Fold9"
                             SboForm.PaneLevel = CInt(Right(pevent.ItemUID, 1))
                             Select Case SboForm.PaneLevel
-                                Case 3 : LoadDocuments("")
+                                Case 3
+                                    LoadTypeDoc()
+                                    LoadDocuments("")
                                 Case 6 : LoadPJ()
                                 Case 7 : LoadSynthese()
                                 Case 9 : LoadMarges(False, False)

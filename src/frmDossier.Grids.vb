@@ -120,8 +120,9 @@ Partial Public Class frmDossier
                 Dim sOrdre As String = " ORDER BY """ & If(sortCol = "", "Date", sortCol.Replace("""", "")) & """, ""N°"""
                 If .Item("DetailDoc").ValueEx = "Y" Then
                     ZeGridDoc.DataTable.ExecuteQuery("SELECT " & sType & " AS ""Type"", v.""DocNum"" AS ""N°"", v.""DocDate"" AS ""Date"", v.""CardCode"" AS ""Tiers"", " &
-                        "v.""ItemCode"" AS ""Article"", v.""Dscription"" AS ""Désignation"", v.""Quantity"" AS ""Quantité"", v.""LineTotal"" AS ""Montant"", " &
-                        "CASE WHEN " & OUVERT & " THEN 'Ouvert' ELSE 'Clôturé' END AS ""Statut"" FROM ""IXVINOR_SD1_ListeDocs"" v" & sWhere & sOrdre)
+                        "v.""ItemCode"" AS ""Article"", i.""ItemName"" AS ""Désignation"", v.""Quantity"" AS ""Quantité"", v.""LineTotal"" AS ""Montant"", " &
+                        "CASE WHEN " & OUVERT & " THEN 'Ouvert' ELSE 'Clôturé' END AS ""Statut"" FROM ""IXVINOR_SD1_ListeDocs"" v LEFT JOIN OITM i ON i.""ItemCode"" = v.""ItemCode""" &
+                        sWhere & sOrdre)
                 Else
                     ZeGridDoc.DataTable.ExecuteQuery("SELECT " & sType & " AS ""Type"", v.""DocNum"" AS ""N°"", v.""DocDate"" AS ""Date"", v.""CardCode"" AS ""Tiers"", " &
                         "SUM(v.""LineTotal"") AS ""Montant"", CASE WHEN v.""DocStatus"" = 'O' THEN 'Ouvert' ELSE 'Clôturé' END AS ""Statut"" FROM ""IXVINOR_SD1_ListeDocs"" v" &
@@ -139,8 +140,8 @@ Partial Public Class frmDossier
 
     ''' <summary>
     ''' The margins of the documents chosen for the case (@IXVINOR_MARGES_PARAMS), regrouped as cRegMethod
-    ''' says, computed by the procedure IXVINOR_SDOne_Marge into SDONE_Marge; pDetailAct details the
-    ''' activities. pInit only empties the tab.
+    ''' says, computed by the procedure IXVINOR_SDOne_Marge into SDONE_Marge; pDetailAct adds one line per
+    ''' activity of the case (its rate times its hours). pInit only empties the tab.
     ''' </summary>
     Public Sub LoadMarges(ByVal pInit As Boolean, ByVal pDetailAct As Boolean)
         Try
@@ -162,9 +163,11 @@ Partial Public Class frmDossier
             End While
             SboUserDataSources.Item("DocMgEnt").ValueEx = String.Join(",", lDocs)
             If SboUserDataSources.Item("RegMethod").ValueEx = "" Then SboUserDataSources.Item("RegMethod").ValueEx = "Aucun"
-            Qry("EXEC ""IXVINOR_SDOne_Marge"" ?, ?, ?", sCode, SboUserDataSources.Item("RegMethod").ValueEx, If(pDetailAct, "Y", "N"))
-            ZeGridMarge.DataTable.ExecuteQuery("SELECT ""Regroupement"", ""Ventes"", ""Achats"", ""Marge"", ""Taux"" FROM ""SDONE_Marge"" WHERE ""Dossier"" = " & LitDossier() &
-                " ORDER BY ""Regroupement""")
+            Qry("UPDATE ""@IXVINOR_MARGES_PARAMS"" SET ""U_Type"" = ? WHERE ""U_Dossier"" = ?", SboUserDataSources.Item("RegMethod").ValueEx, sCode)
+            Qry("EXEC ""IXVINOR_SDOne_Marge"" ?", sCode)
+            ZeGridMarge.DataTable.ExecuteQuery("SELECT ""Regroupement"", ""Description"", ""Vente"", ""Achat"", ""Temps"", ""Marge"", ""Taux"" FROM ""SDONE_Marge"" WHERE ""Dossier"" = " &
+                LitDossier() & If(pDetailAct, " UNION ALL SELECT CONCAT('Activité ', ""ClgCode""), ""Details"", 0, 0, COALESCE(""U_IXVINOR_Taux"", 0) * COALESCE(""U_IXVINOR_Effectif"", 0), " &
+                "-COALESCE(""U_IXVINOR_Taux"", 0) * COALESCE(""U_IXVINOR_Effectif"", 0), 0 FROM OCLG WHERE ""U_IXVINOR_Dossier"" = " & LitDossier(), "") & " ORDER BY 1")
             For Each oCol As GridColumn In ZeGridMarge.Columns
                 oCol.Editable = False
             Next

@@ -278,7 +278,7 @@ Public Class frmParamGeneraux
 
             SBOapp.MessageBox("Veuillez relancer SD-One si les paramètres d'impression ou de tables supplémentaires ont été modifiés")
 
-            ' The reload shows the renumbered codes written by the save.
+            ' The reload shows what the save wrote.
             LoadSelect(pFormUID)
         Catch ex As Exception
             If InTransaction = True Then
@@ -390,10 +390,10 @@ Public Class frmParamGeneraux
                         QR.DoQuery("SELECT * FROM ""@IXVINOR_SD_IMPR"" WHERE ""U_MenuName"" = '" & StrClean(gImp.DataTable.GetValue("Nom Menu", iGridIndex).ToString, False) & "' AND ""U_IsMenu"" = 'Y'")
                         If QR.EoF AndAlso gImp.DataTable.GetValue("Nom Menu", iGridIndex).ToString <> "" Then
                             With SBOcomp.UserTables.Item("IXVINOR_SD_IMPR")
-                                ' One counter runs over both grids, so Codes are renumbered 0, 1,
-                                ' 2... on every save. For example, 3 menu rows get 0 to 2 and the
-                                ' first document row gets 3.
-                                .Code = iIndex
+                                ' Each row keeps its Code, which bParam has already read from the
+                                ' grid. One counter runs over both grids for the Names: 3 menu rows
+                                ' get 0 to 2 and the first document row gets 3.
+                                .Code = gImp.DataTable.GetValue("Code", iGridIndex).ToString
                                 .Name = iIndex
                                 .UserFields.Fields.Item("U_RptFile").Value = gImp.DataTable.GetValue("Fichier Modèle", iGridIndex).ToString
                                 .UserFields.Fields.Item("U_ParamFile").Value = gImp.DataTable.GetValue("Fichier Paramètres", iGridIndex).ToString
@@ -431,7 +431,7 @@ Public Class frmParamGeneraux
                         ' no name or no form type stops the save.
                         If QR.EoF AndAlso (gImp.DataTable.GetValue("Nom Impression", iGridIndex).ToString) <> "" AndAlso (gImp.DataTable.GetValue("Type Formulaire", iGridIndex).ToString) <> "" Then
                             With SBOcomp.UserTables.Item("IXVINOR_SD_IMPR")
-                                .Code = iIndex
+                                .Code = gImp.DataTable.GetValue("Code", iGridIndex).ToString
                                 .Name = iIndex
                                 .UserFields.Fields.Item("U_RptFile").Value = gImp.DataTable.GetValue("Fichier Modèle", iGridIndex).ToString
                                 .UserFields.Fields.Item("U_ParamFile").Value = ""

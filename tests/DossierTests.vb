@@ -20,6 +20,8 @@ Public Class DossierTests
 
     ''' <summary>Opens a new card (its loader thread done), then runs the actions on it.</summary>
     Private Function Carte(ParamArray actions() As String) As String
+        ' The card waits for the active form of the client (its main window, here any form) to be free.
+        If modSDOne.SBOapp.Forms.Count = 0 Then F.Run("menu IXVINOR_DefZUDossier")
         Dim sOut As String = F.Run("menu IXVINOR_SD-One_Dossiers")
         CType(GetType(frmDossier).GetField("T", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing), Threading.Thread)?.Join()
         Return sOut & F.Run(actions)
@@ -93,6 +95,15 @@ Public Class DossierTests
         Assert.Equal("Réunion", F.Scalar("SELECT ""U_ShortDesc"" FROM ""@IXVINOR_SUIVITACHE"" WHERE ""U_Dossier"" = 'TST002'"))
         F.Run("click " & D & " ZeGridSui RowsHeader 1", "menu 1293")
         Assert.Equal("0", F.Scalar("SELECT COUNT(*) FROM ""@IXVINOR_SUIVITACHE"" WHERE ""U_Dossier"" = 'TST002'").ToString)
+    End Sub
+
+    <Fact>
+    Public Sub J6_GroupeDeTachesChoisiDansLaListe()
+        If F.Scalar("SELECT COUNT(*) FROM ""@IXVINOR_TACHE"" WHERE ""Code"" = 'POSE'").ToString = "0" Then StandIn.Db.Execute("INSERT INTO ""@IXVINOR_TACHE"" (""Code"", ""Name"", ""U_Description"") VALUES ('POSE', 'POSE', 'Pose')")
+        Carte("set " & D & " tCodeDos TST003", "press " & D & " 1", "press " & D & " Fold2", "set " & D & " cSousTache N", "press " & D & " 176",
+              "click IXVINOR_SelectTaches ZeGrid RowsHeader 0", "answer 2", "press IXVINOR_SelectTaches bSelect")
+        Assert.Equal("1", F.Scalar("SELECT COUNT(*) FROM ""@IXVINOR_SUIVITACHE"" WHERE ""U_Dossier"" = 'TST003' AND ""U_Tache"" = 'POSE'").ToString)
+        Assert.Equal("POSE", GrilleTaches().DataTable.GetValue("Groupe de taches", 0))
     End Sub
 
     Private Function GrilleTaches() As SAPbouiCOM.Grid

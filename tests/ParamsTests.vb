@@ -1,14 +1,288 @@
+Imports System.Windows.Forms
+''' <summary>J11 settings, J12 numbering, J13 activity fields, J17 case codes of lines, J24 item search,
+''' J25 activity of a purchase order, J26 activity durations, J27/J28 printing.</summary>
 <Collection("AddOn")>
 Public Class ParamsTests
     Private ReadOnly F As AddOnFixture
+    Private Const PG = "IXVINOR_ParamGen", NUM = "IXVINOR_NumDossiers"
+    ''' <summary>The report folder of the print tests: the standard pack, installed once.</summary>
+    Private Shared ReadOnly Rpt As String = IO.Path.Combine(IO.Path.GetTempPath, "sdone_rpt_" & Guid.NewGuid.ToString("N"))
 
     Public Sub New(fixture As AddOnFixture)
         F = fixture
     End Sub
 
+    Private Shared Sub Exec(q As String, ParamArray a() As Object)
+        StandIn.Db.Execute(q, a)
+    End Sub
+
+    Private Shared Sub Setting(name As String, value As String)
+        Exec("INSERT INTO ""@IXVINOR_PARAMGENERAUX"" (""Code"", ""Name"") SELECT '1', '1' WHERE NOT EXISTS (SELECT 1 FROM ""@IXVINOR_PARAMGENERAUX"")")
+        Exec("UPDATE ""@IXVINOR_PARAMGENERAUX"" SET ""U_" & name & """ = ?", value)
+    End Sub
+
+    ''' <summary>Points the settings at the print tests' folder with two reports of the order form (139);
+    ''' the first time, installs the standard pack there and restarts filters and menus as SD-One would.</summary>
+    Private Shared Sub Reports()
+        Setting("CheminRpt", Rpt)
+        Dim first = Not IO.Directory.Exists(Rpt)
+        If first Then
+            IO.Directory.CreateDirectory(Rpt)
+            Assert.True(frmParamGeneraux.ImportStandartRpt())
+        End If
+        For Each n In {"Cmd1", "Cmd2"}
+            IO.File.WriteAllText(IO.Path.Combine(Rpt, n & ".rpt"), "Commande " & n & vbLf & "Societe;STRING;N" & vbLf)
+            Exec("INSERT INTO ""@IXVINOR_SD_IMPR"" (""Code"", ""Name"", ""U_RptFile"", ""U_MenuName"", ""U_FormType"", ""U_IsMenu"") SELECT ?, ?, ?, ?, '139', 'N' WHERE NOT EXISTS (SELECT 1 FROM ""@IXVINOR_SD_IMPR"" WHERE ""Code"" = ?)", n, n, n & ".rpt", "Commande " & n, n)
+        Next
+        If first Then modSDOne.LoadFilters() : modSDOne.InitMenu()
+    End Sub
+
+    ''' <summary>Runs the actions and returns what the client showed until the print thread's report.</summary>
+    Private Function Printed(ParamArray actions() As String) As String
+        Dim old = StandIn.Client.Output, sw As New IO.StringWriter
+        StandIn.Client.Output = IO.TextWriter.Synchronized(sw)
+        Try
+            F.Run(actions)
+            Dim limit = Now.AddSeconds(20)
+            While Not sw.ToString.Contains("[etat]") AndAlso Now < limit
+                Threading.Thread.Sleep(100)
+            End While
+            Return sw.ToString
+        Finally
+            StandIn.Client.Output = old
+        End Try
+    End Function
+
+    ''' <summary>The UID of a field of the print prompt, from its label.</summary>
+    Private Shared Function Field(shown As String, label As String) As String
+        Return Text.RegularExpressions.Regex.Match(shown, "Static(Select0\d+) \[StaticText\] = " & label).Groups(1).Value
+    End Function
+
+    ''' <summary>Answers the next WinForms file dialog with a path, then waits for the query to give the value.</summary>
+    Private Sub FileDialog(path As String, sql As String, expected As String)
+        Dim limit = Now.AddSeconds(30)
+        Dim dlg As Form = Nothing
+        While dlg Is Nothing AndAlso Now < limit
+            Threading.Thread.Sleep(200)
+            dlg = Application.OpenForms.Cast(Of Form).ToList.FirstOrDefault(Function(x) x.Text = "Sélection de l'Etat" AndAlso x.Visible)
+        End While
+        dlg.Invoke(Sub()
+                       Dim all As New List(Of Control), todo As New Queue(Of Control)({dlg})
+                       While todo.Count > 0
+                           Dim c = todo.Dequeue : all.Add(c)
+                           For Each k As Control In c.Controls : todo.Enqueue(k) : Next
+                       End While
+                       all.OfType(Of ComboBox).First(Function(c) c.GetType Is GetType(ComboBox) AndAlso c.DropDownStyle = ComboBoxStyle.DropDown).Text = path
+                       all.OfType(Of Button).First(Function(c) c.Text = "Open").PerformClick()
+                   End Sub)
+        While CStr(F.Scalar(sql)) <> expected AndAlso Now < limit
+            Threading.Thread.Sleep(200)
+        End While
+        Assert.Equal(expected, CStr(F.Scalar(sql)))
+        Threading.Thread.Sleep(500)
+    End Sub
+
+    Private Function Impr(rptFile As String, col As String) As String
+        Return CStr(F.Scalar("SELECT ""U_" & col & """ FROM ""@IXVINOR_SD_IMPR"" WHERE ""U_RptFile"" = ?", rptFile))
+    End Function
+
     <Fact>
-    Public Sub Scratch()
-        Dim o = F.Run("menu IXVINOR_ParamGen", "show IXVINOR_ParamGen", "press IXVINOR_ParamGen Fold2", "show IXVINOR_ParamGen")
-        IO.File.WriteAllText("/tmp/params_out.txt", o)
+    Public Sub J11_SettingsReportsExtraTablesAndSqlReinstall()
+        Dim dir = IO.Path.Combine(IO.Path.GetTempPath, "sdone_j11_" & Guid.NewGuid.ToString("N")), src = dir & "_src"
+        IO.Directory.CreateDirectory(dir) : IO.Directory.CreateDirectory(src)
+        For Each n In {"Ventes.rpt", "Ventes.txt", "Form.rpt"}
+            IO.File.WriteAllText(IO.Path.Combine(src, n), "x")
+        Next
+        Dim o = F.Run("menu " & PG, $"set {PG} tCheminRpt {dir}", $"check {PG} cRechAv", $"set {PG} tNbNiv 2", $"press {PG} 1")
+        Assert.Contains("importés", o)
+        Assert.Equal(dir & "|Y|2", F.Scalar("SELECT CONCAT(""U_CheminRpt"", '|', ""U_RechAv"", '|', ""U_NbNiveau"") FROM ""@IXVINOR_PARAMGENERAUX"""))
+        Assert.True(IO.File.Exists(IO.Path.Combine(dir, "ListeDossiers.rpt")))
+
+        F.Run($"press {PG} Fold2", $"press {PG} bAddMenu")
+        FileDialog(src & "\Ventes.rpt", "SELECT ""U_IsMenu"" FROM ""@IXVINOR_SD_IMPR"" WHERE ""U_RptFile"" = 'Ventes.rpt'", "Y")
+        F.Run($"set {PG} ZeGridMenu ""Nom Menu"" 1 Ventes", $"click {PG} ZeGridMenu RowsHeader 1", $"press {PG} bParam")
+        FileDialog(src & "\Ventes.txt", "SELECT ""U_ParamFile"" FROM ""@IXVINOR_SD_IMPR"" WHERE ""U_RptFile"" = 'Ventes.rpt'", "Ventes.txt")
+        Assert.Equal("Ventes", Impr("Ventes.rpt", "MenuName"))
+        Assert.Equal("ListeDossiers.txt", Impr("ListeDossiers.rpt", "ParamFile"))
+
+        F.Run($"press {PG} bAddDoss")
+        FileDialog(src & "\Form.rpt", "SELECT ""U_IsMenu"" FROM ""@IXVINOR_SD_IMPR"" WHERE ""U_RptFile"" = 'Form.rpt'", "N")
+        Dim dt = modSDOne.SBOforms.Cast(Of SAPbouiCOM.Form).Last(Function(x) x.TypeEx = PG).Items.Item("ZeGridDos").Specific.DataTable
+        Dim row = Enumerable.Range(0, dt.Rows.Count).First(Function(i) CStr(dt.GetValue("Fichier Modèle", i)) = "Form.rpt")
+        F.Run($"set {PG} ZeGridDos ""Nom Impression"" {row} Bon", $"set {PG} ZeGridDos ""Type Formulaire"" {row} 140", $"press {PG} 1")
+        Assert.Equal("140", Impr("Form.rpt", "FormType"))
+        F.Run($"click {PG} ZeGridDos RowsHeader {row}", $"press {PG} bDelDos")
+        Assert.Equal("0", F.Scalar("SELECT COUNT(*) FROM ""@IXVINOR_SD_IMPR"" WHERE ""U_RptFile"" = 'Form.rpt'").ToString)
+        Assert.False(IO.File.Exists(IO.Path.Combine(dir, "Form.rpt")))
+
+        F.Run($"press {PG} Fold4", $"press {PG} bAddTab", $"set {PG} ZeTbSup Table 0 IXVINOR_XT", $"set {PG} ZeTbSup ""Menu affiché"" 0 Extra", $"press {PG} 1")
+        Assert.Equal("Extra", F.Scalar("SELECT ""U_DisplayName"" FROM ""@IXVINOR_PARAMTAB"" WHERE ""U_Name"" = 'IXVINOR_XT'"))
+        Assert.Contains("Procédures SQL ré-installées", F.Run($"press {PG} Fold1", "answer 1", $"press {PG} bInitSQL"))
+        F.Run("close " & PG)
+    End Sub
+
+    ''' <summary>Types the Technique department's next number and counter width on the numbering form and saves.</summary>
+    Private Function Numbering(nextNumber As String, width As String) As String
+        Dim dt = modSDOne.SBOforms.Cast(Of SAPbouiCOM.Form).Last(Function(x) x.TypeEx = NUM).Items.Item("ZeGrid").Specific.DataTable
+        Dim r = Enumerable.Range(0, dt.Rows.Count).First(Function(i) CStr(dt.GetValue("Service", i)) = "Technique")
+        Return F.Run($"set {NUM} ZeGrid ""Prochain dossier"" {r} {nextNumber}", $"set {NUM} ZeGrid ""Increment du compteur sur x caractères"" {r} {width}", $"press {NUM} 1")
+    End Function
+
+    Private Function NextOfTechnique() As String
+        Return CStr(F.Scalar("SELECT CONCAT(""U_IXVINOR_Next"", '/', ""U_IXVINOR_Cpt"") FROM OUDP WHERE ""Name"" = 'Technique'"))
+    End Function
+
+    <Fact>
+    Public Sub J12_DepartmentNextNumberAndCounterSavedAndAShortOneRefused()
+        F.Run("menu IXVINOR_Numerotation")
+        Assert.Contains("Sauvegarde de la numérotation effectuée", Numbering("T0042", "4"))
+        Assert.Equal("T0042/4", NextOfTechnique())
+        Assert.Contains("doit contenir 5 caractères", Numbering("T042", "3"))
+        Assert.Equal("T0042/4", NextOfTechnique())
+        F.Run("close " & NUM)
+    End Sub
+
+    <Fact>
+    Public Sub NumberingRefusesACounterPartThatIsNotDigits()
+        F.Run("menu IXVINOR_Numerotation")
+        Dim before = NextOfTechnique()
+        Assert.Contains("ne sont pas des chiffres", Numbering("TA1B2", "3"))
+        Assert.Equal(before, NextOfTechnique())
+        F.Run("close " & NUM)
+    End Sub
+
+    <Fact>
+    Public Sub J13_TwoActivityFieldsShown()
+        Exec("INSERT INTO CUFD (""TableID"", ""FieldID"", ""AliasID"", ""Descr"", ""TypeID"") VALUES ('OCLG', 901, 'PrmZone1', 'Zone 1', 'A'), ('OCLG', 902, 'PrmZone2', 'Zone 2', 'A')")
+        Dim o = F.Run("menu IXVINOR_OptSaisie", "show IXVINOR_OptSaisie")
+        For Each z In {"PrmZone1", "PrmZone2"}
+            Dim r = Text.RegularExpressions.Regex.Match(o, "(\d+): " & z & " ").Groups(1).Value
+            F.Run("click IXVINOR_OptSaisie ZeGrid Visible " & r)
+        Next
+        Assert.Contains("Sauvegarde des options", F.Run("press IXVINOR_OptSaisie 1"))
+        Assert.Equal({"PrmZone1", "PrmZone2"}, SD_One_Tools.clsOptSaisie.OptSaisies(True).Keys.Where(Function(k) k.StartsWith("Prm")).OrderBy(Function(k) k).ToArray)
+    End Sub
+
+    ''' <summary>A sales document (ORDR or OQUT) with its header case code and one line per given line case code.</summary>
+    Private Shared Sub Doc(table As String, entry As Integer, header As String, ParamArray lines() As String)
+        Exec($"INSERT INTO O{table} (""DocEntry"", ""DocNum"", ""CardCode"", ""U_IXVINOR_Dossier"") VALUES (?, ?, 'C0001', ?)", entry, entry, header)
+        For i = 0 To lines.Length - 1
+            Exec($"INSERT INTO {table}1 (""DocEntry"", ""LineNum"", ""ItemCode"", ""U_IXVINOR_Dossier"") VALUES (?, ?, 'DEPL', ?)", entry, i, lines(i))
+        Next
+    End Sub
+
+    Private Function Lines(table As String, entry As Integer) As String
+        Return CStr(F.Scalar($"SELECT CONCAT(MAX(T0.""U_IXVINOR_Dossier""), ':', STRING_AGG(COALESCE(T1.""U_IXVINOR_Dossier"", ''), ',' ORDER BY T1.""LineNum"")) FROM O{table} T0 JOIN {table}1 T1 ON T1.""DocEntry"" = T0.""DocEntry"" WHERE T0.""DocEntry"" = ?", entry))
+    End Function
+
+    <Fact>
+    Public Sub J17_HeaderCaseCodesCopiedToEmptyLinesAndRazCleared()
+        Doc("RDR", 9017, "PRM017", "", "AUTRE")
+        Doc("QUT", 9017, "RAZ", "PRM999")
+        Assert.Contains("Mise à jour des lignes de document effectuée", F.Run("menu IXVINOR_MAJLines", "check IXVINOR_MAJLines cVte", "answer 1", "press IXVINOR_MAJLines bUpdate"))
+        Assert.Equal("PRM017:PRM017,AUTRE", Lines("RDR", 9017))
+        Assert.Equal(":", Lines("QUT", 9017))
+    End Sub
+
+    <Fact>
+    Public Sub WithACaseCodeOnlyThatCaseIsCopiedAndRazHeadersStay()
+        Doc("RDR", 9018, "PRM018", "")
+        Doc("RDR", 9019, "PRM019", "")
+        Doc("QUT", 9018, "raz", "X")
+        F.Run("menu IXVINOR_MAJLines", "set IXVINOR_MAJLines tCodeDoss PRM018", "check IXVINOR_MAJLines cVte", "answer 1", "press IXVINOR_MAJLines bUpdate")
+        Assert.Equal("PRM018:PRM018", Lines("RDR", 9018))
+        Assert.Equal("PRM019:", Lines("RDR", 9019))
+        Assert.Equal("raz:X", Lines("QUT", 9018))
+    End Sub
+
+    Private Function Cell(col As String, row As Integer) As String
+        Dim doc = modSDOne.SBOforms.Cast(Of SAPbouiCOM.Form).Last(Function(x) x.TypeEx = "139")
+        Return CType(doc.Items.Item("38").Specific, SAPbouiCOM.Matrix).Columns.Item(col).Cells.Item(row).Specific.Value
+    End Function
+
+    <Fact>
+    Public Sub J24_ItemSearchFromADocumentLineByCodeAndByName()
+        Setting("RechAv", "Y") : Setting("NbNiveau", "2")
+        Exec("INSERT INTO OITM (""ItemCode"", ""ItemName"", ""ItmsGrpCod"", ""FirmCode"") VALUES ('PRM-A', 'Article essai A', 100, 1), ('PRM-B', 'Article essai B', 101, -1)")
+        GetType(modSDOne).GetMethod("LoadAuthorisations", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, Nothing)
+        Try
+            Assert.DoesNotContain("IXVINOR_ArtList", F.Run("open 139", "set 139 38 1 1 PRM-B", "key 139 38 1 1 9"))
+            Dim o = F.Run("set 139 38 1 2 PRM", "key 139 38 1 2 9", "select IXVINOR_ArtList cFabricant 1", "show IXVINOR_ArtList")
+            Assert.DoesNotContain("LoadComboInfos", o)
+            Assert.Contains("rows=1 ", o)
+            F.Run("dblclick IXVINOR_ArtList ZeGrid ""Code Article"" 0")
+            Assert.Equal("PRM-A", Cell("1", 2))
+            F.Run("set 139 38 3 3 Article*", "key 139 38 3 3 9", "click IXVINOR_ArtList ZeGrid RowsHeader 1", "press IXVINOR_ArtList bSelect")
+            Assert.Equal("Article essai B", Cell("3", 3))
+        Finally
+            modSDOne.RechercheActivated = False
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub J25_PurchaseOrderWithACaseGetsItsActivityAndOneWithoutIsRefused()
+        Exec("INSERT INTO ""@IXVINOR_DOSSIER"" (""Code"", ""Name"", ""U_Libelle"", ""U_CardCode"", ""U_CodeAdresse"") VALUES ('PRM025', 'PRM025', 'Achat', 'C0001', 'Chantier Nord')")
+        For Each d In {New With {.E = 9025, .C = "PRM025"}, New With {.E = 9026, .C = ""}}
+            Exec("INSERT INTO OPOR (""DocEntry"", ""DocNum"", ""Series"", ""CardCode"", ""CntctCode"", ""DocDueDate"", ""U_IXVINOR_Dossier"") VALUES (?, ?, 1, 'F0001', 3, '2026-03-02', ?)", d.E, d.E, d.C)
+            Exec("INSERT INTO POR1 (""DocEntry"", ""LineNum"", ""ItemCode"", ""U_IXVINOR_Dossier"") VALUES (?, 0, 'MAT-001', ?)", d.E, d.C)
+        Next
+        Assert.Contains("(651) ""Activité""", F.Run("open 142 9025", "press 142 1"))
+        Assert.Equal("F0001|22|9025|02/03/2026|Villeurbanne", F.Scalar("SELECT CONCAT(""CardCode"", '|', ""DocType"", '|', ""DocEntry"", '|', TO_CHAR(""Recontact"", 'DD/MM/YYYY'), '|', ""City"") FROM OCLG WHERE ""U_IXVINOR_Dossier"" = 'PRM025'"))
+        Assert.Contains("n'a pas de dossier associé", F.Run("open 142 9026", "press 142 1"))
+        Assert.Equal("0", F.Scalar("SELECT COUNT(*) FROM OCLG WHERE ""DocEntry"" = '9026'").ToString)
+    End Sub
+
+    <Fact>
+    Public Sub J26_ActivityDurationsFilledOnSave()
+        F.Run("open 651", "set 651 9 C0001", "set 651 23 15/01/2026", "set 651 24 0900", "set 651 125 15/01/2026", "set 651 126 1130", "set 651 10 PRM026", "press 651 1")
+        Assert.Equal(2.5, CDbl(F.Scalar("SELECT ""U_IXVINOR_Effectif"" FROM OCLG WHERE ""Details"" = 'PRM026'")))
+    End Sub
+
+    <Fact>
+    Public Sub J27_MenuReportPrintedWithItsParametersOneLeftEmpty()
+        Reports()
+        Dim o = F.Run("menu IXVINOR_SD_PRINT1", "show active")
+        Dim fp = Text.RegularExpressions.Regex.Match(o, "opened (IXVINOR_FP\d+)").Groups(1).Value
+        o = Printed($"set {fp} {Field(o, "Date de début")} 01/02/2026", $"set {fp} {Field(o, "Date de fin")} 28/02/2026", $"set {fp} {Field(o, "Client")} C0001", "answer 1", $"press {fp} bImprime")
+        Assert.Contains("tous les paramètres ne sont pas renseigné", o)
+        Assert.Contains("[etat] Liste des dossiers (ListeDossiers.rpt, :sdone_test@localhost (SQLB1)) : DateDeb=01/02/2026; DateFin=28/02/2026; Client=C0001; Montant=(vide); Societe=SD-One Démo", o)
+    End Sub
+
+    <Fact>
+    Public Sub PromptFieldsTakeTheTypesOfTheParameterFile()
+        Reports()
+        Dim o = F.Run("menu IXVINOR_SD_PRINT1", "show active")
+        Dim fp = Text.RegularExpressions.Regex.Match(o, "opened (IXVINOR_FP\d+)").Groups(1).Value
+        Assert.Equal(SAPbouiCOM.BoDataType.dt_SUM, modSDOne.SBOforms.Item(fp).DataSources.UserDataSources.Item("Montant").DataType)
+        o = Printed($"set {fp} {Field(o, "Date de début")} 01/02/2026", $"set {fp} {Field(o, "Date de fin")} 28/02/2026", $"set {fp} {Field(o, "Client")} C0001", $"set {fp} {Field(o, "Montant minimum")} ""1 250,5""", $"press {fp} bImprime")
+        Assert.DoesNotContain("[message]", o)
+        Assert.Contains("Client=C0001; Montant=1250.5;", o)
+    End Sub
+
+    <Fact>
+    Public Sub J28_CaseCardPrintButtonPassesTheCaseCode()
+        IO.File.WriteAllText("/tmp/params_dbg_" & Process.GetCurrentProcess.Id & "_00.txt", Now.ToString("HH:mm:ss") & F.Run("forms"))
+        Reports()
+        IO.File.AppendAllText("/tmp/params_dbg_" & Process.GetCurrentProcess.Id & "_00.txt", Now.ToString("HH:mm:ss") & F.Run("forms"))
+        Exec("INSERT INTO ""@IXVINOR_DOSSIER"" (""Code"", ""Name"", ""U_Libelle"", ""U_CardCode"") VALUES ('PRM028', 'PRM028', 'Impression', 'C0001')")
+        Dim old = StandIn.Client.Output, sw As New IO.StringWriter
+        StandIn.Client.Output = IO.TextWriter.Synchronized(sw)
+        F.Run("menu IXVINOR_SD-One_Dossiers")
+        Threading.Thread.Sleep(5000)
+        IO.File.WriteAllText("/tmp/params_dbg_" & Process.GetCurrentProcess.Id & "_0.txt", sw.ToString & F.Run("forms") & String.Join(",", modSDOne.SBOapp.Menus.Exists("IXVINOR_SD-One_Dossiers")))
+        StandIn.Client.Output = old
+        CType(GetType(frmDossier).GetField("T", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), Threading.Thread)?.Join()
+        Dim o = F.Run("set IXVINOR_Dossier tCodeDos PRM028", "press IXVINOR_Dossier 1", "show IXVINOR_Dossier", "press IXVINOR_Dossier IXVINOR_bImpr", "show active")
+        Dim fp = Text.RegularExpressions.Regex.Match(o, "opened (IXVINOR_FP\d+)").Groups(1).Value
+        IO.File.WriteAllText("/tmp/params_dbg_" & Process.GetCurrentProcess.Id & ".txt", o & Printed($"press {fp} bImprime"))
+        Assert.Contains("[etat] Fiche dossier (FicheDossier.rpt, :sdone_test@localhost (SQLB1)) : CodeDos=PRM028; Societe=SD-One Démo", Printed($"press {fp} bImprime"))
+    End Sub
+
+    <Fact>
+    Public Sub SeveralReportsOfAFormTypeAreOfferedInAList()
+        Reports()
+        Dim o = F.Run("open 139", "press 139 IXVINOR_bImpr", "show IXVINOR_SelImpr")
+        Assert.Contains("0: Commande Cmd1", o)
+        Assert.Contains("[etat] Commande Cmd2 (Cmd2.rpt", Printed("dblclick IXVINOR_SelImpr ZeGrid Impression 1"))
     End Sub
 End Class

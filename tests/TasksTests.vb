@@ -83,21 +83,45 @@ Public Class TasksTests
     Public Sub J16_TasksPerCaseTypeAddReorderRemove()
         Exec("INSERT INTO ""@IXVINOR_DOSSIERSTYPE"" (""Code"", ""Name"") VALUES ('T16', 'Type 16')")
         Task("E16", "", 0) : Task("E16A", "E16", 10) : Task("F16", "", 0) : Task("F16A", "F16", 10)
-        F.Run("menu IXVINOR_LiensTaches", $"select {L} cDossier T16", $"select {L} cTacheSup E16", $"select {L} cTache F16A",
+        Dim o = F.Run("menu IXVINOR_LiensTaches", $"select {L} cDossier T16", $"select {L} cTacheSup E16", $"select {L} cTache F16A",
               $"set {L} ZeGrid Ordre 2 5", $"press {L} bEnd", "menu IXVINOR_LiensTaches", $"select {L} cDossier T16",
               $"click {L} ZeGrid 0 2", "answer 1", $"press {L} bDelete", $"close {L}")
+        Assert.DoesNotContain("SD-One (", o)
         Assert.Equal("F16:5,F16A:40", F.Scalar("SELECT string_agg(CONCAT(""U_IdTache"", ':', ""U_Ordre""), ',' ORDER BY ""U_IdTache"") FROM ""@IXVINOR_TACHESDOSSIERS"" WHERE ""U_TypeDossier"" = 'T16'"))
+    End Sub
+
+    <Fact>
+    Public Sub TaskCreatedFromTheCaseIsFollowedWithItsStatus()
+        Exec("INSERT INTO ""@IXVINOR_DOSSIER"" (""Code"", ""Name"", ""U_Libelle"", ""U_CardCode"") VALUES ('D24', 'D24', 'Dossier 24', 'C0001')")
+        Exec("INSERT INTO ""@IXVINOR_TACHESTATUS"" (""Code"", ""Name"") VALUES ('ENC', 'En cours')")
+        Task("G24", "", 0)
+        Exec("INSERT INTO ""@IXVINOR_SUIVITACHE"" (""Code"", ""Name"", ""U_Dossier"", ""U_Tache"") VALUES ('9024', '9024', 'D24', 'G24')")
+        ' Its entry point, as the case card's tasks tab calls it.
+        frmCreationTacheDossier.Load("D24", "")
+        Const C = "IXVINOR_CreaTacheDos"
+        F.Run($"set {C} tIdTache H24", $"set {C} tLibTache Nouvelle",
+              $"select {C} cTacheSup G24", $"select {C} cbStatus ENC", $"select {C} cbType 1", $"set {C} tDateDeb 20260105", $"set {C} tDateFin 20260109",
+              $"set {C} tDateFinPr 20260109", $"press {C} 1")
+        Assert.Equal("G24|ENC", F.Scalar("SELECT CONCAT(T.""U_TacheSup"", '|', S.""U_Status"") FROM ""@IXVINOR_TACHE"" T JOIN ""@IXVINOR_SUIVITACHE"" S ON S.""U_Tache"" = T.""Code"" WHERE T.""Code"" = 'H24'"))
     End Sub
 
     <Fact>
     Public Sub J18_QuickTimeEntrySavesReloadsAndRemovesActivities()
         TimeRows(NextMonday(), "D18A", "D18B")
         F.Run($"set {G} ZeGrid ""Hr fin"" 1 1200", $"set {G} ZeGrid ""Taux horaire"" 0 60", $"press {G} bOk")
-        Assert.Equal("60|900|1800", Activity("D18A", """U_IXVINOR_Taux"", '|', ""BeginTime"", '|', ""ENDTime"""))
-        Assert.Equal("3|1|1200", Activity("D18B", """U_IXVINOR_Effectif"", '|', ""AttendUser"", '|', ""ENDTime"""))
+        Assert.Equal("60|900|1800", Activity("D18A", "CAST(""U_IXVINOR_Taux"" AS INT), '|', ""BeginTime"", '|', ""ENDTime"""))
+        Assert.Equal("3|1|1200", Activity("D18B", "CAST(""U_IXVINOR_Effectif"" AS INT), '|', ""AttendUser"", '|', ""ENDTime"""))
 
         F.Run($"click {G} ZeGrid Dossier {GridRow(G, "D18B")}", "menu 1293", $"close {G}")
-        Assert.Equal("SUPPRIME", F.Scalar("SELECT ""U_IXVINOR_Dossier"" FROM OCLG WHERE ""ClgCode"" = (SELECT MAX(""ClgCode"") FROM OCLG)"))
+        Assert.Null(Activity("D18B", """ClgCode"""))
+        Assert.NotNull(Activity("D18A", """ClgCode"""))
+    End Sub
+
+    <Fact>
+    Public Sub RemovingARowWithNoneSelectedLeavesTheFormUnfrozen()
+        F.Run("menu IXVINOR_SD-One_SaisieTmp", "menu 1293")
+        Assert.False(modSDOne.SBOapp.Forms.ActiveForm.Frozen)
+        F.Run($"close {G}")
     End Sub
 
     <Fact>

@@ -129,7 +129,7 @@ INSERT INTO CRD1 (CardCode, Address, AdresType, Street, ZipCode, City, Country, 
   ('C0001', 'Siège', 'B', '1 rue de la République', '69001', 'Lyon', 'FR', 0), ('C0001', 'Siège', 'S', '1 rue de la République', '69001', 'Lyon', 'FR', 0),
   ('C0001', 'Chantier Nord', 'S', '12 avenue du Nord', '69100', 'Villeurbanne', 'FR', 1), ('L0001', 'Bureau', 'S', '5 place Grenette', '38000', 'Grenoble', 'FR', 0),
   ('F0001', 'Dépôt', 'B', '20 quai de Seine', '75019', 'Paris', 'FR', 0);
-INSERT INTO OCLT VALUES (1, 'Intervention', 'Y'), (2, 'Rendez-vous', 'Y');
+INSERT INTO OCLT VALUES (-1, 'Général', 'Y'), (1, 'Intervention', 'Y'), (2, 'Rendez-vous', 'Y');
 INSERT INTO OCLS VALUES (1, 'Installation', 1, 'Y'), (2, 'Maintenance', 1, 'Y'), (3, 'Réunion', 2, 'Y');
 INSERT INTO OCLO VALUES (1, 'Bureau'), (2, 'Chez le client');
 INSERT INTO OITB VALUES (100, 'Services'), (101, 'Matériel');

@@ -384,10 +384,19 @@ Namespace SAPbouiCOM
 
     Public Class SelectedRows
         Private ReadOnly g As Grid
-        Friend ReadOnly L As New List(Of Integer)
+        Private ReadOnly Sel As New List(Of Integer)
+        Private ver As Integer = -1
         Friend Sub New(grid As Grid)
             g = grid
         End Sub
+        ' The selection is emptied when the grid's data table is reloaded, as the client does.
+        Friend ReadOnly Property L As List(Of Integer)
+            Get
+                Dim v = If(g.DataTable Is Nothing, 0, g.DataTable.Version)
+                If v <> ver Then Sel.Clear() : ver = v
+                Return Sel
+            End Get
+        End Property
         Public ReadOnly Property Count As Integer
             Get
                 Return L.Count
