@@ -261,20 +261,13 @@ Public Class ParamsTests
 
     <Fact>
     Public Sub J28_CaseCardPrintButtonPassesTheCaseCode()
-        IO.File.WriteAllText("/tmp/params_dbg_" & Process.GetCurrentProcess.Id & "_00.txt", Now.ToString("HH:mm:ss") & F.Run("forms"))
         Reports()
-        IO.File.AppendAllText("/tmp/params_dbg_" & Process.GetCurrentProcess.Id & "_00.txt", Now.ToString("HH:mm:ss") & F.Run("forms"))
         Exec("INSERT INTO ""@IXVINOR_DOSSIER"" (""Code"", ""Name"", ""U_Libelle"", ""U_CardCode"") VALUES ('PRM028', 'PRM028', 'Impression', 'C0001')")
-        Dim old = StandIn.Client.Output, sw As New IO.StringWriter
-        StandIn.Client.Output = IO.TextWriter.Synchronized(sw)
         F.Run("menu IXVINOR_SD-One_Dossiers")
-        Threading.Thread.Sleep(5000)
-        IO.File.WriteAllText("/tmp/params_dbg_" & Process.GetCurrentProcess.Id & "_0.txt", sw.ToString & F.Run("forms") & String.Join(",", modSDOne.SBOapp.Menus.Exists("IXVINOR_SD-One_Dossiers")))
-        StandIn.Client.Output = old
         CType(GetType(frmDossier).GetField("T", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), Threading.Thread)?.Join()
-        Dim o = F.Run("set IXVINOR_Dossier tCodeDos PRM028", "press IXVINOR_Dossier 1", "show IXVINOR_Dossier", "press IXVINOR_Dossier IXVINOR_bImpr", "show active")
+        Dim card = modSDOne.SBOapp.Forms.ActiveForm.UniqueID
+        Dim o = F.Run($"set {card} tCodeDos PRM028", $"press {card} 1", $"press {card} IXVINOR_bImpr")
         Dim fp = Text.RegularExpressions.Regex.Match(o, "opened (IXVINOR_FP\d+)").Groups(1).Value
-        IO.File.WriteAllText("/tmp/params_dbg_" & Process.GetCurrentProcess.Id & ".txt", o & Printed($"press {fp} bImprime"))
         Assert.Contains("[etat] Fiche dossier (FicheDossier.rpt, :sdone_test@localhost (SQLB1)) : CodeDos=PRM028; Societe=SD-One Démo", Printed($"press {fp} bImprime"))
     End Sub
 

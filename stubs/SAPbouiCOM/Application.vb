@@ -178,9 +178,14 @@ Namespace SAPbouiCOM
             End If
             Return L(CInt(Index))
         End Function
+        Private mainWindow As Form
         Public ReadOnly Property ActiveForm As Form
             Get
-                Return L.Where(Function(f) f.Visible).OrderBy(Function(f) f.Z).LastOrDefault()
+                ' With no form open, the client's main window (form type 169) is the active form.
+                Dim a = L.Where(Function(f) f.Visible).OrderBy(Function(f) f.Z).LastOrDefault()
+                If a IsNot Nothing Then Return a
+                If mainWindow Is Nothing Then mainWindow = New Form(app, "169", "169")
+                Return mainWindow
             End Get
         End Property
         Public Function GetFormByTypeAndCount(Type As Object, Count As Integer) As Form
