@@ -157,7 +157,8 @@ Public Class ClsImpressions
                     Dim Avant As Date = Now
                     ' "Societe" is never asked for, because Print always sets it to the company
                     ' name.
-                    If Param <> "Societe" Then
+                    ' From a case card, the case code is not asked either: it goes to CodeDos.
+                    If Param <> "Societe" AndAlso Not (dossier IsNot Nothing AndAlso Param = "CodeDos") Then
                         ParamList.Add(Param)
                         ParamType.Add(Param, CR.ParamType(Param))
                     End If
@@ -167,6 +168,7 @@ Public Class ClsImpressions
                 If ParamList.Count = 0 Then
                     Dim nThread As New ClsImpressions
                     nThread.Rpt = CheminRPT & "\" & RptFILE
+                    If dossier IsNot Nothing Then nThread.Params.Add("CodeDos", dossier)
                     Dim th1 As New Thread(AddressOf nThread.Print)
                     th1.SetApartmentState(ApartmentState.STA)
                     th1.Start()

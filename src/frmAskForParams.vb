@@ -33,6 +33,7 @@ Class frmAskForParams
     Private ParamList As Hashtable         'liste des paramétres
     Private ParamValidValues As Hashtable  'Liste des valeurs valides
     Private SBOForm As SAPbouiCOM.Form
+    Private CodeDossier As String           'Dossier de la fiche appelante, passé en CodeDos
 
     Public Shared Sub frmAskForParams_load(ByVal title As String, ByVal rptFile As String, ByVal paramFile As String, ByVal params As Collection, ByVal paramType As Hashtable, Optional ByVal dossier As String = "")
         ' Instances are kept in colForms so that ItemEvent can route each form's events back to
@@ -47,6 +48,7 @@ Class frmAskForParams
         SBOapp.LoadBatchActions(CreateFormFP_XML(SBOcomp.CompanyDB & "_" & SBOcomp.UserSignature & "_" & rptFile, FormUID, CDbl(Width_for_Calc), Height_for_Calc, title))
         SBOForm = CType(SBOforms.Item(FormUID), SAPbouiCOM.Form)
         SBOForm.DataSources.UserDataSources.Item("RPT").ValueEx = rptFile
+        CodeDossier = dossier
         ListenItemPressed(SBOForm.TypeEx)
         'Stockage de la liste des paramétres
         ' Keyed by the UID of each parameter field, with the report parameter name as value.
@@ -85,8 +87,6 @@ Class frmAskForParams
             Dim tmpDS As SAPbouiCOM.UserDataSource = SBOForm.DataSources.UserDataSources.Add(_param, CType(ParamValidValues.Item(_param.ToUpper), SAPbouiCOM.BoDataType))
             CType(newitem.Specific, EditText).DataBind.SetBound(True, "", _param)
             ParamList.Add(newitem.UniqueID, _param)
-            ' From a case card, the case code parameter comes filled.
-            If dossier <> "" AndAlso _param = "CodeDos" Then tmpDS.ValueEx = dossier
 
             newitem.DisplayDesc = True
 
@@ -180,6 +180,7 @@ Class frmAskForParams
                         ' form.
                         Cri.Rpt = rptFile & "\" & CType(SBOForm.DataSources.UserDataSources.Item("RPT"), UserDataSource).ValueEx
                         Cri.Params = _ParamList
+                        If CodeDossier <> "" Then Cri.Params.Add("CodeDos", CodeDossier)
                         Dim myThread As New Thread(AddressOf Cri.Print)
                         myThread.SetApartmentState(ApartmentState.STA)
                         myThread.Start()

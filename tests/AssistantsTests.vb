@@ -23,7 +23,7 @@ Public Class AssistantsTests
         Sql("INSERT INTO OHEM (empID, firstName, lastName) VALUES (?, 'Resp', ?)", emp, code)
         Sql("INSERT INTO ""@IXVINOR_DOSSIER"" (""Code"", ""Name"", ""U_Libelle"", ""U_CardCode"", ""U_Responsable"", ""U_TypeDossier"") VALUES (?, ?, ?, 'C0001', ?, ?)", code, code, "Dossier " & code, emp, type)
         Sql("INSERT INTO ""@IXVINOR_TACHE"" (""Code"", ""Name"", ""U_Description"") VALUES (?, ?, 'Réglage')", "T" & code, "T" & code)
-        Sql("INSERT INTO ""@IXVINOR_SUIVITACHE"" (""Code"", ""Name"", ""U_Dossier"", ""U_Tache"", ""U_Description"", ""U_Commentaires"", ""U_Ordre"") VALUES (?, ?, ?, ?, 'Réglage', 'Sur site', 1)", "S" & code, "S" & code, code, "T" & code)
+        Sql("INSERT INTO ""@IXVINOR_SUIVITACHE"" (""Code"", ""Name"", ""U_Dossier"", ""U_Tache"", ""U_Description"", ""U_Commentaires"", ""U_Ordre"") VALUES (?, ?, ?, ?, 'Réglage', 'Sur site', 1)", emp.ToString, emp.ToString, code, "T" & code)
     End Sub
 
     ''' <summary>Sales order n (DocEntry = DocNum) of the case: 2 SERV-H at 60 (with the task given), 1 DEPL at 40.</summary>
@@ -66,7 +66,8 @@ Public Class AssistantsTests
         Dossier("AS2", 4102)
         Commande(4102, "AS2", tache:="TAS2")
         Dim uid = Regex.Match(F.Run("open 139 4102"), "opened (\S+) \(139\)").Groups(1).Value
-        F.Run($"menu IXVINOR_GACADoc-{uid}-", "answer 1", "press IXVINOR_AA BU_S")
+        ' The order's menus are built when it is saved.
+        F.Run($"set {uid} 16 Activités", $"press {uid} 1", $"menu IXVINOR_GACADoc-{uid}-", "answer 1", "press IXVINOR_AA BU_S")
         ' Two activities for the two units of the line of the task, one for the line without a task.
         Assert.Equal(2L, CLng(F.Scalar("SELECT COUNT(*) FROM OCLG WHERE U_IXVINOR_Dossier = 'AS2' AND U_IXVINOR_LinkedTache = 'TAS2' AND U_IXVINOR_LinkedOrder = '4102' AND U_IXVINOR_LinkOrdrL = 0")))
         Assert.Equal(1L, CLng(F.Scalar("SELECT COUNT(*) FROM OCLG WHERE U_IXVINOR_Dossier = 'AS2' AND U_IXVINOR_LinkOrdrL = 1")))
@@ -76,7 +77,7 @@ Public Class AssistantsTests
     Public Sub HoursAndTotalFollowTheTimesAndThePause()
         Dossier("AS3", 4103, "TPS")
         Sql("INSERT INTO ""@IXVINOR_PARAMTEMPS"" (""Code"", ""Name"", ""U_TypeDossier"", ""U_Effectif"", ""U_Trajet"", ""U_Pause"") VALUES ('TPS', 'TPS', 'TPS', 'Y', 'Y', 'Y')")
-        Sql("UPDATE OHEM SET U_IXVINOR_Taux = 60 WHERE userId = 1")
+        Sql("UPDATE OHEM SET U_IXVINOR_Taux = 60 WHERE userId IS NOT NULL")
         F.Run("menu IXVINOR_AssCreaActivite", "select IXVINOR_AA cbResp 4103", "press IXVINOR_AA bFiltrer", "click IXVINOR_AA GR_1 Dossier 0", "answer 2", "press IXVINOR_AA BU_S",
               "set IXVINOR_AA GR_3 ""Date de fin"" 0 20240101", "set IXVINOR_AA GR_3 ""Heure de début"" 0 1020", "set IXVINOR_AA GR_3 ""Heure de fin"" 0 1150")
         ' A Monday, 10:20 to 11:50: 1.5 hours, all effective (less than half the day), at 60 an hour.

@@ -74,4 +74,17 @@ Public Class InstallTests
         Assert.Equal("-3:25,14-Acp:50,20DC:70,-2:120,-1:160,17:180,17:300",
                      F.Scalar("SELECT string_agg(ObjType || ':' || CAST(LineTotal AS INTEGER), ',' ORDER BY LineTotal) FROM IXVINOR_SD1_ListeDocs WHERE U_IXVINOR_Dossier = 'INS1'"))
     End Sub
+
+    <Fact>
+    Public Sub MarginsOfTheChosenOrderAreGroupedByProjectLessPurchaseAndTimeBases()
+        For Each s In {"INSERT INTO ORDR (DocEntry, DocNum, CardCode) VALUES (7102, 7102, 'C0001')",
+                       "INSERT INTO RDR1 (DocEntry, LineNum, ItemCode, Quantity, LineTotal, Project, U_IXVINOR_BaseAchat, U_IXVINOR_BaseTime, U_IXVINOR_Dossier) VALUES " &
+                           "(7102, 0, 'MAT-001', 2, 300, 'P1', 60, 0, 'INS2'), (7102, 1, 'SERV-H', 4, 200, 'P1', 0, 20, 'INS2'), (7102, 2, 'DEPL', 1, 50, 'P2', 0, 0, 'INS2')",
+                       "INSERT INTO ""@IXVINOR_MARGES_PARAMS"" (Code, Name, U_Dossier, U_DocType, U_DocEntry, U_Type) VALUES ('7102', '7102', 'INS2', 17, 7102, 'Projet')",
+                       "EXEC ""IXVINOR_SDOne_Marge"" 'INS2'", "EXEC ""IXVINOR_SDOne_Marge"" 'INS2'"}
+            StandIn.Db.Execute(s)
+        Next
+        Assert.Equal("P1:500:120:80:300:60,P2:50:0:0:50:100", F.Scalar("SELECT string_agg(Regroupement || ':' || CAST(Vente AS INTEGER) || ':' || CAST(Achat AS INTEGER) || ':' || " &
+            "CAST(Temps AS INTEGER) || ':' || CAST(Marge AS INTEGER) || ':' || CAST(Taux AS INTEGER), ',' ORDER BY Regroupement) FROM SDONE_Marge WHERE Dossier = 'INS2'"))
+    End Sub
 End Class

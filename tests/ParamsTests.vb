@@ -266,9 +266,9 @@ Public Class ParamsTests
         F.Run("menu IXVINOR_SD-One_Dossiers")
         CType(GetType(frmDossier).GetField("T", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), Threading.Thread)?.Join()
         Dim card = modSDOne.SBOapp.Forms.ActiveForm.UniqueID
-        Dim o = F.Run($"set {card} tCodeDos PRM028", $"press {card} 1", $"press {card} IXVINOR_bImpr")
-        Dim fp = Text.RegularExpressions.Regex.Match(o, "opened (IXVINOR_FP\d+)").Groups(1).Value
-        Assert.Contains("[etat] Fiche dossier (FicheDossier.rpt, :sdone_test@localhost (SQLB1)) : CodeDos=PRM028; Societe=SD-One Démo", Printed($"press {fp} bImprime"))
+        Dim o = Printed($"set {card} tCodeDos PRM028", $"press {card} 1", $"press {card} IXVINOR_bImpr")
+        Assert.DoesNotContain("IXVINOR_FP", o)
+        Assert.Contains("[etat] Fiche dossier (FicheDossier.rpt, :sdone_test@localhost (SQLB1)) : CodeDos=PRM028; Societe=SD-One Démo", o)
     End Sub
 
     <Fact>

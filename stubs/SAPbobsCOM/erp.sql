@@ -52,7 +52,8 @@ CREATE TABLE OCLG (ClgCode int PRIMARY KEY, CardCode varchar(15), Notes text, Cn
 CREATE TABLE OITB (ItmsGrpCod int PRIMARY KEY, ItmsGrpNam varchar(20));
 CREATE TABLE OMRC (FirmCode int PRIMARY KEY, FirmName varchar(30));
 CREATE TABLE OITM (ItemCode varchar(50) PRIMARY KEY, ItemName varchar(200), ItmsGrpCod int, FirmCode int DEFAULT -1, InvntItem char(1) DEFAULT 'Y',
-  SellItem char(1) DEFAULT 'Y', PrchseItem char(1) DEFAULT 'Y', OnHand numeric(19,6) DEFAULT 0, VatGourpSa varchar(8), validFor char(1) DEFAULT 'Y', frozenFor char(1) DEFAULT 'N');
+  SellItem char(1) DEFAULT 'Y', PrchseItem char(1) DEFAULT 'Y', OnHand numeric(19,6) DEFAULT 0, VatGourpSa varchar(8), validFor char(1) DEFAULT 'Y', frozenFor char(1) DEFAULT 'N',
+  LastPurPrc numeric(19,6) DEFAULT 0, LstEvlPric numeric(19,6) DEFAULT 0);
 CREATE TABLE OPLN (ListNum int PRIMARY KEY, ListName varchar(32), BASE_NUM int, Factor numeric(19,6) DEFAULT 1);
 CREATE TABLE ITM1 (ItemCode varchar(50), PriceList int, Price numeric(19,6), Currency varchar(3), PRIMARY KEY (ItemCode, PriceList));
 CREATE TABLE OPRJ (PrjCode varchar(20) PRIMARY KEY, PrjName varchar(100), Active char(1) DEFAULT 'Y');
@@ -84,11 +85,12 @@ CREATE TABLE ATC1 (AbsEntry int, Line int, srcPath varchar(254), trgtPath varcha
 CREATE TABLE tpl_o (DocEntry int PRIMARY KEY, DocNum int, DocType char(1) DEFAULT 'I', CANCELED char(1) DEFAULT 'N', DocStatus char(1) DEFAULT 'O', ObjType varchar(20),
   DocDate timestamp, DocDueDate timestamp, TaxDate timestamp, CardCode varchar(15), CardName varchar(100), NumAtCard varchar(100), CntctCode int, DocCur varchar(3) DEFAULT 'EUR',
   DocTotal numeric(19,6) DEFAULT 0, VatSum numeric(19,6) DEFAULT 0, Comments varchar(254), Series int, SlpCode int DEFAULT -1, OwnerCode int, PayToCode varchar(50),
-  ShipToCode varchar(50), isIns char(1) DEFAULT 'N', AtcEntry int, Project varchar(20), UserSign int, CreateDate timestamp DEFAULT current_date, UpdateDate timestamp);
+  ShipToCode varchar(50), isIns char(1) DEFAULT 'N', AtcEntry int, Project varchar(20), UserSign int, CreateDate timestamp DEFAULT current_date, UpdateDate timestamp,
+  Posted char(1) DEFAULT 'Y');
 CREATE TABLE tpl_1 (DocEntry int, LineNum int, VisOrder int, LineStatus char(1) DEFAULT 'O', ItemCode varchar(50), Dscription varchar(200), Quantity numeric(19,6) DEFAULT 0,
   OpenQty numeric(19,6) DEFAULT 0, Price numeric(19,6) DEFAULT 0, Currency varchar(3) DEFAULT 'EUR', DiscPrcnt numeric(19,6) DEFAULT 0, LineTotal numeric(19,6) DEFAULT 0,
   VatGroup varchar(8), VatPrcnt numeric(19,6) DEFAULT 0, BaseType int DEFAULT -1, BaseEntry int, BaseLine int, BaseRef varchar(16), TargetType int DEFAULT -1, TrgetEntry int,
-  WhsCode varchar(8), SlpCode int DEFAULT -1, Project varchar(20), ObjType varchar(20), PRIMARY KEY (DocEntry, LineNum));
+  WhsCode varchar(8), SlpCode int DEFAULT -1, Project varchar(20), OcrCode varchar(8), ObjType varchar(20), PRIMARY KEY (DocEntry, LineNum));
 CREATE TABLE tpl_2 (DocEntry int, LineNum int, GroupNum int, ExpnsCode int, LineTotal numeric(19,6) DEFAULT 0, BaseGroup int, Status char(1) DEFAULT 'O', ObjType varchar(20));
 CREATE TABLE tpl_3 (DocEntry int, LineNum int, ExpnsCode int, LineTotal numeric(19,6) DEFAULT 0, Status char(1) DEFAULT 'O', BaseAbsEnt int, BaseLnNum int, BaseType int DEFAULT -1, ObjType varchar(20), PRIMARY KEY (DocEntry, LineNum));
 CREATE TABLE tpl_10 (DocEntry int, LineSeq int, AftLineNum int, LineType char(1) DEFAULT 'T', LineText text, ObjType varchar(20), PRIMARY KEY (DocEntry, LineSeq));
