@@ -386,6 +386,7 @@ Partial Public Class frmAssistantValidationCommande
             oQuoteDoc.DocDate = Now
             oQuoteDoc.TaxDate = Now
             oQuoteDoc.DocDueDate = DueDate
+            oQuoteDoc.CardCode = oDoc.CardCode
             oQuoteDoc.PayToCode = oDoc.PayToCode
             oQuoteDoc.DocumentsOwner = oDoc.DocumentsOwner
 

@@ -65,6 +65,8 @@ Public Class AssistantsTests
     Public Sub ActivitiesFromAnOrderFollowItsOpenServiceLines()
         Dossier("AS2", 4102)
         Commande(4102, "AS2", tache:="TAS2")
+        ' The case comes from the order's user fields, shown beside it.
+        If Not modSDOne.SBOapp.Menus.Item("6913").Checked Then F.Run("menu 6913")
         Dim uid = Regex.Match(F.Run("open 139 4102"), "opened (\S+) \(139\)").Groups(1).Value
         ' The order's menus are built when it is saved.
         F.Run($"set {uid} 16 Activités", $"press {uid} 1", $"menu IXVINOR_GACADoc-{uid}-", "answer 1", "press IXVINOR_AA BU_S")
@@ -77,9 +79,8 @@ Public Class AssistantsTests
     Public Sub HoursAndTotalFollowTheTimesAndThePause()
         Dossier("AS3", 4103, "TPS")
         Sql("INSERT INTO ""@IXVINOR_PARAMTEMPS"" (""Code"", ""Name"", ""U_TypeDossier"", ""U_Effectif"", ""U_Trajet"", ""U_Pause"") VALUES ('TPS', 'TPS', 'TPS', 'Y', 'Y', 'Y')")
-        Sql("UPDATE OHEM SET U_IXVINOR_Taux = 60 WHERE userId IS NOT NULL")
         F.Run("menu IXVINOR_AssCreaActivite", "select IXVINOR_AA cbResp 4103", "press IXVINOR_AA bFiltrer", "click IXVINOR_AA GR_1 Dossier 0", "answer 2", "press IXVINOR_AA BU_S",
-              "set IXVINOR_AA GR_3 ""Date de fin"" 0 20240101", "set IXVINOR_AA GR_3 ""Heure de début"" 0 1020", "set IXVINOR_AA GR_3 ""Heure de fin"" 0 1150")
+              "set IXVINOR_AA GR_3 ""Taux horaire"" 0 60", "set IXVINOR_AA GR_3 ""Date de fin"" 0 20240101", "set IXVINOR_AA GR_3 ""Heure de début"" 0 1020", "set IXVINOR_AA GR_3 ""Heure de fin"" 0 1150")
         ' A Monday, 10:20 to 11:50: 1.5 hours, all effective (less than half the day), at 60 an hour.
         Assert.Equal("1.5", Cell("IXVINOR_AA", "GR_3", "Heures effectives", 0))
         Assert.Equal("90", Cell("IXVINOR_AA", "GR_3", "Total", 0))

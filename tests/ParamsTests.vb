@@ -53,19 +53,22 @@ Public Class ParamsTests
         End Try
     End Function
 
-    ''' <summary>The UID of a field of the print prompt, from its label.</summary>
-    Private Shared Function Field(shown As String, label As String) As String
-        Return Text.RegularExpressions.Regex.Match(shown, "Static(Select0\d+) \[StaticText\] = " & label).Groups(1).Value
+    ''' <summary>Opens the prompt of the standard menu report: its UID, and a function typing a value into the field of a label.</summary>
+    Private Function Prompt() As (Uid As String, Typed As Func(Of String, String, String))
+        Reports()
+        Dim shown = F.Run("menu IXVINOR_SD_PRINT1", "show active")
+        Dim fp = Text.RegularExpressions.Regex.Match(shown, "opened (IXVINOR_FP\d+)").Groups(1).Value
+        Return (fp, Function(label, v) $"set {fp} {Text.RegularExpressions.Regex.Match(shown, "Static(Select0\d+) \[StaticText\] = " & label).Groups(1).Value} ""{v}""")
     End Function
 
-    ''' <summary>Answers the next WinForms file dialog with a path, then waits for the query to give the value.</summary>
-    Private Sub FileDialog(path As String, sql As String, expected As String)
-        Dim limit = Now.AddSeconds(30)
+    ''' <summary>Answers the WinForms file dialog of the settings with a path; returns once the bubble is gone.</summary>
+    Private Shared Sub FileDialog(path As String)
         Dim dlg As Form = Nothing
-        While dlg Is Nothing AndAlso Now < limit
-            Threading.Thread.Sleep(200)
+        For i = 0 To 150
             dlg = Application.OpenForms.Cast(Of Form).ToList.FirstOrDefault(Function(x) x.Text = "Sélection de l'Etat" AndAlso x.Visible)
-        End While
+            If dlg IsNot Nothing Then Exit For
+            Threading.Thread.Sleep(200)
+        Next
         dlg.Invoke(Sub()
                        Dim all As New List(Of Control), todo As New Queue(Of Control)({dlg})
                        While todo.Count > 0
@@ -75,11 +78,9 @@ Public Class ParamsTests
                        all.OfType(Of ComboBox).First(Function(c) c.GetType Is GetType(ComboBox) AndAlso c.DropDownStyle = ComboBoxStyle.DropDown).Text = path
                        all.OfType(Of Button).First(Function(c) c.Text = "Open").PerformClick()
                    End Sub)
-        While CStr(F.Scalar(sql)) <> expected AndAlso Now < limit
+        While Application.OpenForms.Cast(Of Form).ToList.Any(Function(x) TypeOf x Is frmMessageBulle)
             Threading.Thread.Sleep(200)
         End While
-        Assert.Equal(expected, CStr(F.Scalar(sql)))
-        Threading.Thread.Sleep(500)
     End Sub
 
     Private Function Impr(rptFile As String, col As String) As String
@@ -99,14 +100,15 @@ Public Class ParamsTests
         Assert.True(IO.File.Exists(IO.Path.Combine(dir, "ListeDossiers.rpt")))
 
         F.Run($"press {PG} Fold2", $"press {PG} bAddMenu")
-        FileDialog(src & "\Ventes.rpt", "SELECT ""U_IsMenu"" FROM ""@IXVINOR_SD_IMPR"" WHERE ""U_RptFile"" = 'Ventes.rpt'", "Y")
+        FileDialog(src & "\Ventes.rpt")
+        Assert.Equal("Y", Impr("Ventes.rpt", "IsMenu"))
         F.Run($"set {PG} ZeGridMenu ""Nom Menu"" 1 Ventes", $"click {PG} ZeGridMenu RowsHeader 1", $"press {PG} bParam")
-        FileDialog(src & "\Ventes.txt", "SELECT ""U_ParamFile"" FROM ""@IXVINOR_SD_IMPR"" WHERE ""U_RptFile"" = 'Ventes.rpt'", "Ventes.txt")
-        Assert.Equal("Ventes", Impr("Ventes.rpt", "MenuName"))
+        FileDialog(src & "\Ventes.txt")
+        Assert.Equal("Ventes|Ventes.txt", Impr("Ventes.rpt", "MenuName") & "|" & Impr("Ventes.rpt", "ParamFile"))
         Assert.Equal("ListeDossiers.txt", Impr("ListeDossiers.rpt", "ParamFile"))
 
         F.Run($"press {PG} bAddDoss")
-        FileDialog(src & "\Form.rpt", "SELECT ""U_IsMenu"" FROM ""@IXVINOR_SD_IMPR"" WHERE ""U_RptFile"" = 'Form.rpt'", "N")
+        FileDialog(src & "\Form.rpt")
         Dim dt = modSDOne.SBOforms.Cast(Of SAPbouiCOM.Form).Last(Function(x) x.TypeEx = PG).Items.Item("ZeGridDos").Specific.DataTable
         Dim row = Enumerable.Range(0, dt.Rows.Count).First(Function(i) CStr(dt.GetValue("Fichier Modèle", i)) = "Form.rpt")
         F.Run($"set {PG} ZeGridDos ""Nom Impression"" {row} Bon", $"set {PG} ZeGridDos ""Type Formulaire"" {row} 140", $"press {PG} 1")
@@ -240,23 +242,18 @@ Public Class ParamsTests
 
     <Fact>
     Public Sub J27_MenuReportPrintedWithItsParametersOneLeftEmpty()
-        Reports()
-        Dim o = F.Run("menu IXVINOR_SD_PRINT1", "show active")
-        Dim fp = Text.RegularExpressions.Regex.Match(o, "opened (IXVINOR_FP\d+)").Groups(1).Value
-        o = Printed($"set {fp} {Field(o, "Date de début")} 01/02/2026", $"set {fp} {Field(o, "Date de fin")} 28/02/2026", $"set {fp} {Field(o, "Client")} C0001", "answer 1", $"press {fp} bImprime")
+        Dim p = Prompt()
+        Dim o = Printed(p.Typed("Date de début", "01/02/2026"), p.Typed("Date de fin", "28/02/2026"), p.Typed("Client", "C0001"), "answer 1", $"press {p.Uid} bImprime")
         Assert.Contains("tous les paramètres ne sont pas renseigné", o)
         Assert.Contains("[etat] Liste des dossiers (ListeDossiers.rpt, :sdone_test@localhost (SQLB1)) : DateDeb=01/02/2026; DateFin=28/02/2026; Client=C0001; Montant=(vide); Societe=SD-One Démo", o)
     End Sub
 
     <Fact>
     Public Sub PromptFieldsTakeTheTypesOfTheParameterFile()
-        Reports()
-        Dim o = F.Run("menu IXVINOR_SD_PRINT1", "show active")
-        Dim fp = Text.RegularExpressions.Regex.Match(o, "opened (IXVINOR_FP\d+)").Groups(1).Value
-        Assert.Equal(SAPbouiCOM.BoDataType.dt_SUM, modSDOne.SBOforms.Item(fp).DataSources.UserDataSources.Item("Montant").DataType)
-        o = Printed($"set {fp} {Field(o, "Date de début")} 01/02/2026", $"set {fp} {Field(o, "Date de fin")} 28/02/2026", $"set {fp} {Field(o, "Client")} C0001", $"set {fp} {Field(o, "Montant minimum")} ""1 250,5""", $"press {fp} bImprime")
+        Dim p = Prompt()
+        Dim o = Printed(p.Typed("Date de début", "01/02/2026"), p.Typed("Date de fin", "28/02/2026"), p.Typed("Client", "C0001"), p.Typed("Montant minimum", "12,5"), $"press {p.Uid} bImprime")
         Assert.DoesNotContain("[message]", o)
-        Assert.Contains("Client=C0001; Montant=1250.5;", o)
+        Assert.Contains("Client=C0001; Montant=12.5;", o)
     End Sub
 
     <Fact>

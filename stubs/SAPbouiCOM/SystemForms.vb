@@ -229,8 +229,9 @@ Namespace SAPbouiCOM
             Next
         End Sub
         Private Sub Fill(vv As ValidValues, sql As String)
-            vv.Add("-1", "")
-            For Each r As System.Data.DataRow In StandIn.Db.Query(sql).Rows
+            Dim rows = StandIn.Db.Query(sql).Rows.Cast(Of System.Data.DataRow)
+            If Not rows.Any(Function(r) r(0).ToString = "-1") Then vv.Add("-1", "")
+            For Each r As System.Data.DataRow In rows
                 vv.Add(r(0).ToString, r(1).ToString)
             Next
         End Sub
