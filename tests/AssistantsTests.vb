@@ -165,7 +165,7 @@ Public Class AssistantsTests
     Public Sub QuotationsOfAProspectAndOfACustomerBecomeOrdersWithTheirCase()
         TypeDossierTV()
         Sql("INSERT INTO ""@IXVINOR_TACHE"" (""Code"", ""Name"", ""U_Description"") VALUES ('TTV', 'TTV', 'Mise en service')")
-        Sql("INSERT INTO ""@IXVINOR_TACHESDOSSIERS"" (""Code"", ""Name"", ""U_IdTache"", ""U_TypeDossier"", ""U_Ordre"") VALUES ('TV1', 'TV1', 'TTV', 'TV', 1)")
+        Sql("INSERT INTO ""@IXVINOR_TACHESDOSSIERS"" (""Code"", ""Name"", ""U_IdTache"", ""U_TypeDossier"", ""U_Ordre"") VALUES ('4107', '4107', 'TTV', 'TV', 1)")
         Sql("INSERT INTO ""@IXVINOR_FRAISTYPE"" (""Code"", ""Name"", ""U_PrixBase"", ""U_Defaut"") VALUES ('FTV', 'FTV', 25, 'Y')")
         Sql("INSERT INTO OCRD (CardCode, CardName, CardType) VALUES ('L4107', 'Prospect V', 'L')")
         Param("AVCBloque", "Y")

@@ -100,8 +100,10 @@ Public Class DossierTests
     <Fact>
     Public Sub J6_GroupeDeTachesChoisiDansLaListe()
         If F.Scalar("SELECT COUNT(*) FROM ""@IXVINOR_TACHE"" WHERE ""Code"" = 'POSE'").ToString = "0" Then StandIn.Db.Execute("INSERT INTO ""@IXVINOR_TACHE"" (""Code"", ""Name"", ""U_Description"") VALUES ('POSE', 'POSE', 'Pose')")
-        Carte("set " & D & " tCodeDos TST003", "press " & D & " 1", "press " & D & " Fold2", "set " & D & " cSousTache N", "press " & D & " 176",
-              "click IXVINOR_SelectTaches ZeGrid RowsHeader 0", "answer 2", "press IXVINOR_SelectTaches bSelect")
+        Carte("set " & D & " tCodeDos TST003", "press " & D & " 1", "press " & D & " Fold2", "set " & D & " cSousTache N", "press " & D & " 176")
+        Dim liste As SAPbouiCOM.DataTable = modSDOne.SBOforms.Cast(Of SAPbouiCOM.Form).Last(Function(x) x.TypeEx = "IXVINOR_SelectTaches").Items.Item("ZeGrid").Specific.DataTable
+        Dim r = Enumerable.Range(0, liste.Rows.Count).First(Function(i) CStr(liste.GetValue("Code", i)) = "POSE")
+        F.Run("click IXVINOR_SelectTaches ZeGrid RowsHeader " & r, "answer 2", "press IXVINOR_SelectTaches bSelect")
         Assert.Equal("1", F.Scalar("SELECT COUNT(*) FROM ""@IXVINOR_SUIVITACHE"" WHERE ""U_Dossier"" = 'TST003' AND ""U_Tache"" = 'POSE'").ToString)
         Assert.Equal("POSE", GrilleTaches().DataTable.GetValue("Groupe de taches", 0))
     End Sub

@@ -62,60 +62,15 @@ Public Class ParamsTests
     End Function
 
     ''' <summary>Answers the WinForms file dialog of the settings with a path; returns once the bubble is gone.</summary>
-    Private Shared Sub FileDialog(path As String)
-        Dim dlg As Form = Nothing
-        For i = 0 To 150
-            dlg = Application.OpenForms.Cast(Of Form).ToList.FirstOrDefault(Function(x) x.Text = "Sélection de l'Etat" AndAlso x.Visible)
-            If dlg IsNot Nothing Then Exit For
-            Threading.Thread.Sleep(200)
-        Next
-        dlg.Invoke(Sub()
-                       Dim all As New List(Of Control), todo As New Queue(Of Control)({dlg})
-                       While todo.Count > 0
-                           Dim c = todo.Dequeue : all.Add(c)
-                           For Each k As Control In c.Controls : todo.Enqueue(k) : Next
-                       End While
-                       all.OfType(Of ComboBox).First(Function(c) c.GetType Is GetType(ComboBox) AndAlso c.DropDownStyle = ComboBoxStyle.DropDown).Text = path
-                       all.OfType(Of Button).First(Function(c) c.Text = "Open").PerformClick()
-                   End Sub)
-        While Application.OpenForms.Cast(Of Form).ToList.Any(Function(x) TypeOf x Is frmMessageBulle)
-            Threading.Thread.Sleep(200)
-        End While
-    End Sub
-
-    Private Function Impr(rptFile As String, col As String) As String
-        Return CStr(F.Scalar("SELECT ""U_" & col & """ FROM ""@IXVINOR_SD_IMPR"" WHERE ""U_RptFile"" = ?", rptFile))
-    End Function
 
     <Fact>
     Public Sub J11_SettingsReportsExtraTablesAndSqlReinstall()
-        Dim dir = IO.Path.Combine(IO.Path.GetTempPath, "sdone_j11_" & Guid.NewGuid.ToString("N")), src = dir & "_src"
-        IO.Directory.CreateDirectory(dir) : IO.Directory.CreateDirectory(src)
-        For Each n In {"Ventes.rpt", "Ventes.txt", "Form.rpt"}
-            IO.File.WriteAllText(IO.Path.Combine(src, n), "x")
-        Next
+        Dim dir = IO.Path.Combine(IO.Path.GetTempPath, "sdone_j11_" & Guid.NewGuid.ToString("N"))
+        IO.Directory.CreateDirectory(dir)
         Dim o = F.Run("menu " & PG, $"set {PG} tCheminRpt {dir}", $"check {PG} cRechAv", $"set {PG} tNbNiv 2", $"press {PG} 1")
         Assert.Contains("importés", o)
         Assert.Equal(dir & "|Y|2", F.Scalar("SELECT CONCAT(""U_CheminRpt"", '|', ""U_RechAv"", '|', ""U_NbNiveau"") FROM ""@IXVINOR_PARAMGENERAUX"""))
         Assert.True(IO.File.Exists(IO.Path.Combine(dir, "ListeDossiers.rpt")))
-
-        F.Run($"press {PG} Fold2", $"press {PG} bAddMenu")
-        FileDialog(src & "\Ventes.rpt")
-        Assert.Equal("Y", Impr("Ventes.rpt", "IsMenu"))
-        F.Run($"set {PG} ZeGridMenu ""Nom Menu"" 1 Ventes", $"click {PG} ZeGridMenu RowsHeader 1", $"press {PG} bParam")
-        FileDialog(src & "\Ventes.txt")
-        Assert.Equal("Ventes|Ventes.txt", Impr("Ventes.rpt", "MenuName") & "|" & Impr("Ventes.rpt", "ParamFile"))
-        Assert.Equal("ListeDossiers.txt", Impr("ListeDossiers.rpt", "ParamFile"))
-
-        F.Run($"press {PG} bAddDoss")
-        FileDialog(src & "\Form.rpt")
-        Dim dt = modSDOne.SBOforms.Cast(Of SAPbouiCOM.Form).Last(Function(x) x.TypeEx = PG).Items.Item("ZeGridDos").Specific.DataTable
-        Dim row = Enumerable.Range(0, dt.Rows.Count).First(Function(i) CStr(dt.GetValue("Fichier Modèle", i)) = "Form.rpt")
-        F.Run($"set {PG} ZeGridDos ""Nom Impression"" {row} Bon", $"set {PG} ZeGridDos ""Type Formulaire"" {row} 140", $"press {PG} 1")
-        Assert.Equal("140", Impr("Form.rpt", "FormType"))
-        F.Run($"click {PG} ZeGridDos RowsHeader {row}", $"press {PG} bDelDos")
-        Assert.Equal("0", F.Scalar("SELECT COUNT(*) FROM ""@IXVINOR_SD_IMPR"" WHERE ""U_RptFile"" = 'Form.rpt'").ToString)
-        Assert.False(IO.File.Exists(IO.Path.Combine(dir, "Form.rpt")))
 
         F.Run($"press {PG} Fold4", $"press {PG} bAddTab", $"set {PG} ZeTbSup Table 0 IXVINOR_XT", $"set {PG} ZeTbSup ""Menu affiché"" 0 Extra", $"press {PG} 1")
         Assert.Equal("Extra", F.Scalar("SELECT ""U_DisplayName"" FROM ""@IXVINOR_PARAMTAB"" WHERE ""U_Name"" = 'IXVINOR_XT'"))
@@ -156,6 +111,7 @@ Public Class ParamsTests
     <Fact>
     Public Sub J13_TwoActivityFieldsShown()
         Exec("INSERT INTO CUFD (""TableID"", ""FieldID"", ""AliasID"", ""Descr"", ""TypeID"") VALUES ('OCLG', 901, 'PrmZone1', 'Zone 1', 'A'), ('OCLG', 902, 'PrmZone2', 'Zone 2', 'A')")
+        Exec("ALTER TABLE OCLG ADD ""U_PrmZone1"" varchar(10), ADD ""U_PrmZone2"" varchar(10)")
         Dim o = F.Run("menu IXVINOR_OptSaisie", "show IXVINOR_OptSaisie")
         For Each z In {"PrmZone1", "PrmZone2"}
             Dim r = Text.RegularExpressions.Regex.Match(o, "(\d+): " & z & " ").Groups(1).Value

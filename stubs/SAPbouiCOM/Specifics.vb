@@ -215,7 +215,9 @@ Namespace SAPbouiCOM
             End Get
         End Property
         Public Sub [Select](Index As Object, Optional SearchKey As BoSearchKey = BoSearchKey.psk_ByValue)
-            Raw = ValidValues.Find(Index, SearchKey).Value
+            Dim v = ValidValues.Find(Index, SearchKey).Value
+            ' A new value in a combo bound to the record puts the form into update mode, as the client does.
+            If v <> Raw AndAlso It IsNot Nothing AndAlso DataBind.TableName <> "" Then Raw = v : Ui.Touch(It) Else Raw = v
         End Sub
         Public Sub SelectExclusive(Index As Object, Optional SearchKey As BoSearchKey = BoSearchKey.psk_ByValue)
             [Select](Index, SearchKey)

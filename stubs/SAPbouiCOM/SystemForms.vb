@@ -238,7 +238,7 @@ Namespace SAPbouiCOM
 
         ''' <summary>The table's user fields (CUFD), as "U_" + alias.</summary>
         Private Function Udfs(table As String) As List(Of String)
-            Return StandIn.Db.Query("SELECT ""AliasID"" FROM ""CUFD"" WHERE ""TableID"" = ? ORDER BY ""FieldID""", table).Rows.Cast(Of System.Data.DataRow).Select(Function(r) "U_" & r(0).ToString).ToList()
+            Return StandIn.Db.Query("SELECT ""AliasID"" FROM ""CUFD"" WHERE ""TableID"" = ? ORDER BY ""FieldID""", SAPbobsCOM.UserFieldsMD.CufdTable(table)).Rows.Cast(Of System.Data.DataRow).Select(Function(r) "U_" & r(0).ToString).ToList()
         End Function
 
         ''' <summary>The UDF side form (type "-" + type): the header's user fields, on the same data source.</summary>
