@@ -43,7 +43,7 @@ Partial Public Class frmDossier
                 SboFormItems.Item("tLibCli").Specific.Value = oRecordSet.Fields.Item("CardName").Value.ToString
                 LoadInfosClients((SboFormItems.Item("tCodeCli").Specific.Value).ToString)
                 LoadContacts()
-                CType(SboFormItems.Item("cContact").Specific, SAPbouiCOM.ComboBox).Select(oRecordSet.Fields.Item("CntctPrsn").Value.ToString, SAPbouiCOM.BoSearchKey.psk_ByValue)
+                CType(SboFormItems.Item("cContact").Specific, SAPbouiCOM.ComboBox).Select(oRecordSet.Fields.Item("CntctPrsn").Value.ToString, SAPbouiCOM.BoSearchKey.psk_ByDescription)
                 CType(SboFormItems.Item("cStatDos").Specific, SAPbouiCOM.ComboBox).Select("O", SAPbouiCOM.BoSearchKey.psk_ByValue)
                 Dim oDate As Date = Date.Now
                 ' The project starts today and ends on the order's due date.

@@ -47,16 +47,29 @@ Namespace StandIn
                                     Dim line = Console.In.ReadLine()
                                     While line IsNot Nothing
                                         Dim l = line
+                                        WaitStill()
                                         ctx.Invoke(New Action(Sub() Run(l, True)))
                                         line = Console.In.ReadLine()
                                     End While
+                                    WaitStill()
                                     ctx.Invoke(New Action(Sub() App.RaiseApp(BoAppEventTypes.aet_ShutDown)))
                                 End Sub) With {.IsBackground = True, .Name = "StandIn.Client console"}
             t.Start()
         End Sub
 
+        ' The user acts once the screen is still: nothing shown for a moment (work the add-on runs on
+        ' its own threads, such as the case card's loading, is then done), 30 s at most.
+        Private Shared lastShown As Date = Date.Now
+        Private Shared Sub WaitStill()
+            Dim limit = Date.Now.AddSeconds(30)
+            While (Date.Now - lastShown).TotalMilliseconds < 500 AndAlso Date.Now < limit
+                Thread.Sleep(50)
+            End While
+        End Sub
+
         Friend Shared Sub Show(text As String)
             Dim l = If(text, "").Replace(vbCrLf, " | ").Replace(vbLf, " | ").Replace(vbCr, " | ")
+            lastShown = Date.Now
             SyncLock lk
                 Output.WriteLine(l)
                 Output.Flush()
