@@ -123,7 +123,7 @@ Partial Module modSDOne
                     sqlStr = "Select COUNT(DISTINCT T1.""U_IXVINOR_Dossier"") as ""nb"" from " & tableName & "1 T1 inner join ""@IXVINOR_DOSSIER"" T2 on T2.""Code""=T1.""U_IXVINOR_Dossier"" INNER JOIN OITM art ON art.""ItemCode"" = T1.""ItemCode"" AND art.""InvntItem"" = 'N' where T1.""DocEntry""='" & Replace(docEntry, "'", "''") & "'"
                     rsetO.DoQuery(sqlStr)
 
-                    If CInt(rsetO.Fields.Item("nb").Value) >= 0 Then
+                    If CInt(rsetO.Fields.Item("nb").Value) > 0 Then
                         Dim oMenuItem, oSubMenu As SAPbouiCOM.MenuItem
 
                         oMenuItem = SBOTools.UI.Menus.Add(oForm.Menu, "IXVINOR_GOTO_ACA-" & oForm.UniqueID & "-", "Création des activités", SAPbouiCOM.BoMenuType.mt_POPUP, 0, True, False, "")
