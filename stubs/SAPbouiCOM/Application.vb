@@ -159,17 +159,11 @@ Namespace SAPbouiCOM
     End Class
 
     Public Class Forms
-        Implements IEnumerable
+        Inherits ClientList(Of Form)
         Private ReadOnly app As Application
-        Friend ReadOnly L As New List(Of Form)
         Friend Sub New(a As Application)
             app = a
         End Sub
-        Public ReadOnly Property Count As Integer
-            Get
-                Return L.Count
-            End Get
-        End Property
         Public Function Item(Index As Object) As Form
             If TypeOf Index Is String Then
                 Dim f = L.FirstOrDefault(Function(x) x.UniqueID = CStr(Index))
@@ -212,9 +206,6 @@ Namespace SAPbouiCOM
             f.TypeCount = 1 + L.Where(Function(x) x.TypeEx = f.TypeEx).Select(Function(x) x.TypeCount).DefaultIfEmpty(0).Max()
             L.Add(f)
         End Sub
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return L.ToList().GetEnumerator()
-        End Function
     End Class
 
     Public Class FormCreationParams
@@ -267,17 +258,11 @@ Namespace SAPbouiCOM
     End Class
 
     Public Class Menus
-        Implements IEnumerable
+        Inherits ClientList(Of MenuItem)
         Friend ReadOnly Owner As MenuItem
-        Friend ReadOnly L As New List(Of MenuItem)
         Friend Sub New(o As MenuItem)
             Owner = o
         End Sub
-        Public ReadOnly Property Count As Integer
-            Get
-                Return L.Count
-            End Get
-        End Property
         Friend Function Find(uid As String) As MenuItem
             For Each m In L
                 If m.UID = uid Then Return m
@@ -317,9 +302,6 @@ Namespace SAPbouiCOM
         Public Sub Remove(oMenuItem As MenuItem)
             RemoveEx(oMenuItem.UID)
         End Sub
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return L.ToList().GetEnumerator()
-        End Function
     End Class
 
     Public Class EventFilters

@@ -138,17 +138,11 @@ Namespace SAPbouiCOM
     End Class
 
     Public Class Items
-        Implements IEnumerable
+        Inherits ClientList(Of Item)
         Private ReadOnly f As Form
-        Friend ReadOnly L As New List(Of Item)
         Friend Sub New(form As Form)
             f = form
         End Sub
-        Public ReadOnly Property Count As Integer
-            Get
-                Return L.Count
-            End Get
-        End Property
         Public Function Add(UniqueID As String, Type As BoFormItemTypes) As Item
             If L.Any(Function(x) x.UniqueID = UniqueID) Then Throw New Exception("Item - Already exists [" & UniqueID & "]")
             Dim it As New Item(f, UniqueID, Type)
@@ -165,9 +159,6 @@ Namespace SAPbouiCOM
         End Function
         Friend Function Find(uid As String) As Item
             Return L.FirstOrDefault(Function(x) x.UniqueID = uid)
-        End Function
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return L.ToList().GetEnumerator()
         End Function
     End Class
 
@@ -260,13 +251,7 @@ Namespace SAPbouiCOM
     End Class
 
     Public Class UserDataSources
-        Implements IEnumerable
-        Friend ReadOnly L As New List(Of UserDataSource)
-        Public ReadOnly Property Count As Integer
-            Get
-                Return L.Count
-            End Get
-        End Property
+        Inherits ClientList(Of UserDataSource)
         Public Function Add(UID As String, DataType As BoDataType, Optional Length As Integer = 10) As UserDataSource
             If Find(UID) IsNot Nothing Then Throw New Exception("Data Source - Already exists [" & UID & "]")
             Dim u As New UserDataSource With {.UID = UID, .DataType = DataType, .Length = Length}
@@ -283,9 +268,6 @@ Namespace SAPbouiCOM
                 Return u
             End If
             Return L(CInt(Index))
-        End Function
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return L.GetEnumerator()
         End Function
     End Class
 
@@ -315,17 +297,11 @@ Namespace SAPbouiCOM
     End Class
 
     Public Class DBDataSources
-        Implements IEnumerable
+        Inherits ClientList(Of DBDataSource)
         Private ReadOnly f As Form
-        Friend ReadOnly L As New List(Of DBDataSource)
         Friend Sub New(form As Form)
             f = form
         End Sub
-        Public ReadOnly Property Count As Integer
-            Get
-                Return L.Count
-            End Get
-        End Property
         Public Function Add(TableName As String) As DBDataSource
             Dim d = Find(TableName)
             If d IsNot Nothing Then Return d
@@ -343,9 +319,6 @@ Namespace SAPbouiCOM
                 Return d
             End If
             Return L(CInt(Index))
-        End Function
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return L.GetEnumerator()
         End Function
     End Class
 

@@ -484,17 +484,11 @@ Namespace SAPbouiCOM
     End Class
 
     Public Class Columns
-        Implements IEnumerable
+        Inherits ClientList(Of Column)
         Private ReadOnly m As Matrix
-        Friend ReadOnly L As New List(Of Column)
         Friend Sub New(mx As Matrix)
             m = mx
         End Sub
-        Public ReadOnly Property Count As Integer
-            Get
-                Return L.Count
-            End Get
-        End Property
         Public Function Add(UniqueID As String, Type As BoFormItemTypes) As Column
             Dim c As New Column With {.UniqueID = UniqueID, .Type = Type, .Matrix = m}
             L.Add(c)
@@ -507,9 +501,6 @@ Namespace SAPbouiCOM
                 Return c
             End If
             Return L(CInt(Index))
-        End Function
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return L.GetEnumerator()
         End Function
     End Class
 

@@ -235,13 +235,7 @@ Namespace SAPbouiCOM
     End Class
 
     Public Class ValidValues
-        Implements IEnumerable
-        Friend ReadOnly L As New List(Of ValidValue)
-        Public ReadOnly Property Count As Integer
-            Get
-                Return L.Count
-            End Get
-        End Property
+        Inherits ClientList(Of ValidValue)
         Public Sub Add(Value As String, Description As String)
             If L.Any(Function(x) x.Value = Value) Then Throw New Exception("Valid value - Value already exists [" & Value & "]")
             L.Add(New ValidValue With {.Value = If(Value, ""), .Description = If(Description, "")})
@@ -268,8 +262,5 @@ Namespace SAPbouiCOM
                 If Not L.Any(Function(x) x.Value = r(0).ToString) Then Add(r(0).ToString, r(1).ToString)
             Next
         End Sub
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return L.ToList().GetEnumerator()
-        End Function
     End Class
 End Namespace

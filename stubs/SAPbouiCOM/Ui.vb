@@ -2,6 +2,20 @@
 ' item events it raises, before and after, honouring BubbleEvent) and the value formats it uses.
 Imports System.Globalization
 Namespace SAPbouiCOM
+    ''' <summary>Base of the client's collections: their list, count and enumeration.</summary>
+    Public MustInherit Class ClientList(Of T)
+        Implements IEnumerable
+        Friend ReadOnly L As New List(Of T)
+        Public ReadOnly Property Count As Integer
+            Get
+                Return L.Count
+            End Get
+        End Property
+        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return L.ToList().GetEnumerator()
+        End Function
+    End Class
+
     Friend Module Ui
         Private z As Integer
         Friend Function NextZ() As Integer
