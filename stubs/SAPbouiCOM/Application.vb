@@ -305,27 +305,18 @@ Namespace SAPbouiCOM
     End Class
 
     Public Class EventFilters
-        Implements IEnumerable
-        Private ReadOnly L As New List(Of EventFilter)
+        Inherits ClientList(Of EventFilter)
         Public Function Add(EventType As BoEventTypes) As EventFilter
             Dim f = L.FirstOrDefault(Function(x) x.EventType = EventType)
             If f Is Nothing Then f = New EventFilter With {.EventType = EventType} : L.Add(f)
             Return f
         End Function
-        Public ReadOnly Property Count As Integer
-            Get
-                Return L.Count
-            End Get
-        End Property
         Public Function Item(Index As Integer) As EventFilter
             Return L(Index)
         End Function
         Public Sub Reset()
             L.Clear()
         End Sub
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return L.GetEnumerator()
-        End Function
     End Class
 
     Public Class EventFiltersClass

@@ -392,23 +392,14 @@ Namespace SAPbouiCOM
     End Class
 
     Public Class Conditions
-        Implements IEnumerable
-        Private ReadOnly L As New List(Of Condition)
+        Inherits ClientList(Of Condition)
         Public Function Add() As Condition
             Dim c As New Condition
             L.Add(c)
             Return c
         End Function
-        Public ReadOnly Property Count As Integer
-            Get
-                Return L.Count
-            End Get
-        End Property
         Public Function Item(Index As Integer) As Condition
             Return L(Index)
-        End Function
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return L.GetEnumerator()
         End Function
         ''' <summary>The WHERE text of the conditions, values bound as "?" parameters.</summary>
         Friend Function ToSql(args As List(Of Object)) As String
@@ -455,13 +446,7 @@ Namespace SAPbouiCOM
     End Class
 
     Public Class ChooseFromListCollection
-        Implements IEnumerable
-        Private ReadOnly L As New List(Of ChooseFromList)
-        Public ReadOnly Property Count As Integer
-            Get
-                Return L.Count
-            End Get
-        End Property
+        Inherits ClientList(Of ChooseFromList)
         Public Function Add(CreationParams As ChooseFromListCreationParams) As ChooseFromList
             Dim c As New ChooseFromList With {.UniqueID = CreationParams.UniqueID, .ObjectType = CreationParams.ObjectType, .MultiSelection = CreationParams.MultiSelection}
             L.Add(c)
@@ -474,9 +459,6 @@ Namespace SAPbouiCOM
                 Return c
             End If
             Return L(CInt(Index))
-        End Function
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return L.GetEnumerator()
         End Function
     End Class
 

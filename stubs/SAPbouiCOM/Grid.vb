@@ -3,13 +3,7 @@
 ' Matrix (columns bound to data sources, cells).
 Namespace SAPbouiCOM
     Public Class DataTables
-        Implements IEnumerable
-        Private ReadOnly L As New List(Of DataTable)
-        Public ReadOnly Property Count As Integer
-            Get
-                Return L.Count
-            End Get
-        End Property
+        Inherits ClientList(Of DataTable)
         Public Function Add(UniqueID As String) As DataTable
             If L.Any(Function(x) x.UniqueID = UniqueID) Then Throw New Exception("DataTable - Already exists [" & UniqueID & "]")
             Dim d As New DataTable With {.UniqueID = UniqueID}
@@ -23,9 +17,6 @@ Namespace SAPbouiCOM
                 Return d
             End If
             Return L(CInt(Index))
-        End Function
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return L.GetEnumerator()
         End Function
     End Class
 
