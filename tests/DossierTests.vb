@@ -134,12 +134,41 @@ Public Class DossierTests
     End Sub
 
     <Fact>
-    Public Sub J9_PieceJointeSupprimeeAvecSonFichier()
-        Dim sFichier As String = IO.Path.GetTempFileName()
-        StandIn.Db.Execute("INSERT INTO ""@IXVINOR_DOSSIER_PJ"" (""Code"", ""Name"", ""U_Dossier"", ""U_FileName"", ""U_FileExt"", ""U_FileAccess"") VALUES ('900', '900', 'TST001', 'a.tmp', 'tmp', ?)", sFichier)
-        Carte("set " & D & " tCodeDos TST001", "press " & D & " 1", "press " & D & " Fold6", "click " & D & " ZeGridPJ RowsHeader 0", "press " & D & " bDeletePJ")
-        Assert.Equal("0", F.Scalar("SELECT COUNT(*) FROM ""@IXVINOR_DOSSIER_PJ"" WHERE ""Code"" = '900'").ToString)
+    Public Sub J9_PieceJointeAjouteePuisSupprimeeAvecSonFichier()
+        Dim sDir As String = IO.Path.Combine(IO.Path.GetTempPath, "sdone_pj_" & Guid.NewGuid.ToString("N"))
+        IO.Directory.CreateDirectory(sDir) : IO.File.WriteAllText(IO.Path.Combine(sDir, "plan.txt"), "x")
+        IXVINOR_ClassLib.Objets.LocalSaveSetting("SD-One", "Config", "RepertoireEtat", sDir)
+        Carte("set " & D & " tCodeDos TST001", "press " & D & " 1", "press " & D & " Fold6")
+        Dim choix As New Threading.Thread(Sub() AddOnFixture.ChooseFile("Sélection de la pièce jointe", sDir & "\plan.txt"))
+        choix.Start()
+        F.Run("press " & D & " bAddPJ")
+        choix.Join()
+        Dim sFichier As String = F.Scalar("SELECT ""U_FileAccess"" FROM ""@IXVINOR_DOSSIER_PJ"" WHERE ""U_Dossier"" = 'TST001' AND ""U_FileName"" = 'plan.txt'").ToString
+        Assert.True(IO.File.Exists(sFichier))
+        Dim oGrid As SAPbouiCOM.Grid = modSDOne.SBOapp.Forms.ActiveForm.Items.Item("ZeGridPJ").Specific
+        Dim r = Enumerable.Range(0, oGrid.DataTable.Rows.Count).First(Function(i) CStr(oGrid.DataTable.GetValue("Nom Fichier", i)) = "plan.txt")
+        F.Run("click " & D & " ZeGridPJ RowsHeader " & r, "press " & D & " bDeletePJ")
+        Assert.Equal("0", F.Scalar("SELECT COUNT(*) FROM ""@IXVINOR_DOSSIER_PJ"" WHERE ""U_FileName"" = 'plan.txt'").ToString)
         Assert.False(IO.File.Exists(sFichier))
+    End Sub
+
+    <Fact>
+    Public Sub J9_TableSupplementaireDuDossier()
+        ' The administrator creates the user table with its case field and declares it in the settings; the add-on then restarts (its filters take the table's form).
+        Dim oTable As SAPbobsCOM.UserTablesMD = modSDOne.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserTables)
+        oTable.TableName = "IXVINOR_MT" : oTable.TableDescription = "Mesures" : oTable.Add()
+        For Each sChamp In {"IXVINOR_Dossier", "Note"}
+            Dim oChamp As SAPbobsCOM.UserFieldsMD = modSDOne.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
+            oChamp.TableName = "@IXVINOR_MT" : oChamp.Name = sChamp : oChamp.Description = sChamp : oChamp.Type = SAPbobsCOM.BoFieldTypes.db_Alpha : oChamp.EditSize = 20
+            Assert.Equal(0, oChamp.Add())
+        Next
+        StandIn.Db.Execute("INSERT INTO ""@IXVINOR_PARAMTAB"" (""Code"", ""Name"", ""U_Name"", ""U_DisplayName"", ""U_Visible"") VALUES ('MT', 'MT', 'IXVINOR_MT', 'Mesures', 'Y')")
+        modSDOne.LoadFilters()
+        Carte("set " & D & " tCodeDos TST001", "press " & D & " 1")
+        Dim sUid As String = modSDOne.SBOapp.Forms.ActiveForm.UniqueID
+        Dim T As String = "IXVINOR_TabIXVINOR_MT"
+        F.Run("menu IXVINOR_TB-" & sUid.Replace("IXVINOR_Dos", "") & "-MT", "press " & T & " bAdd", "set " & T & " ZeGrid U_Note 0 relevé", "press " & T & " 1")
+        Assert.Equal("relevé", F.Scalar("SELECT ""U_Note"" FROM ""@IXVINOR_MT"" WHERE ""U_IXVINOR_Dossier"" = 'TST001'"))
     End Sub
 
     <Fact>

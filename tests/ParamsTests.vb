@@ -1,4 +1,3 @@
-Imports System.Windows.Forms
 ''' <summary>J11 settings, J12 numbering, J13 activity fields, J17 case codes of lines, J24 item search,
 ''' J25 activity of a purchase order, J26 activity durations, J27/J28 printing.</summary>
 <Collection("AddOn")>
@@ -63,14 +62,41 @@ Public Class ParamsTests
 
     ''' <summary>Answers the WinForms file dialog of the settings with a path; returns once the bubble is gone.</summary>
 
+
+    Private Function Impr(rptFile As String, col As String) As String
+        Return CStr(F.Scalar("SELECT ""U_" & col & """ FROM ""@IXVINOR_SD_IMPR"" WHERE ""U_RptFile"" = ?", rptFile))
+    End Function
+
     <Fact>
     Public Sub J11_SettingsReportsExtraTablesAndSqlReinstall()
-        Dim dir = IO.Path.Combine(IO.Path.GetTempPath, "sdone_j11_" & Guid.NewGuid.ToString("N"))
-        IO.Directory.CreateDirectory(dir)
+        Dim dir = IO.Path.Combine(IO.Path.GetTempPath, "sdone_j11_" & Guid.NewGuid.ToString("N")), src = dir & "_src"
+        IO.Directory.CreateDirectory(dir) : IO.Directory.CreateDirectory(src)
+        For Each n In {"Ventes.rpt", "Ventes.txt", "Form.rpt"}
+            IO.File.WriteAllText(IO.Path.Combine(src, n), "x")
+        Next
+        IXVINOR_ClassLib.Objets.LocalSaveSetting("SD-One", "Config", "RepertoireEtat", src)
         Dim o = F.Run("menu " & PG, $"set {PG} tCheminRpt {dir}", $"check {PG} cRechAv", $"set {PG} tNbNiv 2", $"press {PG} 1")
         Assert.Contains("importés", o)
         Assert.Equal(dir & "|Y|2", F.Scalar("SELECT CONCAT(""U_CheminRpt"", '|', ""U_RechAv"", '|', ""U_NbNiveau"") FROM ""@IXVINOR_PARAMGENERAUX"""))
         Assert.True(IO.File.Exists(IO.Path.Combine(dir, "ListeDossiers.rpt")))
+
+        F.Run($"press {PG} Fold2", $"press {PG} bAddMenu")
+        AddOnFixture.ChooseFile("Sélection de l'Etat", src & "\Ventes.rpt")
+        Assert.Equal("Y", Impr("Ventes.rpt", "IsMenu"))
+        F.Run($"set {PG} ZeGridMenu ""Nom Menu"" 1 Ventes", $"click {PG} ZeGridMenu RowsHeader 1", $"press {PG} bParam")
+        AddOnFixture.ChooseFile("Sélection de l'Etat", src & "\Ventes.txt")
+        Assert.Equal("Ventes|Ventes.txt", Impr("Ventes.rpt", "MenuName") & "|" & Impr("Ventes.rpt", "ParamFile"))
+        Assert.Equal("ListeDossiers.txt", Impr("ListeDossiers.rpt", "ParamFile"))
+
+        F.Run($"press {PG} bAddDoss")
+        AddOnFixture.ChooseFile("Sélection de l'Etat", src & "\Form.rpt")
+        Dim dt = modSDOne.SBOforms.Cast(Of SAPbouiCOM.Form).Last(Function(x) x.TypeEx = PG).Items.Item("ZeGridDos").Specific.DataTable
+        Dim row = Enumerable.Range(0, dt.Rows.Count).First(Function(i) CStr(dt.GetValue("Fichier Modèle", i)) = "Form.rpt")
+        F.Run($"set {PG} ZeGridDos ""Nom Impression"" {row} Bon", $"set {PG} ZeGridDos ""Type Formulaire"" {row} 140", $"press {PG} 1")
+        Assert.Equal("140", Impr("Form.rpt", "FormType"))
+        F.Run($"click {PG} ZeGridDos RowsHeader {row}", $"press {PG} bDelDos")
+        Assert.Equal("0", F.Scalar("SELECT COUNT(*) FROM ""@IXVINOR_SD_IMPR"" WHERE ""U_RptFile"" = 'Form.rpt'").ToString)
+        Assert.False(IO.File.Exists(IO.Path.Combine(dir, "Form.rpt")))
 
         F.Run($"press {PG} Fold4", $"press {PG} bAddTab", $"set {PG} ZeTbSup Table 0 IXVINOR_XT", $"set {PG} ZeTbSup ""Menu affiché"" 0 Extra", $"press {PG} 1")
         Assert.Equal("Extra", F.Scalar("SELECT ""U_DisplayName"" FROM ""@IXVINOR_PARAMTAB"" WHERE ""U_Name"" = 'IXVINOR_XT'"))
