@@ -40,27 +40,14 @@ Public Class AddOnFixture
         Return StandIn.Db.Scalar(sql, args)
     End Function
 
-    ''' <summary>Answers the add-on's own file dialog (a WinForms window with that title) with path, as its user does.</summary>
-    Public Shared Sub ChooseFile(title As String, path As String)
-        Dim dlg As Form = Nothing
-        For i = 0 To 150
-            dlg = Application.OpenForms.Cast(Of Form).ToList.FirstOrDefault(Function(x) x.Text = title AndAlso x.Visible)
-            If dlg IsNot Nothing Then Exit For
-            Threading.Thread.Sleep(200)
-        Next
-        dlg.Invoke(Sub()
-                       Dim all As New List(Of Control), todo As New Queue(Of Control)({dlg})
-                       While todo.Count > 0
-                           Dim c = todo.Dequeue : all.Add(c)
-                           For Each k As Control In c.Controls : todo.Enqueue(k) : Next
-                       End While
-                       all.OfType(Of ComboBox).First(Function(c) c.GetType Is GetType(ComboBox) AndAlso c.DropDownStyle = ComboBoxStyle.DropDown).Text = path
-                       all.OfType(Of Button).First(Function(c) c.Text = "Open").PerformClick()
-                   End Sub)
+    ''' <summary>Answers the add-on's open-file dialog with the console word, then waits for its message bubble to go.</summary>
+    Public Function ChooseFile(path As String) As String
+        Dim o = Run("file " & path)
         While Application.OpenForms.Cast(Of Form).ToList.Any(Function(x) TypeOf x Is frmMessageBulle)
-            Threading.Thread.Sleep(200)
+            Thread.Sleep(200)
         End While
-    End Sub
+        Return o
+    End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
     End Sub

@@ -139,7 +139,7 @@ Public Class DossierTests
         IO.Directory.CreateDirectory(sDir) : IO.File.WriteAllText(IO.Path.Combine(sDir, "plan.txt"), "x")
         IXVINOR_ClassLib.Objets.LocalSaveSetting("SD-One", "Config", "RepertoireEtat", sDir)
         Carte("set " & D & " tCodeDos TST001", "press " & D & " 1", "press " & D & " Fold6")
-        Dim choix As New Threading.Thread(Sub() AddOnFixture.ChooseFile("Sélection de la pièce jointe", sDir & "\plan.txt"))
+        Dim choix As New Threading.Thread(Sub() StandIn.Client.ChooseFile(sDir & "\plan.txt"))
         choix.Start()
         F.Run("press " & D & " bAddPJ")
         choix.Join()

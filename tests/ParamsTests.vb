@@ -81,15 +81,15 @@ Public Class ParamsTests
         Assert.True(IO.File.Exists(IO.Path.Combine(dir, "ListeDossiers.rpt")))
 
         F.Run($"press {PG} Fold2", $"press {PG} bAddMenu")
-        AddOnFixture.ChooseFile("Sélection de l'Etat", src & "\Ventes.rpt")
+        F.ChooseFile(src & "\Ventes.rpt")
         Assert.Equal("Y", Impr("Ventes.rpt", "IsMenu"))
         F.Run($"set {PG} ZeGridMenu ""Nom Menu"" 1 Ventes", $"click {PG} ZeGridMenu RowsHeader 1", $"press {PG} bParam")
-        AddOnFixture.ChooseFile("Sélection de l'Etat", src & "\Ventes.txt")
+        F.ChooseFile(src & "\Ventes.txt")
         Assert.Equal("Ventes|Ventes.txt", Impr("Ventes.rpt", "MenuName") & "|" & Impr("Ventes.rpt", "ParamFile"))
         Assert.Equal("ListeDossiers.txt", Impr("ListeDossiers.rpt", "ParamFile"))
 
         F.Run($"press {PG} bAddDoss")
-        AddOnFixture.ChooseFile("Sélection de l'Etat", src & "\Form.rpt")
+        F.ChooseFile(src & "\Form.rpt")
         Dim dt = modSDOne.SBOforms.Cast(Of SAPbouiCOM.Form).Last(Function(x) x.TypeEx = PG).Items.Item("ZeGridDos").Specific.DataTable
         Dim row = Enumerable.Range(0, dt.Rows.Count).First(Function(i) CStr(dt.GetValue("Fichier Modèle", i)) = "Form.rpt")
         F.Run($"set {PG} ZeGridDos ""Nom Impression"" {row} Bon", $"set {PG} ZeGridDos ""Type Formulaire"" {row} 140", $"press {PG} 1")

@@ -48,7 +48,15 @@ Namespace StandIn
                                     While line IsNot Nothing
                                         Dim l = line
                                         WaitStill()
-                                        ctx.Invoke(New Action(Sub() Run(l, True)))
+                                        If Tokens(l).FirstOrDefault = "file" Then
+                                            Run(l, True)
+                                        Else
+                                            ' An action that opens one of the add-on's own dialogs waits for it: the next line may answer it.
+                                            Dim r = ctx.BeginInvoke(New Action(Sub() Run(l, True)))
+                                            While Not r.IsCompleted AndAlso FileDialogForm() Is Nothing
+                                                Thread.Sleep(50)
+                                            End While
+                                        End If
                                         line = Console.In.ReadLine()
                                     End While
                                     WaitStill()
@@ -65,6 +73,31 @@ Namespace StandIn
             While (Date.Now - lastShown).TotalMilliseconds < 500 AndAlso Date.Now < limit
                 Thread.Sleep(50)
             End While
+        End Sub
+
+        Private Shared Function FileDialogForm() As System.Windows.Forms.Form
+            Return System.Windows.Forms.Application.OpenForms.Cast(Of System.Windows.Forms.Form).ToList.FirstOrDefault(
+                Function(x) x.Visible AndAlso x.GetType.FullName = "System.Windows.Forms.CommonDialog+DialogForm")
+        End Function
+
+        ''' <summary>The user chooses path in the add-on's own open-file dialog (WinForms), once it is open (30 s at most).</summary>
+        Public Shared Sub ChooseFile(path As String)
+            Dim dlg = FileDialogForm()
+            Dim limit = Date.Now.AddSeconds(30)
+            While dlg Is Nothing AndAlso Date.Now < limit
+                Thread.Sleep(100) : dlg = FileDialogForm()
+            End While
+            If dlg Is Nothing Then Show("[error] no file dialog") : Return
+            dlg.Invoke(Sub()
+                           Dim all As New List(Of System.Windows.Forms.Control), todo As New Queue(Of System.Windows.Forms.Control)({dlg})
+                           While todo.Count > 0
+                               Dim c = todo.Dequeue : all.Add(c)
+                               For Each k As System.Windows.Forms.Control In c.Controls : todo.Enqueue(k) : Next
+                           End While
+                           all.OfType(Of System.Windows.Forms.ComboBox).First(Function(c) c.GetType Is GetType(System.Windows.Forms.ComboBox) AndAlso c.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDown).Text = path
+                           all.OfType(Of System.Windows.Forms.Button).First(Function(c) c.Text = "Open").PerformClick()
+                       End Sub)
+            Show("[file] " & path)
         End Sub
 
         Friend Shared Sub Show(text As String)
@@ -159,6 +192,7 @@ Namespace StandIn
             Dim a = t.Skip(1).ToList()
             Select Case verb
                 Case "answer" : App.Answers.Enqueue(CInt(a(0))) : Return
+                Case "file" : ChooseFile(a(0)) : Return
                 Case "forms"
                     For Each f In App.Forms.L.OrderBy(Function(x) x.Z)
                         Show("[forms] " & f.UniqueID & " (" & f.TypeEx & ") """ & f.Title & """" & If(f Is App.Forms.ActiveForm, " *", ""))
