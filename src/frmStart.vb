@@ -7,11 +7,9 @@ Public Class frmStart
 
     Friend WithEvents TimerWatchDog As New System.Windows.Forms.Timer With {.Interval = 5000}
 
-    Public Sub New()
-        FormBorderStyle = System.Windows.Forms.FormBorderStyle.None
-        ShowInTaskbar = False
-        Opacity = 0
-        Size = New System.Drawing.Size(1, 1)
+    ' Never shown: it only carries the message loop and the watchdog.
+    Protected Overrides Sub SetVisibleCore(value As Boolean)
+        MyBase.SetVisibleCore(False)
     End Sub
 
     Private Sub TimerWatchDog_Tick(sender As Object, e As EventArgs) Handles TimerWatchDog.Tick
