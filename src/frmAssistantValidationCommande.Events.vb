@@ -40,11 +40,9 @@ Partial Public Class frmAssistantValidationCommande
     ''' </summary>
     Private Shared Sub LoadSelect(ByVal pFormUID As String, ByVal pDirection As String)
         Dim oUDS As SAPbouiCOM.UserDataSources = SBOforms.Item(pFormUID).DataSources.UserDataSources
-        Dim cmd As New ADODB.Command
-        cmd.ActiveConnection = ADOcnSBO
-        cmd.CommandText = "SELECT ""DocEntry"", ""DocNum"", ""CardCode"", ""CardName"", ""DocDueDate"" FROM OQUT WHERE ""DocEntry"" = " & _
-                          "(SELECT " & If(pDirection = "<", "MAX", "MIN") & "(""DocEntry"") FROM OQUT WHERE ""DocStatus"" = 'O' AND ""DocEntry"" " & pDirection & " ?)"
-        Dim rs As ADODB.Recordset = cmd.Execute(Nothing, New Object() {CInt(Val(oUDS.Item("DocEntry").ValueEx))})
+        Dim rs As ADODB.Recordset = Qry("SELECT ""DocEntry"", ""DocNum"", ""CardCode"", ""CardName"", ""DocDueDate"" FROM OQUT WHERE ""DocEntry"" = " & _
+                                        "(SELECT " & If(pDirection = "<", "MAX", "MIN") & "(""DocEntry"") FROM OQUT WHERE ""DocStatus"" = 'O' AND ""DocEntry"" " & pDirection & " ?)",
+                                        CInt(Val(oUDS.Item("DocEntry").ValueEx)))
         If rs.EOF Then Exit Sub
         oUDS.Item("DocEntry").ValueEx = rs.Fields("DocEntry").Value.ToString
         oUDS.Item("DocNum").ValueEx = rs.Fields("DocNum").Value.ToString
@@ -68,12 +66,10 @@ Partial Public Class frmAssistantValidationCommande
 
         ' Read after CheckPartenaire, which may have given the partner a new code. The sales
         ' employee and the ship-to address are those of the quotation.
-        Dim cmd As New ADODB.Command
-        cmd.ActiveConnection = ADOcnSBO
-        cmd.CommandText = "SELECT T0.""CardCode"", T0.""SlpCode"", COALESCE(T0.""ShipToCode"", '') AS ""ShipToCode"", " & _
-                          "COALESCE(T1.""Street"", '') + ' ' + COALESCE(T1.""ZipCode"", '') + ' ' + COALESCE(T1.""City"", '') AS ""Adresse"" FROM OQUT T0 " & _
-                          "LEFT JOIN CRD1 T1 ON T1.""CardCode"" = T0.""CardCode"" AND T1.""Address"" = T0.""ShipToCode"" AND T1.""AdresType"" = 'S' WHERE T0.""DocEntry"" = ?"
-        Dim rs As ADODB.Recordset = cmd.Execute(Nothing, New Object() {CInt(docEntry)})
+        Dim rs As ADODB.Recordset = Qry("SELECT T0.""CardCode"", T0.""SlpCode"", COALESCE(T0.""ShipToCode"", '') AS ""ShipToCode"", " & _
+                                        "COALESCE(T1.""Street"", '') + ' ' + COALESCE(T1.""ZipCode"", '') + ' ' + COALESCE(T1.""City"", '') AS ""Adresse"" FROM OQUT T0 " & _
+                                        "LEFT JOIN CRD1 T1 ON T1.""CardCode"" = T0.""CardCode"" AND T1.""Address"" = T0.""ShipToCode"" AND T1.""AdresType"" = 'S' WHERE T0.""DocEntry"" = ?",
+                                        CInt(docEntry))
         Dim code As String = CreerDossier(rs.Fields("CardCode").Value.ToString, oUDS.Item("Projet").ValueEx, oUDS.Item("Service").ValueEx, oUDS.Item("Libelle").ValueEx, _
                                           rs.Fields("SlpCode").Value.ToString, rs.Fields("ShipToCode").Value.ToString, rs.Fields("Adresse").Value.ToString.Trim, _
                                           oUDS.Item("Respons").ValueEx, oUDS.Item("TypeDoss").ValueEx, True)

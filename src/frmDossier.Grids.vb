@@ -4,7 +4,7 @@ Partial Public Class frmDossier
 
     ''' <summary>The case code as an SQL literal, for the grid queries (a DataTable query takes no parameters).</summary>
     Private Function LitDossier() As String
-        Return "'" & SboUserDataSources.Item("CodeDos").ValueEx.Replace("'", "''") & "'"
+        Return IXVINOR_ClassLib.Objets.StrClean(SboUserDataSources.Item("CodeDos").ValueEx, True)
     End Function
 
     ''' <summary>

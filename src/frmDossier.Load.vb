@@ -16,14 +16,6 @@ Partial Public Class frmDossier
     ''' <summary>The code proposed by the department counter, and the counter's value once it is used.</summary>
     Private CodeAuto, NextAuto, ServiceAuto As String
 
-    ''' <summary>Runs new SQL on the add-on's ADO connection, the values bound in order to the "?" marks.</summary>
-    Private Shared Function Qry(sql As String, ParamArray args() As Object) As ADODB.Recordset
-        Dim cmd As New ADODB.Command
-        cmd.ActiveConnection = ADOcnSBO
-        cmd.CommandText = sql
-        Return cmd.Execute(Nothing, args)
-    End Function
-
     ''' <summary>
     ''' Loads a case into the card. Without a code, the code typed in find mode is searched, "*" being a
     ''' wildcard (nothing typed lists every case). pExact looks the code up as it is. Several matches open the

@@ -98,10 +98,7 @@ Partial Module modSDOne
 
     ''' <summary>CategoryId of the query category of that name, "" when there is none.</summary>
     Private Function QueryCategoryID(ByVal pCategoryName As String) As String
-        Dim cmd As New ADODB.Command
-        cmd.ActiveConnection = ADOcnSBO
-        cmd.CommandText = "SELECT ""CategoryId"" FROM OQCN WHERE ""CatName"" = ?"
-        Dim rs As ADODB.Recordset = cmd.Execute(Nothing, New Object() {pCategoryName})
+        Dim rs As ADODB.Recordset = Qry("SELECT ""CategoryId"" FROM OQCN WHERE ""CatName"" = ?", pCategoryName)
         If rs.EOF Then Return ""
         Return rs.Fields(0).Value.ToString
     End Function

@@ -4,6 +4,14 @@
 ''' </summary>
 Public Module modTools
 
+    ''' <summary>Runs new SQL on the add-on's ADO connection, the values bound in order to the "?" marks.</summary>
+    Public Function Qry(ByVal sql As String, ByVal ParamArray args() As Object) As ADODB.Recordset
+        Dim cmd As New ADODB.Command
+        cmd.ActiveConnection = ADOcnSBO
+        cmd.CommandText = sql
+        Return cmd.Execute(Nothing, args)
+    End Function
+
     Private Function CatalogCount(ByVal cn As ADODB.Connection, ByVal pType As SAPbobsCOM.BoDataServerTypes, ByVal sqlServer As String, ByVal hana As String, ByVal ParamArray args() As Object) As Integer
         Dim cmd As New ADODB.Command
         cmd.ActiveConnection = cn
