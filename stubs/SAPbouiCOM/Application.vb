@@ -165,12 +165,7 @@ Namespace SAPbouiCOM
             app = a
         End Sub
         Public Function Item(Index As Object) As Form
-            If TypeOf Index Is String Then
-                Dim f = L.FirstOrDefault(Function(x) x.UniqueID = CStr(Index))
-                If f Is Nothing Then Throw New Exception("Form - Invalid Form [" & CStr(Index) & "]")
-                Return f
-            End If
-            Return L(CInt(Index))
+            Return ByUid(Index, Function(x) x.UniqueID, "Form - Invalid Form")
         End Function
         Private mainWindow As Form
         Public ReadOnly Property ActiveForm As Form

@@ -453,12 +453,7 @@ Namespace SAPbouiCOM
             Return c
         End Function
         Public Function Item(Index As Object) As ChooseFromList
-            If TypeOf Index Is String Then
-                Dim c = L.FirstOrDefault(Function(x) x.UniqueID = CStr(Index))
-                If c Is Nothing Then Throw New Exception("ChooseFromList - Not found [" & CStr(Index) & "]")
-                Return c
-            End If
-            Return L(CInt(Index))
+            Return ByUid(Index, Function(x) x.UniqueID, "ChooseFromList - Not found")
         End Function
     End Class
 

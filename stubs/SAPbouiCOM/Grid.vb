@@ -11,12 +11,7 @@ Namespace SAPbouiCOM
             Return d
         End Function
         Public Function Item(Index As Object) As DataTable
-            If TypeOf Index Is String Then
-                Dim d = L.FirstOrDefault(Function(x) x.UniqueID = CStr(Index))
-                If d Is Nothing Then Throw New Exception("DataTable - Not found [" & CStr(Index) & "]")
-                Return d
-            End If
-            Return L(CInt(Index))
+            Return ByUid(Index, Function(x) x.UniqueID, "DataTable - Not found")
         End Function
     End Class
 
@@ -486,12 +481,7 @@ Namespace SAPbouiCOM
             Return c
         End Function
         Public Function Item(Index As Object) As Column
-            If TypeOf Index Is String Then
-                Dim c = L.FirstOrDefault(Function(x) x.UniqueID = CStr(Index))
-                If c Is Nothing Then Throw New Exception("Matrix - Column not found [" & CStr(Index) & "]")
-                Return c
-            End If
-            Return L(CInt(Index))
+            Return ByUid(Index, Function(x) x.UniqueID, "Matrix - Column not found")
         End Function
     End Class
 

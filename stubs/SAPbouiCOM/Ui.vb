@@ -3,9 +3,16 @@
 Imports System.Globalization
 Namespace SAPbouiCOM
     ''' <summary>Base of the client's collections: their list, count and enumeration.</summary>
-    Public MustInherit Class ClientList(Of T)
+    Public MustInherit Class ClientList(Of T As Class)
         Implements IEnumerable
         Friend ReadOnly L As New List(Of T)
+        ' The element whose unique ID is Index (a string), else the one at that position; the client's error when none.
+        Protected Function ByUid(Index As Object, uid As Func(Of T, String), notFound As String) As T
+            If Not TypeOf Index Is String Then Return L(CInt(Index))
+            Dim x = L.FirstOrDefault(Function(e) uid(e) = CStr(Index))
+            If x Is Nothing Then Throw New Exception(notFound & " [" & CStr(Index) & "]")
+            Return x
+        End Function
         Public ReadOnly Property Count As Integer
             Get
                 Return L.Count
