@@ -11,9 +11,8 @@ Public Class AddOnFixture
     Public ReadOnly MainMenuAtStart As Boolean
 
     Public Sub New()
-        Dim dbName As String = "sdone_test"
-        StandIn.Db.CreateDatabase(dbName)
-        StandIn.Settings.ConnectionString = New Npgsql.NpgsqlConnectionStringBuilder(StandIn.Settings.ConnectionString) With {.Database = dbName}.ToString()
+        ' The test company is the settings' database (SDONE_DB) with "_test" appended.
+        StandIn.Db.CreateDatabase(New Npgsql.NpgsqlConnectionStringBuilder(StandIn.Settings.ConnectionString).Database & "_test")
         StandIn.Client.ReadConsole = False
         Dim log As New IO.StringWriter
         StandIn.Client.Output = IO.TextWriter.Synchronized(log)
