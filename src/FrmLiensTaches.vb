@@ -90,6 +90,7 @@ Public Class FrmLiensTaches
 
             MG2S_oGrid = SBOforms.Item(pformuid).Items.Item("ZeGrid").Specific
             MG2S_oGrid.DataTable.ExecuteQuery(MG2S_CFL_Sql)
+            SBOforms.Item(pformuid).DataSources.UserDataSources.Item("TypeGrille").ValueEx = SBOforms.Item(pformuid).DataSources.UserDataSources.Item("TypeDoss").ValueEx
 
             rsetFillCombo = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
@@ -150,9 +151,9 @@ Public Class FrmLiensTaches
                     ' Rows with an empty task code or an order that is not a whole number are
                     ' skipped.
                     If MG2S_oGrid.DataTable.GetValue("Code Tache", MG2S_i).ToString.Length > 0 AndAlso Integer.TryParse(MG2S_oGrid.DataTable.GetValue("Ordre", MG2S_i).ToString.Trim(), MG2S_Ordre) Then
-                        ' The update matches on U_IdTache alone, so it applies to that task's rows
-                        ' for every case type.
-                        rSetFillInfo.DoQuery("Update ""@IXVINOR_TACHESDOSSIERS"" set ""U_Ordre""=" & MG2S_Ordre.ToString(System.Globalization.CultureInfo.InvariantCulture) & " where ""U_IdTache""='" & MG2S_oGrid.DataTable.GetValue("Code Tache", MG2S_i).ToString.Replace("'", "''") & "'")
+                        ' The update matches the task and the case type the grid rows were loaded
+                        ' for (TypeGrille; TypeDoss already holds a newly selected type).
+                        rSetFillInfo.DoQuery("Update ""@IXVINOR_TACHESDOSSIERS"" set ""U_Ordre""=" & MG2S_Ordre.ToString(System.Globalization.CultureInfo.InvariantCulture) & " where ""U_IdTache""='" & MG2S_oGrid.DataTable.GetValue("Code Tache", MG2S_i).ToString.Replace("'", "''") & "' and ""U_TypeDossier""='" & SBOforms.Item(pformuid).DataSources.UserDataSources.Item("TypeGrille").ValueEx.Replace("'", "''") & "'")
                     End If
                 Next
             End If

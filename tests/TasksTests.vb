@@ -81,13 +81,15 @@ Public Class TasksTests
 
     <Fact>
     Public Sub J16_TasksPerCaseTypeAddReorderRemove()
-        Exec("INSERT INTO ""@IXVINOR_DOSSIERSTYPE"" (""Code"", ""Name"") VALUES ('T16', 'Type 16')")
+        Exec("INSERT INTO ""@IXVINOR_DOSSIERSTYPE"" (""Code"", ""Name"") VALUES ('T16', 'Type 16'), ('U16', 'Autre type 16')")
         Task("E16", "", 0) : Task("E16A", "E16", 10) : Task("F16", "", 0) : Task("F16A", "F16", 10)
+        ' F16 is linked to another case type too: its order there must not follow T16's.
+        Exec("INSERT INTO ""@IXVINOR_TACHESDOSSIERS"" (""Code"", ""Name"", ""U_IdTache"", ""U_TypeDossier"", ""U_Ordre"") VALUES ('16', '16', 'F16', 'U16', 50)")
         Dim o = F.Run("menu IXVINOR_LiensTaches", $"select {L} cDossier T16", $"select {L} cTacheSup E16", $"select {L} cTache F16A",
               $"set {L} ZeGrid Ordre 2 5", $"press {L} bEnd", "menu IXVINOR_LiensTaches", $"select {L} cDossier T16",
-              $"click {L} ZeGrid 0 2", "answer 1", $"press {L} bDelete", $"close {L}")
+              $"click {L} ZeGrid 0 2", "answer 1", $"press {L} bDelete", $"select {L} cDossier U16", $"close {L}")
         Assert.DoesNotContain("SD-One (", o)
-        Assert.Equal("F16:5,F16A:40", F.Scalar("SELECT string_agg(CONCAT(""U_IdTache"", ':', ""U_Ordre""), ',' ORDER BY ""U_IdTache"") FROM ""@IXVINOR_TACHESDOSSIERS"" WHERE ""U_TypeDossier"" = 'T16'"))
+        Assert.Equal("T16:F16:5,T16:F16A:40,U16:F16:50", F.Scalar("SELECT string_agg(CONCAT(""U_TypeDossier"", ':', ""U_IdTache"", ':', ""U_Ordre""), ',' ORDER BY ""U_TypeDossier"", ""U_IdTache"") FROM ""@IXVINOR_TACHESDOSSIERS"" WHERE ""U_TypeDossier"" IN ('T16', 'U16')"))
     End Sub
 
     <Fact>
