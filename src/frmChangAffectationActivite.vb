@@ -273,17 +273,17 @@ Partial Public Class frmChangAffectationActivite
 
                 Dim sCmd As String = CStr(oGrid.DataTable.GetValue("Commande", oSelectedRows.Item(i, BoOrderType.ot_SelectionOrder)))
 
-                ' Only the order number filters the activities. They are compared as integers, so
-                ' CInt throws if the cell is not numeric.
+                ' The row's order and invoice filter the activities, with the listing's case
+                ' condition. They are compared as integers, so CInt throws if a cell is not numeric.
                 sCodeComm = "SELECT" & _
                                 " Act.ClgCode, Cmd.DocEntry AS 'CmdDocEntry', Cmd.DocNum AS 'CmdDocNum', lCmd.LineNum AS 'CmdLineNum'," & _
                                 " Fac.DocEntry AS 'FacDocEntry', Fac.DocNum AS 'FacDocNum', lFac.LineNum AS 'FacLineNum'" & _
                             " FROM" & _
                                 " OCLG Act" & _
                                 " INNER JOIN ORDR Cmd ON Cmd.DocNum = Act.U_IXVINOR_LinkedOrder AND Act.U_IXVINOR_LinkedOrder = " & CInt(sCmd) & " AND Act.U_IXVINOR_LinkedObj = '17'" & _
-                                " INNER JOIN RDR1 lCmd ON lCmd.DocEntry = Cmd.DocEntry AND lCmd.LineNum = Act.U_IXVINOR_LinkOrdrL" & _
+                                " INNER JOIN RDR1 lCmd ON lCmd.DocEntry = Cmd.DocEntry AND lCmd.LineNum = Act.U_IXVINOR_LinkOrdrL AND Act.U_IXVINOR_Dossier = lCmd.U_IXVINOR_Dossier" & _
                                 " INNER JOIN INV1 lFac ON lFac.BaseEntry = lCmd.DocEntry AND lFac.BaseLine = lCmd.LineNum AND lFac.BaseType = 17 AND lFac.U_IXVINOR_Dossier = lCmd.U_IXVINOR_Dossier AND lFac.LineStatus <> 'C'" & _
-                                " INNER JOIN OINV Fac ON Fac.DocEntry = lFac.DocEntry AND Fac.isIns = 'Y' AND Fac.DocStatus <> 'C'"
+                                " INNER JOIN OINV Fac ON Fac.DocEntry = lFac.DocEntry AND Fac.isIns = 'Y' AND Fac.DocStatus <> 'C' AND Fac.DocNum = " & CInt(oGrid.DataTable.GetValue("Facture de prépaiement", oSelectedRows.Item(i, BoOrderType.ot_SelectionOrder)))
 
                 oRecordSet.DoQuery(sCodeComm)
                 While Not oRecordSet.EoF

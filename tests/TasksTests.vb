@@ -153,12 +153,14 @@ Public Class TasksTests
     Public Sub J23_ActivitiesMoveFromTheOrderToItsReserveInvoice()
         Exec("INSERT INTO ORDR (""DocEntry"", ""DocNum"", ""CardCode"") VALUES (923, 923, 'C0001')")
         Exec("INSERT INTO RDR1 (""DocEntry"", ""LineNum"", ""ItemCode"", ""U_IXVINOR_Dossier"") VALUES (923, 0, 'SERV-H', 'D23')")
-        Exec("INSERT INTO OINV (""DocEntry"", ""DocNum"", ""CardCode"", ""isIns"") VALUES (924, 824, 'C0001', 'Y')")
-        Exec("INSERT INTO INV1 (""DocEntry"", ""LineNum"", ""BaseType"", ""BaseEntry"", ""BaseLine"", ""U_IXVINOR_Dossier"") VALUES (924, 3, 17, 923, 0, 'D23')")
+        ' A second open reserve invoice of the order, and an activity of the order line that belongs to another case.
+        Exec("INSERT INTO OINV (""DocEntry"", ""DocNum"", ""CardCode"", ""isIns"") VALUES (924, 824, 'C0001', 'Y'), (925, 825, 'C0001', 'Y')")
+        Exec("INSERT INTO INV1 (""DocEntry"", ""LineNum"", ""BaseType"", ""BaseEntry"", ""BaseLine"", ""U_IXVINOR_Dossier"") VALUES (924, 3, 17, 923, 0, 'D23'), (925, 0, 17, 923, 0, 'D23')")
         Exec("INSERT INTO OCLG (""ClgCode"", ""CardCode"", ""Recontact"", ""BeginTime"", ""ENDTime"", ""AttendUser"", ""U_IXVINOR_Dossier"", ""U_IXVINOR_LinkedObj"", ""U_IXVINOR_LinkedOrder"", ""U_IXVINOR_LinkOrdrL"") " &
-            "VALUES (9023, 'C0001', CURRENT_DATE, 900, 1000, 1, 'D23', '17', '923', 0)")
+            "VALUES (9023, 'C0001', CURRENT_DATE, 900, 1000, 1, 'D23', '17', '923', 0), (9123, 'C0001', CURRENT_DATE, 900, 1000, 1, 'D23X', '17', '923', 0)")
         F.Run("menu IXVINOR_ChangAffActDoc")
         F.Run($"click IXVINOR_ChangAffActDoc grCmd 0 {GridRow("IXVINOR_ChangAffActDoc", "923 | 824")}", "press IXVINOR_ChangAffActDoc bAff")
         Assert.Equal("13|824|3|924", F.Scalar("SELECT CONCAT(""U_IXVINOR_LinkedObj"", '|', ""U_IXVINOR_LinkedOrder"", '|', ""U_IXVINOR_LinkOrdrL"", '|', ""DocEntry"") FROM OCLG WHERE ""ClgCode"" = 9023"))
+        Assert.Equal("17", F.Scalar("SELECT ""U_IXVINOR_LinkedObj"" FROM OCLG WHERE ""ClgCode"" = 9123"))
     End Sub
 End Class
