@@ -460,12 +460,15 @@ Namespace IXVINOR_SBOClass
         End Class
 
         Public Class DI
-            ''' <summary>Copies the user fields of one DI object (document, line, expense) to another; pIgnoreErrors skips the fields the target refuses.</summary>
+            ''' <summary>Copies the user fields of one DI object (document, line, expense) to another; with pIgnoreErrors the fields the
+            ''' target refuses are skipped and a value the caller already set on the target (not empty) is kept.</summary>
             Public Shared Sub UserFieldsCopy(pSource As Object, pTarget As Object, Optional pIgnoreErrors As Boolean = False)
                 Dim fields As Object = pSource.UserFields.Fields
                 For i As Integer = 0 To fields.Count - 1
                     Try
-                        pTarget.UserFields.Fields.Item(fields.Item(i).Name).Value = fields.Item(i).Value
+                        Dim target As Object = pTarget.UserFields.Fields.Item(fields.Item(i).Name)
+                        If pIgnoreErrors AndAlso Not Equals(target.Value, SAPbobsCOM.Recordset.DIValue(Nothing, target.Value.GetType)) Then Continue For
+                        target.Value = fields.Item(i).Value
                     Catch When pIgnoreErrors
                     End Try
                 Next
