@@ -179,7 +179,7 @@ Public Class DossierTests
         Dim oGrid As SAPbouiCOM.Grid = modSDOne.SBOapp.Forms.ActiveForm.Items.Item("ZeGridDoc").Specific
         Assert.Equal("Commande client", oGrid.DataTable.GetValue("Type", 0))
         F.Run("set " & D & " cOpenDoc N", "set " & D & " cClosedDoc Y")
-        Assert.Equal(0, oGrid.DataTable.Rows.Count)
+        Assert.True(oGrid.DataTable.IsEmpty)
         Assert.Equal("Y", IXVINOR_ClassLib.Objets.LocalGetSetting("SD-One", "frmDossier.SavedData", "DocClosed", ""))
         F.Run("press " & D & " Fold7")
         Assert.NotEqual("0", Uds("Commande"))

@@ -168,6 +168,22 @@ Namespace SAPbobsCOM
                 End Sub)
         End Function
 
+        ''' <summary>The loaded draft added as the document of its object type (numbered and completed as Add does, its base
+        ''' lines consumed); the draft is removed.</summary>
+        Friend Function SaveDraftToDocument() As Integer
+            Dim doc As New Documents(Comp, DocObjectCode)
+            doc.FromRow(ToRow())
+            doc.Lines.Load(Lines.All(), Lines.ExpenseRows())
+            doc.Expenses.Reset(Expenses.All()) : doc.SpecialLines.Reset(SpecialLines.All())
+            Return Comp.Atomic(
+                Sub()
+                    If doc.Add() <> 0 Then Throw New DIError(Comp.GetLastErrorCode, Comp.GetLastErrorDescription)
+                    For Each t In {"ODRF", "DRF1", "DRF2", "DRF3", "DRF10"}
+                        Comp.Run("DELETE FROM """ & t & """ WHERE ""DocEntry"" = ?", Key)
+                    Next
+                End Sub)
+        End Function
+
         ''' <summary>A new line completed as the ERP does; a based line consumes its base line.</summary>
         Private Sub Complete(d As Dictionary(Of String, Object), bp As DataTable, draft As Boolean, tgt As Integer)
             Dim bt = CInt(d("BaseType")), qty = CDec(d("Quantity"))

@@ -28,6 +28,8 @@ Namespace SAPbobsCOM
                     v = DBNull.Value
                 ElseIf c.Length > 1 Then
                     v = CDate(v).Hour * 100 + CDate(v).Minute
+                ElseIf TypeOf v Is Date Then
+                    v = CDate(v).Date
                 ElseIf Letters.TryGetValue(v.GetType, l) Then
                     v = l(CInt(v)).ToString
                 ElseIf TypeOf v Is [Enum] Then
@@ -115,7 +117,7 @@ Namespace SAPbobsCOM
             If TypeOf v Is String AndAlso CStr(v).Trim = "" Then Return DBNull.Value
             If t Is GetType(Date) Then
                 Dim d As Date
-                If TypeOf v Is Date Then Return If(CDate(v) = Date.MinValue, DBNull.Value, v)
+                If TypeOf v Is Date Then Return If(CDate(v) = Date.MinValue, DBNull.Value, CDate(v).Date)
                 If Date.TryParseExact(CStr(v), {"yyyyMMdd", "yyyy-MM-dd"}, CultureInfo.InvariantCulture, DateTimeStyles.None, d) Then Return d
                 Return CDate(v)
             End If

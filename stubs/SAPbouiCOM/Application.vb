@@ -75,6 +75,7 @@ Namespace SAPbouiCOM
         End Sub
 
         Public Function GetFilter() As EventFilters
+            StandIn.Client.Working()
             Return Filters
         End Function
 

@@ -101,13 +101,15 @@ Namespace SAPbouiCOM
             Z = Ui.NextZ()
             If prev IsNot Me Then Ui.Raise(Me, BoEventTypes.et_FORM_ACTIVATE, "", False)
         End Sub
-        ''' <summary>Closes the form: et_FORM_CLOSE before (a user close honours BubbleEvent) and after, then et_FORM_UNLOAD.</summary>
+        ''' <summary>Closes the form: et_FORM_CLOSE before (a user close honours BubbleEvent) and after, then et_FORM_UNLOAD;
+        ''' the form underneath the active one closed becomes active (et_FORM_ACTIVATE).</summary>
         Public Sub Close()
             CloseForm(False)
         End Sub
         Friend Function CloseForm(byUser As Boolean) As Boolean
             If Closing OrElse Not App.Forms.L.Contains(Me) Then Return False
             Closing = True
+            Dim active = App.Forms.ActiveForm Is Me
             Try
                 Dim ok = Ui.Raise(Me, BoEventTypes.et_FORM_CLOSE, "", True)
                 If byUser AndAlso Not ok Then Return False
@@ -117,6 +119,7 @@ Namespace SAPbouiCOM
                 StandIn.Client.Show("[form] closed " & UniqueID)
                 Ui.Raise(Me, BoEventTypes.et_FORM_UNLOAD, "", False)
                 If UDFFormUID <> "" AndAlso App.Forms.L.Any(Function(f) f.UniqueID = UDFFormUID) Then App.Forms.Item(UDFFormUID).CloseForm(False)
+                If active AndAlso App.Forms.L.Contains(App.Forms.ActiveForm) Then Ui.Raise(App.Forms.ActiveForm, BoEventTypes.et_FORM_ACTIVATE, "", False)
                 Return True
             Finally
                 Closing = False

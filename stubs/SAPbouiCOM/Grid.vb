@@ -25,12 +25,14 @@ Namespace SAPbouiCOM
         Friend T As New System.Data.DataTable
         Friend Version As Integer
         Friend ReadOnly FieldTypes As New List(Of BoFieldsType)
+        ''' <summary>Filled by a query with no rows: the one row it holds is blank.</summary>
+        Friend NoResult As Boolean
         Public Property UniqueID As String = ""
         Public ReadOnly Property Columns As New DataColumns(Me)
         Public ReadOnly Property Rows As New DataRows(Me) Implements IDataTable.Rows
         Public ReadOnly Property IsEmpty As Boolean
             Get
-                Return T.Rows.Count = 0
+                Return T.Rows.Count = 0 OrElse NoResult
             End Get
         End Property
         Friend Shared Function FromTable(src As System.Data.DataTable) As DataTable
@@ -51,11 +53,13 @@ Namespace SAPbouiCOM
                 T.Rows.Add(n)
             Next
         End Sub
+        ''' <summary>As the client: a query with no rows still leaves one row of empty/zero values, and IsEmpty is True.</summary>
         Public Sub ExecuteQuery(Query As String)
             Load(StandIn.Db.Query(Query))
+            If T.Rows.Count = 0 Then Rows.Add() : NoResult = True
         End Sub
         Public Sub Clear()
-            T = New System.Data.DataTable : FieldTypes.Clear() : Version += 1
+            T = New System.Data.DataTable : FieldTypes.Clear() : Version += 1 : NoResult = False
         End Sub
         Friend Function ColIndex(Column As Object) As Integer
             If TypeOf Column Is String Then
@@ -136,12 +140,14 @@ Namespace SAPbouiCOM
                 Next
                 d.T.Rows.Add(r)
             Next
+            d.NoResult = False
         End Sub
         Public Sub Remove(RowIndex As Integer)
             d.T.Rows.RemoveAt(RowIndex)
         End Sub
         Public Sub Clear()
             d.T.Rows.Clear()
+            d.NoResult = False
         End Sub
     End Class
 

@@ -318,6 +318,7 @@ Namespace SAPbouiCOM
                 Return True
             End If
             Try
+                If AddsDraft(f) Then Return AddDraft(f)
                 Select Case f.Mode
                     Case BoFormMode.fm_FIND_MODE
                         Dim h = f.DataSources.DBDataSources.L(0)
@@ -356,6 +357,27 @@ Namespace SAPbouiCOM
             End Try
         End Function
 
+        ''' <summary>A draft's form (outside find mode): its button "1" adds the draft's document.</summary>
+        Friend Function AddsDraft(f As Form) As Boolean
+            Return f.SystemDef IsNot Nothing AndAlso f.SystemDef.Table = "ODRF" AndAlso f.Mode <> BoFormMode.fm_FIND_MODE
+        End Function
+
+        ''' <summary>Adds the draft's document (the draft, with what the user changed, is removed), with the add events of
+        ''' the new document, as the client's "Add" on a draft.</summary>
+        Private Function AddDraft(f As Form) As Boolean
+            Dim draft = CurrentKey(f)
+            Dim key = Ui.Canon(StandIn.Db.Scalar("SELECT COALESCE(MAX(""DocEntry""), 0) + 1 FROM """ & DefOf(f.TypeEx).Table & """"))
+            If Not DataEvent(f, BoEventTypes.et_FORM_DATA_ADD, True, key) Then Return False
+            If f.Mode = BoFormMode.fm_UPDATE_MODE Then Write(f, draft, False)
+            Dim c As New SAPbobsCOM.Company
+            c.Connect()
+            Dim doc As SAPbobsCOM.Documents = c.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oDrafts)
+            If Not doc.GetByKey(CInt(draft)) OrElse doc.SaveDraftToDocument() <> 0 Then Throw New Exception(c.GetLastErrorDescription)
+            StandIn.Client.Show("[status] Opération terminée avec succès")
+            DataEvent(f, BoEventTypes.et_FORM_DATA_ADD, False, c.GetNewObjectKey)
+            Return True
+        End Function
+
         Private Function NewKey(f As Form) As String
             Dim d = f.SystemDef
             Dim h = f.DataSources.DBDataSources.L(0)
@@ -380,15 +402,25 @@ Namespace SAPbouiCOM
                                String.Join(", ", cols.Select(Function(x) "?")) & ")", cols.Select(Function(x) Arg(x.Value, ds.Columns(x.Key).DataType)).ToArray())
         End Sub
 
-        ''' <summary>Writes the form's record: the header (insert or update) and its lines (replaced).</summary>
+        ''' <summary>Writes the form's record: the header (insert or update) and its lines (replaced). As the client, a new
+        ''' document takes its object's default series and that series' next number, and a line its total (quantity ×
+        ''' price less the discount) and its open quantity (the quantity less what was already delivered).</summary>
         Private Sub Write(f As Form, key As String, add As Boolean)
             Dim d = f.SystemDef
             Dim h = f.DataSources.DBDataSources.L(0)
             If h.Size = 0 Then h.InsertRecord(0)
             h.SetValue(d.Key, 0, key)
+            If add AndAlso d.Lines <> "" AndAlso h.GetValue("Series", 0) = "" Then h.SetValue("Series", 0, Ui.Canon(StandIn.Db.Scalar("SELECT ""DfltSeries"" FROM ONNM WHERE ""ObjectCode"" = ?", d.ObjType)))
+            If add AndAlso d.Lines <> "" AndAlso h.GetValue("DocNum", 0) = "" AndAlso h.GetValue("Series", 0) <> "" Then
+                h.SetValue("DocNum", 0, Ui.Canon(StandIn.Db.Scalar("UPDATE NNM1 SET ""NextNumber"" = ""NextNumber"" + 1 WHERE ""Series"" = ? RETURNING ""NextNumber"" - 1", CInt(h.GetValue("Series", 0)))))
+            End If
             If d.Key = "DocEntry" AndAlso h.GetValue("DocNum", 0) = "" Then h.SetValue("DocNum", 0, key)
             If h.Columns.Contains("CardName") AndAlso h.Columns.Contains("CardCode") AndAlso h.GetValue("CardName", 0) = "" AndAlso h.GetValue("CardCode", 0) <> "" Then
                 h.SetValue("CardName", 0, Ui.Canon(StandIn.Db.Scalar("SELECT ""CardName"" FROM ""OCRD"" WHERE ""CardCode"" = ?", h.GetValue("CardCode", 0))))
+            End If
+            ' A document takes its partner's default contact person.
+            If d.Lines <> "" AndAlso h.GetValue("CntctCode", 0) = "" AndAlso h.GetValue("CardCode", 0) <> "" Then
+                h.SetValue("CntctCode", 0, Ui.Canon(StandIn.Db.Scalar("SELECT P.""CntctCode"" FROM OCRD B INNER JOIN OCPR P ON P.""CardCode"" = B.""CardCode"" AND P.""Name"" = B.""CntctPrsn"" WHERE B.""CardCode"" = ?", h.GetValue("CardCode", 0))))
             End If
             If add Then
                 Insert(h, h.Rows(0))
@@ -400,10 +432,15 @@ Namespace SAPbouiCOM
             End If
             If d.Lines = "" Then Return
             Dim l = f.DataSources.DBDataSources.Item(d.Lines)
+            Dim shipped = StandIn.Db.Query("SELECT ""LineNum"", ""Quantity"" - ""OpenQty"" FROM """ & d.Lines & """ WHERE ""DocEntry"" = ?", CInt(key)).Rows.Cast(Of System.Data.DataRow).ToDictionary(Function(r) Ui.Canon(r(0)), Function(r) CDbl(r(1)))
             StandIn.Db.Execute("DELETE FROM """ & d.Lines & """ WHERE ""DocEntry"" = ?", CInt(key))
             Dim n = 0
             For i = 0 To l.Size - 1
                 If l.GetValue("ItemCode", i) = "" AndAlso l.GetValue("Dscription", i) = "" Then Continue For
+                Dim qty = Val(l.GetValue("Quantity", i)), price = Val(l.GetValue("Price", i)), done = 0.0
+                shipped.TryGetValue(l.GetValue("LineNum", i), done)
+                l.SetValue("OpenQty", i, Ui.Canon(Math.Max(qty - done, 0)))
+                If price <> 0 Then l.SetValue("LineTotal", i, Ui.Canon(Math.Round(qty * price * (1 - Val(l.GetValue("DiscPrcnt", i)) / 100), 6)))
                 l.SetValue("DocEntry", i, key) : l.SetValue("LineNum", i, n.ToString) : l.SetValue("VisOrder", i, n.ToString)
                 Insert(l, l.Rows(i))
                 n += 1
@@ -423,6 +460,7 @@ Namespace SAPbouiCOM
             f.Settings.MatrixUID = "ZeGrid"
             f.DataBrowser.BrowseBy = dt.T.Columns(dt.ColIndex(key)).ColumnName
             f.Keys = dt.T.Rows.Cast(Of System.Data.DataRow).Select(Function(r) Ui.Canon(r(f.DataBrowser.BrowseBy))).ToList()
+            dt.T.AcceptChanges()
             app.Forms.Register(f)
             Loader.Show(f)
         End Sub
@@ -442,19 +480,22 @@ Namespace SAPbouiCOM
                     If k = "" OrElse k = "0" AndAlso Not f.Keys.Contains("0") Then Continue For
                     If cols.Any(Function(c) c.ColumnName.ToLower = "name") AndAlso Ui.Canon(r("name")) = "" Then r("name") = k
                     now.Add(k)
+                    ' Only what the user changed is written; a new row leaves what it does not set to the fields' defaults.
+                    Dim changed = cols.Where(Function(c) Not Equals(r(c), If(r.HasVersion(DataRowVersion.Original), r(c, DataRowVersion.Original), Ui.Typed(Nothing, dt.FieldTypes(c.Ordinal))))).ToList()
                     If f.Keys.Contains(k) Then
-                        Dim others = cols.Where(Function(c) c.ColumnName <> key).ToList()
-                        StandIn.Db.Execute("UPDATE """ & table & """ SET " & String.Join(", ", others.Select(Function(c) """" & c.ColumnName & """ = ?")) & " WHERE """ & key & """ = ?",
+                        Dim others = changed.Where(Function(c) c.ColumnName <> key).ToList()
+                        If others.Count > 0 Then StandIn.Db.Execute("UPDATE """ & table & """ SET " & String.Join(", ", others.Select(Function(c) """" & c.ColumnName & """ = ?")) & " WHERE """ & key & """ = ?",
                                            others.Select(Function(c) val(r, c)).Concat({r(key)}).ToArray())
                     Else
-                        StandIn.Db.Execute("INSERT INTO """ & table & """ (" & String.Join(", ", cols.Select(Function(c) """" & c.ColumnName & """")) & ") VALUES (" &
-                                           String.Join(", ", cols.Select(Function(c) "?")) & ")", cols.Select(Function(c) val(r, c)).ToArray())
+                        StandIn.Db.Execute("INSERT INTO """ & table & """ (" & String.Join(", ", changed.Select(Function(c) """" & c.ColumnName & """")) & ") VALUES (" &
+                                           String.Join(", ", changed.Select(Function(c) "?")) & ")", changed.Select(Function(c) val(r, c)).ToArray())
                     End If
                 Next
                 For Each k In f.Keys.Except(now)
                     StandIn.Db.Execute("DELETE FROM """ & table & """ WHERE CAST(""" & key & """ AS VARCHAR(254)) = ?", k)
                 Next
                 f.Keys = now
+                dt.T.AcceptChanges()
                 StandIn.Client.Show("[status] Opération terminée avec succès")
                 f.Mode = BoFormMode.fm_OK_MODE
                 Return True

@@ -132,7 +132,7 @@ Namespace SAPbouiCOM
             If ct Is GetType(String) Then Return If(empty, "", If(TypeOf v Is Date, CDate(v).ToString("yyyyMMdd"), Canon(v)))
             If ct Is GetType(Date) Then
                 If empty Then Return New Date(1899, 12, 30)
-                If TypeOf v Is Date Then Return v
+                If TypeOf v Is Date Then Return CDate(v).Date
                 Dim p = Parse(CStr(v), "D"c)
                 Return Date.ParseExact(p, "yyyyMMdd", CultureInfo.InvariantCulture)
             End If
@@ -217,12 +217,14 @@ Namespace SAPbouiCOM
                 Case TypeOf s Is Button OrElse TypeOf s Is ButtonCombo OrElse TypeOf s Is LinkedButton
                     Dim f = it.Form
                     Dim ok = True
-                    If it.UniqueID = "1" AndAlso f.Mode <> BoFormMode.fm_OK_MODE AndAlso f.Mode <> BoFormMode.fm_VIEW_MODE Then
+                    Dim draft = SystemForms.AddsDraft(f)
+                    If it.UniqueID = "1" AndAlso (draft OrElse f.Mode <> BoFormMode.fm_OK_MODE AndAlso f.Mode <> BoFormMode.fm_VIEW_MODE) Then
                         ok = Raise(f, BoEventTypes.et_ITEM_PRESSED, "1", True)
                         If ok Then ok = SystemForms.OkButton(f)
                         Dim e = NewEvent(f, BoEventTypes.et_ITEM_PRESSED, "1", False)
                         e.ActionSuccess = ok
                         f.App.Raise(e)
+                        If ok AndAlso draft Then f.CloseForm(False)
                         Return
                     End If
                     Pair(it, BoEventTypes.et_ITEM_PRESSED, col, row, Nothing)

@@ -47,6 +47,7 @@ Namespace StandIn
                                     Dim line = Console.In.ReadLine()
                                     While line IsNot Nothing
                                         Dim l = line
+                                        WaitWorkers()
                                         WaitStill()
                                         If Tokens(l).FirstOrDefault = "file" Then
                                             Run(l, True)
@@ -59,6 +60,7 @@ Namespace StandIn
                                         End If
                                         line = Console.In.ReadLine()
                                     End While
+                                    WaitWorkers()
                                     WaitStill()
                                     ctx.Invoke(New Action(Sub() App.RaiseApp(BoAppEventTypes.aet_ShutDown)))
                                 End Sub) With {.IsBackground = True, .Name = "StandIn.Client console"}
@@ -73,6 +75,30 @@ Namespace StandIn
             While (Date.Now - lastShown).TotalMilliseconds < 500 AndAlso Date.Now < limit
                 Thread.Sleep(50)
             End While
+        End Sub
+
+        ' The add-on's own threads (the case card's loader, a print) seen calling the client or the server once the user
+        ' acts: the next action waits until they are done (30 s at most), unless one waits for the user in a file dialog.
+        Private Shared ReadOnly Workers As New List(Of Thread)
+        Private Shared acting As Boolean
+        Friend Shared Sub Working()
+            Dim t = Thread.CurrentThread
+            If Not acting OrElse t.IsThreadPoolThread OrElse t.ManagedThreadId = uiThread OrElse t.ManagedThreadId = connectThread OrElse t.Name = "StandIn.Client console" Then Return
+            SyncLock Workers
+                If Not Workers.Contains(t) Then Workers.Add(t)
+            End SyncLock
+        End Sub
+        Private Shared Sub WaitWorkers()
+            acting = True
+            Dim limit = Date.Now.AddSeconds(30)
+            Do
+                SyncLock Workers
+                    Workers.RemoveAll(Function(w) Not w.IsAlive)
+                    If Workers.All(Function(w) w Is Thread.CurrentThread) Then Return
+                End SyncLock
+                If FileDialogForm() IsNot Nothing OrElse Date.Now > limit Then Return
+                Thread.Sleep(50)
+            Loop
         End Sub
 
         Private Shared Function FileDialogForm() As System.Windows.Forms.Form
@@ -103,6 +129,7 @@ Namespace StandIn
         Friend Shared Sub Show(text As String)
             Dim l = If(text, "").Replace(vbCrLf, " | ").Replace(vbLf, " | ").Replace(vbCr, " | ")
             lastShown = Date.Now
+            Working()
             SyncLock lk
                 Output.WriteLine(l)
                 Output.Flush()
@@ -113,6 +140,7 @@ Namespace StandIn
         ''' <summary>Runs one console action in-process (on the add-on's UI thread once it runs) and returns what the client printed for it.</summary>
         Public Shared Function Execute(line As String) As String
             If App Is Nothing Then Connect("")
+            If Not Tokens(line).FirstOrDefault = "file" Then WaitWorkers()
             Dim res As String = Nothing
             Dim work = Sub()
                            Dim prev = capture

@@ -72,9 +72,7 @@ Namespace StandIn
                 For Each w As Match In Regex.Matches(IO.File.ReadAllText(Script), "\b\w*[A-Z]\w*\b")
                     Known.TryAdd(w.Value.ToLowerInvariant, w.Value)
                 Next
-                Using cmd As New NpgsqlCommand("SELECT 'U_' || aliasid FROM cufd", cn), r = cmd.ExecuteReader
-                    While r.Read : Known.TryAdd(r.GetString(0).ToLowerInvariant, r.GetString(0)) : End While
-                End Using
+                UserFields(cn)
             Catch
             End Try
         End Sub
@@ -82,6 +80,7 @@ Namespace StandIn
         ''' <summary>Runs one statement (or script) on cn; returns its first result set (Nothing when none).</summary>
         Public Function Run(cn As NpgsqlConnection, sql As String, args() As Object, ByRef affected As Integer, Optional inTransaction As Boolean = False) As DataTable
             If Not Seeded Then Seed(cn)
+            Client.Working()
             If String.IsNullOrWhiteSpace(sql) Then Return Nothing
             Dim names As New Dictionary(Of String, String), text = Dialect.Rewrite(sql, names)
             Dim routine = Regex.Match(sql, "^\s*(?:CREATE|ALTER)\s+(?:OR\s+ALTER\s+)?(PROC(?:EDURE)?|FUNCTION)\s+(?:\[?dbo\]?\.)?[\[""]?([\w@#$]+)", RegexOptions.IgnoreCase)
@@ -98,6 +97,7 @@ Namespace StandIn
                         Loop While r.NextResult
                         affected = r.RecordsAffected
                     End Using
+                    If t IsNot Nothing Then Declared(cn, t, names)
                     If inTransaction Then Exec(cn, "RELEASE SAVEPOINT sdone", Nothing)
                     Return t
                 End Using
@@ -130,6 +130,23 @@ Namespace StandIn
             Exec(cn, "COMMENT ON " & kind & " " & q & " IS " & "'T-SQL: " & sql.Replace("'", "''") & "'", Nothing)
             Return Nothing
         End Function
+
+        ''' <summary>User fields added since their names were read (by another client of the company) come back as declared too.</summary>
+        Private Sub Declared(cn As NpgsqlConnection, t As DataTable, names As Dictionary(Of String, String))
+            Dim cols = t.Columns.Cast(Of DataColumn).Where(Function(c) c.ColumnName.StartsWith("u_") AndAlso Not names.ContainsKey(c.ColumnName)).ToList()
+            If cols.Count = 0 Then Return
+            UserFields(cn)
+            For Each c In cols
+                Dim w As String = Nothing
+                If Known.TryGetValue(c.ColumnName, w) Then c.ColumnName = w
+            Next
+        End Sub
+
+        Private Sub UserFields(cn As NpgsqlConnection)
+            Using cmd As New NpgsqlCommand("SELECT 'U_' || aliasid FROM cufd", cn), r = cmd.ExecuteReader
+                While r.Read : Known.TryAdd(r.GetString(0).ToLowerInvariant, r.GetString(0)) : End While
+            End Using
+        End Sub
 
         Private Function Fill(r As NpgsqlDataReader, names As Dictionary(Of String, String)) As DataTable
             Dim t As New DataTable
