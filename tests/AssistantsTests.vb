@@ -101,10 +101,24 @@ Public Class AssistantsTests
               "check IXVINOR_AF gLineModel ""Clôturer la ligne"" 0", "press IXVINOR_AF bCloture")
         Assert.Equal(1L, CLng(F.Scalar("SELECT COUNT(*) FROM DRF1 WHERE U_IXVINOR_LinkAct LIKE '%94041%' AND U_IXVINOR_LinkAct LIKE '%94042%' AND Quantity = 2 AND LineTotal = 120")))
         Assert.Equal("C", F.Scalar("SELECT LineStatus FROM RDR1 WHERE DocEntry = 4104 AND LineNum = 0"))
-        ' The invoice made from the draft is added: its activities are closed and point at it.
-        F.Run("open 133", "menu 1292", "set 133 4 C0001", "set 133 38 1 1 SERV-H", "set 133 38 11 1 2", "set 133 38 U_IXVINOR_Dossier 1 AS4",
-              "set 133 38 U_IXVINOR_LinkAct 1 ""94041 - 94042""", "press 133 1")
-        Assert.Equal(2L, CLng(F.Scalar("SELECT COUNT(*) FROM OCLG WHERE ClgCode IN (94041, 94042) AND Closed = 'Y' AND DocType = '13'")))
+        ' The invoice is added from its draft: its activities are closed and point at it.
+        F.Run("press 133 1")
+        Assert.Equal(2L, CLng(F.Scalar("SELECT COUNT(*) FROM OCLG T0 INNER JOIN OINV T1 ON CAST(T1.DocEntry AS VARCHAR) = T0.DocEntry WHERE ClgCode IN (94041, 94042) AND Closed = 'Y' AND T0.DocType = '13'")))
+    End Sub
+
+    <Fact>
+    Public Sub InvoicingAnOrderTypedInTheClientLinksItsActivitiesToTheInvoiceOfItsDraft()
+        Dossier("AS6", 4110)
+        If Not modSDOne.SBOapp.Menus.Item("6913").Checked Then F.Run("menu 6913")
+        F.Run("open 139", "set 139 4 C0001", "set -139 U_IXVINOR_Dossier AS6", "set 139 38 1 1 SERV-H", "set 139 38 11 1 2", "set 139 38 14 1 60",
+              "set 139 38 U_IXVINOR_Dossier 1 AS6", "press 139 1", "close 139")
+        Dim n = CInt(F.Scalar("SELECT DocNum FROM ORDR WHERE U_IXVINOR_Dossier = 'AS6'"))
+        Activite(94061, "AS6", n)
+        Activite(94062, "AS6", n)
+        Assert.Contains("pas de résultat", F.Run("menu IXVINOR_AssFacturation", "set IXVINOR_AF tDateInf 01/01/2020", "set IXVINOR_AF tDateSup 31/01/2020", "press IXVINOR_AF bFiltrer"))
+        F.Run("set IXVINOR_AF tDateInf """"", "set IXVINOR_AF tDateSup """"", "select IXVINOR_AF cbDossier AS6", "press IXVINOR_AF bFiltrer", "press IXVINOR_AF bCreation", "press 133 1")
+        Assert.Equal(2L, CLng(F.Scalar("SELECT COUNT(*) FROM OCLG T0 INNER JOIN INV1 T1 ON CAST(T1.DocEntry AS VARCHAR) = T0.DocEntry AND T1.U_IXVINOR_LinkAct LIKE '%' || T0.ClgCode || '%' " &
+                                         "WHERE ClgCode IN (94061, 94062) AND Closed = 'Y' AND T0.DocType = '13'")))
     End Sub
 
     <Fact>

@@ -114,11 +114,13 @@ Public Class DossierTests
 
     <Fact>
     Public Sub J7_ActiviteClientEtRegroupementDesTemps()
-        Carte("set " & D & " tCodeDos TST001", "press " & D & " 1", "press " & D & " Fold4", "press " & D & " bActCli")
+        Carte("set " & D & " tCodeDos TST001", "press " & D & " 1", "press " & D & " Fold4", "press " & D & " bActCli", "close active")
         Assert.Equal("C0001", F.Scalar("SELECT MAX(""CardCode"") FROM OCLG WHERE ""U_IXVINOR_Dossier"" = 'TST001'"))
         Dim oForm = modSDOne.SBOforms.Cast(Of SAPbouiCOM.Form).Last(Function(x) x.TypeEx = D)
-        F.Run("select " & oForm.UniqueID & " cTmpG1 CardCode")
         Dim oGrid As SAPbouiCOM.Grid = oForm.Items.Item("ZeGridTemp").Specific
+        ' Back on the card once the activity's form is closed, its times show the new activity.
+        Assert.Equal(F.Scalar("SELECT COUNT(*) FROM OCLG WHERE ""U_IXVINOR_Dossier"" = 'TST001'").ToString, oGrid.DataTable.Rows.Count.ToString)
+        F.Run("select " & oForm.UniqueID & " cTmpG1 CardCode")
         Assert.Equal(1, oGrid.CollapseLevel)
         Assert.Equal("Partenaire", oGrid.DataTable.GetColumnName(0))
         Assert.Equal("C0001", oGrid.DataTable.GetValue(0, 0))

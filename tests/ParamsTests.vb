@@ -206,14 +206,25 @@ Public Class ParamsTests
     <Fact>
     Public Sub J25_PurchaseOrderWithACaseGetsItsActivityAndOneWithoutIsRefused()
         Exec("INSERT INTO ""@IXVINOR_DOSSIER"" (""Code"", ""Name"", ""U_Libelle"", ""U_CardCode"", ""U_CodeAdresse"") VALUES ('PRM025', 'PRM025', 'Achat', 'C0001', 'Chantier Nord')")
-        For Each d In {New With {.E = 9025, .C = "PRM025"}, New With {.E = 9026, .C = ""}}
-            Exec("INSERT INTO OPOR (""DocEntry"", ""DocNum"", ""Series"", ""CardCode"", ""CntctCode"", ""DocDueDate"", ""U_IXVINOR_Dossier"") VALUES (?, ?, 1, 'F0001', 3, '2026-03-02', ?)", d.E, d.E, d.C)
-            Exec("INSERT INTO POR1 (""DocEntry"", ""LineNum"", ""ItemCode"", ""U_IXVINOR_Dossier"") VALUES (?, 0, 'MAT-001', ?)", d.E, d.C)
+        ' Both orders are typed in the client, with and without a case.
+        If Not modSDOne.SBOapp.Menus.Item("6913").Checked Then F.Run("menu 6913")
+        Dim e(1) As String
+        For Each c In {"PRM025", ""}
+            F.Run("open 142", "set 142 4 F0001", "set 142 12 02/03/2026", $"set -142 U_IXVINOR_Dossier ""{c}""", "set 142 38 1 1 MAT-001", $"set 142 38 U_IXVINOR_Dossier 1 ""{c}""", "press 142 1", "close 142")
+            e(If(c = "", 1, 0)) = F.Scalar("SELECT MAX(""DocEntry"") FROM OPOR").ToString
         Next
-        Assert.Contains("(651) ""Activité""", F.Run("open 142 9025", "press 142 1"))
-        Assert.Equal("F0001|22|9025|02/03/2026|Villeurbanne", F.Scalar("SELECT CONCAT(""CardCode"", '|', ""DocType"", '|', ""DocEntry"", '|', TO_CHAR(""Recontact"", 'DD/MM/YYYY'), '|', ""City"") FROM OCLG WHERE ""U_IXVINOR_Dossier"" = 'PRM025'"))
-        Assert.Contains("n'a pas de dossier associé", F.Run("open 142 9026", "press 142 1"))
-        Assert.Equal("0", F.Scalar("SELECT COUNT(*) FROM OCLG WHERE ""DocEntry"" = '9026'").ToString)
+        Assert.Contains("(651) ""Activité""", F.Run($"open 142 {e(0)}", "press 142 1"))
+        Assert.Equal($"F0001|22|{e(0)}|02/03/2026|Villeurbanne", F.Scalar("SELECT CONCAT(""CardCode"", '|', ""DocType"", '|', ""DocEntry"", '|', TO_CHAR(""Recontact"", 'DD/MM/YYYY'), '|', ""City"") FROM OCLG WHERE ""U_IXVINOR_Dossier"" = 'PRM025'"))
+        Assert.Contains("n'a pas de dossier associé", F.Run($"open 142 {e(1)}", "press 142 1"))
+        Assert.Equal("0", F.Scalar("SELECT COUNT(*) FROM OCLG WHERE ""DocEntry"" = ?", e(1)).ToString)
+    End Sub
+
+    <Fact>
+    Public Sub J18_EmployeeRateSavedInTheEmployeesTableLeavesTheirOtherFields()
+        Exec("INSERT INTO OHEM (""empID"", ""firstName"", ""lastName"") VALUES (9030, 'Sans', 'Utilisateur')")
+        Dim row = F.Scalar("SELECT COUNT(*) FROM OHEM WHERE ""empID"" < 9030").ToString
+        F.Run("menu 3590", $"set active ZeGrid U_IXVINOR_Taux {row} 45", "press active 1", "close active")
+        Assert.Equal("45|", F.Scalar("SELECT CONCAT(CAST(""U_IXVINOR_Taux"" AS INT), '|', ""userId"") FROM OHEM WHERE ""empID"" = 9030"))
     End Sub
 
     <Fact>

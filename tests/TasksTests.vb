@@ -31,14 +31,15 @@ Public Class TasksTests
         Return F.Scalar("SELECT CONCAT(" & cols & ") FROM OCLG WHERE ""U_IXVINOR_Dossier"" = ?", dossier)
     End Function
 
-    ''' <summary>Opens the quick time entry with no other open entry and types one row per case, on the given day.</summary>
-    Private Sub TimeRows(day As Date, ParamArray dossiers() As String)
+    ''' <summary>Opens the quick time entry with no other open entry and types one row per case, on the given day (else its default dates).</summary>
+    Private Sub TimeRows(day As Date?, ParamArray dossiers() As String)
         Exec("UPDATE OCLG SET ""Closed"" = 'Y' WHERE ""Closed"" = 'N'")
         F.Run("menu IXVINOR_SD-One_SaisieTmp")
         For i = 0 To dossiers.Length - 1
             Exec("INSERT INTO ""@IXVINOR_DOSSIER"" (""Code"", ""Name"", ""U_Libelle"", ""U_CardCode"", ""U_TypeDossier"") VALUES (?, ?, ?, 'C0001', ?)", dossiers(i), dossiers(i), "Dossier " & dossiers(i), dossiers(i))
             If i > 0 Then F.Run("menu 1292")
-            F.Run($"set {G} ZeGrid Dossier {i} {dossiers(i)}", $"select {G} ZeGrid Salarie {i} 1", $"set {G} ZeGrid ""Date début"" {i} {day:yyyyMMdd}")
+            F.Run($"set {G} ZeGrid Dossier {i} {dossiers(i)}", $"select {G} ZeGrid Salarie {i} 1")
+            If day.HasValue Then F.Run($"set {G} ZeGrid ""Date début"" {i} {day:yyyyMMdd}")
         Next
     End Sub
 
@@ -140,6 +141,13 @@ Public Class TasksTests
         TimeRows(NextMonday(), "D20")
         F.Run($"set {G} ZeGrid ""Hr début"" 0 0", $"set {G} ZeGrid ""Hr fin"" 0 2359", $"press {G} bOk", $"close {G}")
         Assert.Equal("0|2359", Activity("D20", """BeginTime"", '|', ""ENDTime"""))
+    End Sub
+
+    <Fact>
+    Public Sub HoursWithinOneDayOfTheDefaultDatesAreAllEffective()
+        TimeRows(Nothing, "D22")
+        Dim o = F.Run($"set {G} ZeGrid ""Hr début"" 0 1000", $"set {G} ZeGrid ""Hr fin"" 0 1230", $"show {G}", $"close {G}")
+        Assert.Matches("D22[^\r\n]*\| 1000 \| 1230 \| 2.5 \| 0 \| 0 \|", o)
     End Sub
 
     <Fact>
