@@ -9,6 +9,9 @@ Public Class frmStart
 
     ' Never shown: it only carries the message loop and the watchdog.
     Protected Overrides Sub SetVisibleCore(value As Boolean)
+        ' Under Mono the loop's timers tick only once its main form is loaded, which OnCreateControl
+        ' does when a form is first shown: Application.Run's call loads it here without showing it.
+        If value Then OnCreateControl()
         MyBase.SetVisibleCore(False)
     End Sub
 
