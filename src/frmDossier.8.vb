@@ -60,18 +60,20 @@ Partial Public Class frmDossier
             End If
             SelectExport.Dispose()
 
-            If File.Exists(SBOcomp.AttachMentPath & "\" & Dossier & "_" & FileName) = False Then
-                File.Copy(FilePath, SBOcomp.AttachMentPath & "\" & Dossier & "_" & FileName)
-            End If
-
             Dim tmpCode As Integer = clsDossierPJ.GetNextCode
+
+            ' The record's code is part of the stored name, so a file attached again under the same
+            ' name gets its own copy.
+            If File.Exists(SBOcomp.AttachMentPath & "\" & Dossier & "_" & tmpCode & "_" & FileName) = False Then
+                File.Copy(FilePath, SBOcomp.AttachMentPath & "\" & Dossier & "_" & tmpCode & "_" & FileName)
+            End If
 
             Utable.Code = tmpCode.ToString
             Utable.Name = Utable.Code
             Utable.UserFields.Fields.Item("U_Dossier").Value = Dossier
             Utable.UserFields.Fields.Item("U_FileName").Value = FileName
             Utable.UserFields.Fields.Item("U_FileExt").Value = FileExt
-            Utable.UserFields.Fields.Item("U_FileAccess").Value = SBOcomp.AttachMentPath & "\" & Dossier & "_" & FileName
+            Utable.UserFields.Fields.Item("U_FileAccess").Value = SBOcomp.AttachMentPath & "\" & Dossier & "_" & tmpCode & "_" & FileName
 
             If Utable.Add() <> 0 Then
                 SBOapp.MessageBox("Impossible d'affecter la pièce jointe au dossier. " & SBOcomp.GetLastErrorDescription)
@@ -113,7 +115,8 @@ Partial Public Class frmDossier
                 If UType.Remove <> 0 Then
                     SBOapp.MessageBox("Impossible de supprimer la pièce jointe sélectionner : " & SBOcomp.GetLastErrorDescription)
                 Else
-                    If File.Exists(FilePath) Then
+                    ' The file stays while another attachment of the case, still in the grid, points to it.
+                    If File.Exists(FilePath) AndAlso Enumerable.Range(0, GChoix.DataTable.Rows.Count).Count(Function(i) CStr(GChoix.DataTable.GetValue("Chemin", i)) = FilePath) = 1 Then
                         File.Delete(FilePath)
                     End If
                 End If

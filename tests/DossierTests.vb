@@ -201,4 +201,19 @@ Public Class DossierTests
         Carte("set " & D & " tCodeDos TST001", "press " & D & " 1", "press " & D & " Fold8", "set " & D & " EDITChef Dupont", "press " & D & " 1")
         Assert.Equal("Dupont", F.Scalar("SELECT ""U_Chef"" FROM ""@IXVINOR_DOSSIER"" WHERE ""Code"" = 'TST001'"))
     End Sub
+
+    <Fact>
+    Public Sub J9_PiecesJointesDeMemeNomGardentChacuneSonContenu()
+        Carte("set " & D & " tCodeDos TST002", "press " & D & " 1", "press " & D & " Fold6")
+        For Each sContenu In {"a", "b"}
+            Dim sDir As String = IO.Path.Combine(IO.Path.GetTempPath, "sdone_pj_" & Guid.NewGuid.ToString("N"))
+            IO.Directory.CreateDirectory(sDir) : IO.File.WriteAllText(IO.Path.Combine(sDir, "devis.txt"), sContenu)
+            Dim choix As New Threading.Thread(Sub() StandIn.Client.ChooseFile(sDir & "\devis.txt"))
+            choix.Start()
+            F.Run("press " & D & " bAddPJ")
+            choix.Join()
+        Next
+        Dim lFichiers = StandIn.Db.Query("SELECT ""U_FileAccess"" FROM ""@IXVINOR_DOSSIER_PJ"" WHERE ""U_Dossier"" = 'TST002' AND ""U_FileName"" = 'devis.txt' ORDER BY CAST(""Code"" AS INTEGER)").Rows
+        Assert.Equal({"a", "b"}, lFichiers.Cast(Of Data.DataRow).Select(Function(r) IO.File.ReadAllText(CStr(r(0)))))
+    End Sub
 End Class
