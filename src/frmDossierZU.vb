@@ -105,7 +105,8 @@ Public Class frmDossierZU
             Dim oRset As SAPbobsCOM.Recordset = CType(SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset), SAPbobsCOM.Recordset)
 
             ' The table is emptied first, then every grid row is written back, checked or not.
-            ' An error part way through leaves only the rows inserted so far.
+            ' All in one transaction: an error part way through rolls back to the saved rows.
+            SBOcomp.StartTransaction()
             oRset.DoQuery("Delete from ""@IXVINOR_DOSSIERZU""")
 
             Dim oGrid As Grid = CType(SBOforms.Item(pFormUID).Items.Item("ZeGrid").Specific, Grid)
@@ -114,8 +115,7 @@ Public Class frmDossierZU
 
                 Dim ZuName As String = CStr(oGrid.DataTable.GetValue("Nom ZU", iRow))
                 Dim ZuDesc As String = CStr(oGrid.DataTable.GetValue("Description ZU", iRow))
-                ' CInt of an empty or non-numeric order throws. The rest of the rows are then
-                ' not saved.
+                ' CInt of an empty or non-numeric order throws, and nothing is saved.
                 Dim ZuOrdre As Integer = CInt(oGrid.DataTable.GetValue("Ordre", iRow))
                 Dim ZuDisplay As String = CStr(oGrid.DataTable.GetValue("Affichée dans dossier", iRow))
                 Dim ZuLS As String = CStr(oGrid.DataTable.GetValue("Lecture Seule", iRow))
@@ -131,10 +131,12 @@ Public Class frmDossierZU
 
                 iRow += 1
             Loop
+            SBOcomp.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit)
 
             SBOapp.SetStatusBarMessage("Sauvegarde des ZU effectuées.", BoMessageTime.bmt_Short, False)
 
         Catch ex As Exception
+            If SBOcomp.InTransaction Then SBOcomp.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
             LogError("frmDossierZU.UpdateParams", ex)
         End Try
     End Sub
