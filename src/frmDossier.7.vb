@@ -102,6 +102,7 @@ Partial Public Class frmDossier
                             " '" & Format(ZeGridTache.DataTable.GetValue("Date fin prévue", j), "yyyyMMdd") & "', " &
                             " '" & Format(ZeGridTache.DataTable.GetValue("Date fin", j), "yyyyMMdd") & "', '" & StrClean(ZeGridTache.DataTable.GetValue("Statut", j).ToString) & "', " & SqlNumber(ZeGridTache.DataTable.GetValue("Ordre", j)) & ",  " & lineRs.Fields.Item("LineNumMax").Value.ToString() & " From ""@IXVINOR_SUIVITACHE"""
                         oRecordSetTache.DoQuery(request)
+                        lineRs = Nothing
                         ' The group's start date is copied only to sub-tasks whose start is empty
                         ' or before 1950-01-01, which counts as unset. Dates already entered are
                         ' kept.
