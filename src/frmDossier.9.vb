@@ -350,6 +350,7 @@ Partial Public Class frmDossier
                 SboUserDataSources.Item("PAcompteC").Value = "0"
                 oItms.Item("LnkPAcptC").Enabled = False
             End If
+            oRs.Close()
 
             SboUserDataSources.Item("TotVentes").Value = totCdes.ToString().Replace(",", DecSep).Replace(".", DecSep)
             SboUserDataSources.Item("TotAchat").Value = TotAchat.ToString().Replace(",", DecSep).Replace(".", DecSep)
@@ -385,6 +386,7 @@ Partial Public Class frmDossier
                 SboFormItems.Item("lIndSup").Visible = False
                 SboFormItems.Item("tIndSup").Visible = False
             End If
+            oRSC = Nothing
 
             ' Bold is set on every load. The init path leaves the style as it was.
             oItms.Item("tResult").TextStyle = BoTextStyle.bots_Bold
