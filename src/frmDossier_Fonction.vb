@@ -42,8 +42,8 @@ Partial Public Class frmDossier
             'On efface l'ancienne sélection
             ZeGridTache.Rows.SelectedRows.Clear()
             ZeGridTache.Rows.CollapseAll()
-            'Modification de la sélection Multiple à Simple
-            ZeGridTache.SelectionMode = SAPbouiCOM.BoMatrixSelect.ms_Single
+            'Sélection multiple, pour garder chaque description trouvée
+            ZeGridTache.SelectionMode = SAPbouiCOM.BoMatrixSelect.ms_Auto
             ' In the description pass, every matching row is added to the selection, not only the
             ' first.
             For row = 0 To ZeGridTache.Rows.Count - 1
