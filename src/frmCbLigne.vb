@@ -143,8 +143,11 @@ Public Class frmCbLigne
                     End Select
             End Select
         Catch ex As Exception
-            ' This unfreezes the calling form so that a failed copy does not leave it frozen.
-            SBOforms.Item(SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("FormUID").ValueEx).Freeze(False)
+            ' This unfreezes the calling form so that a failed copy does not leave it frozen,
+            ' unless that form is already closed.
+            If SBOTools.FormExists(SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("FormUID").ValueEx) Then
+                SBOforms.Item(SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("FormUID").ValueEx).Freeze(False)
+            End If
             SBOTools.SetStatusBarMessage("SD-One : frmCbLigne : itemEvent : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Long, True)
         End Try
     End Sub
