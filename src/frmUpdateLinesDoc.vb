@@ -58,6 +58,7 @@ Public Class frmUpdateLinesDoc
         Dim MG2S_DocName As String
         Dim MG2S_Message As String
         Dim MG2S_Docs As New Hashtable
+        Dim MG2S_Form As Form1 = Nothing
 
 
         Try
@@ -133,7 +134,7 @@ Public Class frmUpdateLinesDoc
                 Return False
             End If
 
-            Dim MG2S_Form As New Form1 'bidouille pour mettre watting devant sapbo
+            MG2S_Form = New Form1 'bidouille pour mettre watting devant sapbo
             MG2S_Form.ShowInTaskbar = False
             MG2S_Form.Show()
             fSplash = New IXVINOR_Waiter.clsWaiter
@@ -207,6 +208,7 @@ Public Class frmUpdateLinesDoc
             Next
 
             fSplash.Close()
+            MG2S_Form.Close()
             ' If no category is ticked, the loop does nothing and no success text is shown.
             ' True is still returned, so the form closes.
             If MG2S_Docs.Count > 0 Then
@@ -217,6 +219,7 @@ Public Class frmUpdateLinesDoc
 
         Catch ex As Exception
             fSplash.Close()
+            If MG2S_Form IsNot Nothing Then MG2S_Form.Close()
             SBOapp.SetStatusBarMessage("Une exception s'est produite lors de la mise à jour des lignes de documents : " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
             Return False
         End Try
