@@ -133,10 +133,10 @@ Partial Public Class frmDossier
     Public Sub ChooseFromList_CodeCli(ByRef pevent As ItemEvent)
         Dim LaDatemodif As String = Now
         Try
-            ' Cleared first, so a pick that returns no rows leaves both fields empty.
-            SboUserDataSources.Item("CodeCli").ValueEx = ""
-            SboUserDataSources.Item("NomCli").ValueEx = ""
+            ' A cancelled pick returns no selection and leaves the customer as it was.
             If Not pevent Is Nothing AndAlso Not CObj(pevent).SelectedObjects Is Nothing Then
+                SboUserDataSources.Item("CodeCli").ValueEx = ""
+                SboUserDataSources.Item("NomCli").ValueEx = ""
                 ' With several rows selected, each one overwrites the last, so only the final row
                 ' is kept.
                 For i As Integer = 0 To CType(pevent, ChooseFromListEvent).SelectedObjects.Rows.Count - 1

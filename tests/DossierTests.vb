@@ -85,6 +85,13 @@ Public Class DossierTests
     End Sub
 
     <Fact>
+    Public Sub J5_ChoixDuClientAnnuleGardeLeClient()
+        Carte("menu 1282", "cfl " & D & " tCodeCli C0001", "cfl " & D & " tCodeCli")
+        Assert.Equal("C0001", Uds("CodeCli"))
+        Assert.NotEqual("", Uds("NomCli"))
+    End Sub
+
+    <Fact>
     Public Sub J6_TacheSaisieDatesEtStatutPuisSuppression()
         Carte("set " & D & " tCodeDos TST002", "press " & D & " 1", "press " & D & " Fold2", "menu 1292",
               "set " & D & " ZeGridSui Tache 1 Réunion", "set " & D & " ZeGridSui ""Date début"" 1 10/01/2024", "set " & D & " ZeGridSui ""Date fin"" 1 05/01/2024")
