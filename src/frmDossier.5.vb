@@ -126,6 +126,7 @@ Partial Public Class frmDossier
 
             SboForm.Freeze(False)
         Catch ex As Exception
+            SboForm.Freeze(False)
             LogError("frmDossier.SetNewMode", ex, "")
         End Try
 
@@ -170,6 +171,7 @@ Partial Public Class frmDossier
             SboForm.Freeze(False)
 
         Catch ex As Exception
+            SboForm.Freeze(False)
             LogError("frmDossier.SetFindMode", ex, "")
         End Try
     End Sub
@@ -198,9 +200,8 @@ Partial Public Class frmDossier
                 Select Case oSBOUserDtSrc.DataType
                     Case SAPbouiCOM.BoDataType.dt_SHORT_NUMBER, SAPbouiCOM.BoDataType.dt_LONG_NUMBER, SAPbouiCOM.BoDataType.dt_RATE, SAPbouiCOM.BoDataType.dt_SUM,
                     SAPbouiCOM.BoDataType.dt_PRICE, SAPbouiCOM.BoDataType.dt_QUANTITY, SAPbouiCOM.BoDataType.dt_PERCENT, SAPbouiCOM.BoDataType.dt_MEASURE
-                        ' A numeric value whose text starts with "0" is taken as already zero and
-                        ' left as is.
-                        If oSBOUserDtSrc.Value.StartsWith("0") Then Continue For
+                        ' A numeric value that is already zero is left as is.
+                        If oSBOUserDtSrc.Value.StartsWith("0") AndAlso Val(oSBOUserDtSrc.ValueEx) = 0 Then Continue For
                         oSBOUserDtSrc.Value = 0
                     Case Else
                         ' Only non-empty values are rewritten, so empty sources are not written

@@ -92,6 +92,31 @@ Public Class DossierTests
     End Sub
 
     <Fact>
+    Public Sub J5_NouveauDossierRemetLaRetenueAZero()
+        StandIn.Db.Execute("UPDATE ""@IXVINOR_DOSSIER"" SET ""U_Retenue"" = 0.5 WHERE ""Code"" = 'TST002'")
+        Carte("set " & D & " tCodeDos TST002", "press " & D & " 1")
+        Assert.Equal(0.5, Val(Uds("Retenue")))
+        F.Run("menu 1282")
+        StandIn.Db.Execute("UPDATE ""@IXVINOR_DOSSIER"" SET ""U_Retenue"" = 0 WHERE ""Code"" = 'TST002'")
+        Assert.Equal(0.0, Val(Uds("Retenue")))
+    End Sub
+
+    <Fact>
+    Public Sub J5_NouveauDossierApresUnChampAjouteNeLaissePasLaFicheFigee()
+        Carte()
+        ' A user field with a default value is added to the cases while the card is open.
+        Dim oUF As SAPbobsCOM.UserFieldsMD = modSDOne.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
+        oUF.TableName = "@IXVINOR_DOSSIER" : oUF.Name = "Visa" : oUF.Description = "Visa" : oUF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha : oUF.EditSize = 10 : oUF.DefaultValue = "X"
+        Assert.Equal(0, oUF.Add())
+        Try
+            F.Run("menu 1282")
+            Assert.False(modSDOne.SBOapp.Forms.ActiveForm.Frozen)
+        Finally
+            oUF.GetByKey("@IXVINOR_DOSSIER", oUF.FieldID) : oUF.Remove()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub J6_TacheSaisieDatesEtStatutPuisSuppression()
         Carte("set " & D & " tCodeDos TST002", "press " & D & " 1", "press " & D & " Fold2", "menu 1292",
               "set " & D & " ZeGridSui Tache 1 Réunion", "set " & D & " ZeGridSui ""Date début"" 1 10/01/2024", "set " & D & " ZeGridSui ""Date fin"" 1 05/01/2024")
