@@ -12,6 +12,7 @@ Partial Public Class frmDossier
         ' The current event filter is read before anything else so it can be put back after the
         ' Try block, including when an exception was logged.
         Dim savedFilter As Object = SBOapp.GetFilter
+        Dim tWait As clsWaiter = Nothing
 
         Try
             ' Each opened case form gets its own UID from the running counter, for example counter
@@ -41,7 +42,7 @@ Partial Public Class frmDossier
             formCreationParameters = SBOapp.CreateObject(BoCreatableObjectType.cot_FormCreationParams)
             formCreationParameters.XmlData = xmlDoc.InnerXml
             formCreationParameters.UniqueID = FormUid
-            Dim tWait As New clsWaiter
+            tWait = New clsWaiter
             tWait.Show("Traitement en cours..." & vbCrLf & "Merci de bien vouloir patienter...", "CC")
             Dim i As Integer
             ' Wait for a modal system message to close, polling up to 20 times at 500 ms, so at
@@ -294,7 +295,10 @@ Partial Public Class frmDossier
             End If
             tWait.Close()
         Catch ex As Exception
-            ' Errors are logged, not rethrown, so the caller does not see a failed load.
+            ' Errors are logged, not rethrown, so the caller does not see a failed load; the form is
+            ' unfrozen and the waiting window closed first.
+            If SboForm IsNot Nothing Then SboForm.Freeze(False)
+            If tWait IsNot Nothing Then tWait.Close()
             LogError("frmDossier.Load", ex, "")
         End Try
         SBOapp.SetFilter(savedFilter)
