@@ -169,6 +169,7 @@ Partial Public Class frmDossier
                             bubbleevent = False
                         End If
                     End If
+                    RcSet = Nothing
                 Catch ex As Exception
                     RcSet = Nothing
                     Throw

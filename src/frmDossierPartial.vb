@@ -77,6 +77,7 @@ Partial Public Class frmDossier
             End If
 
         Catch ex As Exception
+            SboForm.Freeze(False)
             Call LogError("frmDossier.Navigate", ex, "")
         End Try
 
