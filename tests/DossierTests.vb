@@ -85,6 +85,32 @@ Public Class DossierTests
     End Sub
 
     <Fact>
+    Public Sub J5_AnnulationRefuseeGardeLeStatutEtLaDateDeFin()
+        If F.Scalar("SELECT COUNT(*) FROM ""@IXVINOR_DOSSIER"" WHERE ""Code"" = 'TST004'").ToString = "0" Then
+            StandIn.Db.Execute("INSERT INTO ""@IXVINOR_DOSSIER"" (""Code"", ""Name"", ""U_Libelle"", ""U_CardCode"", ""U_Status"", ""U_Service"", ""U_Responsable"", ""U_Commercial"", ""U_TypeDossier"", ""U_DateDebut"") " &
+                               "VALUES ('TST004', 'TST004', 'Essai 4', 'C0001', 'O', 1, 1, 1, 'CHA', '20240101')")
+            StandIn.Db.Execute("INSERT INTO OINV (""DocEntry"", ""DocNum"", ""CardCode"") VALUES (9504, 9504, 'C0001')")
+            StandIn.Db.Execute("INSERT INTO INV1 (""DocEntry"", ""LineNum"", ""U_IXVINOR_Dossier"") VALUES (9504, 0, 'TST004')")
+        End If
+        Carte("set " & D & " tCodeDos TST004", "press " & D & " 1")
+        ' A user without the right to cancel gets the stored status back.
+        StandIn.Db.Execute("UPDATE OUSR SET ""SUPERUSER"" = 'N' WHERE ""USER_CODE"" = ?", modSDOne.SBOcomp.UserName)
+        Try
+            F.Run("select " & D & " cStatDos A")
+        Finally
+            StandIn.Db.Execute("UPDATE OUSR SET ""SUPERUSER"" = 'Y' WHERE ""USER_CODE"" = ?", modSDOne.SBOcomp.UserName)
+        End Try
+        Assert.Equal("O", Uds("Status"))
+        ' A case with an invoice cannot be cancelled: open it stays open without an end date, closed it stays closed.
+        F.Run("answer 1", "select " & D & " cStatDos A")
+        Assert.Equal("", Uds("FinDos"))
+        Assert.Equal("O", F.Scalar("SELECT ""U_Status"" FROM ""@IXVINOR_DOSSIER"" WHERE ""Code"" = 'TST004'"))
+        F.Run("select " & D & " cStatDos C", "answer 1", "select " & D & " cStatDos A")
+        Assert.Equal("C", Uds("Status"))
+        Assert.Equal("C", F.Scalar("SELECT ""U_Status"" FROM ""@IXVINOR_DOSSIER"" WHERE ""Code"" = 'TST004'"))
+    End Sub
+
+    <Fact>
     Public Sub J5_ChoixDuClientAnnuleGardeLeClient()
         Carte("menu 1282", "cfl " & D & " tCodeCli C0001", "cfl " & D & " tCodeCli")
         Assert.Equal("C0001", Uds("CodeCli"))
