@@ -375,8 +375,8 @@ Public Class frmParamGeneraux
                 SBOapp.MessageBox("Les paramétres standards d'impressions ont été importés")
                 Return True
             Else
-                ' All print rows are deleted and rewritten from both grids. In UpdateParams this
-                ' runs inside the open transaction, so a later failure rolls the delete back too.
+                ' All print rows are deleted and rewritten from both grids. UpdateParams and
+                ' AddImpression run this inside a transaction, so a later failure rolls the delete back too.
                 QR.DoQuery("DELETE FROM ""@IXVINOR_SD_IMPR""")
 
                 ' 2016-0218 : Paramétrage état
@@ -535,8 +535,10 @@ Public Class frmParamGeneraux
             End With
 
             ' The grids are saved first, so the MAX query and GetByKey below see the current rows.
-            ' Nothing is added if that save fails.
+            ' Nothing is added if that save fails, and its delete is rolled back.
+            StartTransaction()
             If SaveImpressions(Me.FormUID) Then
+                EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit, True, 3, False, "Opération annulée")
                 ' Keeps the part after the last backslash, e.g. X:\a\b.rpt gives b.rpt.
                 sFileName = sFullFileName.Substring(sFullFileName.LastIndexOf("\") + 1, sFullFileName.Length - (sFullFileName.LastIndexOf("\") + 1))
                 sCheminRPT = clsParamGeneraux.CheminRPT
@@ -591,6 +593,8 @@ Public Class frmParamGeneraux
                         End If
                     End If
                 End If
+            Else
+                EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
             End If
 
             FMBulle.BackGround_Move(System.Windows.Forms.Screen.PrimaryScreen.WorkingArea.Width + 5, System.Windows.Forms.Screen.PrimaryScreen.WorkingArea.Height - FMBulle.Height - 100, 3)

@@ -83,6 +83,11 @@ Public Class ParamsTests
         F.Run($"press {PG} Fold2", $"press {PG} bAddMenu")
         F.ChooseFile(src & "\Ventes.rpt")
         Assert.Equal("Y", Impr("Ventes.rpt", "IsMenu"))
+        ' Ventes has no name yet: the next add stops on it and leaves every print row as it was.
+        Dim count = F.Scalar("SELECT COUNT(*) FROM ""@IXVINOR_SD_IMPR""").ToString
+        F.Run($"press {PG} bAddMenu")
+        F.ChooseFile(src & "\Form.rpt")
+        Assert.Equal(count & "|Y", F.Scalar("SELECT COUNT(*) FROM ""@IXVINOR_SD_IMPR""").ToString & "|" & Impr("Ventes.rpt", "IsMenu"))
         F.Run($"set {PG} ZeGridMenu ""Nom Menu"" 1 Ventes", $"click {PG} ZeGridMenu RowsHeader 1", $"press {PG} bParam")
         F.ChooseFile(src & "\Ventes.txt")
         Assert.Equal("Ventes|Ventes.txt", Impr("Ventes.rpt", "MenuName") & "|" & Impr("Ventes.rpt", "ParamFile"))
