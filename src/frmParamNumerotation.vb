@@ -93,11 +93,14 @@ Public Class frmParamNumerotation
                 If IXVINOR_prochainDossier.Length <> 5 Then
                     SBOapp.MessageBox("Attention, impossible de sauvegarder la numérotation pour " & IXVINOR_service & ". Le prochain numéro doit contenir 5 caractères")
                     Exit Sub
+                ElseIf IXVINOR_incrementDossier < 1 OrElse IXVINOR_incrementDossier > 5 Then
+                    SBOapp.MessageBox("Attention, impossible de sauvegarder la numérotation pour " & IXVINOR_service & ". Le compteur doit porter sur 1 à 5 caractères")
+                    Exit Sub
                 Else
                     Dim tempDossier As Integer
                     ' Only the trailing digits are checked: with next "AB123" and width 3,
-                    ' Substring(2, 3) gives "123". The width must lie between 0 and 5 for
-                    ' Substring to succeed.
+                    ' Substring(2, 3) gives "123". The width was checked above to lie between
+                    ' 1 and 5, so Substring succeeds.
                     If Integer.TryParse(IXVINOR_prochainDossier.Substring(5 - IXVINOR_incrementDossier, IXVINOR_incrementDossier), tempDossier) = False Then
                         SBOapp.MessageBox("Attention, impossible de sauvegarder la numérotation pour " & IXVINOR_service & ". Les " & IXVINOR_incrementDossier.ToString & " derniers caractères du prochain dossier ne sont pas des chiffres.")
                         Exit Sub

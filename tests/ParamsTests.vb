@@ -135,6 +135,7 @@ Public Class ParamsTests
         F.Run("menu IXVINOR_Numerotation")
         Dim before = NextOfTechnique()
         Assert.Contains("ne sont pas des chiffres", Numbering("TA1B2", "3"))
+        Assert.Contains("sur 1 à 5 caractères", Numbering("T0042", "6"))
         Assert.Equal(before, NextOfTechnique())
         F.Run("close " & NUM)
     End Sub
