@@ -274,6 +274,7 @@ Public Class frmRechercheArticle
                 End If
                 growsinfos.DoQuery(oSQL & " GROUP BY T1.""Code"", T1.""U_Famille2"" ")
                 sValue = SBOforms.Item(pformUID).DataSources.UserDataSources.Item("Fam2").ValueEx
+                SBOforms.Item(pformUID).DataSources.UserDataSources.Item("Fam2").ValueEx = String.Empty
                 oCombo = SBOforms.Item(pformUID).Items.Item("cFam2").Specific
                 If oCombo.ValidValues.Count > 0 Then
                     For iValue As Integer = oCombo.ValidValues.Count - 1 To 0 Step -1
@@ -305,6 +306,7 @@ Public Class frmRechercheArticle
                     oSQL &= " AND T1.""Code"" = '" & SqlEscape(SBOforms.Item(pformUID).DataSources.UserDataSources.Item("Fam2").ValueEx) & "' "
                 End If
                 sValue = SBOforms.Item(pformUID).DataSources.UserDataSources.Item("Fam3").ValueEx
+                SBOforms.Item(pformUID).DataSources.UserDataSources.Item("Fam3").ValueEx = String.Empty
                 growsinfos.DoQuery(oSQL & " GROUP BY T2.""Code"", T2.""U_Famille3"" ")
                 oCombo = SBOforms.Item(pformUID).Items.Item("cFam3").Specific
                 If oCombo.ValidValues.Count > 0 Then
@@ -337,6 +339,7 @@ Public Class frmRechercheArticle
                     oSQL &= " AND T2.""Code"" = '" & SqlEscape(SBOforms.Item(pformUID).DataSources.UserDataSources.Item("Fam3").ValueEx) & "' "
                 End If
                 sValue = SBOforms.Item(pformUID).DataSources.UserDataSources.Item("Fam4").ValueEx
+                SBOforms.Item(pformUID).DataSources.UserDataSources.Item("Fam4").ValueEx = String.Empty
                 growsinfos.DoQuery(oSQL & " GROUP BY T3.""Code"", T3.""U_Famille4"" ")
                 oCombo = SBOforms.Item(pformUID).Items.Item("cFam4").Specific
                 If oCombo.ValidValues.Count > 0 Then

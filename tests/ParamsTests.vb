@@ -193,11 +193,17 @@ Public Class ParamsTests
     <Fact>
     Public Sub J24_ItemSearchFromADocumentLineByCodeAndByName()
         Setting("RechAv", "Y") : Setting("NbNiveau", "2")
-        Exec("INSERT INTO OITM (""ItemCode"", ""ItemName"", ""ItmsGrpCod"", ""FirmCode"") VALUES ('PRM-A', 'Article essai A', 100, 1), ('PRM-B', 'Article essai B', 101, -1)")
+        Exec("INSERT INTO OITM (""ItemCode"", ""ItemName"", ""ItmsGrpCod"", ""FirmCode"", ""U_IXVINOR_Famille2"") VALUES ('PRM-A', 'Article essai A', 100, 1, 'PRMF2A'), ('PRM-B', 'Article essai B', 101, -1, NULL)")
+        Exec("INSERT INTO ""@IXVINOR_ACTIVITE"" (""Code"", ""Name"") VALUES ('Direction', 'Direction')")
+        Exec("UPDATE OITB SET ""U_IXVINOR_Activite"" = 'Direction'")
+        Exec("INSERT INTO ""@IXVINOR_FAMILLE2"" (""Code"", ""Name"", ""U_Famille1"", ""U_Famille2"") VALUES ('PRMF2A', 'PRMF2A', 100, 'Famille A'), ('PRMF2B', 'PRMF2B', 100, 'Famille B')")
         GetType(modSDOne).GetMethod("LoadAuthorisations", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, Nothing)
         Try
             Assert.DoesNotContain("IXVINOR_ArtList", F.Run("open 139", "set 139 38 1 1 PRM-B", "key 139 38 1 1 9"))
-            Dim o = F.Run("set 139 38 1 2 PRM", "key 139 38 1 2 9", "select IXVINOR_ArtList cFabricant 1", "show IXVINOR_ArtList")
+            ' A level-2 family of another level 1 no longer filters once level 1 changes.
+            Dim o = F.Run("set 139 38 1 2 PRM", "key 139 38 1 2 9", "select IXVINOR_ArtList cFam1 100", "select IXVINOR_ArtList cFam2 PRMF2A", "select IXVINOR_ArtList cFam1 101", "show IXVINOR_ArtList")
+            Assert.Contains("0: PRM-B |", o)
+            o = F.Run("select IXVINOR_ArtList cFam1 ""Pas de filtre""", "select IXVINOR_ArtList cFabricant 1", "show IXVINOR_ArtList")
             Assert.DoesNotContain("LoadComboInfos", o)
             Assert.Contains("rows=1 ", o)
             F.Run("dblclick IXVINOR_ArtList ZeGrid ""Code Article"" 0")
