@@ -163,6 +163,7 @@ Public Class ClsImpressions
                         ParamType.Add(Param, CR.ParamType(Param))
                     End If
                 Next
+                CR.Dispose()
                 ' With no user parameters, printing starts at once on its own STA thread and no
                 ' form opens.
                 If ParamList.Count = 0 Then
@@ -202,8 +203,9 @@ Public Class ClsImpressions
     Sub Print()
         Dim DeplacerFenetre As Boolean
         Dim DebutChargement As Date = Now
+        Dim CReport As ICrystalReport = Nothing
         Try
-            Dim CReport As ICrystalReport = ImpressionTools.loadreport(Rpt)
+            CReport = ImpressionTools.loadreport(Rpt)
 
             Dim RecEt As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             CReport.ReplaceConType = ICrystalReport.en_ReplaceConType.ConnectionProperties
@@ -255,16 +257,14 @@ Public Class ClsImpressions
                 ' Params.
                 If Param = "Societe" Then CReport.ParamValue(Param) = SBOcomp.CompanyName
             Next
-            If Init Then
-                CReport.Dispose()
-                Exit Sub
-            End If
+            If Init Then Exit Sub
             CReport.Preview(1)
-            CReport.Dispose()
 
         Catch ex As Exception
             ' Errors show a message box only for a real print, never during InitRoutes.
             If Not Init Then MsgBox(ex.Message, MsgBoxStyle.Exclamation)
+        Finally
+            If CReport IsNot Nothing Then CReport.Dispose()
         End Try
     End Sub
 
