@@ -17,10 +17,10 @@ Public Class GDI32Wrappers
     Declare Function CreateRoundRectRgn Lib "gdi32.dll" (ByVal X1 As Integer, _
     ByVal Y1 As Integer, ByVal X2 As Integer, ByVal Y2 As Integer, _
     ByVal EllipseWidth As Integer, ByVal EllipseHeight As Integer) As Integer
-    Declare Function SelectObject Lib "gdi32.dll" (ByVal hdc As Long, _
-    ByVal hObject As Long) As Long
+    Declare Function SelectObject Lib "gdi32.dll" (ByVal hdc As IntPtr, _
+    ByVal hObject As IntPtr) As IntPtr
     Declare Function DeleteObject Lib "gdi32.dll" (ByVal hObject As IntPtr) As IntPtr
-    Public Declare Function CombineRgn Lib "gdi32.dll" (ByVal hDestRgn As Long, _
-     ByVal hSrcRgn1 As Long, ByVal hSrcRgn2 As Long, _
-     ByVal nCombineMode As Long) As Long
+    Public Declare Function CombineRgn Lib "gdi32.dll" (ByVal hDestRgn As IntPtr, _
+     ByVal hSrcRgn1 As IntPtr, ByVal hSrcRgn2 As IntPtr, _
+     ByVal nCombineMode As Integer) As Integer
 End Class
