@@ -40,12 +40,12 @@ Module modSDOne
 
             For iCol = 0 To oGrid.Columns.Count - 1
                 ' Each grid column takes the next preference entry for ItemUid, scanning from just
-                ' after the last entry written. When the scan reaches the final index, a new entry
+                ' after the last entry written. When the scan passes the last entry, a new entry
                 ' is appended and used instead.
-                Do While iPref < oColsPrefs.Count - 1 AndAlso oColsPrefs.Item(iPref).ItemNumber <> ItemUid
+                Do While iPref < oColsPrefs.Count AndAlso oColsPrefs.Item(iPref).ItemNumber <> ItemUid
                     iPref += 1
                 Loop
-                If Not (iPref < oColsPrefs.Count - 1) Then
+                If Not (iPref < oColsPrefs.Count) Then
                     oColsPrefs.Add()
                     iPref = oColsPrefs.Count - 1
                 End If
@@ -69,7 +69,7 @@ Module modSDOne
                 iPref += 1
             Next
 
-            oColsPrefs.ToXMLFile("c:/test.xml")
+            oColsPrefs.ToXMLFile(Path.Combine(Path.GetTempPath(), "test.xml"))
             oFormPrefService.UpdateColumnsPreferences(oColsPrefsParams, oColsPrefs)
         End If
     End Sub
