@@ -31,11 +31,12 @@ Partial Module modSDOne
             oUDF.ValidValues.Value = pValidValueValue
             oUDF.ValidValues.Description = pValidValueDescription
             If pIsDefault Then
-                oUDF.DefaultValue = "-"
+                oUDF.DefaultValue = pValidValueValue
             End If
             If oUDF.Update <> 0 Then
                 Fatal("Impossible de mettre à jour le champ '" & pUDFName & "' pour la table '" & pTableName & "' : " & SBOcomp.GetLastErrorDescription)
             End If
+            oUDF = Nothing
             Return True
         Else
             oUDF = Nothing
