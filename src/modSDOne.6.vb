@@ -185,7 +185,7 @@ Partial Module modSDOne
                 oUDTMD.Name = "IXVINOR_LinkOrdrL"
                 oUDTMD.Description = "SD-One : Ligne de document"
                 oUDTMD.Type = SAPbobsCOM.BoFieldTypes.db_Numeric
-                oUDTMD.SubType = SAPbobsCOM.BoFldSubTypes.st_Quantity
+                oUDTMD.SubType = SAPbobsCOM.BoFldSubTypes.st_None
                 If oUDTMD.Add() <> 0 Then Fatal("Impossible de créer le champ 'IXVINOR_LinkedOrderLine' pour la table 'OCLG' : " & SBOcomp.GetLastErrorDescription)
                 oUDTMD = Nothing
                 modif = True

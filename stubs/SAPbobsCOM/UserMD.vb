@@ -110,6 +110,7 @@ Namespace SAPbobsCOM
 
         Private Sub Check()
             If Name = "" OrElse Description = "" Then Throw New DIError(-5002, "Nom et description du champ obligatoires")
+            If Type = BoFieldTypes.db_Numeric AndAlso SubType <> BoFldSubTypes.st_None Then Throw New DIError(-5002, "Un champ numérique n'a pas de sous-type : " & Name)
             If DefaultValue <> "" AndAlso Values.Count > 0 AndAlso Not Values.Any(Function(v) v.Value = DefaultValue) Then
                 Throw New DIError(-5002, "La valeur par défaut '" & DefaultValue & "' n'est pas une valeur valide du champ " & Name)
             End If
