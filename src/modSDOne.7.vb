@@ -181,7 +181,7 @@ Partial Module modSDOne
         If SBOTools.UDFExists("INV1", "IXVINOR_BasePrice") = True AndAlso SBOTools.UDFExists("INV1", "IXVINOR_BaseAchat") = True Then
             Dim oRC As SAPbobsCOM.Recordset
             oRC = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-            oRC.DoQuery("UPDATE IGE1 SET ""U_IXVINOR_BaseAchat"" = ""U_IXVINOR_BasePrice""")
+            oRC.DoQuery("UPDATE INV1 SET ""U_IXVINOR_BaseAchat"" = ""U_IXVINOR_BasePrice""")
             oRC = Nothing
 
             ' Reached only after the copy query has run, so the old field is removed last.
