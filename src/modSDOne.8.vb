@@ -190,6 +190,7 @@ Partial Module modSDOne
                     Throw New Exception(SBOcomp.GetLastErrorDescription)
                 End If
             Next
+            UDT = Nothing
         End If
 
         oRs.DoQuery("SELECT * FROM OUDP")
@@ -237,6 +238,8 @@ Partial Module modSDOne
 
             oRs.MoveNext()
         End While
+        oRs = Nothing
+        oRs2 = Nothing
 
         If frmParamGeneraux.ImportStandartRpt() Then
             ' Shown only when ImportStandartRpt returns True.
