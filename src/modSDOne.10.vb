@@ -255,80 +255,86 @@ Partial Module modSDOne
 
         file = New IO.StreamReader(System.Windows.Forms.Application.StartupPath & "\FORMEVENTS.txt")
 
-        While file.EndOfStream = False
-            str = file.ReadLine
-            If str.StartsWith("Events") Then
-                If sEvent IsNot Nothing Then
-                    'on ajoute uniquement les formulaire qui n'on pas déjà été ajourté avec l'ajout réalisé ci dessous
+        Try
+            Dim lastBlockDone As Boolean = False
+            While Not lastBlockDone
+                ' At the end of the file a closing header is read, so the last block gets its defaults too.
+                lastBlockDone = file.EndOfStream
+                str = If(lastBlockDone, "Events", file.ReadLine)
+                If str.StartsWith("Events") Then
+                    If sEvent IsNot Nothing Then
+                        'on ajoute uniquement les formulaire qui n'on pas déjà été ajourté avec l'ajout réalisé ci dessous
 
-                    If sEvent.StartsWith("et_RIGHT_CLICK") OrElse sEvent.StartsWith("et_CHOOSE_FROM_LIST") OrElse sEvent.StartsWith("et_FORM_CLOSE") Then
-                        For Each s As String In forms
-                            If FormsAssoc.Contains(s) = False Then
-                                fi.AddEx(s)
-                            End If
-                        Next
-                    End If
-
-
-                    If sEvent.StartsWith("et_FORM_LOAD") OrElse sEvent.StartsWith("et_FORM_RESIZE") OrElse sEvent.StartsWith("et_ITEM_PRESSED") Then
-                        'ajout des formulaires depuis la collection en cours
-                        'permet d'éviter de filtrer des formulaires erronés
-
-                        For Each s As String In formTypeToListen
-                            ' Forms added here also go into FormsAssoc. For et_ITEM_PRESSED, where
-                            ' this block and the user-table block both run, this stops the same
-                            ' form from being added twice.
-                            If FormsAssoc.Contains(s) = False Then
-                                FormsAssoc.Add(s, s)
-                                fi.AddEx(s.Trim)
-                            End If
-                        Next
-                        Dim InternalIDQueryDossier As String = GetInternalKeyQuery("IXVINOR_Dossiers", "Recherche_Dossiers")
-
-                        If InternalIDQueryDossier <> "" Then
-                            ' The saved-search form is only filtered when the "Recherche_Dossiers"
-                            ' query exists. Its form type is the query's internal key followed by
-                            ' "-U-R".
-                            FormType_Recherche_Dossier = InternalIDQueryDossier & "-U-R"
-                            fi.AddEx(FormType_Recherche_Dossier)
+                        If sEvent.StartsWith("et_RIGHT_CLICK") OrElse sEvent.StartsWith("et_CHOOSE_FROM_LIST") OrElse sEvent.StartsWith("et_FORM_CLOSE") Then
+                            For Each s As String In forms
+                                If FormsAssoc.Contains(s) = False Then
+                                    fi.AddEx(s)
+                                End If
+                            Next
                         End If
 
-                    End If
 
-                    If sEvent.StartsWith("et_CLICK") OrElse sEvent.StartsWith("et_FORM_CLOSE") OrElse sEvent.StartsWith("et_ITEM_PRESSED") Then
-                        For Each s As String In TabUserForm
-                            If FormsAssoc.Contains(s) = False Then
-                                fi.AddEx(s.Trim)
+                        If sEvent.StartsWith("et_FORM_LOAD") OrElse sEvent.StartsWith("et_FORM_RESIZE") OrElse sEvent.StartsWith("et_ITEM_PRESSED") Then
+                            'ajout des formulaires depuis la collection en cours
+                            'permet d'éviter de filtrer des formulaires erronés
+
+                            For Each s As String In formTypeToListen
+                                ' Forms added here also go into FormsAssoc. For et_ITEM_PRESSED, where
+                                ' this block and the user-table block both run, this stops the same
+                                ' form from being added twice.
+                                If FormsAssoc.Contains(s) = False Then
+                                    FormsAssoc.Add(s, s)
+                                    fi.AddEx(s.Trim)
+                                End If
+                            Next
+                            Dim InternalIDQueryDossier As String = GetInternalKeyQuery("IXVINOR_Dossiers", "Recherche_Dossiers")
+
+                            If InternalIDQueryDossier <> "" Then
+                                ' The saved-search form is only filtered when the "Recherche_Dossiers"
+                                ' query exists. Its form type is the query's internal key followed by
+                                ' "-U-R".
+                                FormType_Recherche_Dossier = InternalIDQueryDossier & "-U-R"
+                                fi.AddEx(FormType_Recherche_Dossier)
                             End If
-                        Next
+
+                        End If
+
+                        If sEvent.StartsWith("et_CLICK") OrElse sEvent.StartsWith("et_FORM_CLOSE") OrElse sEvent.StartsWith("et_ITEM_PRESSED") Then
+                            For Each s As String In TabUserForm
+                                If FormsAssoc.Contains(s) = False Then
+                                    fi.AddEx(s.Trim)
+                                End If
+                            Next
+                        End If
                     End If
+
+                    'reinit des formulaire uniquement, si l'on utilise ceux par defaut des form.csv 
+                    'ou du tab
+                    FormsAssoc.Clear()
+
+                    ' A header line reads "Events <name> <number>": sEvent keeps the text after the
+                    ' first space, and the part after its next space is converted to the BoEventTypes
+                    ' value. The defaults above are added to the previous block only when the next
+                    ' header arrives, or the closing one at the end of the file.
+                    If lastBlockDone Then Exit While
+                    sEvent = str.Substring(str.IndexOf(" ") + 1)
+
+
+                    fi = flts.Add(CType(sEvent.Substring(sEvent.IndexOf(" ")), BoEventTypes))
+
+                ElseIf fi IsNot Nothing Then
+                    ' Each following line adds the form type after ">" to the current filter and
+                    ' records it in FormsAssoc, so the defaults skip it. A form listed twice under one
+                    ' header makes Collection.Add throw on the duplicate key.
+                    FormsAssoc.Add(str.Substring(str.IndexOf(">") + 1), str.Substring(str.IndexOf(">") + 1))
+                    fi.AddEx(str.Substring(str.IndexOf(">") + 1))
                 End If
-
-                'reinit des formulaire uniquement, si l'on utilise ceux par defaut des form.csv 
-                'ou du tab
-                FormsAssoc.Clear()
-
-                ' A header line reads "Events <name> <number>": sEvent keeps the text after the
-                ' first space, and the part after its next space is converted to the BoEventTypes
-                ' value. The defaults below are added to the previous block only when the next
-                ' header arrives, so the last block in the file gets only the forms listed under
-                ' it.
-                sEvent = str.Substring(str.IndexOf(" ") + 1)
-
-
-                fi = flts.Add(CType(sEvent.Substring(sEvent.IndexOf(" ")), BoEventTypes))
-
-            ElseIf fi IsNot Nothing Then
-                ' Each following line adds the form type after ">" to the current filter and
-                ' records it in FormsAssoc, so the defaults skip it. A form listed twice under one
-                ' header makes Collection.Add throw on the duplicate key.
-                FormsAssoc.Add(str.Substring(str.IndexOf(">") + 1), str.Substring(str.IndexOf(">") + 1))
-                fi.AddEx(str.Substring(str.IndexOf(">") + 1))
-            End If
-        End While
-        ' The filter set is applied only after the whole file has been read.
-        SBOapp.SetFilter(flts)
-        file.Close()
+            End While
+            ' The filter set is applied only after the whole file has been read.
+            SBOapp.SetFilter(flts)
+        Finally
+            file.Close()
+        End Try
     End Sub
     Private Sub UpdateDurationOnActivity(ByVal pformUID As String)
         Try
