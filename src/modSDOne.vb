@@ -127,7 +127,7 @@ Partial Module modSDOne
                     frmAssistantActivites.menuEvent(pEvent)
                 End If
 
-                If pEvent.MenuUID.StartsWith("IXVINOR_GACADoc") Then
+                If pEvent.MenuUID.StartsWith("IXVINOR_GACADoc-") Then
                     ' This needs the UDF side form with U_IXVINOR_Dossier and an item "8" on the
                     ' active form. Otherwise Item() throws and the error only reaches the status
                     ' bar.
