@@ -14,8 +14,8 @@ Partial Module modSDOne
             If rsCUFD.Rows.Count = 0 Then Throw New Exception("La ZU " & pAliasID & " n'a pas été trouvé pour la table " & pTableName)
             TypeID = rsCUFD.Rows(0).Item("TypeID")
             NotNull = rsCUFD.Rows(0).Item("NotNull") = "Y"
-            Dflt = rsCUFD.Rows(0).Item("Dflt")
-            DfltDate = rsCUFD.Rows(0).Item("DfltDate")
+            Dflt = rsCUFD.Rows(0).Item("Dflt").ToString
+            If Not IsDBNull(rsCUFD.Rows(0).Item("DfltDate")) Then DfltDate = rsCUFD.Rows(0).Item("DfltDate")
         End Sub
     End Class
 End Module
