@@ -28,6 +28,8 @@ Public Class InstallTests
             Assert.Contains("," & t & ",", "," & parts(1) & ",")
         Next
         Assert.Equal(2L, CLng(F.Scalar("SELECT COUNT(*) FROM SDOne_VentilationFret_Params")))
+        ' The activity's document line is a plain numeric field.
+        Assert.Equal("N", F.Scalar("SELECT TypeID || EditType FROM CUFD WHERE TableID = 'OCLG' AND AliasID = 'IXVINOR_LinkOrdrL'"))
         modSDOne.CheckInstall()
         modSDOne.SQLInstall(False)
         modSDOne.CheckSpecificInstall()
@@ -86,5 +88,33 @@ Public Class InstallTests
         Next
         Assert.Equal("P1:500:120:80:300:60,P2:50:0:0:50:100", F.Scalar("SELECT string_agg(Regroupement || ':' || CAST(Vente AS INTEGER) || ':' || CAST(Achat AS INTEGER) || ':' || " &
             "CAST(Temps AS INTEGER) || ':' || CAST(Marge AS INTEGER) || ':' || CAST(Taux AS INTEGER), ',' ORDER BY Regroupement) FROM SDONE_Marge WHERE Dossier = 'INS2'"))
+    End Sub
+
+    <Fact>
+    Public Sub TheOldBasePriceOfInvoiceLinesIsCopiedBeforeItsFieldIsDropped()
+        Dim o As SAPbobsCOM.UserFieldsMD = modSDOne.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
+        o.TableName = "INV1" : o.Name = "IXVINOR_BasePrice" : o.Description = "SD-One : Px Base" : o.Type = SAPbobsCOM.BoFieldTypes.db_Float : o.SubType = SAPbobsCOM.BoFldSubTypes.st_Price
+        Assert.Equal(0, o.Add())
+        StandIn.Db.Execute("INSERT INTO OINV (DocEntry, DocNum, CardCode) VALUES (7103, 7103, 'C0001')")
+        StandIn.Db.Execute("INSERT INTO INV1 (DocEntry, LineNum, ItemCode, Quantity, LineTotal, U_IXVINOR_BasePrice) VALUES (7103, 0, 'MAT-001', 1, 100, 42)")
+        modSDOne.CheckInstall()
+        Assert.False(IXVINOR_SBOClass.SBOTools.UDFExists("INV1", "IXVINOR_BasePrice"))
+        Assert.Equal(42L, CLng(F.Scalar("SELECT U_IXVINOR_BaseAchat FROM INV1 WHERE DocEntry = 7103")))
+    End Sub
+
+    <Fact>
+    Public Sub FieldMetadataReadsItsOwnTableAndEmptyDefaults()
+        ' IXVINOR_LinkedTache has no default; another table holds a dated value under the same field index.
+        Dim d = New modSDOne.clsCUFD("OCLG", "IXVINOR_LinkedTache")
+        Assert.Equal("", d.Dflt)
+        Dim id = F.Scalar("SELECT FieldID FROM CUFD WHERE TableID = 'OCLG' AND AliasID = 'IXVINOR_Facturabl'")
+        StandIn.Db.Execute("INSERT INTO UFD1 (TableID, FieldID, IndexID, FldValue, Descr, FldDate) VALUES ('OCRD', ?, 90, 'Y', 'Oui', '2024-01-01')", id)
+        Try
+            Dim v = New modSDOne.clsUFD1("OCLG", "IXVINOR_Facturabl", "Y")
+            Assert.Equal("A", v.TypeID)
+            Assert.Equal(Date.MinValue, v.FldDate)
+        Finally
+            StandIn.Db.Execute("DELETE FROM UFD1 WHERE TableID = 'OCRD' AND IndexID = 90")
+        End Try
     End Sub
 End Class
