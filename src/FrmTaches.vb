@@ -202,8 +202,9 @@ Partial Public Class FrmTaches
             If SBOapp.MessageBox("Confirmer-vous la suppression de la tâche? S'il s'agit d'une têche supérieure, l'ensemble de ses sous-tâches seront également supprimés. ", 1, "Oui", "Non") = 2 Then Exit Sub
 
             ' The selected row is in grid order and GetDataTableRowIndex maps it to the data table
-            ' row. The task is refused if a tracking row refers to it.
-            orecordset.DoQuery("Select 1 from ""@IXVINOR_SUIVITACHE"" where ""U_Tache""='" + Replace(CStr(ogrid.DataTable.GetValue("Code Tache", ogrid.GetDataTableRowIndex(ogrid.Rows.SelectedRows.Item(0, BoOrderType.ot_RowOrder)))), "'", "''") + "' ")
+            ' row. The task is refused if a tracking row refers to it or to one of its sub-tasks,
+            ' which the delete below removes with it.
+            orecordset.DoQuery("Select 1 from ""@IXVINOR_SUIVITACHE"" where ""U_Tache"" in (Select ""Code"" from ""@IXVINOR_TACHE"" where ""Code""='" + Replace(CStr(ogrid.DataTable.GetValue("Code Tache", ogrid.GetDataTableRowIndex(ogrid.Rows.SelectedRows.Item(0, BoOrderType.ot_RowOrder)))), "'", "''") + "' Or ""U_TacheSup""='" + Replace(CStr(ogrid.DataTable.GetValue("Code Tache", ogrid.GetDataTableRowIndex(ogrid.Rows.SelectedRows.Item(0, BoOrderType.ot_RowOrder)))), "'", "''") + "') ")
 
             '     suiviactivite
             If Not orecordset.EoF Then
@@ -211,8 +212,8 @@ Partial Public Class FrmTaches
                 Exit Sub
             End If
 
-            ' The task is also refused if a folder refers to it.
-            orecordset.DoQuery("Select 1 from ""@IXVINOR_TACHESDOSSIERS"" where ""U_IdTache"" ='" + Replace(CStr(ogrid.DataTable.GetValue("Code Tache", ogrid.GetDataTableRowIndex(ogrid.Rows.SelectedRows.Item(0, BoOrderType.ot_RowOrder)))), "'", "''") + "' ")
+            ' The task is also refused if a folder refers to it or to one of its sub-tasks.
+            orecordset.DoQuery("Select 1 from ""@IXVINOR_TACHESDOSSIERS"" where ""U_IdTache"" in (Select ""Code"" from ""@IXVINOR_TACHE"" where ""Code"" ='" + Replace(CStr(ogrid.DataTable.GetValue("Code Tache", ogrid.GetDataTableRowIndex(ogrid.Rows.SelectedRows.Item(0, BoOrderType.ot_RowOrder)))), "'", "''") + "' Or ""U_TacheSup""='" + Replace(CStr(ogrid.DataTable.GetValue("Code Tache", ogrid.GetDataTableRowIndex(ogrid.Rows.SelectedRows.Item(0, BoOrderType.ot_RowOrder)))), "'", "''") + "') ")
 
             If Not orecordset.EoF Then
 

@@ -71,13 +71,15 @@ Public Class TasksTests
 
     <Fact>
     Public Sub DeleteIsRefusedWhileTheTaskIsUsed()
-        Task("U17", "", 0) : Task("V17", "", 0)
+        Task("U17", "", 0) : Task("V17", "", 0) : Task("W17", "", 0) : Task("W17A", "W17", 10)
         Exec("INSERT INTO ""@IXVINOR_TACHESDOSSIERS"" (""Code"", ""Name"", ""U_IdTache"", ""U_TypeDossier"", ""U_Ordre"") VALUES ('9017', '9017', 'U17', 'T17', 10)")
-        Exec("INSERT INTO ""@IXVINOR_SUIVITACHE"" (""Code"", ""Name"", ""U_Dossier"", ""U_Tache"") VALUES ('9017', '9017', 'D17', 'V17')")
+        ' W17 is free, but its sub-task, which the delete takes with it, is followed on a case.
+        Exec("INSERT INTO ""@IXVINOR_SUIVITACHE"" (""Code"", ""Name"", ""U_Dossier"", ""U_Tache"") VALUES ('9017', '9017', 'D17', 'V17'), ('9117', '9117', 'D17', 'W17A')")
         Dim o = F.Run("menu IXVINOR_ListesTaches", $"select {T} cFiltre U17", $"click {T} ZeGrid 0 0", "answer 1", $"press {T} bDelete",
-                      $"select {T} cFiltre V17", $"click {T} ZeGrid 0 0", "answer 1", $"press {T} bDelete", $"close {T}")
-        Assert.Equal(2, Text.RegularExpressions.Regex.Matches(o, "Impossible de supprimer la tâche").Count)
-        Assert.Equal(2, CInt(F.Scalar("SELECT COUNT(*) FROM ""@IXVINOR_TACHE"" WHERE ""Code"" IN ('U17', 'V17')")))
+                      $"select {T} cFiltre V17", $"click {T} ZeGrid 0 0", "answer 1", $"press {T} bDelete",
+                      $"select {T} cFiltre W17", $"click {T} ZeGrid 0 0", "answer 1", $"press {T} bDelete", $"close {T}")
+        Assert.Equal(3, Text.RegularExpressions.Regex.Matches(o, "Impossible de supprimer la tâche").Count)
+        Assert.Equal(4, CInt(F.Scalar("SELECT COUNT(*) FROM ""@IXVINOR_TACHE"" WHERE ""Code"" IN ('U17', 'V17', 'W17', 'W17A')")))
     End Sub
 
     <Fact>
