@@ -82,8 +82,8 @@ Public Class frmCreationTacheDossier
                 Case SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED
                     Select Case pEvent.ItemUID
                         Case "1"
-                            CreationTache(sformUID)
-                            SBOforms.Item(sformUID).Close()
+                            ' The form stays open with what was typed when the task is not created.
+                            If CreationTache(sformUID) Then SBOforms.Item(sformUID).Close()
                     End Select
                 Case SAPbouiCOM.BoEventTypes.et_COMBO_SELECT
                     Select Case pEvent.ItemUID
@@ -152,19 +152,24 @@ Public Class frmCreationTacheDossier
         ' when it is empty.
         Rs.DoQuery(sQuery)
 
-        While Not rs.EoF
-            oCombo.ValidValues.Add(Rs.Fields.Item("Tache").Value.ToString(), Rs.Fields.Item("Description").Value.ToString())
-            rs.MoveNext()
-        End While
+        ' As for the lists below, it is filled only when empty, since cFiltre calls this again.
+        If oCombo.ValidValues.Count = 0 Then
+            While Not rs.EoF
+                oCombo.ValidValues.Add(Rs.Fields.Item("Tache").Value.ToString(), Rs.Fields.Item("Description").Value.ToString())
+                rs.MoveNext()
+            End While
+        End If
         oCombo = Nothing
 
         oCombo = SBOforms.Item(sFormUID).Items.Item("cbStatus").Specific
         sQuery = "SELECT ""Code"", ""Name"" FROM ""@IXVINOR_TACHESTATUS"""
         Rs.DoQuery(sQuery)
-        While Not Rs.EoF
-            oCombo.ValidValues.Add(Rs.Fields.Item("Code").Value, Rs.Fields.Item("Name").Value.ToString)
-            rs.MoveNext()
-        End While
+        If oCombo.ValidValues.Count = 0 Then
+            While Not Rs.EoF
+                oCombo.ValidValues.Add(Rs.Fields.Item("Code").Value, Rs.Fields.Item("Name").Value.ToString)
+                rs.MoveNext()
+            End While
+        End If
 
         Dim datenow As DateTime = Now
         'Defaut nouveau service et responsable
@@ -252,9 +257,9 @@ Public Class frmCreationTacheDossier
     End Sub
     ''' <summary>
     ''' Validates the input, adds the task, then inserts its follow-up row. On a validation or DI
-    ''' failure it returns after showing a message.
+    ''' failure it returns False after showing a message; True once the task is created.
     ''' </summary>
-    Private Shared Sub CreationTache(ByVal sFormUID As String)
+    Private Shared Function CreationTache(ByVal sFormUID As String) As Boolean
         Dim rsimp As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
         Dim rs As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
         Try
@@ -262,18 +267,18 @@ Public Class frmCreationTacheDossier
             Dim sTacheSup As String = SBOforms.Item(sFormUID).DataSources.UserDataSources.Item("TacheSup").ValueEx
             If sTacheSup = "" Then
                 SBOTools.SetStatusBarMessage("Veuillez mettre une tâche supérieure.", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
-                Exit Sub
+                Exit Function
             End If
             Dim sTache As String = SBOforms.Item(sFormUID).DataSources.UserDataSources.Item("IdTache").ValueEx
             If sTache = "" Then
                 SBOTools.SetStatusBarMessage("Veuillez mettre un code tâche.", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
-                Exit Sub
+                Exit Function
             End If
             Dim Libelle As String = SBOforms.Item(sFormUID).DataSources.UserDataSources.Item("LibTache").ValueEx
             ' A label of exactly 60 characters is accepted; only longer ones are rejected.
             If Libelle.Length > 60 Then
                 SBOTools.SetStatusBarMessage("Le libellé de la tâche doit-être inférieure à 60", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
-                Exit Sub
+                Exit Function
             End If
             Dim Commentaire As String = SBOforms.Item(sFormUID).DataSources.UserDataSources.Item("DescTache").ValueEx
             Dim Partenaire As String = SBOforms.Item(sFormUID).DataSources.UserDataSources.Item("Partenaire").ValueEx
@@ -341,7 +346,7 @@ Public Class frmCreationTacheDossier
             If lRetCode <> 0 Then
                 SBOcomp.GetLastError(lRetCode, sErr)
                 SBOTools.SetStatusBarMessage(sErr, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
-                Exit Sub
+                Exit Function
             End If
             ' The next follow-up Code is the table-wide maximum plus 1, and Name gets the same
             ' number. On an empty table the coalesce gives "0". Example: a highest Code of 41
@@ -376,6 +381,7 @@ Public Class frmCreationTacheDossier
             ' This runs only after UTab.Add returned 0, so a task that failed to save gets no
             ' follow-up row.
             ADOcnSBO.Execute(sql)
+            CreationTache = True
             ' Reloads the follow-up list on the case form that opened this one, passing the new
             ' task code.
             frmDossier.Shared_LoadSuivi(SBOforms.Item(sFormUID).DataSources.UserDataSources.Item("formDoss").ValueEx, sTache)
@@ -384,7 +390,7 @@ Public Class frmCreationTacheDossier
         End Try
         rs = Nothing
         rsimp = Nothing
-    End Sub
+    End Function
 
     Private Shared Sub LoadSujet(ByVal sFormUID As String)
         SBOforms.Item(sFormUID).Items.Item("cbSujet").DisplayDesc = True

@@ -104,10 +104,11 @@ Public Class TasksTests
         ' Its entry point, as the case card's tasks tab calls it.
         frmCreationTacheDossier.Load("D24", "")
         Const C = "IXVINOR_CreaTacheDos"
-        F.Run($"set {C} tIdTache H24", $"set {C} tLibTache Nouvelle",
+        ' OK pressed before the parent task is chosen is refused, and the form keeps what was typed.
+        F.Run($"set {C} tIdTache H24", $"set {C} tLibTache Nouvelle", $"press {C} 1",
               $"select {C} cTacheSup G24", $"select {C} cbStatus ENC", $"select {C} cbType 1", $"set {C} tDateDeb 20260105", $"set {C} tDateFin 20260109",
               $"set {C} tDateFinPr 20260109", $"press {C} 1")
-        Assert.Equal("G24|ENC", F.Scalar("SELECT CONCAT(T.""U_TacheSup"", '|', S.""U_Status"") FROM ""@IXVINOR_TACHE"" T JOIN ""@IXVINOR_SUIVITACHE"" S ON S.""U_Tache"" = T.""Code"" WHERE T.""Code"" = 'H24'"))
+        Assert.Equal("Nouvelle|G24|ENC", F.Scalar("SELECT CONCAT(T.""U_Description"", '|', T.""U_TacheSup"", '|', S.""U_Status"") FROM ""@IXVINOR_TACHE"" T JOIN ""@IXVINOR_SUIVITACHE"" S ON S.""U_Tache"" = T.""Code"" WHERE T.""Code"" = 'H24'"))
     End Sub
 
     <Fact>
