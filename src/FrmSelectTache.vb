@@ -23,7 +23,8 @@ Public Class FrmSelectTache
         Dim X As New FrmSelectTache(pformUid)
 
         ' Holding the instance here keeps it, and its event handler, reachable after Load returns.
-        colForms.Add(X, Nothing, Nothing, Nothing)
+        ' It is kept under its form UID and removed when its dialog is closed.
+        colForms.Add(X, X.FormUid, Nothing, Nothing)
 
 
     End Sub
@@ -169,7 +170,10 @@ Public Class FrmSelectTache
 
             SBOforms.Item(ParentForm).Freeze(False)
 
-            ' Cleared before Close so the handler no longer matches events raised for this form.
+            ' Cleared before Close so the handler no longer matches events raised for this form; the
+            ' instance is released and its handler unsubscribed.
+            colForms.Remove(FormUid)
+            SBO = Nothing
             FormUid = ""
             Form.Close()
             ' CodeTache holds only the last selected task's code.
@@ -178,6 +182,8 @@ Public Class FrmSelectTache
 
         Catch ex As Exception
             LogError("FrmSelectTache.AddTaches", ex, "")
+            ' A failure after the freeze above must not leave the case form frozen.
+            SBOforms.Item(ParentForm).Freeze(False)
 
         End Try
     End Sub
@@ -193,6 +199,8 @@ Public Class FrmSelectTache
 
                     If pEvent.EventType = BoEventTypes.et_ITEM_PRESSED Then
                         If pEvent.ItemUID = "2" Then
+                            colForms.Remove(FormUid)
+                            SBO = Nothing
                             FormUid = ""
                             Form.Close()
 

@@ -112,6 +112,20 @@ Public Class TasksTests
     End Sub
 
     <Fact>
+    Public Sub TasksAddedToTheCaseLeaveItUnfrozenWhenAddingFails()
+        Exec("INSERT INTO ""@IXVINOR_DOSSIER"" (""Code"", ""Name"", ""U_Libelle"", ""U_CardCode"") VALUES ('D25', 'D25', 'Dossier 25', 'C0001')")
+        Task("K25", "", 0) : Task("K25A", "K25", 10)
+        Exec("INSERT INTO ""@IXVINOR_SUIVITACHE"" (""Code"", ""Name"", ""U_Dossier"", ""U_Tache"") VALUES ('9025', '9025', 'D25', 'K25')")
+        Const D = "IXVINOR_Dossier", S = "IXVINOR_SelectTaches"
+        If modSDOne.SBOapp.Forms.Count = 0 Then F.Run("menu IXVINOR_DefZUDossier")
+        ' The sub-task list is opened, then the card's sub-task box unticked: adding fails on the group column.
+        F.Run("menu IXVINOR_SD-One_Dossiers", $"set {D} tCodeDos D25", $"press {D} 1", $"press {D} Fold2", $"press {D} 176",
+              $"set {D} cSousTache N", $"click {S} ZeGrid RowsHeader 0", $"press {S} bSelect")
+        Assert.False(modSDOne.SBOforms.Cast(Of SAPbouiCOM.Form).Last(Function(x) x.TypeEx = D).Frozen)
+        F.Run($"close {S}", $"close {D}")
+    End Sub
+
+    <Fact>
     Public Sub J18_QuickTimeEntrySavesReloadsAndRemovesActivities()
         TimeRows(NextMonday(), "D18A", "D18B")
         F.Run($"set {G} ZeGrid ""Hr fin"" 1 1200", $"set {G} ZeGrid ""Taux horaire"" 0 60", $"press {G} bOk")
