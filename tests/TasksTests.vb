@@ -71,13 +71,15 @@ Public Class TasksTests
 
     <Fact>
     Public Sub DeleteIsRefusedWhileTheTaskIsUsed()
-        Task("U17", "", 0) : Task("V17", "", 0)
+        Task("U17", "", 0) : Task("V17", "", 0) : Task("W17", "", 0) : Task("W17A", "W17", 10)
         Exec("INSERT INTO ""@IXVINOR_TACHESDOSSIERS"" (""Code"", ""Name"", ""U_IdTache"", ""U_TypeDossier"", ""U_Ordre"") VALUES ('9017', '9017', 'U17', 'T17', 10)")
-        Exec("INSERT INTO ""@IXVINOR_SUIVITACHE"" (""Code"", ""Name"", ""U_Dossier"", ""U_Tache"") VALUES ('9017', '9017', 'D17', 'V17')")
+        ' W17 is free, but its sub-task, which the delete takes with it, is followed on a case.
+        Exec("INSERT INTO ""@IXVINOR_SUIVITACHE"" (""Code"", ""Name"", ""U_Dossier"", ""U_Tache"") VALUES ('9017', '9017', 'D17', 'V17'), ('9117', '9117', 'D17', 'W17A')")
         Dim o = F.Run("menu IXVINOR_ListesTaches", $"select {T} cFiltre U17", $"click {T} ZeGrid 0 0", "answer 1", $"press {T} bDelete",
-                      $"select {T} cFiltre V17", $"click {T} ZeGrid 0 0", "answer 1", $"press {T} bDelete", $"close {T}")
-        Assert.Equal(2, Text.RegularExpressions.Regex.Matches(o, "Impossible de supprimer la tâche").Count)
-        Assert.Equal(2, CInt(F.Scalar("SELECT COUNT(*) FROM ""@IXVINOR_TACHE"" WHERE ""Code"" IN ('U17', 'V17')")))
+                      $"select {T} cFiltre V17", $"click {T} ZeGrid 0 0", "answer 1", $"press {T} bDelete",
+                      $"select {T} cFiltre W17", $"click {T} ZeGrid 0 0", "answer 1", $"press {T} bDelete", $"close {T}")
+        Assert.Equal(3, Text.RegularExpressions.Regex.Matches(o, "Impossible de supprimer la tâche").Count)
+        Assert.Equal(4, CInt(F.Scalar("SELECT COUNT(*) FROM ""@IXVINOR_TACHE"" WHERE ""Code"" IN ('U17', 'V17', 'W17', 'W17A')")))
     End Sub
 
     <Fact>
@@ -102,10 +104,25 @@ Public Class TasksTests
         ' Its entry point, as the case card's tasks tab calls it.
         frmCreationTacheDossier.Load("D24", "")
         Const C = "IXVINOR_CreaTacheDos"
-        F.Run($"set {C} tIdTache H24", $"set {C} tLibTache Nouvelle",
+        ' OK pressed before the parent task is chosen is refused, and the form keeps what was typed.
+        F.Run($"set {C} tIdTache H24", $"set {C} tLibTache Nouvelle", $"press {C} 1",
               $"select {C} cTacheSup G24", $"select {C} cbStatus ENC", $"select {C} cbType 1", $"set {C} tDateDeb 20260105", $"set {C} tDateFin 20260109",
               $"set {C} tDateFinPr 20260109", $"press {C} 1")
-        Assert.Equal("G24|ENC", F.Scalar("SELECT CONCAT(T.""U_TacheSup"", '|', S.""U_Status"") FROM ""@IXVINOR_TACHE"" T JOIN ""@IXVINOR_SUIVITACHE"" S ON S.""U_Tache"" = T.""Code"" WHERE T.""Code"" = 'H24'"))
+        Assert.Equal("Nouvelle|G24|ENC", F.Scalar("SELECT CONCAT(T.""U_Description"", '|', T.""U_TacheSup"", '|', S.""U_Status"") FROM ""@IXVINOR_TACHE"" T JOIN ""@IXVINOR_SUIVITACHE"" S ON S.""U_Tache"" = T.""Code"" WHERE T.""Code"" = 'H24'"))
+    End Sub
+
+    <Fact>
+    Public Sub TasksAddedToTheCaseLeaveItUnfrozenWhenAddingFails()
+        Exec("INSERT INTO ""@IXVINOR_DOSSIER"" (""Code"", ""Name"", ""U_Libelle"", ""U_CardCode"") VALUES ('D25', 'D25', 'Dossier 25', 'C0001')")
+        Task("K25", "", 0) : Task("K25A", "K25", 10)
+        Exec("INSERT INTO ""@IXVINOR_SUIVITACHE"" (""Code"", ""Name"", ""U_Dossier"", ""U_Tache"") VALUES ('9025', '9025', 'D25', 'K25')")
+        Const D = "IXVINOR_Dossier", S = "IXVINOR_SelectTaches"
+        If modSDOne.SBOapp.Forms.Count = 0 Then F.Run("menu IXVINOR_DefZUDossier")
+        ' The sub-task list is opened, then the card's sub-task box unticked: adding fails on the group column.
+        F.Run("menu IXVINOR_SD-One_Dossiers", $"set {D} tCodeDos D25", $"press {D} 1", $"press {D} Fold2", $"press {D} 176",
+              $"set {D} cSousTache N", $"click {S} ZeGrid RowsHeader 0", $"press {S} bSelect")
+        Assert.False(modSDOne.SBOforms.Cast(Of SAPbouiCOM.Form).Last(Function(x) x.TypeEx = D).Frozen)
+        F.Run($"close {S}", $"close {D}")
     End Sub
 
     <Fact>
