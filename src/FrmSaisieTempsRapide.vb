@@ -165,6 +165,7 @@ Partial Public Class FrmSaisieTempsRapide
         Dim oParams As clsParamHoraires
 
         oGrid = SBOforms.Item(pFormUID).Items.Item("ZeGrid").Specific
+        Dim GridRow As Integer = Row
         Row = oGrid.GetDataTableRowIndex(Row)
         Try
             ' Hours come from the schedule for today's weekday.
@@ -206,8 +207,8 @@ Partial Public Class FrmSaisieTempsRapide
         oGrid.DataTable.SetValue("Type", Row, "-1")
 
         ' Rows after the first copy the file, the employee (only when set) and the type from the
-        ' row above. UpdateDossier and UpdateTauxHoraire then refresh label, partner, contact,
-        ' rate and total from those values.
+        ' row above. UpdateDossier and UpdateTauxHoraire, which take the grid row, then refresh
+        ' label, partner, contact, rate and total from those values.
         If Row > 0 Then
             oGrid.DataTable.SetValue("Dossier", Row, oGrid.DataTable.GetValue("Dossier", Row - 1))
 
@@ -216,8 +217,8 @@ Partial Public Class FrmSaisieTempsRapide
             End If
             oGrid.DataTable.SetValue("Type", Row, oGrid.DataTable.GetValue("Type", Row - 1))
 
-            UpdateDossier(pFormUID, Row)
-            UpdateTauxHoraire(pFormUID, Row)
+            UpdateDossier(pFormUID, GridRow)
+            UpdateTauxHoraire(pFormUID, GridRow)
         Else
             oGrid.DataTable.SetValue("Type", Row, "-1")
         End If
