@@ -267,6 +267,7 @@ Partial Public Class FrmSaisieTempsRapide
             End Select
             SBOTools.SboActiveForm.Freeze(False)
         Catch ex As Exception
+            SBOTools.SboActiveForm.Freeze(False)
             LogError("FrmSaisieTempsRapide.MenuEvent", ex)
         End Try
     End Sub

@@ -121,10 +121,18 @@ Public Class TasksTests
     End Sub
 
     <Fact>
-    Public Sub RemovingARowWithNoneSelectedLeavesTheFormUnfrozen()
+    Public Sub RemovingARowLeavesTheFormUnfrozen()
         F.Run("menu IXVINOR_SD-One_SaisieTmp", "menu 1293")
         Assert.False(modSDOne.SBOapp.Forms.ActiveForm.Frozen)
         F.Run($"close {G}")
+        ' The first row's saved activity can't be updated (its partner is gone), so its removal fails.
+        Exec("UPDATE OCLG SET ""Closed"" = 'Y' WHERE ""Closed"" = 'N'")
+        Exec("INSERT INTO OCLG (""ClgCode"", ""CardCode"", ""Recontact"", ""endDate"", ""BeginTime"", ""ENDTime"", ""AttendUser"", ""U_IXVINOR_Dossier"") " &
+            "VALUES (9047, 'C9047', CURRENT_DATE, CURRENT_DATE, 900, 1000, 1, 'D47'), (9147, 'C0001', CURRENT_DATE, CURRENT_DATE, 1000, 1100, 1, 'D47')")
+        F.Run("menu IXVINOR_SD-One_SaisieTmp", $"click {G} ZeGrid Dossier 0", "menu 1293")
+        Assert.False(modSDOne.SBOapp.Forms.ActiveForm.Frozen)
+        F.Run($"close {G}")
+        Exec("UPDATE OCLG SET ""Closed"" = 'Y' WHERE ""ClgCode"" IN (9047, 9147)")
     End Sub
 
     <Fact>
