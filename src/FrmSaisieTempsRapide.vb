@@ -666,8 +666,14 @@ Partial Public Class FrmSaisieTempsRapide
         oDate = StartDate
 
         While oDate <= EndDate
-            ' A schedule that cannot be built is not caught here and goes to the caller.
-            Dim params As New clsParamHoraires(oDate.DayOfWeek)
+            ' A day whose schedule cannot be built counts no hours, as UpdateDuration lets it through.
+            Dim params As clsParamHoraires
+            Try
+                params = New clsParamHoraires(oDate.DayOfWeek)
+            Catch ex As Exception
+                oDate = oDate.AddDays(1)
+                Continue While
+            End Try
             ' For a single day with hours off schedule, the actual span decides. With a
             ' 09:00–18:00 schedule, 8 h effective and 1 h pause, 0900–1200 gives 3 h effective and
             ' no pause. 0800–1800 gives 10 h minus the 1 h pause, so 9 h effective.

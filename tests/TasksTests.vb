@@ -166,6 +166,21 @@ Public Class TasksTests
     End Sub
 
     <Fact>
+    Public Sub ADayWithoutScheduleInTheSpanCountsNoHours()
+        ' Saturday's schedule has no end hour.
+        Const H = "UPDATE ""@IXVINOR_PARAMHORAIRES"" SET ""U_HeureFin"" = ? WHERE ""Code"" = '06'"
+        Dim fin = F.Scalar("SELECT ""U_HeureFin"" FROM ""@IXVINOR_PARAMHORAIRES"" WHERE ""Code"" = '06'")
+        Exec(H, DBNull.Value)
+        Try
+            TimeRows(NextMonday().AddDays(4), "D52")
+            Dim o = F.Run($"set {G} ZeGrid ""Date fin"" 0 {NextMonday().AddDays(7):yyyyMMdd}", $"show {G}", $"close {G}")
+            Assert.Matches("D52[^\r\n]*\| 900 \| 1800 \| 16 \| 2 \| 0 \|", o)
+        Finally
+            Exec(H, fin)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub J23_ActivitiesMoveFromTheOrderToItsReserveInvoice()
         Exec("INSERT INTO ORDR (""DocEntry"", ""DocNum"", ""CardCode"") VALUES (923, 923, 'C0001')")
         Exec("INSERT INTO RDR1 (""DocEntry"", ""LineNum"", ""ItemCode"", ""U_IXVINOR_Dossier"") VALUES (923, 0, 'SERV-H', 'D23')")
