@@ -165,6 +165,7 @@ Partial Public Class FrmSaisieTempsRapide
         Dim oParams As clsParamHoraires
 
         oGrid = SBOforms.Item(pFormUID).Items.Item("ZeGrid").Specific
+        Dim GridRow As Integer = Row
         Row = oGrid.GetDataTableRowIndex(Row)
         Try
             ' Hours come from the schedule for today's weekday.
@@ -206,8 +207,8 @@ Partial Public Class FrmSaisieTempsRapide
         oGrid.DataTable.SetValue("Type", Row, "-1")
 
         ' Rows after the first copy the file, the employee (only when set) and the type from the
-        ' row above. UpdateDossier and UpdateTauxHoraire then refresh label, partner, contact,
-        ' rate and total from those values.
+        ' row above. UpdateDossier and UpdateTauxHoraire, which take the grid row, then refresh
+        ' label, partner, contact, rate and total from those values.
         If Row > 0 Then
             oGrid.DataTable.SetValue("Dossier", Row, oGrid.DataTable.GetValue("Dossier", Row - 1))
 
@@ -216,8 +217,8 @@ Partial Public Class FrmSaisieTempsRapide
             End If
             oGrid.DataTable.SetValue("Type", Row, oGrid.DataTable.GetValue("Type", Row - 1))
 
-            UpdateDossier(pFormUID, Row)
-            UpdateTauxHoraire(pFormUID, Row)
+            UpdateDossier(pFormUID, GridRow)
+            UpdateTauxHoraire(pFormUID, GridRow)
         Else
             oGrid.DataTable.SetValue("Type", Row, "-1")
         End If
@@ -266,6 +267,7 @@ Partial Public Class FrmSaisieTempsRapide
             End Select
             SBOTools.SboActiveForm.Freeze(False)
         Catch ex As Exception
+            SBOTools.SboActiveForm.Freeze(False)
             LogError("FrmSaisieTempsRapide.MenuEvent", ex)
         End Try
     End Sub
@@ -664,8 +666,14 @@ Partial Public Class FrmSaisieTempsRapide
         oDate = StartDate
 
         While oDate <= EndDate
-            ' A schedule that cannot be built is not caught here and goes to the caller.
-            Dim params As New clsParamHoraires(oDate.DayOfWeek)
+            ' A day whose schedule cannot be built counts no hours, as UpdateDuration lets it through.
+            Dim params As clsParamHoraires
+            Try
+                params = New clsParamHoraires(oDate.DayOfWeek)
+            Catch ex As Exception
+                oDate = oDate.AddDays(1)
+                Continue While
+            End Try
             ' For a single day with hours off schedule, the actual span decides. With a
             ' 09:00–18:00 schedule, 8 h effective and 1 h pause, 0900–1200 gives 3 h effective and
             ' no pause. 0800–1800 gives 10 h minus the 1 h pause, so 9 h effective.

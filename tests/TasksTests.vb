@@ -138,10 +138,18 @@ Public Class TasksTests
     End Sub
 
     <Fact>
-    Public Sub RemovingARowWithNoneSelectedLeavesTheFormUnfrozen()
+    Public Sub RemovingARowLeavesTheFormUnfrozen()
         F.Run("menu IXVINOR_SD-One_SaisieTmp", "menu 1293")
         Assert.False(modSDOne.SBOapp.Forms.ActiveForm.Frozen)
         F.Run($"close {G}")
+        ' The first row's saved activity can't be updated (its partner is gone), so its removal fails.
+        Exec("UPDATE OCLG SET ""Closed"" = 'Y' WHERE ""Closed"" = 'N'")
+        Exec("INSERT INTO OCLG (""ClgCode"", ""CardCode"", ""Recontact"", ""endDate"", ""BeginTime"", ""ENDTime"", ""AttendUser"", ""U_IXVINOR_Dossier"") " &
+            "VALUES (9047, 'C9047', CURRENT_DATE, CURRENT_DATE, 900, 1000, 1, 'D47'), (9147, 'C0001', CURRENT_DATE, CURRENT_DATE, 1000, 1100, 1, 'D47')")
+        F.Run("menu IXVINOR_SD-One_SaisieTmp", $"click {G} ZeGrid Dossier 0", "menu 1293")
+        Assert.False(modSDOne.SBOapp.Forms.ActiveForm.Frozen)
+        F.Run($"close {G}")
+        Exec("UPDATE OCLG SET ""Closed"" = 'Y' WHERE ""ClgCode"" IN (9047, 9147)")
     End Sub
 
     <Fact>
@@ -172,6 +180,21 @@ Public Class TasksTests
         TimeRows(NextMonday(), "D21")
         F.Run($"set {G} ZeGrid ""Date fin"" 0 {NextMonday().AddDays(1):yyyyMMdd}", $"set {G} ZeGrid ""Hr début"" 0 1359", $"press {G} bOk", $"close {G}")
         Assert.Equal(11.02, Math.Round(CDbl(Activity("D21", """U_IXVINOR_Effectif""")), 2))
+    End Sub
+
+    <Fact>
+    Public Sub ADayWithoutScheduleInTheSpanCountsNoHours()
+        ' Saturday's schedule has no end hour.
+        Const H = "UPDATE ""@IXVINOR_PARAMHORAIRES"" SET ""U_HeureFin"" = ? WHERE ""Code"" = '06'"
+        Dim fin = F.Scalar("SELECT ""U_HeureFin"" FROM ""@IXVINOR_PARAMHORAIRES"" WHERE ""Code"" = '06'")
+        Exec(H, DBNull.Value)
+        Try
+            TimeRows(NextMonday().AddDays(4), "D52")
+            Dim o = F.Run($"set {G} ZeGrid ""Date fin"" 0 {NextMonday().AddDays(7):yyyyMMdd}", $"show {G}", $"close {G}")
+            Assert.Matches("D52[^\r\n]*\| 900 \| 1800 \| 16 \| 2 \| 0 \|", o)
+        Finally
+            Exec(H, fin)
+        End Try
     End Sub
 
     <Fact>
