@@ -610,6 +610,8 @@ Partial Public Class frmAssistantActivites
                     SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
                     SBOcomp.GetLastError(lRetCode, sErr)
                     SBOTools.SetStatusBarMessage("La création de l'activité a échouée : " & sErr, SAPbouiCOM.BoMessageTime.bmt_Long, True)
+                    oRecordSet = Nothing
+                    frmWait.Close()
                     Exit Sub
                 Else
                     '' relations
@@ -622,6 +624,7 @@ Partial Public Class frmAssistantActivites
         Catch ex As Exception
             SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
             oRecordSet = Nothing
+            frmWait.Close()
             SBOTools.StatusBarSetText(ex.Message, SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Success)
             Exit Sub
         End Try
@@ -1191,7 +1194,7 @@ Partial Public Class frmAssistantActivites
 
         If startDate < EndDate Then
             ' mise à jour des heures de fin et de début
-            oGrid3.DataTable.SetValue("Date de fin", indexRow, startDate)
+            oGrid3.DataTable.SetValue("Date de fin", indexRow, EndDate)
 
             Dim oParamsH As SD_One_Tools.clsParamHoraires
             ' The start weekday's schedule supplies the default start and end times. When it
