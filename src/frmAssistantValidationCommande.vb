@@ -165,6 +165,8 @@ Partial Public Class frmAssistantValidationCommande
         'génération du code dossier
         Do While NouveauDossier = "" OrElse oRS.EoF = False
             oRS.DoQuery("Select * from OUDP where ""Code"" ='" & Replace(Service, "'", "''") & "'")
+            ' Without the service or its next number no code can be made, and the loop would never end.
+            If oRS.EoF OrElse oRS.Fields.Item("U_IXVINOR_Next").Value.ToString = "" Then Throw New Exception("Service " & Service & " sans prochain numéro de dossier")
             If oRS.EoF = False Then
                 MG2SUDF = oRS.Fields.Item("Name").Value.ToString
                 NouveauDossier = oRS.Fields.Item("U_IXVINOR_Next").Value.ToString
@@ -332,6 +334,7 @@ Partial Public Class frmAssistantValidationCommande
                 SBOTools.DI.UserFieldsCopy(oDoc.Lines, oQuoteDoc.Lines, True)
 
                 'Gestion des divisions de frais appliqués sur la ligne
+                positionDepenseDivise = 0
                 Dim j As Integer
                 For j = 0 To oDoc.Lines.Expenses.Count - 1
                     oDoc.Lines.Expenses.SetCurrentLine(j)
