@@ -32,9 +32,9 @@ Public Class frmCommandeAchat
             oContacts.DocType = 22
             ' The follow-up date is the order's due date.
             oContacts.Recontact = CDate(oRs.Fields.Item(3).Value)
-            oRs.DoQuery("Select '1' from OCLG where ""DocEntry""='" & oContacts.DocEntry.Replace("'", "''") & "'")
+            oRs.DoQuery("Select '1' from OCLG where ""DocType""='22' and ""DocEntry""='" & oContacts.DocEntry.Replace("'", "''") & "'")
             ' MessageBox returns 1 for "Oui". The prompt only appears when an activity already
-            ' points at this DocEntry.
+            ' points at this purchase order.
             If oRs.EoF OrElse SBOapp.MessageBox("Une activité a déjà été créée pour cette commande, voulez-vous en créer une autre?", , "Oui", "Non") = 1 Then
                 oContacts.CardCode = CType(oForm.Items.Item("4").Specific, SAPbouiCOM.EditText).Value.ToString
                 oContacts.ContactPersonCode = CInt(oForm.DataSources.DBDataSources.Item("OPOR").GetValue("CntctCode", 0))
@@ -64,6 +64,7 @@ Public Class frmCommandeAchat
                 End If
 
                 If oContacts.Add <> 0 Then
+                    SBOapp.MessageBox("La création de l'activité a échoué : " & SBOcomp.GetLastErrorDescription)
                 Else
                     SBOapp.ActivateMenuItem("2563")
 
