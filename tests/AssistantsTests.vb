@@ -87,6 +87,9 @@ Public Class AssistantsTests
         ' The case type bills the break hours too.
         F.Run("set IXVINOR_AA GR_3 ""Heures de pause"" 0 2")
         Assert.Equal("210", Cell("IXVINOR_AA", "GR_3", "Total", 0))
+        ' An end date after the start date is kept.
+        F.Run("set IXVINOR_AA GR_3 ""Date de fin"" 0 20240103")
+        Assert.Equal("03/01/2024", Cell("IXVINOR_AA", "GR_3", "Date de fin", 0))
         F.Run("close IXVINOR_AA")
     End Sub
 
@@ -207,6 +210,23 @@ Public Class AssistantsTests
         Assert.Contains("n'est pas autorisée", F.Run("press IXVINOR_VCom bValid"))
         Assert.Equal(0L, CLng(F.Scalar("SELECT COUNT(*) FROM ORDR WHERE CardCode = 'L4108'")))
         F.Run("close IXVINOR_VCom")
+    End Sub
+
+    <Fact>
+    Public Sub AServiceWithoutNextCaseNumberStopsTheValidation()
+        TypeDossierTV()
+        ' The user's own service, the only one offered, with its next number left empty.
+        Dim nxt = F.Scalar("SELECT U_IXVINOR_Next FROM OUDP WHERE Code = 1")
+        Sql("UPDATE OUDP SET U_IXVINOR_Next = '' WHERE Code = 1")
+        Try
+            Dim n = Devis("C0001", 100)
+            Assistant(1)
+            Assert.Contains("sans prochain numéro de dossier", F.Run("press IXVINOR_VCom bValid"))
+            Assert.Equal(0L, CLng(F.Scalar("SELECT COUNT(*) FROM RDR1 WHERE BaseType = 23 AND BaseEntry = ?", n)))
+        Finally
+            Sql("UPDATE OUDP SET U_IXVINOR_Next = ? WHERE Code = 1", nxt)
+            F.Run("close IXVINOR_VCom")
+        End Try
     End Sub
 
     <Fact>

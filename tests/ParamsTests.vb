@@ -220,6 +220,18 @@ Public Class ParamsTests
     End Sub
 
     <Fact>
+    Public Sub PurchaseOrderActivityIgnoresAnActivityOfAnotherDocumentWithTheSameEntry()
+        Exec("INSERT INTO ""@IXVINOR_DOSSIER"" (""Code"", ""Name"", ""U_Libelle"", ""U_CardCode"") VALUES ('PRM065', 'PRM065', 'Achat', 'C0001')")
+        If Not modSDOne.SBOapp.Menus.Item("6913").Checked Then F.Run("menu 6913")
+        F.Run("open 142", "set 142 4 F0001", "set -142 U_IXVINOR_Dossier PRM065", "set 142 38 1 1 MAT-001", "set 142 38 U_IXVINOR_Dossier 1 PRM065", "press 142 1", "close 142")
+        Dim e = F.Scalar("SELECT MAX(""DocEntry"") FROM OPOR").ToString
+        ' An activity of a sales order whose entry is the purchase order's.
+        Exec("INSERT INTO OCLG (""ClgCode"", ""CardCode"", ""Recontact"", ""DocType"", ""DocEntry"") VALUES (90650, 'C0001', CURRENT_DATE, '17', ?)", e)
+        Assert.DoesNotContain("déjà été créée", F.Run($"open 142 {e}", "press 142 1"))
+        Assert.Equal("1", F.Scalar("SELECT COUNT(*) FROM OCLG WHERE ""DocType"" = '22' AND ""DocEntry"" = ?", e).ToString)
+    End Sub
+
+    <Fact>
     Public Sub J18_EmployeeRateSavedInTheEmployeesTableLeavesTheirOtherFields()
         Exec("INSERT INTO OHEM (""empID"", ""firstName"", ""lastName"") VALUES (9030, 'Sans', 'Utilisateur')")
         Dim row = F.Scalar("SELECT COUNT(*) FROM OHEM WHERE ""empID"" < 9030").ToString
