@@ -161,15 +161,13 @@ Partial Public Class frmAssistantActivites
                                                 'Si GR_4 = 0
                                                 lRetCode = SBOapp.MessageBox("Vos dossiers n'ont pas de commande ou de facture de prépaiement dans lequel il y a des articles de prestation, voulez-vous créer ces activités sans les liées à des ligne de document ?", 1, "Oui", "Non", "")
                                                 If lRetCode <> 1 Then Exit Sub
-                                                CreationActiviteGR_3(pFormUID)
-                                                oForm.Close()
+                                                If CreationActiviteGR_3(pFormUID) Then oForm.Close()
                                             Else
                                                 'si GR_4 > 0 
                                                 oForm.PaneLevel = 4
                                             End If
                                         Case 2
-                                            CreationActiviteGR_3(pFormUID)
-                                            oForm.Close()
+                                            If CreationActiviteGR_3(pFormUID) Then oForm.Close()
                                     End Select
                                 Else
                                     'Le point d'entrée est la fenêtre de commande
@@ -178,8 +176,7 @@ Partial Public Class frmAssistantActivites
 
                                     Select Case lRetCode
                                         Case 1
-                                            CreationActiviteGR_3(pFormUID)
-                                            oForm.Close()
+                                            If CreationActiviteGR_3(pFormUID) Then oForm.Close()
                                     End Select
                                 End If
                         End Select
@@ -222,8 +219,7 @@ Partial Public Class frmAssistantActivites
                     Case "BU_T"
                         Select Case oForm.PaneLevel
                             Case 4
-                                CreationActiviteGR_3(pFormUID)
-                                oForm.Close()
+                                If CreationActiviteGR_3(pFormUID) Then oForm.Close()
                         End Select
 
                     Case "BU_AA"
@@ -445,9 +441,9 @@ Partial Public Class frmAssistantActivites
 
     ''' <summary>
     ''' Creates one activity per GR_3 row inside a single transaction. The first failed Add rolls
-    ''' back every row already added and stops.
+    ''' back every row already added and stops, and False is returned so the form stays open.
     ''' </summary>
-    Private Shared Sub CreationActiviteGR_3(ByVal pFormUID As String)
+    Private Shared Function CreationActiviteGR_3(ByVal pFormUID As String) As Boolean
         Dim frmWait As New clsWaiter
         frmWait.Show("Création en cours." & vbCrLf & "Merci de bien vouloir patienter...", "CC")
         Dim oGrid As SAPbouiCOM.Grid = SBOapp.Forms.Item(pFormUID).Items.Item("GR_3").Specific
@@ -612,7 +608,7 @@ Partial Public Class frmAssistantActivites
                     SBOTools.SetStatusBarMessage("La création de l'activité a échouée : " & sErr, SAPbouiCOM.BoMessageTime.bmt_Long, True)
                     oRecordSet = Nothing
                     frmWait.Close()
-                    Exit Sub
+                    Exit Function
                 Else
                     '' relations
                     If Not hashLiaisons.ContainsKey(itemCode) And itemCode <> "" Then
@@ -626,15 +622,16 @@ Partial Public Class frmAssistantActivites
             oRecordSet = Nothing
             frmWait.Close()
             SBOTools.StatusBarSetText(ex.Message, SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Success)
-            Exit Sub
+            Exit Function
         End Try
 
         SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit, True, 3, False, "Opération annulée")
         oRecordSet = Nothing
         frmWait.Close()
         SBOTools.StatusBarSetText("Les activités ont été créés.", SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Success)
+        Return True
 
-    End Sub
+    End Function
 
     ''' <summary>
     ''' Places pane 4 items as percentages of the form size. Example for a 900 × 600 form: GR_4 is

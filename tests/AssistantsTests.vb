@@ -90,6 +90,9 @@ Public Class AssistantsTests
         ' An end date after the start date is kept.
         F.Run("set IXVINOR_AA GR_3 ""Date de fin"" 0 20240103")
         Assert.Equal("03/01/2024", Cell("IXVINOR_AA", "GR_3", "Date de fin", 0))
+        ' An activity the server refuses (unknown partner) leaves the form open with its rows.
+        Assert.Contains("a échouée", F.Run("set IXVINOR_AA GR_3 Partenaire 0 C9999", "answer 2", "press IXVINOR_AA BU_S"))
+        Assert.Contains("IXVINOR_AA", F.Run("forms"))
         F.Run("close IXVINOR_AA")
     End Sub
 
