@@ -204,7 +204,8 @@ Partial Public Class FrmTaches
             ' The selected row is in grid order and GetDataTableRowIndex maps it to the data table
             ' row. The task is refused if a tracking row refers to it or to one of its sub-tasks,
             ' which the delete below removes with it.
-            orecordset.DoQuery("Select 1 from ""@IXVINOR_SUIVITACHE"" where ""U_Tache"" in (Select ""Code"" from ""@IXVINOR_TACHE"" where ""Code""='" + Replace(CStr(ogrid.DataTable.GetValue("Code Tache", ogrid.GetDataTableRowIndex(ogrid.Rows.SelectedRows.Item(0, BoOrderType.ot_RowOrder)))), "'", "''") + "' Or ""U_TacheSup""='" + Replace(CStr(ogrid.DataTable.GetValue("Code Tache", ogrid.GetDataTableRowIndex(ogrid.Rows.SelectedRows.Item(0, BoOrderType.ot_RowOrder)))), "'", "''") + "') ")
+            Dim sCodeTache As String = Replace(CStr(ogrid.DataTable.GetValue("Code Tache", ogrid.GetDataTableRowIndex(ogrid.Rows.SelectedRows.Item(0, BoOrderType.ot_RowOrder)))), "'", "''")
+            orecordset.DoQuery("Select 1 from ""@IXVINOR_SUIVITACHE"" where ""U_Tache"" in (Select ""Code"" from ""@IXVINOR_TACHE"" where ""Code""='" + sCodeTache + "' Or ""U_TacheSup""='" + sCodeTache + "') ")
 
             '     suiviactivite
             If Not orecordset.EoF Then
@@ -213,7 +214,7 @@ Partial Public Class FrmTaches
             End If
 
             ' The task is also refused if a folder refers to it or to one of its sub-tasks.
-            orecordset.DoQuery("Select 1 from ""@IXVINOR_TACHESDOSSIERS"" where ""U_IdTache"" in (Select ""Code"" from ""@IXVINOR_TACHE"" where ""Code"" ='" + Replace(CStr(ogrid.DataTable.GetValue("Code Tache", ogrid.GetDataTableRowIndex(ogrid.Rows.SelectedRows.Item(0, BoOrderType.ot_RowOrder)))), "'", "''") + "' Or ""U_TacheSup""='" + Replace(CStr(ogrid.DataTable.GetValue("Code Tache", ogrid.GetDataTableRowIndex(ogrid.Rows.SelectedRows.Item(0, BoOrderType.ot_RowOrder)))), "'", "''") + "') ")
+            orecordset.DoQuery("Select 1 from ""@IXVINOR_TACHESDOSSIERS"" where ""U_IdTache"" in (Select ""Code"" from ""@IXVINOR_TACHE"" where ""Code"" ='" + sCodeTache + "' Or ""U_TacheSup""='" + sCodeTache + "') ")
 
             If Not orecordset.EoF Then
 

@@ -145,9 +145,8 @@ Public Class frmCbLigne
         Catch ex As Exception
             ' This unfreezes the calling form so that a failed copy does not leave it frozen,
             ' unless that form is already closed.
-            If SBOTools.FormExists(SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("FormUID").ValueEx) Then
-                SBOforms.Item(SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("FormUID").ValueEx).Freeze(False)
-            End If
+            Dim sCallingForm As String = SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("FormUID").ValueEx
+            If SBOTools.FormExists(sCallingForm) Then SBOforms.Item(sCallingForm).Freeze(False)
             SBOTools.SetStatusBarMessage("SD-One : frmCbLigne : itemEvent : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Long, True)
         End Try
     End Sub

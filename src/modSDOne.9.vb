@@ -96,39 +96,40 @@ Partial Module modSDOne
 
         ' Entries for existing menus get "UDT" plus that menu's UID as their UniqueID, and are
         ' added only when that menu exists and the parameter folders they hang under were added.
-        If SBOTools.HasAuth("IXVINOR_SD-One_Param") <> "N" AndAlso SBOapp.Menus.Exists("3590") Then
+        Dim bParamFolders As Boolean = SBOTools.HasAuth("IXVINOR_SD-One_Param") <> "N"
+        If bParamFolders AndAlso SBOapp.Menus.Exists("3590") Then
             oXML += "        <Menu Checked=""0"" Enabled=""1"" FatherUID=""IXVINOR_SD-One_ParamTemps"" String=""Salariés"" Type=""1"" UniqueID=""UDT3590""></Menu>"
         End If
         ' User tables under 51200 are matched by a case-insensitive prefix of their title; the new
         ' entry's UniqueID is "UDT" plus the matched menu's UID.
         For Each frmGen As SAPbouiCOM.MenuItem In CType(SBOapp.Menus.Item("51200"), SAPbouiCOM.IMenuItem).SubMenus
             If frmGen.String.ToUpper.StartsWith("IXVINOR_PARAMHORAIRE") Then
-                If SBOTools.HasAuth("IXVINOR_SD-One_Param") <> "N" AndAlso SBOTools.HasAuthOnUDT("IXVINOR_PARAMHORAIRES") <> "N" Then
+                If bParamFolders AndAlso SBOTools.HasAuthOnUDT("IXVINOR_PARAMHORAIRES") <> "N" Then
                     oXML += "        <Menu Checked=""0"" Enabled=""1"" FatherUID=""IXVINOR_SD-One_ParamTemps"" String=""Horaires"" Type=""1"" UniqueID=""UDT" & frmGen.UID & """></Menu>"
                 End If
             End If
             If frmGen.String.ToUpper.StartsWith("IXVINOR_PARAMTEMPS") Then
-                If SBOTools.HasAuth("IXVINOR_SD-One_Param") <> "N" AndAlso SBOTools.HasAuthOnUDT("IXVINOR_PARAMTEMPS") <> "N" Then
+                If bParamFolders AndAlso SBOTools.HasAuthOnUDT("IXVINOR_PARAMTEMPS") <> "N" Then
                     oXML += "        <Menu Checked=""0"" Enabled=""1"" FatherUID=""IXVINOR_SD-One_ParamTemps"" String=""Valorisation des temps"" Type=""1"" UniqueID=""UDT" & frmGen.UID & """></Menu>"
                 End If
             End If
             If frmGen.String.ToUpper.StartsWith("IXVINOR_DOSSIERSTYPE") Then
-                If SBOTools.HasAuth("IXVINOR_SD-One_Param") <> "N" AndAlso SBOTools.HasAuthOnUDT("IXVINOR_DOSSIERSTYPE") <> "N" Then
+                If bParamFolders AndAlso SBOTools.HasAuthOnUDT("IXVINOR_DOSSIERSTYPE") <> "N" Then
                     oXML += "        <Menu Checked=""0"" Enabled=""1"" FatherUID=""IXVINOR_SD-One_ParamDossiers"" String=""Type de dossier"" Type=""1"" UniqueID=""UDT" & frmGen.UID & """></Menu>"
                 End If
             End If
             If frmGen.String.ToUpper.StartsWith("IXVINOR_FRAISTYPE") Then
-                If SBOTools.HasAuth("IXVINOR_SD-One_Param") <> "N" AndAlso SBOTools.HasAuthOnUDT("IXVINOR_FRAISTYPE") <> "N" Then
+                If bParamFolders AndAlso SBOTools.HasAuthOnUDT("IXVINOR_FRAISTYPE") <> "N" Then
                     oXML += "        <Menu Checked=""0"" Enabled=""1"" FatherUID=""IXVINOR_SD-One_ParamFrais"" String=""Type de frais"" Type=""1"" UniqueID=""UDT" & frmGen.UID & """></Menu>"
                 End If
             End If
             If frmGen.String.ToUpper.StartsWith("IXVINOR_TACHESTATUS") Then
-                If SBOTools.HasAuth("IXVINOR_SD-One_Param") <> "N" AndAlso SBOTools.HasAuthOnUDT("IXVINOR_TACHESTATUS") <> "N" Then
+                If bParamFolders AndAlso SBOTools.HasAuthOnUDT("IXVINOR_TACHESTATUS") <> "N" Then
                     oXML += "        <Menu Checked=""0"" Enabled=""1"" FatherUID=""IXVINOR_SD-One_ParamTaches"" String=""Statut de tâche"" Type=""1"" UniqueID=""UDT" & frmGen.UID & """></Menu>"
                 End If
             End If
             If frmGen.String.ToUpper.StartsWith("IXVINOR_DOSSIERSTATUS") Then
-                If SBOTools.HasAuth("IXVINOR_SD-One_Param") <> "N" AndAlso SBOTools.HasAuthOnUDT("IXVINOR_DOSSIERSTATUS") <> "N" Then
+                If bParamFolders AndAlso SBOTools.HasAuthOnUDT("IXVINOR_DOSSIERSTATUS") <> "N" Then
                     oXML += "        <Menu Checked=""0"" Enabled=""1"" FatherUID=""IXVINOR_SD-One_ParamDossiers"" String=""Statut supplémentaires de dossier"" Type=""1"" UniqueID=""UDT" & frmGen.UID & """></Menu>"
                 End If
             End If
@@ -137,7 +138,7 @@ Partial Module modSDOne
         If SBOTools.HasAuth("IXVINOR_OptSaisie") <> "N" Then
             oXML += "        <Menu Checked=""0"" Enabled=""1"" FatherUID=""IXVINOR_SD-One_ParamTemps"" String=""Options des ZUs Activités"" Type=""1"" UniqueID=""IXVINOR_OptSaisie""></Menu>"
         End If
-        If SBOTools.HasAuth("IXVINOR_SD-One_Param") <> "N" AndAlso SBOapp.Menus.Exists("8457") Then
+        If bParamFolders AndAlso SBOapp.Menus.Exists("8457") Then
             oXML += "        <Menu Checked=""0"" Enabled=""1"" FatherUID=""IXVINOR_SD-One_ParamDossiers"" String=""Projets"" Type=""1"" UniqueID=""UDT8457""></Menu>"
         End If
         If SBOTools.HasAuth("IXVINOR_NumDossier") <> "N" Then
