@@ -223,8 +223,10 @@ Namespace SAPbobsCOM
             End If
             If Recontact = Date.MinValue Then Recontact = Today
             If StartTime = Date.MinValue Then StartTime = New Date(1899, 12, 30).Add(Now.TimeOfDay)
-            If EndDuedate = Date.MinValue Then EndDuedate = Recontact
-            If EndTime = Date.MinValue Then EndTime = StartTime.AddMinutes(If(Duration > 0, Duration, 15))
+            ' The default end runs on from the start, into the next day when the start is late in the evening.
+            Dim defaultEnd As Date = Recontact.Date.Add(StartTime.TimeOfDay).AddMinutes(If(Duration > 0, Duration, 15))
+            If EndDuedate = Date.MinValue Then EndDuedate = If(EndTime = Date.MinValue, defaultEnd.Date, Recontact)
+            If EndTime = Date.MinValue Then EndTime = New Date(1899, 12, 30).Add(defaultEnd.TimeOfDay)
             Duration = (EndDuedate.Date.AddHours(EndTime.Hour).AddMinutes(EndTime.Minute) - Recontact.Date.AddHours(StartTime.Hour).AddMinutes(StartTime.Minute)).TotalMinutes
             If Duration < 0 Then Throw New DIError(-5002, "La fin de l'activité précède son début")
             If Closed = BoYesNoEnum.tYES AndAlso CloseDate = Date.MinValue Then CloseDate = Today
