@@ -83,7 +83,6 @@ Partial Public Class frmDossier
     Public Shared Sub checkDossierVentes(ByVal pFormUID As String, ByRef bubbleevent As Boolean, Optional ByVal pLigneMatrixUID As String = "38")
 
         Try
-            Dim dtDeb As Date = Now
             Dim sCodeDossier As String
             sCodeDossier = SBOforms.Item(pFormUID).DataSources.DBDataSources.Item(0).GetValue("U_IXVINOR_Dossier", 0).Trim
 
@@ -106,24 +105,24 @@ Partial Public Class frmDossier
                     Dim rep As Integer
                     ' When no question is asked, only lines with an empty code get the header
                     ' code. Answering yes overwrites every line, and answering no changes nothing.
-                    Dim GiveUphEader2Line As en_ModeAppyCodeDossierHeader2Lines = en_ModeAppyCodeDossierHeader2Lines.WithoutCodeOnly
+                    Dim modeApplyHeader2Lines As en_ModeApplyCodeDossierHeader2Lines = en_ModeApplyCodeDossierHeader2Lines.WithoutCodeOnly
 
                     If bAsk4DocHeaderLine2LinesFlag Then
 
                         rep = SBOapp.MessageBox("Les lignes du documents n'ont pas toutes le dossier de l'entête. Voulez-vous mettre à jour les lignes du document ?", 1, "Oui", "Non")
                         If rep = 1 Then
-                            GiveUphEader2Line = en_ModeAppyCodeDossierHeader2Lines.All
+                            modeApplyHeader2Lines = en_ModeApplyCodeDossierHeader2Lines.All
                         Else
-                            GiveUphEader2Line = en_ModeAppyCodeDossierHeader2Lines.None
+                            modeApplyHeader2Lines = en_ModeApplyCodeDossierHeader2Lines.None
                         End If
                     End If
-                    If GiveUphEader2Line = en_ModeAppyCodeDossierHeader2Lines.None Then Exit For
+                    If modeApplyHeader2Lines = en_ModeApplyCodeDossierHeader2Lines.None Then Exit For
                     For idl As Integer = 1 To oMtx.VisualRowCount
 
                         ' An error on one cell is ignored so the remaining lines are still
                         ' updated.
                         Try
-                            If GiveUphEader2Line = en_ModeAppyCodeDossierHeader2Lines.All OrElse (GiveUphEader2Line = en_ModeAppyCodeDossierHeader2Lines.WithoutCodeOnly AndAlso CType(ocolDos.Cells.Item(idl).Specific, SAPbouiCOM.EditText).Value = "") Then
+                            If modeApplyHeader2Lines = en_ModeApplyCodeDossierHeader2Lines.All OrElse (modeApplyHeader2Lines = en_ModeApplyCodeDossierHeader2Lines.WithoutCodeOnly AndAlso CType(ocolDos.Cells.Item(idl).Specific, SAPbouiCOM.EditText).Value = "") Then
                                 CType(ocolDos.Cells.Item(idl).Specific, SAPbouiCOM.EditText).Value = sCodeDossier
                             End If
                         Catch ex As Exception
@@ -187,10 +186,7 @@ FIN:
     ''' </summary>
     Public Function CheckSaisie() As String
         Try
-            Dim sChampKO As Integer = 0
-            Dim dtDeb As Date = Now
             Dim sChampItem As String
-            Dim bStop As Boolean
             Dim itemSAP As SAPbouiCOM.Item
 
             For Each sChamp As String In Champ_Obligatoires
@@ -227,7 +223,6 @@ FIN:
     'check if Dossier (Project) is already used or valid
     Private Shared Function DossierValid(ByVal codeDossier As String) As Boolean
         Try
-            Dim dtDeb As Date = Now
             Dim oRs As SAPbobsCOM.Recordset
             oRs = SBOcomp.GetBusinessObject(BoObjectTypes.BoRecordset)
             oRs.DoQuery("Select 1 from ""@IXVINOR_DOSSIER"" where ""Code""='" & codeDossier.Trim.Replace("'", "''") & "'")
@@ -245,7 +240,6 @@ FIN:
 
     Public Sub LoadStaticInfos()
         Try
-            Dim dtDeb As Date = Now
             Dim oCombo As SAPbouiCOM.ComboBox
             Dim oRs As SAPbobsCOM.Recordset
             oRs = SBOcomp.GetBusinessObject(BoObjectTypes.BoRecordset)
