@@ -6,11 +6,9 @@ Partial Public Class frmDossier
 
     Private Sub AddPJ()
         Try
-            Dim startime As Date = Now
             Dim frmProg As New frmMessageBulle
 
             Dim Dossier As String = DirectCast(SboFormItems.Item("tCodeDos").Specific, SAPbouiCOM.EditText).Value.ToString
-            Dim LitD As SAPbobsCOM.Recordset = DirectCast(SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset), SAPbobsCOM.Recordset)
 
             Dim Utable As SAPbobsCOM.UserTable = SBOcomp.UserTables.Item("IXVINOR_DOSSIER_PJ")
 
@@ -98,7 +96,6 @@ Partial Public Class frmDossier
 
     Private Sub RemovePJ()
         Try
-            Dim startime As Date = Now
             Dim GChoix As SAPbouiCOM.Grid = SboFormItems.Item("ZeGridPJ").Specific
             ' Only the first selected row, in row order, is used.
             Dim Row As Integer = GChoix.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)
@@ -130,7 +127,6 @@ Partial Public Class frmDossier
 
     Private Sub OpenPJ()
         Try
-            Dim startime As Date = Now
             Dim GChoix As SAPbouiCOM.Grid = SboFormItems.Item("ZeGridPJ").Specific
             Dim Row As Integer = GChoix.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)
             Dim Code As String = GChoix.DataTable.GetValue("Code", GChoix.GetDataTableRowIndex(Row))
@@ -140,9 +136,8 @@ Partial Public Class frmDossier
             If UType.GetByKey(Code) Then
                 Dim FilePath As String = UType.UserFields.Fields.Item("U_FileAccess").Value.ToString
 
-                Dim myProcess As New Process
                 ' The file opens in whatever application the shell associates with it.
-                myProcess = Process.Start(FilePath)
+                Process.Start(FilePath)
             End If
         Catch ex As Exception
             LogError("frmDossier.OpenPJ", ex, "")

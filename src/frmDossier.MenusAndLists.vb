@@ -71,7 +71,6 @@ Partial Public Class frmDossier
     End Sub
 
     Private Sub Form_MenuEvent(ByRef pEvent As MenuEvent, ByRef pBubbleEvent As Boolean)
-        Dim LaDatemodif As String = Now
         Try
             ' Menu events raised while another form is active are ignored.
             If SBOTools.SboActiveForm.TypeEx <> "IXVINOR_Dossier" Then Exit Try
@@ -131,7 +130,6 @@ Partial Public Class frmDossier
     End Sub
 
     Public Sub ChooseFromList_CodeCli(ByRef pevent As ItemEvent)
-        Dim LaDatemodif As String = Now
         Try
             ' A cancelled pick returns no selection and leaves the customer as it was.
             If Not pevent Is Nothing AndAlso Not CObj(pevent).SelectedObjects Is Nothing Then
@@ -154,7 +152,6 @@ Partial Public Class frmDossier
     End Sub
     Public Sub ChooseFromList_ZeGrid(ByRef pevent As ItemEvent)
         Try
-            Dim LaDatemodif As String = Now
             Dim ZeGrid As Grid
             Dim Rs As SAPbobsCOM.Recordset
             Rs = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
@@ -194,7 +191,6 @@ Partial Public Class frmDossier
         End Try
     End Sub
     Public Sub ChooseFromList_Documents(ByRef pevent As ChooseFromListEvent)
-        Dim LaDatemodif As String = Now
         Try
             Dim Rs As SAPbobsCOM.Recordset
             Rs = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
