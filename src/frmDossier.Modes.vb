@@ -36,15 +36,10 @@ Partial Public Class frmDossier
 
     Public Sub setNewMode()
         Try
-            Dim Start As Date
-            Start = Now
-
             Dim lSBOUserDtSrc As UserDataSources
             lSBOUserDtSrc = SboUserDataSources
 
             Dim lBob As SBObob = CType(SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoBridge), SBObob)
-            Dim oTest As Recordset
-            oTest = CType(SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset), Recordset)
 
             ' Only update mode asks for confirmation. Any answer but the first button leaves the
             ' form unchanged.
@@ -93,32 +88,28 @@ Partial Public Class frmDossier
 
             LoadCodeDossier()
 
-            Dim StringList As Dictionary(Of Integer, clsDossier.ZuDossier)
-            Dim ValuesList As Dictionary(Of Integer, clsDossier.ZuDossier)
+            Dim ZuList As Dictionary(Of Integer, clsDossier.ZuDossier)
 
-            StringList = clsDossier.GetListOfZuDossier()
-
-            ' Both names point to the same dictionary, not to a copy.
-            ValuesList = StringList
+            ZuList = clsDossier.GetListOfZuDossier()
 
             ' Keys are read as 0 to Count - 1, so they must run without gaps from 0. A missing key
             ' throws and ends the method in the catch.
-            For i = 0 To StringList.Count - 1
+            For i = 0 To ZuList.Count - 1
                 Dim fieldString As String
-                fieldString = StringList(i).Name
-                If ValuesList(i).Dflt <> "" Then
-                    Select Case StringList(i).TypeID
+                fieldString = ZuList(i).Name
+                If ZuList(i).Dflt <> "" Then
+                    Select Case ZuList(i).TypeID
                         Case "D"
                             ' Item UIDs are cut to 10 characters, e.g. "EDIT" + "Montant" gives
                             ' "EDITMontan". Dates and amounts go through SBObob so the text
                             ' matches the company's display format.
-                            SboFormItems.Item(Left("EDIT" + fieldString, 10)).Specific.String = lBob.Format_DateToString(CDate(ValuesList(i).Dflt)).Fields.Item(0).Value 'Date to SBOString
+                            SboFormItems.Item(Left("EDIT" + fieldString, 10)).Specific.String = lBob.Format_DateToString(CDate(ZuList(i).Dflt)).Fields.Item(0).Value 'Date to SBOString
                             Continue For
-                        Case "B" : SboFormItems.Item(Left("EDIT" + fieldString, 10)).Specific.String = lBob.Format_MoneyToString(CDbl(ValuesList(i).Dflt), SAPbobsCOM.BoMoneyPrecisionTypes.mpt_Sum).Fields.Item(0).Value ' Montant to SBOString
+                        Case "B" : SboFormItems.Item(Left("EDIT" + fieldString, 10)).Specific.String = lBob.Format_MoneyToString(CDbl(ZuList(i).Dflt), SAPbobsCOM.BoMoneyPrecisionTypes.mpt_Sum).Fields.Item(0).Value ' Montant to SBOString
                             Continue For
                         ' Numeric and alpha defaults are written raw to the data source "U_" +
                         ' name, also cut to 10 characters.
-                        Case "N", "M", "A" : lSBOUserDtSrc.Item(Left("U_" + fieldString, 10)).Value = ValuesList(i).Dflt 'Quantité et Alpha
+                        Case "N", "M", "A" : lSBOUserDtSrc.Item(Left("U_" + fieldString, 10)).Value = ZuList(i).Dflt 'Quantité et Alpha
                     End Select
                 End If
             Next i
@@ -136,9 +127,6 @@ Partial Public Class frmDossier
 
     Public Sub setFindMode()
         Try
-            Dim Start As Date
-            Start = Now
-
             ' AndAlso binds tighter than OrElse, so this prompts when the form is in update mode
             ' with a file code, or in add mode with a new code already filled in.
             If SboForm.Mode = BoFormMode.fm_UPDATE_MODE AndAlso CType(SboFormItems.Item("tCodeDos").Specific, EditText).Value.ToString.Length > 0 OrElse (CType(SboFormItems.Item("tNewDos").Specific, EditText).Value.ToString.Length > 0 AndAlso SboForm.Mode = BoFormMode.fm_ADD_MODE) Then
@@ -223,9 +211,6 @@ Partial Public Class frmDossier
 
     Public Sub InfosAdresse()
         Try
-            Dim Start As Date
-            Start = Now
-
             Dim oTest As Recordset
 
             oTest = CType(SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset), Recordset)

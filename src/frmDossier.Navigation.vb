@@ -19,7 +19,6 @@ Partial Public Class frmDossier
         Try
 
 
-            Dim dtStart As Date = Now
 
             Dim oRecSet As SAPbobsCOM.Recordset
             oRecSet = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
