@@ -71,7 +71,6 @@ Partial Public Class frmDossier
             ZeGridFrais = SboFormItems.Item("ZeGridFrai").Specific
             ZeGridTemp = SboFormItems.Item("ZeGridTemp").Specific
             ZeGridTache = SboFormItems.Item("ZeGridSui").Specific
-            Dim debChargement As Date = Now()
             FormLoadSettings("SD-One", FormUid, True, False, "")
             ResizeForm()
             ' Freeze the form while the data and settings below are loaded. It is unfrozen only
@@ -287,7 +286,7 @@ Partial Public Class frmDossier
             ' the order docEntry, which is also kept in a data source.
             If modeCreation = "Y" Then
                 SboUserDataSources.Item("modeCrea").ValueEx = "Y"
-                SboUserDataSources.Item("docEntry").ValueEx = docEntryCommande.ToString
+                SboUserDataSources.Item("docEntry").ValueEx = docEntryCommande
                 tWait.SetMessage("Remplissage des champs..." & vbCrLf & "Merci de bien vouloir patienter...")
                 RemplissageChamps(docEntryCommande)
             Else

@@ -19,7 +19,6 @@ Partial Public Class frmDossier
 
             isRunningStateDossierModifier = True
 
-            Dim MyDate As DateTime = Now()
             Dim RsLister As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             Dim RsItem As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             ' This is skipped in Find mode and when the code is empty, because a zero Length

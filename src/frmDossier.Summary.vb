@@ -30,7 +30,6 @@ Partial Public Class frmDossier
         Dim TotProdu As Decimal
         Dim IndSup As String
         Try
-            Dim start As Date = Now
 
             ' Stops unless the form is out of find mode, a job code is set and the summary pane
             ' (7) is showing.

@@ -12,10 +12,8 @@ Partial Public Class frmDossier
     ''' </summary>
     ''' <returns>True si réussite</returns>
     Function SaveSuivi(Optional pForce As Boolean = False) As Boolean
-        Dim d As DateTime = Now
         Try
             Dim oRecordSetTache As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-            Dim oRecordSet As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             ' Quotes are doubled so the case code can sit inside the SQL string literals of every
             ' query below.
             Dim ZeDossier As String = Replace(CType(SboFormItems.Item("tCodeDos").Specific, SAPbouiCOM.EditText).Value.ToString, "'", "''")
@@ -138,7 +136,6 @@ Partial Public Class frmDossier
     ''' <param name="row"></param>
     Private Sub checkDate(row As Integer)
         Try
-            Dim d As DateTime = Now
             ' The check runs only when the sub-task or late option is set.
             If SboUserDataSources.Item("SousTache").ValueEx <> "Y" And SboUserDataSources.Item("Retard").ValueEx <> "Y" Then Exit Sub
             ' The grid row number is turned into the data table row, which can differ when rows
@@ -164,8 +161,6 @@ Partial Public Class frmDossier
     ''' Supprime les lignes sélectionnée de la grille Tache
     ''' </summary>
     Private Sub RemoveTache()
-        Dim d As DateTime = Now
-        Dim oRecordSet As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
         Dim oRecordSetTache As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
         'Si le modèle Recettes de tâches est utilisé, on teste si une ligne groupe de tâches est sélectionnée -> suppression des tâches comprises

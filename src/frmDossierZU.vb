@@ -36,7 +36,6 @@ Public Class frmDossierZU
             SBOforms.Item(FormUID).EnableMenu("1289", False) 'Suivant
             SBOforms.Item(FormUID).EnableMenu("1290", False) 'Précédent
             SBOforms.Item(FormUID).EnableMenu("1288", False) 'Premier
-            Dim Forms As SAPbouiCOM.Form = SBOforms.Item(FormUID)
             LoadSelect(FormUID)
 
         Catch ex As Exception

@@ -195,7 +195,6 @@ Partial Public Class frmDossier
     '''<summary>Permet de charger le grid des frais par rapport à un dossier</summary>
     Public Sub LoadFrais()
         Try
-            Dim Trace As Date = Now()
             Dim rs As SAPbobsCOM.Recordset = CType(SBOcomp.GetBusinessObject(BoObjectTypes.BoRecordset), SAPbobsCOM.Recordset)
 
             If SboForm.PaneLevel = 5 Then
@@ -244,7 +243,6 @@ Partial Public Class frmDossier
 
     Public Sub LoadFraisPrice(ByVal pevent As SAPbouiCOM.ItemEvent)
         Try
-            Dim Trace As Date = Now()
             Dim CodeFrais As String
             Dim rs As SAPbobsCOM.Recordset = CType(SBOcomp.GetBusinessObject(BoObjectTypes.BoRecordset), SAPbobsCOM.Recordset)
             Dim col As SAPbouiCOM.ComboBoxColumn = CType(Me.ZeGridFrais.Columns.Item("Type"), SAPbouiCOM.ComboBoxColumn)
@@ -267,8 +265,6 @@ Partial Public Class frmDossier
 
     Private Sub SaveFrais()
         Try
-            Dim Trace As Date = Now()
-            Dim rs As SAPbobsCOM.Recordset = CType(SBOcomp.GetBusinessObject(BoObjectTypes.BoRecordset), SAPbobsCOM.Recordset)
             Dim CodeDossier As String = CType(SboFormItems.Item("tCodeDos").Specific, SAPbouiCOM.EditText).Value.ToString
             Dim oFrais As SD_One_Tools.clsFrais
 
