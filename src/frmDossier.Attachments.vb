@@ -101,15 +101,15 @@ Partial Public Class frmDossier
             Dim Row As Integer = GChoix.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)
             Dim Code As String = GChoix.DataTable.GetValue("Code", GChoix.GetDataTableRowIndex(Row))
 
-            Dim UType As SAPbobsCOM.UserTable = SBOcomp.UserTables.Item("IXVINOR_DOSSIER_PJ")
+            Dim UTable As SAPbobsCOM.UserTable = SBOcomp.UserTables.Item("IXVINOR_DOSSIER_PJ")
 
-            If UType.GetByKey(Code) Then
+            If UTable.GetByKey(Code) Then
                 ' The path is read before Remove, while the record is still loaded.
-                Dim FilePath As String = UType.UserFields.Fields.Item("U_FileAccess").Value.ToString
+                Dim FilePath As String = UTable.UserFields.Fields.Item("U_FileAccess").Value.ToString
 
                 ' The file is deleted only after the record is removed, so a failed removal leaves
                 ' both in place.
-                If UType.Remove <> 0 Then
+                If UTable.Remove <> 0 Then
                     SBOapp.MessageBox("Impossible de supprimer la pièce jointe sélectionner : " & SBOcomp.GetLastErrorDescription)
                 Else
                     ' The file stays while another attachment of the case, still in the grid, points to it.
@@ -131,10 +131,10 @@ Partial Public Class frmDossier
             Dim Row As Integer = GChoix.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)
             Dim Code As String = GChoix.DataTable.GetValue("Code", GChoix.GetDataTableRowIndex(Row))
 
-            Dim UType As SAPbobsCOM.UserTable = SBOcomp.UserTables.Item("IXVINOR_DOSSIER_PJ")
+            Dim UTable As SAPbobsCOM.UserTable = SBOcomp.UserTables.Item("IXVINOR_DOSSIER_PJ")
 
-            If UType.GetByKey(Code) Then
-                Dim FilePath As String = UType.UserFields.Fields.Item("U_FileAccess").Value.ToString
+            If UTable.GetByKey(Code) Then
+                Dim FilePath As String = UTable.UserFields.Fields.Item("U_FileAccess").Value.ToString
 
                 ' The file opens in whatever application the shell associates with it.
                 Process.Start(FilePath)

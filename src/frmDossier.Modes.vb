@@ -211,17 +211,17 @@ Partial Public Class frmDossier
 
     Public Sub InfosAdresse()
         Try
-            Dim oTest As Recordset
+            Dim oRsAdresse As Recordset
 
-            oTest = CType(SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset), Recordset)
+            oRsAdresse = CType(SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset), Recordset)
 
             ' With no address code, or no matching ship-to row, Adresse keeps its previous text.
             If SboUserDataSources.Item("CodeAdr").ValueEx.Length > 0 Then
-                oTest.DoQuery("select * from CRD1 where ""AdresType""='S' and ""CardCode""='" & Replace(SboUserDataSources.Item("CodeCli").ValueEx, "'", "''") & "' and ""Address""='" & Objets.StrClean(SboUserDataSources.Item("CodeAdr").ValueEx, False) & "'")
-                If Not oTest.EoF Then
+                oRsAdresse.DoQuery("select * from CRD1 where ""AdresType""='S' and ""CardCode""='" & Replace(SboUserDataSources.Item("CodeCli").ValueEx, "'", "''") & "' and ""Address""='" & Objets.StrClean(SboUserDataSources.Item("CodeAdr").ValueEx, False) & "'")
+                If Not oRsAdresse.EoF Then
                     ' Chr(13) splits the lines: street, block and county, then zip and city joined
                     ' by a space, e.g. "75001" and "Paris" give "75001 Paris".
-                    SboUserDataSources.Item("Adresse").ValueEx = oTest.Fields.Item("Street").Value.ToString & Chr(13) & oTest.Fields.Item("Block").Value.ToString & Chr(13) & oTest.Fields.Item("County").Value.ToString & Chr(13) & oTest.Fields.Item("ZipCode").Value.ToString & " " & oTest.Fields.Item("City").Value.ToString
+                    SboUserDataSources.Item("Adresse").ValueEx = oRsAdresse.Fields.Item("Street").Value.ToString & Chr(13) & oRsAdresse.Fields.Item("Block").Value.ToString & Chr(13) & oRsAdresse.Fields.Item("County").Value.ToString & Chr(13) & oRsAdresse.Fields.Item("ZipCode").Value.ToString & " " & oRsAdresse.Fields.Item("City").Value.ToString
                 End If
             End If
 
