@@ -6,11 +6,9 @@ Partial Public Class frmDossier
 
     Private Sub AddPJ()
         Try
-            Dim startime As Date = Now
             Dim frmProg As New frmMessageBulle
 
             Dim Dossier As String = DirectCast(SboFormItems.Item("tCodeDos").Specific, SAPbouiCOM.EditText).Value.ToString
-            Dim LitD As SAPbobsCOM.Recordset = DirectCast(SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset), SAPbobsCOM.Recordset)
 
             Dim Utable As SAPbobsCOM.UserTable = SBOcomp.UserTables.Item("IXVINOR_DOSSIER_PJ")
 
@@ -98,21 +96,20 @@ Partial Public Class frmDossier
 
     Private Sub RemovePJ()
         Try
-            Dim startime As Date = Now
             Dim GChoix As SAPbouiCOM.Grid = SboFormItems.Item("ZeGridPJ").Specific
             ' Only the first selected row, in row order, is used.
             Dim Row As Integer = GChoix.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)
             Dim Code As String = GChoix.DataTable.GetValue("Code", GChoix.GetDataTableRowIndex(Row))
 
-            Dim UType As SAPbobsCOM.UserTable = SBOcomp.UserTables.Item("IXVINOR_DOSSIER_PJ")
+            Dim UTable As SAPbobsCOM.UserTable = SBOcomp.UserTables.Item("IXVINOR_DOSSIER_PJ")
 
-            If UType.GetByKey(Code) Then
+            If UTable.GetByKey(Code) Then
                 ' The path is read before Remove, while the record is still loaded.
-                Dim FilePath As String = UType.UserFields.Fields.Item("U_FileAccess").Value.ToString
+                Dim FilePath As String = UTable.UserFields.Fields.Item("U_FileAccess").Value.ToString
 
                 ' The file is deleted only after the record is removed, so a failed removal leaves
                 ' both in place.
-                If UType.Remove <> 0 Then
+                If UTable.Remove <> 0 Then
                     SBOapp.MessageBox("Impossible de supprimer la pièce jointe sélectionner : " & SBOcomp.GetLastErrorDescription)
                 Else
                     ' The file stays while another attachment of the case, still in the grid, points to it.
@@ -130,19 +127,17 @@ Partial Public Class frmDossier
 
     Private Sub OpenPJ()
         Try
-            Dim startime As Date = Now
             Dim GChoix As SAPbouiCOM.Grid = SboFormItems.Item("ZeGridPJ").Specific
             Dim Row As Integer = GChoix.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)
             Dim Code As String = GChoix.DataTable.GetValue("Code", GChoix.GetDataTableRowIndex(Row))
 
-            Dim UType As SAPbobsCOM.UserTable = SBOcomp.UserTables.Item("IXVINOR_DOSSIER_PJ")
+            Dim UTable As SAPbobsCOM.UserTable = SBOcomp.UserTables.Item("IXVINOR_DOSSIER_PJ")
 
-            If UType.GetByKey(Code) Then
-                Dim FilePath As String = UType.UserFields.Fields.Item("U_FileAccess").Value.ToString
+            If UTable.GetByKey(Code) Then
+                Dim FilePath As String = UTable.UserFields.Fields.Item("U_FileAccess").Value.ToString
 
-                Dim myProcess As New Process
                 ' The file opens in whatever application the shell associates with it.
-                myProcess = Process.Start(FilePath)
+                Process.Start(FilePath)
             End If
         Catch ex As Exception
             LogError("frmDossier.OpenPJ", ex, "")
