@@ -189,8 +189,7 @@ Namespace SAPbouiCOM
         Public Function AddEx(CreationPackage As FormCreationParams) As Form
             Dim p = CreationPackage
             If String.IsNullOrEmpty(p.XmlData) Then Return Add(p.UniqueID, p.FormType, p.ObjectType)
-            Dim forms = Loader.LoadBatch(app, p.XmlData, p.UniqueID, p.FormType)
-            Return forms.LastOrDefault()
+            Return Loader.LoadBatch(app, p.XmlData, p.UniqueID, p.FormType).LastOrDefault()
         End Function
         Public Function Add(FormUID As String, Optional FormType As String = "", Optional ObjectType As String = "") As Form
             Dim f As New Form(app, FormUID, If(FormType = "", FormUID, FormType))

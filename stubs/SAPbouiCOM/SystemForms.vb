@@ -209,7 +209,7 @@ Namespace SAPbouiCOM
                 Next
             End If
             app.Forms.Register(f)
-            Dim side = UdfForm(app, f)
+            UdfForm(app, f)
             Ui.Raise(f, BoEventTypes.et_FORM_LOAD, "", True)
             Loader.Show(f)
             f.Mode = If(key = "", BoFormMode.fm_ADD_MODE, BoFormMode.fm_OK_MODE)

@@ -133,8 +133,7 @@ Namespace SAPbouiCOM
             If ct Is GetType(Date) Then
                 If empty Then Return New Date(1899, 12, 30)
                 If TypeOf v Is Date Then Return CDate(v).Date
-                Dim p = Parse(CStr(v), "D"c)
-                Return Date.ParseExact(p, "yyyyMMdd", CultureInfo.InvariantCulture)
+                Return Date.ParseExact(Parse(CStr(v), "D"c), "yyyyMMdd", CultureInfo.InvariantCulture)
             End If
             Dim n As Double = If(empty, 0, If(TypeOf v Is String, Double.Parse(Parse(CStr(v), "N"c), CultureInfo.InvariantCulture), Convert.ToDouble(v)))
             If ct Is GetType(Integer) Then Return CInt(Math.Round(n))
