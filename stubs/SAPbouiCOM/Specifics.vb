@@ -96,10 +96,6 @@ Namespace SAPbouiCOM
         End Property
     End Class
 
-    Public Class ExtendedEdit
-        Inherits EditText
-    End Class
-
     Public Class StaticText
         Inherits SpecificBase
         Public Property Caption As String

@@ -34,7 +34,7 @@ Namespace SAPbouiCOM
             Dim s As SpecificBase
             Select Case t
                 Case BoFormItemTypes.it_EDIT : s = New EditText
-                Case BoFormItemTypes.it_EXTEDIT : s = New ExtendedEdit
+                Case BoFormItemTypes.it_EXTEDIT : s = New EditText
                 Case BoFormItemTypes.it_COMBO_BOX, BoFormItemTypes.it_PANE_COMBO_BOX : s = New ComboBox
                 Case BoFormItemTypes.it_BUTTON_COMBO : s = New ButtonCombo
                 Case BoFormItemTypes.it_CHECK_BOX : s = New CheckBox
