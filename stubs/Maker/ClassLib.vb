@@ -119,7 +119,7 @@ Namespace IXVINOR_ClassLib
     Public Class ADOTools
 
         Public Shared Function QueryToDataTable(pConnection As ADODB.Connection, pSql As String, Optional pTableName As String = "") As DataTable
-            If pConnection Is Nothing OrElse pConnection.State = 0 Then Throw New InvalidOperationException("La connexion ADO n'est pas ouverte.")
+            If pConnection Is Nothing OrElse pConnection.State = ADODB.ObjectStateEnum.adStateClosed Then Throw New InvalidOperationException("La connexion ADO n'est pas ouverte.")
             Dim dt As DataTable = StandIn.Db.Query(pSql)
             If pTableName <> "" Then dt.TableName = pTableName
             Return dt
@@ -137,7 +137,7 @@ Namespace IXVINOR_ClassLib
             End Sub
 
             Public Shared Function Add(pName As String, pSql As String, pConnection As ADODB.Connection, pArgs As Collection, Optional pTimeout As Integer = 30) As Statement
-                If pConnection Is Nothing OrElse pConnection.State = 0 Then Throw New InvalidOperationException("La connexion ADO n'est pas ouverte.")
+                If pConnection Is Nothing OrElse pConnection.State = ADODB.ObjectStateEnum.adStateClosed Then Throw New InvalidOperationException("La connexion ADO n'est pas ouverte.")
                 Dim s As New Statement(pSql)
                 If pArgs IsNot Nothing Then
                     For Each a As Object In pArgs

@@ -59,7 +59,7 @@ Namespace IXVINOR_SBOClass
         End Function
 
         Public Shared Function GetADOcnx() As ADODB.Connection
-            If ADOcnx Is Nothing OrElse ADOcnx.State = 0 Then
+            If ADOcnx Is Nothing OrElse ADOcnx.State = ADODB.ObjectStateEnum.adStateClosed Then
                 ADOcnx = New ADODB.Connection()
                 ADOcnx.Open(StandIn.Settings.ConnectionString)
             End If

@@ -56,7 +56,7 @@ Namespace SAPbouiCOM
                 End If
                 Dim father = A(mn, "FatherUID")
                 Dim target = If(father <> "", app.Menus.Item(father).Subs, under)
-                Dim m = If(app.Menus.Find(id), target.Add(id, A(mn, "String"), CType(I(mn, "Type", 1), BoMenuType), I(mn, "Position", -1)))
+                Dim m = If(app.Menus.Find(id), target.Add(id, A(mn, "String"), CType(I(mn, "Type", BoMenuType.mt_STRING), BoMenuType), I(mn, "Position", -1)))
                 m.String = A(mn, "String", m.String)
                 m.Enabled = B(mn, "Enabled", True) : m.Checked = B(mn, "Checked", False) : m.Image = A(mn, "Image")
                 For Each sub_ In Kids(mn, "Menus/action")
@@ -86,12 +86,12 @@ Namespace SAPbouiCOM
             f.AutoManaged = B(fn, "AutoManaged", f.AutoManaged)
             f.SupportedModes = I(fn, "SupportedModes", f.SupportedModes)
             f.DefButton = A(fn, "default_button", f.DefButton)
-            If A(fn, "mode") <> "" Then f.Mode = CType(I(fn, "mode", 1), BoFormMode)
+            If A(fn, "mode") <> "" Then f.Mode = CType(I(fn, "mode", BoFormMode.fm_OK_MODE), BoFormMode)
             Dim ds = f.DataSources
             For Each d In Kids(fn, "datasources/DataTables/DataTable")
                 Dim t = ds.DataTables.Add(A(d, "Uid", A(d, "UniqueID")))
                 For Each c In Kids(d, "Columns/Column")
-                    t.Columns.Add(A(c, "Uid", A(c, "UniqueID")), CType(I(c, "Type", 1), BoFieldsType), I(c, "MaxLength", 0))
+                    t.Columns.Add(A(c, "Uid", A(c, "UniqueID")), CType(I(c, "Type", BoFieldsType.ft_AlphaNumeric), BoFieldsType), I(c, "MaxLength", 0))
                 Next
                 Dim q = d.SelectSingleNode("Query")
                 If q IsNot Nothing AndAlso q.InnerText.Trim <> "" Then t.ExecuteQuery(q.InnerText)
@@ -100,7 +100,7 @@ Namespace SAPbouiCOM
                 ds.DBDataSources.Add(A(d, "tablename"))
             Next
             For Each d In Kids(fn, "datasources/userdatasources/action/datasource")
-                If ds.UserDataSources.Find(A(d, "uid")) Is Nothing Then ds.UserDataSources.Add(A(d, "uid"), CType(I(d, "type", 9), BoDataType), I(d, "size", 10))
+                If ds.UserDataSources.Find(A(d, "uid")) Is Nothing Then ds.UserDataSources.Add(A(d, "uid"), CType(I(d, "type", BoDataType.dt_SHORT_TEXT), BoDataType), I(d, "size", 10))
             Next
             For Each act In Kids(fn, "Menus/action")
                 For Each m In Kids(act, "Menu")
@@ -113,15 +113,15 @@ Namespace SAPbouiCOM
                 Dim cons = cfl.GetConditions()
                 For Each cn In Kids(c, "conditions/condition")
                     Dim x = cons.Add()
-                    x.Alias = A(cn, "alias") : x.CondVal = A(cn, "cond_value") : x.Operation = CType(I(cn, "operation", 1), BoConditionOperation)
-                    x.Relationship = CType(I(cn, "relationship", 0), BoConditionRelationship)
+                    x.Alias = A(cn, "alias") : x.CondVal = A(cn, "cond_value") : x.Operation = CType(I(cn, "operation", BoConditionOperation.co_EQUAL), BoConditionOperation)
+                    x.Relationship = CType(I(cn, "relationship", BoConditionRelationship.cr_NONE), BoConditionRelationship)
                 Next
             Next
             For Each act In Kids(fn, "items/action")
                 Select Case A(act, "type").ToLower
                     Case "add"
                         For Each n In Kids(act, "item")
-                            Dim it = f.Items.Add(A(n, "uid"), CType(I(n, "type", 8), BoFormItemTypes))
+                            Dim it = f.Items.Add(A(n, "uid"), CType(I(n, "type", BoFormItemTypes.it_STATIC), BoFormItemTypes))
                             ApplyItem(it, n)
                         Next
                     Case "update"
@@ -185,7 +185,7 @@ Namespace SAPbouiCOM
                     For Each gc In Kids(sp, "GridColumns/GridColumn")
                         If g.DataTable.T.Columns.IndexOf(A(gc, "UniqueID")) < 0 Then Continue For
                         Dim c = g.Columns.Item(A(gc, "UniqueID"))
-                        c.Type = CType(I(gc, "Type", 16), BoGridColumnType)
+                        c.Type = CType(I(gc, "Type", BoGridColumnType.gct_EditText), BoGridColumnType)
                         c = g.Columns.Item(A(gc, "UniqueID"))
                         c.Editable = B(gc, "Editable", True) : c.Visible = B(gc, "Visible", True)
                         If A(gc, "TitleObject") <> "" Then c.TitleObject.Caption = A(gc, "TitleObject")
@@ -197,7 +197,7 @@ Namespace SAPbouiCOM
                 Dim m = CType(s, Matrix)
                 m.SelectionMode = CType(I(sp, "SelectionMode", m.SelectionMode), BoMatrixSelect)
                 For Each cn In Kids(sp, "columns/action/column")
-                    Dim c = m.Columns.Add(A(cn, "uid"), CType(I(cn, "type", 16), BoFormItemTypes))
+                    Dim c = m.Columns.Add(A(cn, "uid"), CType(I(cn, "type", BoFormItemTypes.it_EDIT), BoFormItemTypes))
                     c.TitleObject.Caption = A(cn, "title") : c.Description = A(cn, "description")
                     c.Visible = B(cn, "visible", True) : c.Editable = B(cn, "editable", True)
                     c.Width = I(cn, "width", 80) : c.DisplayDesc = B(cn, "disp_desc", False)
