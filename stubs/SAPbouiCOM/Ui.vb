@@ -34,7 +34,7 @@ Namespace SAPbouiCOM
             Dim s As SpecificBase
             Select Case t
                 Case BoFormItemTypes.it_EDIT : s = New EditText
-                Case BoFormItemTypes.it_EXTEDIT : s = New ExtendedEdit
+                Case BoFormItemTypes.it_EXTEDIT : s = New EditText
                 Case BoFormItemTypes.it_COMBO_BOX, BoFormItemTypes.it_PANE_COMBO_BOX : s = New ComboBox
                 Case BoFormItemTypes.it_BUTTON_COMBO : s = New ButtonCombo
                 Case BoFormItemTypes.it_CHECK_BOX : s = New CheckBox
@@ -133,8 +133,7 @@ Namespace SAPbouiCOM
             If ct Is GetType(Date) Then
                 If empty Then Return New Date(1899, 12, 30)
                 If TypeOf v Is Date Then Return CDate(v).Date
-                Dim p = Parse(CStr(v), "D"c)
-                Return Date.ParseExact(p, "yyyyMMdd", CultureInfo.InvariantCulture)
+                Return Date.ParseExact(Parse(CStr(v), "D"c), "yyyyMMdd", CultureInfo.InvariantCulture)
             End If
             Dim n As Double = If(empty, 0, If(TypeOf v Is String, Double.Parse(Parse(CStr(v), "N"c), CultureInfo.InvariantCulture), Convert.ToDouble(v)))
             If ct Is GetType(Integer) Then Return CInt(Math.Round(n))
