@@ -1,6 +1,6 @@
 Imports System.Text.RegularExpressions
 
-''' <summary>J19–J22: the activity, service invoicing, purchase invoicing and quotation validation assistants.</summary>
+''' <summary>The activity, service invoicing, purchase invoicing and quotation validation assistants.</summary>
 <Collection("AddOn")>
 Public Class AssistantsTests
     Private ReadOnly F As AddOnFixture

@@ -1,6 +1,6 @@
 Imports System.Reflection
 
-''' <summary>J5-J9, the case card (frmDossier): cases, tasks, times, documents, expenses, attachments.</summary>
+''' <summary>The case card (frmDossier): cases, tasks, times, documents, expenses, attachments.</summary>
 <Collection("AddOn")>
 Public Class DossierTests
     Private ReadOnly F As AddOnFixture
@@ -32,7 +32,7 @@ Public Class DossierTests
     End Function
 
     <Fact>
-    Public Sub J5_NouveauDossierNumeroteParLeServiceEtEnregistre()
+    Public Sub NouveauDossierNumeroteParLeServiceEtEnregistre()
         Dim sNext As String = F.Scalar("SELECT ""U_IXVINOR_Next"" FROM OUDP WHERE ""Code"" = 1").ToString
         Carte("menu 1282", "set " & D & " tLibDos Chantier A", "select " & D & " cTypeDoss CHA", "cfl " & D & " tCodeCli C0001", "select " & D & " cComercial 1", "press " & D & " 1")
         Assert.Equal("Dir" & sNext, F.Scalar("SELECT ""Code"" FROM ""@IXVINOR_DOSSIER"" WHERE ""U_Libelle"" = 'Chantier A'"))
@@ -41,14 +41,14 @@ Public Class DossierTests
     End Sub
 
     <Fact>
-    Public Sub J5_SaisieIncompleteRefusee()
+    Public Sub SaisieIncompleteRefusee()
         Dim sOut As String = Carte("menu 1282", "select " & D & " cTypeDoss CHA", "press " & D & " 1")
         Assert.Contains("'Code client' est obligatoire", sOut)
         Assert.Equal(SAPbouiCOM.BoFormMode.fm_ADD_MODE, modSDOne.SBOapp.Forms.ActiveForm.Mode)
     End Sub
 
     <Fact>
-    Public Sub J5_RechercheAvecPlusieursDossiersOuvreLaListeDeChoix()
+    Public Sub RechercheAvecPlusieursDossiersOuvreLaListeDeChoix()
         Dim sOut As String = Carte("set " & D & " tCodeDos TST*", "press " & D & " 1")
         Assert.Contains("IXVINOR_SelDossier", sOut)
         F.Run("dblclick IXVINOR_SelDossier ZeGrid Code 1")
@@ -57,7 +57,7 @@ Public Class DossierTests
     End Sub
 
     <Fact>
-    Public Sub J5_NavigationSurLesDossiersDuService()
+    Public Sub NavigationSurLesDossiersDuService()
         Carte("set " & D & " tCodeDos TST001", "press " & D & " 1", "menu 1288")
         Assert.Equal("TST002", Uds("CodeDos"))
         F.Run("menu 1289")
@@ -65,7 +65,7 @@ Public Class DossierTests
     End Sub
 
     <Fact>
-    Public Sub J5_ClientDonneContactEtAdresseDeLivraison()
+    Public Sub ClientDonneContactEtAdresseDeLivraison()
         Carte("menu 1282", "cfl " & D & " tCodeCli C0001")
         Assert.Equal("1", Uds("Contact"))
         F.Run("select " & D & " cAdresDos " & F.Scalar("SELECT ""Address"" FROM CRD1 WHERE ""CardCode"" = 'C0001' AND ""AdresType"" = 'S'").ToString)
@@ -73,7 +73,7 @@ Public Class DossierTests
     End Sub
 
     <Fact>
-    Public Sub J5_UnDossierClotureNeRepassePasEnNonAccepte()
+    Public Sub UnDossierClotureNeRepassePasEnNonAccepte()
         Carte("set " & D & " tCodeDos TST003", "press " & D & " 1", "select " & D & " cStatDos C")
         Assert.Equal("C", F.Scalar("SELECT ""U_Status"" FROM ""@IXVINOR_DOSSIER"" WHERE ""Code"" = 'TST003'"))
         Assert.Equal(Today, CDate(F.Scalar("SELECT ""U_DateFin"" FROM ""@IXVINOR_DOSSIER"" WHERE ""Code"" = 'TST003'")))
@@ -85,7 +85,7 @@ Public Class DossierTests
     End Sub
 
     <Fact>
-    Public Sub J5_AnnulationRefuseeGardeLeStatutEtLaDateDeFin()
+    Public Sub AnnulationRefuseeGardeLeStatutEtLaDateDeFin()
         If F.Scalar("SELECT COUNT(*) FROM ""@IXVINOR_DOSSIER"" WHERE ""Code"" = 'TST004'").ToString = "0" Then
             StandIn.Db.Execute("INSERT INTO ""@IXVINOR_DOSSIER"" (""Code"", ""Name"", ""U_Libelle"", ""U_CardCode"", ""U_Status"", ""U_Service"", ""U_Responsable"", ""U_Commercial"", ""U_TypeDossier"", ""U_DateDebut"") " &
                                "VALUES ('TST004', 'TST004', 'Essai 4', 'C0001', 'O', 1, 1, 1, 'CHA', '20240101')")
@@ -111,14 +111,14 @@ Public Class DossierTests
     End Sub
 
     <Fact>
-    Public Sub J5_ChoixDuClientAnnuleGardeLeClient()
+    Public Sub ChoixDuClientAnnuleGardeLeClient()
         Carte("menu 1282", "cfl " & D & " tCodeCli C0001", "cfl " & D & " tCodeCli")
         Assert.Equal("C0001", Uds("CodeCli"))
         Assert.NotEqual("", Uds("NomCli"))
     End Sub
 
     <Fact>
-    Public Sub J5_NouveauDossierRemetLaRetenueAZero()
+    Public Sub NouveauDossierRemetLaRetenueAZero()
         StandIn.Db.Execute("UPDATE ""@IXVINOR_DOSSIER"" SET ""U_Retenue"" = 0.5 WHERE ""Code"" = 'TST002'")
         Carte("set " & D & " tCodeDos TST002", "press " & D & " 1")
         Assert.Equal(0.5, Val(Uds("Retenue")))
@@ -128,7 +128,7 @@ Public Class DossierTests
     End Sub
 
     <Fact>
-    Public Sub J5_NouveauDossierApresUnChampAjouteNeLaissePasLaFicheFigee()
+    Public Sub NouveauDossierApresUnChampAjouteNeLaissePasLaFicheFigee()
         Carte()
         ' A user field with a default value is added to the cases while the card is open.
         Dim oUF As SAPbobsCOM.UserFieldsMD = modSDOne.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -143,7 +143,7 @@ Public Class DossierTests
     End Sub
 
     <Fact>
-    Public Sub J6_TacheSaisieDatesEtStatutPuisSuppression()
+    Public Sub TacheSaisieDatesEtStatutPuisSuppression()
         Carte("set " & D & " tCodeDos TST002", "press " & D & " 1", "press " & D & " Fold2", "menu 1292",
               "set " & D & " ZeGridSui Tache 1 Réunion", "set " & D & " ZeGridSui ""Date début"" 1 10/01/2024", "set " & D & " ZeGridSui ""Date fin"" 1 05/01/2024")
         Assert.True(CDate(GrilleTaches().DataTable.GetValue("Date fin", 0)) < #1/1/1900#)
@@ -156,7 +156,7 @@ Public Class DossierTests
     End Sub
 
     <Fact>
-    Public Sub J6_GroupeDeTachesChoisiDansLaListe()
+    Public Sub GroupeDeTachesChoisiDansLaListe()
         If F.Scalar("SELECT COUNT(*) FROM ""@IXVINOR_TACHE"" WHERE ""Code"" = 'POSE'").ToString = "0" Then StandIn.Db.Execute("INSERT INTO ""@IXVINOR_TACHE"" (""Code"", ""Name"", ""U_Description"") VALUES ('POSE', 'POSE', 'Pose')")
         Carte("set " & D & " tCodeDos TST003", "press " & D & " 1", "press " & D & " Fold2", "set " & D & " cSousTache N", "press " & D & " 176")
         Dim liste As SAPbouiCOM.DataTable = modSDOne.SBOforms.Cast(Of SAPbouiCOM.Form).Last(Function(x) x.TypeEx = "IXVINOR_SelectTaches").Items.Item("ZeGrid").Specific.DataTable
@@ -171,7 +171,7 @@ Public Class DossierTests
     End Function
 
     <Fact>
-    Public Sub J7_ActiviteClientEtRegroupementDesTemps()
+    Public Sub ActiviteClientEtRegroupementDesTemps()
         Carte("set " & D & " tCodeDos TST001", "press " & D & " 1", "press " & D & " Fold4", "press " & D & " bActCli", "close active")
         Assert.Equal("C0001", F.Scalar("SELECT MAX(""CardCode"") FROM OCLG WHERE ""U_IXVINOR_Dossier"" = 'TST001'"))
         Dim oForm = modSDOne.SBOforms.Cast(Of SAPbouiCOM.Form).Last(Function(x) x.TypeEx = D)
@@ -185,7 +185,7 @@ Public Class DossierTests
     End Sub
 
     <Fact>
-    Public Sub J9_FraisSaisisEnregistresPuisSupprimes()
+    Public Sub FraisSaisisEnregistresPuisSupprimes()
         Carte("set " & D & " tCodeDos TST001", "press " & D & " 1", "press " & D & " Fold5", "menu 1292",
               "select " & D & " ZeGridFrai Type 0 KM", "set " & D & " ZeGridFrai Descriptif 0 Trajet", "press " & D & " 1")
         Assert.Equal(0.5, CDbl(F.Scalar("SELECT ""U_Prix"" FROM ""@IXVINOR_FRAIS"" WHERE ""U_Dossier"" = 'TST001'")))
@@ -194,7 +194,7 @@ Public Class DossierTests
     End Sub
 
     <Fact>
-    Public Sub J9_PieceJointeAjouteePuisSupprimeeAvecSonFichier()
+    Public Sub PieceJointeAjouteePuisSupprimeeAvecSonFichier()
         Dim sDir As String = IO.Path.Combine(IO.Path.GetTempPath, "sdone_pj_" & Guid.NewGuid.ToString("N"))
         IO.Directory.CreateDirectory(sDir) : IO.File.WriteAllText(IO.Path.Combine(sDir, "plan.txt"), "x")
         IXVINOR_ClassLib.Objets.LocalSaveSetting("SD-One", "Config", "RepertoireEtat", sDir)
@@ -213,7 +213,7 @@ Public Class DossierTests
     End Sub
 
     <Fact>
-    Public Sub J9_TableSupplementaireDuDossier()
+    Public Sub TableSupplementaireDuDossier()
         ' The administrator creates the user table with its case field and declares it in the settings; the add-on then restarts (its filters take the table's form).
         Dim oTable As SAPbobsCOM.UserTablesMD = modSDOne.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserTables)
         oTable.TableName = "IXVINOR_MT" : oTable.TableDescription = "Mesures" : oTable.Add()
@@ -232,7 +232,7 @@ Public Class DossierTests
     End Sub
 
     <Fact>
-    Public Sub J8_DocumentsFiltresSyntheseEtDocumentsDeMarge()
+    Public Sub DocumentsFiltresSyntheseEtDocumentsDeMarge()
         StandIn.Db.Execute("UPDATE RDR1 SET ""U_IXVINOR_Dossier"" = 'TST002' WHERE ""DocEntry"" = 1")
         Carte("set " & D & " tCodeDos TST002", "press " & D & " 1", "press " & D & " Fold3", "set " & D & " chDocVtes Y", "set " & D & " cOpenDoc Y",
               "set " & D & " cClosedDoc N", "select " & D & " cTypeDoc 17")
@@ -250,7 +250,7 @@ Public Class DossierTests
     End Sub
 
     <Fact>
-    Public Sub J9_ZoneUtilisateurDefinieAfficheeEtEnregistree()
+    Public Sub ZoneUtilisateurDefinieAfficheeEtEnregistree()
         Dim oUF As SAPbobsCOM.UserFieldsMD = modSDOne.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
         oUF.TableName = "@IXVINOR_DOSSIER" : oUF.Name = "Chef" : oUF.Description = "Chef de chantier" : oUF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha : oUF.EditSize = 30
         Assert.Equal(0, oUF.Add())
@@ -261,7 +261,7 @@ Public Class DossierTests
     End Sub
 
     <Fact>
-    Public Sub J9_PiecesJointesDeMemeNomGardentChacuneSonContenu()
+    Public Sub PiecesJointesDeMemeNomGardentChacuneSonContenu()
         Carte("set " & D & " tCodeDos TST002", "press " & D & " 1", "press " & D & " Fold6")
         For Each sContenu In {"a", "b"}
             Dim sDir As String = IO.Path.Combine(IO.Path.GetTempPath, "sdone_pj_" & Guid.NewGuid.ToString("N"))

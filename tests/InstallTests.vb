@@ -1,4 +1,4 @@
-''' <summary>J8, the install: what a manager start creates, the reinstall menus, the formatted searches, a case's document list.</summary>
+''' <summary>The install: what a manager start creates, the reinstall menus, the formatted searches, a case's document list.</summary>
 <Collection("AddOn")>
 Public Class InstallTests
     Private ReadOnly F As AddOnFixture

@@ -1,5 +1,5 @@
-''' <summary>J11 settings, J12 numbering, J13 activity fields, J17 case codes of lines, J24 item search,
-''' J25 activity of a purchase order, J26 activity durations, J27/J28 printing.</summary>
+''' <summary>Settings, numbering, activity fields, case codes of lines, item search,
+''' activity of a purchase order, activity durations, printing.</summary>
 <Collection("AddOn")>
 Public Class ParamsTests
     Private ReadOnly F As AddOnFixture
@@ -68,7 +68,7 @@ Public Class ParamsTests
     End Function
 
     <Fact>
-    Public Sub J11_SettingsReportsExtraTablesAndSqlReinstall()
+    Public Sub SettingsReportsExtraTablesAndSqlReinstall()
         Dim dir = IO.Path.Combine(IO.Path.GetTempPath, "sdone_j11_" & Guid.NewGuid.ToString("N")), src = dir & "_src"
         IO.Directory.CreateDirectory(dir) : IO.Directory.CreateDirectory(src)
         For Each n In {"Ventes.rpt", "Ventes.txt", "Form.rpt"}
@@ -121,7 +121,7 @@ Public Class ParamsTests
     End Function
 
     <Fact>
-    Public Sub J12_DepartmentNextNumberAndCounterSavedAndAShortOneRefused()
+    Public Sub DepartmentNextNumberAndCounterSavedAndAShortOneRefused()
         F.Run("menu IXVINOR_Numerotation")
         Assert.Contains("Sauvegarde de la numérotation effectuée", Numbering("T0042", "4"))
         Assert.Equal("T0042/4", NextOfTechnique())
@@ -141,7 +141,7 @@ Public Class ParamsTests
     End Sub
 
     <Fact>
-    Public Sub J13_TwoActivityFieldsShown()
+    Public Sub TwoActivityFieldsShown()
         Exec("INSERT INTO CUFD (""TableID"", ""FieldID"", ""AliasID"", ""Descr"", ""TypeID"") VALUES ('OCLG', 901, 'PrmZone1', 'Zone 1', 'A'), ('OCLG', 902, 'PrmZone2', 'Zone 2', 'A')")
         Exec("ALTER TABLE OCLG ADD ""U_PrmZone1"" varchar(10), ADD ""U_PrmZone2"" varchar(10)")
         Dim o = F.Run("menu IXVINOR_OptSaisie", "show IXVINOR_OptSaisie")
@@ -166,7 +166,7 @@ Public Class ParamsTests
     End Function
 
     <Fact>
-    Public Sub J17_HeaderCaseCodesCopiedToEmptyLinesAndRazCleared()
+    Public Sub HeaderCaseCodesCopiedToEmptyLinesAndRazCleared()
         Doc("RDR", 9017, "PRM017", "", "AUTRE")
         Doc("QUT", 9017, "RAZ", "PRM999")
         Assert.Contains("Mise à jour des lignes de document effectuée", F.Run("menu IXVINOR_MAJLines", "check IXVINOR_MAJLines cVte", "answer 1", "press IXVINOR_MAJLines bUpdate"))
@@ -191,7 +191,7 @@ Public Class ParamsTests
     End Function
 
     <Fact>
-    Public Sub J24_ItemSearchFromADocumentLineByCodeAndByName()
+    Public Sub ItemSearchFromADocumentLineByCodeAndByName()
         Setting("RechAv", "Y") : Setting("NbNiveau", "2")
         Exec("INSERT INTO OITM (""ItemCode"", ""ItemName"", ""ItmsGrpCod"", ""FirmCode"", ""U_IXVINOR_Famille2"") VALUES ('PRM-A', 'Article essai A', 100, 1, 'PRMF2A'), ('PRM-B', 'Article essai B', 101, -1, NULL)")
         Exec("INSERT INTO ""@IXVINOR_ACTIVITE"" (""Code"", ""Name"") VALUES ('Direction', 'Direction')")
@@ -216,7 +216,7 @@ Public Class ParamsTests
     End Sub
 
     <Fact>
-    Public Sub J25_PurchaseOrderWithACaseGetsItsActivityAndOneWithoutIsRefused()
+    Public Sub PurchaseOrderWithACaseGetsItsActivityAndOneWithoutIsRefused()
         Exec("INSERT INTO ""@IXVINOR_DOSSIER"" (""Code"", ""Name"", ""U_Libelle"", ""U_CardCode"", ""U_CodeAdresse"") VALUES ('PRM025', 'PRM025', 'Achat', 'C0001', 'Chantier Nord')")
         ' Both orders are typed in the client, with and without a case.
         If Not modSDOne.SBOapp.Menus.Item("6913").Checked Then F.Run("menu 6913")
@@ -244,7 +244,7 @@ Public Class ParamsTests
     End Sub
 
     <Fact>
-    Public Sub J18_EmployeeRateSavedInTheEmployeesTableLeavesTheirOtherFields()
+    Public Sub EmployeeRateSavedInTheEmployeesTableLeavesTheirOtherFields()
         Exec("INSERT INTO OHEM (""empID"", ""firstName"", ""lastName"") VALUES (9030, 'Sans', 'Utilisateur')")
         Dim row = F.Scalar("SELECT COUNT(*) FROM OHEM WHERE ""empID"" < 9030").ToString
         F.Run("menu 3590", $"set active ZeGrid U_IXVINOR_Taux {row} 45", "press active 1", "close active")
@@ -252,13 +252,13 @@ Public Class ParamsTests
     End Sub
 
     <Fact>
-    Public Sub J26_ActivityDurationsFilledOnSave()
+    Public Sub ActivityDurationsFilledOnSave()
         F.Run("open 651", "set 651 9 C0001", "set 651 23 15/01/2026", "set 651 24 0900", "set 651 125 15/01/2026", "set 651 126 1130", "set 651 10 PRM026", "press 651 1")
         Assert.Equal(2.5, CDbl(F.Scalar("SELECT ""U_IXVINOR_Effectif"" FROM OCLG WHERE ""Details"" = 'PRM026'")))
     End Sub
 
     <Fact>
-    Public Sub J27_MenuReportPrintedWithItsParametersOneLeftEmpty()
+    Public Sub MenuReportPrintedWithItsParametersOneLeftEmpty()
         Dim p = Prompt()
         Dim o = Printed(p.Typed("Date de début", "01/02/2026"), p.Typed("Date de fin", "28/02/2026"), p.Typed("Client", "C0001"), "answer 1", $"press {p.Uid} bImprime")
         Assert.Contains("tous les paramètres ne sont pas renseigné", o)
@@ -274,7 +274,7 @@ Public Class ParamsTests
     End Sub
 
     <Fact>
-    Public Sub J28_CaseCardPrintButtonPassesTheCaseCode()
+    Public Sub CaseCardPrintButtonPassesTheCaseCode()
         Reports()
         Exec("INSERT INTO ""@IXVINOR_DOSSIER"" (""Code"", ""Name"", ""U_Libelle"", ""U_CardCode"") VALUES ('PRM028', 'PRM028', 'Impression', 'C0001')")
         F.Run("menu IXVINOR_SD-One_Dossiers")

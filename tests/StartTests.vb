@@ -1,4 +1,4 @@
-''' <summary>J1, the start: connected, event filters set, licence refused, no main menu.</summary>
+''' <summary>The start: connected, event filters set, licence refused, no main menu.</summary>
 <Collection("AddOn")>
 Public Class StartTests
     Private ReadOnly F As AddOnFixture

@@ -1,4 +1,4 @@
-''' <summary>J15 task list, J16 tasks per case type, J18 quick time entry, J23 change of activity assignment.</summary>
+''' <summary>Task list, tasks per case type, quick time entry, change of activity assignment.</summary>
 <Collection("AddOn")>
 Public Class TasksTests
     Private ReadOnly F As AddOnFixture
@@ -48,7 +48,7 @@ Public Class TasksTests
     End Function
 
     <Fact>
-    Public Sub J15_TaskListCreatesMovesAndDeletesTasks()
+    Public Sub TaskListCreatesMovesAndDeletesTasks()
         F.Run("menu IXVINOR_ListesTaches",
               $"set {T} tIdTache A15", $"set {T} tLibTache Parent", $"press {T} bAdd",
               $"set {T} tIdTache B15", $"press {T} bAdd",
@@ -83,7 +83,7 @@ Public Class TasksTests
     End Sub
 
     <Fact>
-    Public Sub J16_TasksPerCaseTypeAddReorderRemove()
+    Public Sub TasksPerCaseTypeAddReorderRemove()
         Exec("INSERT INTO ""@IXVINOR_DOSSIERSTYPE"" (""Code"", ""Name"") VALUES ('T16', 'Type 16'), ('U16', 'Autre type 16')")
         Task("E16", "", 0) : Task("E16A", "E16", 10) : Task("F16", "", 0) : Task("F16A", "F16", 10)
         ' F16 is linked to another case type too: its order there must not follow T16's.
@@ -126,7 +126,7 @@ Public Class TasksTests
     End Sub
 
     <Fact>
-    Public Sub J18_QuickTimeEntrySavesReloadsAndRemovesActivities()
+    Public Sub QuickTimeEntrySavesReloadsAndRemovesActivities()
         TimeRows(NextMonday(), "D18A", "D18B")
         F.Run($"set {G} ZeGrid ""Hr fin"" 1 1200", $"set {G} ZeGrid ""Taux horaire"" 0 60", $"press {G} bOk")
         Assert.Equal("60|900|1800", Activity("D18A", "CAST(""U_IXVINOR_Taux"" AS INT), '|', ""BeginTime"", '|', ""ENDTime"""))
@@ -198,7 +198,7 @@ Public Class TasksTests
     End Sub
 
     <Fact>
-    Public Sub J23_ActivitiesMoveFromTheOrderToItsReserveInvoice()
+    Public Sub ActivitiesMoveFromTheOrderToItsReserveInvoice()
         Exec("INSERT INTO ORDR (""DocEntry"", ""DocNum"", ""CardCode"") VALUES (923, 923, 'C0001')")
         Exec("INSERT INTO RDR1 (""DocEntry"", ""LineNum"", ""ItemCode"", ""U_IXVINOR_Dossier"") VALUES (923, 0, 'SERV-H', 'D23')")
         ' A second open reserve invoice of the order, and an activity of the order line that belongs to another case.
