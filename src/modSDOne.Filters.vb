@@ -7,7 +7,6 @@ Imports IXVINOR_ClassLib
 Imports IXVINOR_ClassLib.Objets
 Imports IXVINOR_ClassLib.ADOTools
 Imports SD_One_Tools.clsParamGeneraux
-Imports SD_One_Tools.clsComptaTiers
 Imports SAPbouiCOM
 Imports System.Data.Odbc
 Imports SD_One_Tools.clsParamTab
