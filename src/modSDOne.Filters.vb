@@ -340,15 +340,15 @@ Partial Module modSDOne
             Dim objCompBob As SAPbobsCOM.SBObob
             objCompBob = SBOcomp.GetBusinessObject(BoObjectTypes.oBridge)
 
-            Dim val As Date = objCompBob.Format_StringToDate(SBOforms.Item(pformUID).Items.Item("23").specific.string).Fields.Item(0).Value
-            Dim val2 As Integer = 0
+            Dim StartDate As Date = objCompBob.Format_StringToDate(SBOforms.Item(pformUID).Items.Item("23").specific.string).Fields.Item(0).Value
+            Dim hrDeb As Integer = 0
             ' A start or end time that is not an integer ends the update silently, and the
             ' duration fields keep their values.
-            If Not Integer.TryParse(SBOforms.Item(pformUID).DataSources.DBDataSources.Item("OCLG").GetValue("BeginTime", 0), val2) Then Exit Sub
+            If Not Integer.TryParse(SBOforms.Item(pformUID).DataSources.DBDataSources.Item("OCLG").GetValue("BeginTime", 0), hrDeb) Then Exit Sub
 
-            Dim val3 As Date = objCompBob.Format_StringToDate(SBOforms.Item(pformUID).Items.Item("125").specific.string).Fields.Item(0).Value
-            Dim val4 As Integer = 0
-            If Not Integer.TryParse(SBOforms.Item(pformUID).DataSources.DBDataSources.Item("OCLG").GetValue("ENDTime", 0), val4) Then Exit Sub
+            Dim EndDate As Date = objCompBob.Format_StringToDate(SBOforms.Item(pformUID).Items.Item("125").specific.string).Fields.Item(0).Value
+            Dim hrFin As Integer = 0
+            If Not Integer.TryParse(SBOforms.Item(pformUID).DataSources.DBDataSources.Item("OCLG").GetValue("ENDTime", 0), hrFin) Then Exit Sub
 
             ' The menu is activated only when it is unchecked, and this happens before the side
             ' form is looked up below.
@@ -367,9 +367,9 @@ Partial Module modSDOne
 
             ' Values are formatted with 3 decimals. Any exception in this method is swallowed, so
             ' a failure leaves the fields as they were.
-            formS.Items.Item("U_IXVINOR_Effectif").Specific.String = objCompBob.Format_MoneyToString(FrmSaisieTempsRapide.getValue("Effectif", val, val2, val3, val4), 3).Fields.Item(0).Value
-            formS.Items.Item("U_IXVINOR_Trajet").Specific.String = objCompBob.Format_MoneyToString(FrmSaisieTempsRapide.getValue("Trajet", val, val2, val3, val4), 3).Fields.Item(0).Value
-            formS.Items.Item("U_IXVINOR_Pause").Specific.String = objCompBob.Format_MoneyToString(FrmSaisieTempsRapide.getValue("Pause", val, val2, val3, val4), 3).Fields.Item(0).Value
+            formS.Items.Item("U_IXVINOR_Effectif").Specific.String = objCompBob.Format_MoneyToString(FrmSaisieTempsRapide.getValue("Effectif", StartDate, hrDeb, EndDate, hrFin), 3).Fields.Item(0).Value
+            formS.Items.Item("U_IXVINOR_Trajet").Specific.String = objCompBob.Format_MoneyToString(FrmSaisieTempsRapide.getValue("Trajet", StartDate, hrDeb, EndDate, hrFin), 3).Fields.Item(0).Value
+            formS.Items.Item("U_IXVINOR_Pause").Specific.String = objCompBob.Format_MoneyToString(FrmSaisieTempsRapide.getValue("Pause", StartDate, hrDeb, EndDate, hrFin), 3).Fields.Item(0).Value
         Catch ex As Exception
 
         End Try
