@@ -8,10 +8,10 @@ Imports System.Runtime.InteropServices
 Partial Module modSDOne
 
 #Region "SpecificTools"
-    Private Function RenameUDF(ByVal pTableName As String, ByVal pUDFName As String, ByVal pNewDescrption As String) As Boolean
+    Private Function RenameUDF(ByVal pTableName As String, ByVal pUDFName As String, ByVal pNewDescription As String) As Boolean
         ' Only a differing description triggers a rename, so True means a change was made.
-        If SBOTools.GetUDFDescription(pTableName, pUDFName) <> pNewDescrption Then
-            If SBOTools.RenameUDF(pTableName, pUDFName, pNewDescrption) <> 0 Then
+        If SBOTools.GetUDFDescription(pTableName, pUDFName) <> pNewDescription Then
+            If SBOTools.RenameUDF(pTableName, pUDFName, pNewDescription) <> 0 Then
                 Fatal("Impossible de renommer le champ '" & pUDFName & "' pour la table '" & pTableName & "' : " & SBOcomp.GetLastErrorDescription)
             End If
             Return True
