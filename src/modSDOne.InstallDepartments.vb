@@ -243,7 +243,7 @@ Partial Module modSDOne
 
         If frmParamGeneraux.ImportStandartRpt() Then
             ' Shown only when ImportStandartRpt returns True.
-            SBOapp.MessageBox("Les paramètres standard d'impressions de SD-One ont été rétablis. Les états modifiés spécifiquement ont été sauvegardés dans le repertoire " & "SaveReport_" & "2_0_0_0", 1, "Ok", "", "")
+            SBOapp.MessageBox("Les paramètres standard d'impressions de SD-One ont été rétablis. Les états modifiés spécifiquement ont été sauvegardés dans le repertoire " & "SaveReport_" & StdReportVersion, 1, "Ok", "", "")
         End If
     End Sub
 #End Region
