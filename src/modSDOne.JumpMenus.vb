@@ -8,7 +8,7 @@ Partial Module modSDOne
             Dim oDS As SAPbouiCOM.DBDataSource
 
             Dim tableName As String
-            Dim sSQL As SAPbobsCOM.Recordset
+            Dim oRS As SAPbobsCOM.Recordset
 
             ' Maps each supported form type to its header table. Any other form leaves the menus
             ' untouched.
@@ -79,13 +79,13 @@ Partial Module modSDOne
             ' adding "1". For example, "ORDR" gives "RDR" and the query reads "RDR1".
             tableName = Microsoft.VisualBasic.Right(oDS.TableName, 3)
 
-            sSQL = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+            oRS = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             ' Groups by dossier so each linked dossier appears once, however many document lines
             ' carry it. Only codes that exist in @IXVINOR_DOSSIER are listed. Quotes in docEntry
             ' are doubled because the value is pasted into the SQL text.
-            sSQL.DoQuery("Select T1.""U_IXVINOR_Dossier"" from " & tableName & "1 T1 inner join ""@IXVINOR_DOSSIER"" T2 on T2.""Code""=T1.""U_IXVINOR_Dossier"" where ""DocEntry""='" & Replace(docEntry, "'", "''") & "' group by ""U_IXVINOR_Dossier""")
+            oRS.DoQuery("Select T1.""U_IXVINOR_Dossier"" from " & tableName & "1 T1 inner join ""@IXVINOR_DOSSIER"" T2 on T2.""Code""=T1.""U_IXVINOR_Dossier"" where ""DocEntry""='" & Replace(docEntry, "'", "''") & "' group by ""U_IXVINOR_Dossier""")
 
-            If Not sSQL.EoF Then
+            If Not oRS.EoF Then
                 Dim oMenuItem, oSubMenu As SAPbouiCOM.MenuItem
                 Dim cpt As Integer
 
@@ -93,15 +93,15 @@ Partial Module modSDOne
 
                 cpt = 0
 
-                While Not sSQL.EoF
+                While Not oRS.EoF
 
                     ' The dossier code is the last part of the menu UID, so a click handler can
                     ' read it back from the UID. Position cpt keeps the entries in query order.
-                    oSubMenu = SBOTools.UI.Menus.Add(oMenuItem.SubMenus, "IXVINOR_GDOS-" + oForm.UniqueID + "-" + sSQL.Fields.Item(0).Value.ToString, "Atteindre le dossier '" + sSQL.Fields.Item(0).Value.ToString + "'", SAPbouiCOM.BoMenuType.mt_STRING, cpt, True, False, "")
+                    oSubMenu = SBOTools.UI.Menus.Add(oMenuItem.SubMenus, "IXVINOR_GDOS-" + oForm.UniqueID + "-" + oRS.Fields.Item(0).Value.ToString, "Atteindre le dossier '" + oRS.Fields.Item(0).Value.ToString + "'", SAPbouiCOM.BoMenuType.mt_STRING, cpt, True, False, "")
                     oSubMenu.Image = AppPath + "petitLogoO.jpg"
 
                     cpt = cpt + 1
-                    sSQL.MoveNext()
+                    oRS.MoveNext()
                 End While
             Else
                 Dim oMenuItem, oSubMenu As SAPbouiCOM.MenuItem
