@@ -102,35 +102,35 @@ Partial Module modSDOne
         End If
         ' User tables under 51200 are matched by a case-insensitive prefix of their title; the new
         ' entry's UniqueID is "UDT" plus the matched menu's UID.
-        For Each frmGen As SAPbouiCOM.MenuItem In CType(SBOapp.Menus.Item("51200"), SAPbouiCOM.IMenuItem).SubMenus
-            If frmGen.String.ToUpper.StartsWith("IXVINOR_PARAMHORAIRE") Then
+        For Each oUDTMenu As SAPbouiCOM.MenuItem In SBOapp.Menus.Item("51200").SubMenus
+            If oUDTMenu.String.ToUpper.StartsWith("IXVINOR_PARAMHORAIRE") Then
                 If bParamFolders AndAlso SBOTools.HasAuthOnUDT("IXVINOR_PARAMHORAIRES") <> "N" Then
-                    oXML += "        <Menu Checked=""0"" Enabled=""1"" FatherUID=""IXVINOR_SD-One_ParamTemps"" String=""Horaires"" Type=""1"" UniqueID=""UDT" & frmGen.UID & """></Menu>"
+                    oXML += "        <Menu Checked=""0"" Enabled=""1"" FatherUID=""IXVINOR_SD-One_ParamTemps"" String=""Horaires"" Type=""1"" UniqueID=""UDT" & oUDTMenu.UID & """></Menu>"
                 End If
             End If
-            If frmGen.String.ToUpper.StartsWith("IXVINOR_PARAMTEMPS") Then
+            If oUDTMenu.String.ToUpper.StartsWith("IXVINOR_PARAMTEMPS") Then
                 If bParamFolders AndAlso SBOTools.HasAuthOnUDT("IXVINOR_PARAMTEMPS") <> "N" Then
-                    oXML += "        <Menu Checked=""0"" Enabled=""1"" FatherUID=""IXVINOR_SD-One_ParamTemps"" String=""Valorisation des temps"" Type=""1"" UniqueID=""UDT" & frmGen.UID & """></Menu>"
+                    oXML += "        <Menu Checked=""0"" Enabled=""1"" FatherUID=""IXVINOR_SD-One_ParamTemps"" String=""Valorisation des temps"" Type=""1"" UniqueID=""UDT" & oUDTMenu.UID & """></Menu>"
                 End If
             End If
-            If frmGen.String.ToUpper.StartsWith("IXVINOR_DOSSIERSTYPE") Then
+            If oUDTMenu.String.ToUpper.StartsWith("IXVINOR_DOSSIERSTYPE") Then
                 If bParamFolders AndAlso SBOTools.HasAuthOnUDT("IXVINOR_DOSSIERSTYPE") <> "N" Then
-                    oXML += "        <Menu Checked=""0"" Enabled=""1"" FatherUID=""IXVINOR_SD-One_ParamDossiers"" String=""Type de dossier"" Type=""1"" UniqueID=""UDT" & frmGen.UID & """></Menu>"
+                    oXML += "        <Menu Checked=""0"" Enabled=""1"" FatherUID=""IXVINOR_SD-One_ParamDossiers"" String=""Type de dossier"" Type=""1"" UniqueID=""UDT" & oUDTMenu.UID & """></Menu>"
                 End If
             End If
-            If frmGen.String.ToUpper.StartsWith("IXVINOR_FRAISTYPE") Then
+            If oUDTMenu.String.ToUpper.StartsWith("IXVINOR_FRAISTYPE") Then
                 If bParamFolders AndAlso SBOTools.HasAuthOnUDT("IXVINOR_FRAISTYPE") <> "N" Then
-                    oXML += "        <Menu Checked=""0"" Enabled=""1"" FatherUID=""IXVINOR_SD-One_ParamFrais"" String=""Type de frais"" Type=""1"" UniqueID=""UDT" & frmGen.UID & """></Menu>"
+                    oXML += "        <Menu Checked=""0"" Enabled=""1"" FatherUID=""IXVINOR_SD-One_ParamFrais"" String=""Type de frais"" Type=""1"" UniqueID=""UDT" & oUDTMenu.UID & """></Menu>"
                 End If
             End If
-            If frmGen.String.ToUpper.StartsWith("IXVINOR_TACHESTATUS") Then
+            If oUDTMenu.String.ToUpper.StartsWith("IXVINOR_TACHESTATUS") Then
                 If bParamFolders AndAlso SBOTools.HasAuthOnUDT("IXVINOR_TACHESTATUS") <> "N" Then
-                    oXML += "        <Menu Checked=""0"" Enabled=""1"" FatherUID=""IXVINOR_SD-One_ParamTaches"" String=""Statut de tâche"" Type=""1"" UniqueID=""UDT" & frmGen.UID & """></Menu>"
+                    oXML += "        <Menu Checked=""0"" Enabled=""1"" FatherUID=""IXVINOR_SD-One_ParamTaches"" String=""Statut de tâche"" Type=""1"" UniqueID=""UDT" & oUDTMenu.UID & """></Menu>"
                 End If
             End If
-            If frmGen.String.ToUpper.StartsWith("IXVINOR_DOSSIERSTATUS") Then
+            If oUDTMenu.String.ToUpper.StartsWith("IXVINOR_DOSSIERSTATUS") Then
                 If bParamFolders AndAlso SBOTools.HasAuthOnUDT("IXVINOR_DOSSIERSTATUS") <> "N" Then
-                    oXML += "        <Menu Checked=""0"" Enabled=""1"" FatherUID=""IXVINOR_SD-One_ParamDossiers"" String=""Statut supplémentaires de dossier"" Type=""1"" UniqueID=""UDT" & frmGen.UID & """></Menu>"
+                    oXML += "        <Menu Checked=""0"" Enabled=""1"" FatherUID=""IXVINOR_SD-One_ParamDossiers"" String=""Statut supplémentaires de dossier"" Type=""1"" UniqueID=""UDT" & oUDTMenu.UID & """></Menu>"
                 End If
             End If
         Next
@@ -194,9 +194,9 @@ Partial Module modSDOne
     Public Sub Main()
         Try
             Dim resSBolog As Boolean
-            Dim tmp As String = "Initialisation de SD-One..." & vbCrLf
+            Dim sSplashHeader As String = "Initialisation de SD-One..." & vbCrLf
             fSplash = New IXVINOR_Waiter.clsWaiter
-            fSplash.ShowForAddOn(tmp & "Préparation de la connexion...")
+            fSplash.ShowForAddOn(sSplashHeader & "Préparation de la connexion...")
 
             ' About 91 × 10 ms, roughly 0.9 s, of DoEvents so the splash window paints before the
             ' blocking connection call.
@@ -207,7 +207,7 @@ Partial Module modSDOne
 
             AppPath = System.Windows.Forms.Application.StartupPath & "\"
 
-            fSplash.SetMessage(tmp & "Connexion UI API && DI API en cours...")
+            fSplash.SetMessage(sSplashHeader & "Connexion UI API && DI API en cours...")
             ' The first command-line argument is the connection string passed in at launch;
             ' without it a fixed string is used.
             If System.Environment.GetCommandLineArgs().Length > 1 Then
@@ -298,21 +298,21 @@ Partial Module modSDOne
             ' LoadExtension may return Nothing; the event filter step checks for that.
             UpdateZU_Tools = SBOTools.LoadExtension("OPT1_EXT_UpdateDocLines", "clsUpdateLinesDocs", AppName)
 
-            fSplash.SetMessage(tmp & "Connexion ADO en cours...")
+            fSplash.SetMessage(sSplashHeader & "Connexion ADO en cours...")
             ADOcnSBO = SBOTools.GetADOcnx
             ' The shared library gets the same connection and company objects as this module.
             SD_One_Tools.clsSDOne.ADOcnSBO = ADOcnSBO
             SD_One_Tools.clsSDOne.sbocomp = SBOcomp
             SD_One_Tools.clsSDOne.SBOforms = SBOforms
 
-            fSplash.SetMessage(tmp & "Initialisation (Base)...")
+            fSplash.SetMessage(sSplashHeader & "Initialisation (Base)...")
             ' Database parts are installed only when running as manager; LoadFieldSize runs after
             ' it for every user.
             If SBOcomp.UserName.ToLower = "manager" Then CheckInstall()
 
             LoadFieldSize()
 
-            fSplash.SetMessage(tmp & "Installation SQL")
+            fSplash.SetMessage(sSplashHeader & "Installation SQL")
             Try
                 ' If installation fails, the user can reinstall the procedures from scratch;
                 ' declining rethrows to the outer Catch, which shows the message and ends the
@@ -326,13 +326,13 @@ Partial Module modSDOne
                 End If
             End Try
 
-            fSplash.SetMessage(tmp & "Chargement des authorisations")
+            fSplash.SetMessage(sSplashHeader & "Chargement des authorisations")
             LoadAuthorisations()
-            fSplash.SetMessage(tmp & "Initialisation (Options)...")
+            fSplash.SetMessage(sSplashHeader & "Initialisation (Options)...")
             If SBOcomp.UserName.ToLower = "manager" Then
                 CheckSpecificInstall()
             End If
-            fSplash.SetMessage(tmp & "Vérification de la licence...")
+            fSplash.SetMessage(sSplashHeader & "Vérification de la licence...")
             ' The menu is built only with a valid licence; otherwise only the licence form is
             ' shown. InitMenu also reads the licence options.
             If LicenseLib.CheckLicense(LicenseLib.en_StorageType.XMLFile) = LicenseLib.enLicenseStatut.Valide Then
@@ -342,7 +342,7 @@ Partial Module modSDOne
             End If
 
             frmStart.TimerWatchDog.Enabled = True
-            fSplash.SetMessage(tmp & "Chargement des filtre d'évènenements...")
+            fSplash.SetMessage(sSplashHeader & "Chargement des filtre d'évènenements...")
             ApplyFilterOnApplication()
             ' A Nothing extension is skipped; a failed filter load is reported through Fatal with
             ' the extension's error details.
