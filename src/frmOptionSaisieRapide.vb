@@ -1,5 +1,4 @@
 Imports SAPbouiCOM
-Imports IXVINOR_CrystalInterface.IXVINOR_CrystalInterface
 Imports IXVINOR_Waiter
 Imports IXVINOR_SBOClass
 Imports SD_One_Tools
