@@ -62,31 +62,31 @@ Public Class frmParamGeneraux
             SBOTools.UI.ComboBox.LoadValidValuesByInLine(oForm.Items.Item("cZuRegr").Specific, "SELECT UPPER(""AliasID"") FROM CUFD WHERE ""TableID"" = 'RDR1' AND ""TypeID"" = 'A'", False)
 
             'Maca
-            oForm.Items.Item("49").TextStyle = 4
-            DirectCast(DirectCast(oForm.Items.Item("cRegMethod").Specific, SAPbouiCOM.ComboBox).ValidValues, SAPbouiCOM.ValidValues).Add("Projet", "Codes projet")
-            DirectCast(DirectCast(oForm.Items.Item("cRegMethod").Specific, SAPbouiCOM.ComboBox).ValidValues, SAPbouiCOM.ValidValues).Add("Profit", "Centres de profit")
-            DirectCast(DirectCast(oForm.Items.Item("cRegMethod").Specific, SAPbouiCOM.ComboBox).ValidValues, SAPbouiCOM.ValidValues).Add("GrpArt", "Groupe artilces")
+            oForm.Items.Item("49").TextStyle = SAPbouiCOM.BoTextStyle.ts_UNDERLINE
+            DirectCast(oForm.Items.Item("cRegMethod").Specific, SAPbouiCOM.ComboBox).ValidValues.Add("Projet", "Codes projet")
+            DirectCast(oForm.Items.Item("cRegMethod").Specific, SAPbouiCOM.ComboBox).ValidValues.Add("Profit", "Centres de profit")
+            DirectCast(oForm.Items.Item("cRegMethod").Specific, SAPbouiCOM.ComboBox).ValidValues.Add("GrpArt", "Groupe artilces")
             ' Index 0 is the default. LoadSelect runs afterwards and may replace it.
             DirectCast(oForm.Items.Item("cRegMethod").Specific, SAPbouiCOM.ComboBox).SelectExclusive(0, SAPbouiCOM.BoSearchKey.psk_Index)
             oForm.Items.Item("cRegMethod").DisplayDesc = True
 
-            DirectCast(DirectCast(oForm.Items.Item("cTimeMarge").Specific, SAPbouiCOM.ComboBox).ValidValues, SAPbouiCOM.ValidValues).Add("GrpArt", "Groupe(s) article(s) identifié(s)")
-            DirectCast(DirectCast(oForm.Items.Item("cTimeMarge").Specific, SAPbouiCOM.ComboBox).ValidValues, SAPbouiCOM.ValidValues).Add("Docs", "Zone base temps (Doc)")
+            DirectCast(oForm.Items.Item("cTimeMarge").Specific, SAPbouiCOM.ComboBox).ValidValues.Add("GrpArt", "Groupe(s) article(s) identifié(s)")
+            DirectCast(oForm.Items.Item("cTimeMarge").Specific, SAPbouiCOM.ComboBox).ValidValues.Add("Docs", "Zone base temps (Doc)")
             DirectCast(oForm.Items.Item("cTimeMarge").Specific, SAPbouiCOM.ComboBox).SelectExclusive(0, SAPbouiCOM.BoSearchKey.psk_Index)
             oForm.Items.Item("cTimeMarge").DisplayDesc = True
 
             'Mafa
-            DirectCast(DirectCast(oForm.Items.Item("cValConso").Specific, SAPbouiCOM.ComboBox).ValidValues, SAPbouiCOM.ValidValues).Add("-3", "Prix de base des documents")
-            DirectCast(DirectCast(oForm.Items.Item("cValConso").Specific, SAPbouiCOM.ComboBox).ValidValues, SAPbouiCOM.ValidValues).Add("-2", "Dernier prix determiné")
-            DirectCast(DirectCast(oForm.Items.Item("cValConso").Specific, SAPbouiCOM.ComboBox).ValidValues, SAPbouiCOM.ValidValues).Add("-1", "Dernier prix d'achat")
+            DirectCast(oForm.Items.Item("cValConso").Specific, SAPbouiCOM.ComboBox).ValidValues.Add("-3", "Prix de base des documents")
+            DirectCast(oForm.Items.Item("cValConso").Specific, SAPbouiCOM.ComboBox).ValidValues.Add("-2", "Dernier prix determiné")
+            DirectCast(oForm.Items.Item("cValConso").Specific, SAPbouiCOM.ComboBox).ValidValues.Add("-1", "Dernier prix d'achat")
 
             Dim dicFromOPLN As Dictionary(Of String, String) = clsOPLN.PriceLists()
             For Each Key As String In dicFromOPLN.Keys
-                DirectCast(DirectCast(oForm.Items.Item("cValConso").Specific, SAPbouiCOM.ComboBox).ValidValues, SAPbouiCOM.ValidValues).Add(Key, dicFromOPLN(Key))
+                DirectCast(oForm.Items.Item("cValConso").Specific, SAPbouiCOM.ComboBox).ValidValues.Add(Key, dicFromOPLN(Key))
             Next
 
             'Mao
-            DirectCast(oForm.DataSources.UserDataSources.Item("FolderDS"), SAPbouiCOM.UserDataSource).ValueEx = "1"
+            oForm.DataSources.UserDataSources.Item("FolderDS").ValueEx = "1"
             ' Switching folders must not put the form into update mode.
             oForm.Items.Item("Fold1").AffectsFormMode = False
             oForm.Items.Item("Fold2").AffectsFormMode = False
@@ -151,7 +151,7 @@ Public Class frmParamGeneraux
                     If SBOforms.Item(pFormUID).Items.Item(pEvent.ItemUID).Type = SAPbouiCOM.BoFormItemTypes.it_FOLDER Then
                         SBOforms.Item(pFormUID).Freeze(True)
                         ' The FolderDS value of the pressed folder is the pane number to show.
-                        SBOforms.Item(pFormUID).PaneLevel = DirectCast(SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("FolderDS"), SAPbouiCOM.UserDataSource).ValueEx
+                        SBOforms.Item(pFormUID).PaneLevel = SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("FolderDS").ValueEx
                         SBOforms.Item(pFormUID).Freeze(False)
                     End If
 
@@ -269,7 +269,7 @@ Public Class frmParamGeneraux
             ' the level is raised above the running SearchLevel. Lowering the level asks nothing.
             If RechercheActivated = False Then
                 'Pour redemarrer l'initialisation de SD-One
-                If CType(SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("RechAv"), SAPbouiCOM.UserDataSource).ValueEx = "Y" Then
+                If SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("RechAv").ValueEx = "Y" Then
                     SBOapp.MessageBox("Veuillez relancer SD-One pour qu'il se ré-initialise suivant ces nouvelles options.")
                 End If
             ElseIf Integer.Parse(CType(SBOforms.Item(pFormUID).Items.Item("tNbNiv").Specific, SAPbouiCOM.EditText).String) > SearchLevel Then
@@ -294,7 +294,6 @@ Public Class frmParamGeneraux
 
 
     Public Shared Sub LoadImpressions(pformUID As String)
-        Dim oDtFrom As Date = Now()
         Dim sSQL As String
 
         Try
@@ -303,7 +302,7 @@ Public Class frmParamGeneraux
             ' With no report path, 1 = 2 returns no rows but still yields the columns, so the
             ' column setup below finds them. The aliases are also the names SaveImpressions reads,
             ' so renaming one breaks saving.
-            If CType(SBOforms.Item(pformUID).DataSources.UserDataSources.Item("CheminRpt"), SAPbouiCOM.UserDataSource).ValueEx = "" Then sSQL &= " AND 1 = 2 "
+            If SBOforms.Item(pformUID).DataSources.UserDataSources.Item("CheminRpt").ValueEx = "" Then sSQL &= " AND 1 = 2 "
             sSQL &= " ORDER BY ""U_Ordre"""
 
             Dim gImp As SAPbouiCOM.Grid = SBOforms.Item(pformUID).Items.Item("ZeGridMenu").Specific
@@ -320,7 +319,7 @@ Public Class frmParamGeneraux
 
             ' 2015-1026 : Impression dossier
             sSQL = "SELECT ""Code"", ""U_RptFile"" AS ""Fichier Modèle"", ""U_FormType"" AS ""Type Formulaire"", ""U_MenuName"" AS ""Nom Impression"", ""U_Active"" AS ""Actif"", ""U_UseActiveX"" AS ""Mode param. Crystal"" FROM ""@IXVINOR_SD_IMPR"" WHERE ""U_IsMenu"" = 'N'"
-            If CType(SBOforms.Item(pformUID).DataSources.UserDataSources.Item("CheminRpt"), SAPbouiCOM.UserDataSource).ValueEx = "" Then sSQL &= " AND 1 = 2 "
+            If SBOforms.Item(pformUID).DataSources.UserDataSources.Item("CheminRpt").ValueEx = "" Then sSQL &= " AND 1 = 2 "
             Dim gImpDos As SAPbouiCOM.Grid = SBOforms.Item(pformUID).Items.Item("ZeGridDos").Specific
 
             gImpDos.DataTable.Clear()
@@ -332,7 +331,7 @@ Public Class frmParamGeneraux
             gImpDos.AutoResizeColumns()
 
             ' Grids and buttons are usable only when a report path is set.
-            If CType(SBOforms.Item(pformUID).DataSources.UserDataSources.Item("CheminRpt"), SAPbouiCOM.UserDataSource).ValueEx <> "" Then
+            If SBOforms.Item(pformUID).DataSources.UserDataSources.Item("CheminRpt").ValueEx <> "" Then
                 SBOforms.Item(pformUID).Items.Item("ZeGridDos").Enabled = True
                 SBOforms.Item(pformUID).Items.Item("ZeGridMenu").Enabled = True
                 SBOforms.Item(pformUID).Items.Item("bAddMenu").Enabled = True
@@ -358,8 +357,6 @@ Public Class frmParamGeneraux
     ''' Rewrites the whole print table from the two grids. False tells the caller to roll back.
     ''' </summary>
     Public Shared Function SaveImpressions(ByVal pformUID As String) As Boolean
-        Dim oTS As Date = Now()
-        Dim sCode As String = ""
         Dim iIndex As Integer = 0
         Dim QR As SAPbobsCOM.Recordset
 
@@ -468,7 +465,6 @@ Public Class frmParamGeneraux
     ''' report folder, and then adds or updates the print record.
     ''' </summary>
     Public Sub AddImpression()
-        Dim oDtFrom As Date = Now()
         Dim sFullFileName As String
         Dim sFileName As String
         Dim sCheminRPT As String
@@ -480,7 +476,6 @@ Public Class frmParamGeneraux
 
             ' Traitement de la fenêtre bulle 
             Dim FMBulle As New frmMessageBulle
-            Dim BulFormUid As String = Me.FormUID
             QR = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             Dim oUTs As SAPbobsCOM.UserTable = SBOcomp.UserTables.Item("IXVINOR_SD_IMPR")
 
@@ -509,12 +504,12 @@ Public Class frmParamGeneraux
 #End Region
 
             'Sélection F
-            Dim wZipDlgFolder As New System.Windows.Forms.OpenFileDialog()
+            Dim wDlgFichier As New System.Windows.Forms.OpenFileDialog()
 
-            With wZipDlgFolder
+            With wDlgFichier
                 .Title = "Sélection de l'Etat"
 
-                .InitialDirectory = CStr(LocalGetSetting("SD-One", "Config", "RepertoireEtat", System.Windows.Forms.Application.StartupPath))
+                .InitialDirectory = LocalGetSetting("SD-One", "Config", "RepertoireEtat", System.Windows.Forms.Application.StartupPath)
                 .AutoUpgradeEnabled = False
 
                 'Paramètres
@@ -618,7 +613,6 @@ Public Class frmParamGeneraux
     ''' Deletes the selected print record and its report file from the report folder.
     ''' </summary>
     Private Shared Sub RemoveImpression(ByVal pFormUID As String, ByVal type As enTypeImpression)
-        Dim oDtFrom As Date = Now()
 
         Try
             Dim oGrid As SAPbouiCOM.Grid
@@ -787,7 +781,6 @@ Public Class frmParamGeneraux
     ''' Expects TablesToGridSAP to provide Code and Visible columns.
     ''' </summary>
     Public Shared Sub LoadTablesSup(ByVal pformUID As String)
-        Dim oDtFrom As Date = Now()
 
         Try
             Dim oGrid As SAPbouiCOM.Grid
@@ -807,14 +800,10 @@ Public Class frmParamGeneraux
     ''' part of the transaction.
     ''' </summary>
     Public Shared Function SaveTablesSup(ByVal pformUID As String) As Boolean
-        Dim oDtFrom As Date = Now()
-        Dim sCode As String = ""
         Dim iIndex As Integer = 0
-        Dim QR As SAPbobsCOM.Recordset
 
         Try
             Dim oGrid As SAPbouiCOM.Grid
-            QR = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
             oGrid = SBOforms.Item(pformUID).Items.Item("ZeTbSup").Specific
 
