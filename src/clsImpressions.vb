@@ -145,16 +145,12 @@ Public Class ClsImpressions
             Dim ParamList As New Collection
             Dim ParamType As New Hashtable
             SBOapp.SetStatusBarMessage("Chargement du rapport", SAPbouiCOM.BoMessageTime.bmt_Medium, False)
-            Dim DébutChargement As Date = Now
             Dim CheminRPT As String = clsParamGeneraux.CheminRPT
             If CheminRPT <> "" Then
                 ' The report is loaded here only to read its parameter list.
                 Dim CR As ICrystalReport = ImpressionTools.loadreport(CheminRPT & "\" & RptFILE)
-                Dim FinChargement As Date = Now
                 SBOapp.SetStatusBarMessage("Rapport chargé", SAPbouiCOM.BoMessageTime.bmt_Short, False)
-                Dim DebImpr As Date = Now
                 For Each Param As String In CR.Params
-                    Dim Avant As Date = Now
                     ' "Societe" is never asked for, because Print always sets it to the company
                     ' name.
                     ' From a case card, the case code is not asked either: it goes to CodeDos.
@@ -167,10 +163,10 @@ Public Class ClsImpressions
                 ' With no user parameters, printing starts at once on its own STA thread and no
                 ' form opens.
                 If ParamList.Count = 0 Then
-                    Dim nThread As New ClsImpressions
-                    nThread.Rpt = CheminRPT & "\" & RptFILE
-                    If dossier IsNot Nothing Then nThread.Params.Add("CodeDos", dossier)
-                    Dim th1 As New Thread(AddressOf nThread.Print)
+                    Dim iPrint As New ClsImpressions
+                    iPrint.Rpt = CheminRPT & "\" & RptFILE
+                    If dossier IsNot Nothing Then iPrint.Params.Add("CodeDos", dossier)
+                    Dim th1 As New Thread(AddressOf iPrint.Print)
                     th1.SetApartmentState(ApartmentState.STA)
                     th1.Start()
                 Else
@@ -179,8 +175,7 @@ Public Class ClsImpressions
                     If dossier Is Nothing Then
                         'Impression autonome
                         If SBOapp.Menus.Exists(MenuUID) Then
-                            Dim nome As String = SBOapp.Menus.Item(MenuUID).String
-                            frmAskForParams.frmAskForParams_load(nome, RptFILE, ParamFILE, ParamList, ParamType, "")
+                            frmAskForParams.frmAskForParams_load(SBOapp.Menus.Item(MenuUID).String, RptFILE, ParamFILE, ParamList, ParamType, "")
                         Else
                             frmAskForParams.frmAskForParams_load(MenuUID, RptFILE, ParamFILE, ParamList, ParamType, "")
                         End If
@@ -201,18 +196,16 @@ Public Class ClsImpressions
     ''' starts.
     ''' </summary>
     Sub Print()
-        Dim DeplacerFenetre As Boolean
-        Dim DebutChargement As Date = Now
+        Dim TrustedLogon As Boolean
         Dim CReport As ICrystalReport = Nothing
         Try
             CReport = ImpressionTools.loadreport(Rpt)
 
-            Dim RecEt As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             CReport.ReplaceConType = ICrystalReport.en_ReplaceConType.ConnectionProperties
-            ' DeplacerFenetre only records that the company connection uses trusted login.
-            If SBOcomp.UseTrusted Then DeplacerFenetre = True
+            ' TrustedLogon only records that the company connection uses trusted login.
+            If SBOcomp.UseTrusted Then TrustedLogon = True
 
-            If DeplacerFenetre Then
+            If TrustedLogon Then
                 CReport.setTrustedLogon(SBOcomp.Server, SBOcomp.CompanyDB, True)
             Else
                 If IsB1HVersion Then
