@@ -25,9 +25,7 @@ Public Class frmSelectImpression
     Public Shared Sub frmSelectImpression_load(ByVal pformUid As String)
 
 
-        Dim X As New frmSelectImpression(pformUid)
-
-        colForms.Add(X)
+        colForms.Add(New frmSelectImpression(pformUid))
 
 
     End Sub
