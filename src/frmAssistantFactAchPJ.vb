@@ -34,7 +34,7 @@ Public Class frmAssistantFactAchPJ
             oCon.Alias = "CardType"
             oCon.Operation = SAPbouiCOM.BoConditionOperation.co_EQUAL
             oCon.CondVal = "S"
-            CType(oForm.ChooseFromLists.Item("CFL_OCRD"), SAPbouiCOM.ChooseFromList).SetConditions(oCons)
+            oForm.ChooseFromLists.Item("CFL_OCRD").SetConditions(oCons)
 
             oForm.Freeze(False)
 
@@ -159,7 +159,7 @@ Public Class frmAssistantFactAchPJ
             Mtx.DataTable.ExecuteQuery("SELECT * FROM ""IXVINOR_SD1_vwAssAchPJ""('" & SBOforms.Item(pformUID).DataSources.UserDataSources.Item("DocType").ValueEx & "', '" & StrClean(SBOforms.Item(pformUID).DataSources.UserDataSources.Item("CardCode").ValueEx) & "')")
             SBOTools.UI.Grid.EditableAllColumns(Mtx, False)
             SBOTools.SetRightJustifiedColumns(Mtx)
-            CType(Mtx.Columns.Item("DocEntry"), SAPbouiCOM.GridColumn).Visible = False
+            Mtx.Columns.Item("DocEntry").Visible = False
             ' An empty result still leaves one row whose DocEntry reads 0. It is removed so that
             ' no blank row can be selected.
             If Mtx.DataTable.GetValue("DocEntry", 0) = 0 Then Mtx.DataTable.Rows.Clear()
@@ -190,9 +190,9 @@ Public Class frmAssistantFactAchPJ
             ' Same as for the documents grid: an empty result leaves one blank row, which is
             ' removed.
             If Mtx.DataTable.GetValue("Fichier", 0) = "" Then Mtx.DataTable.Rows.Clear()
-            CType(Mtx.Columns.Item("Nom du fichier"), SAPbouiCOM.GridColumn).Visible = False
-            CType(Mtx.Columns.Item("extension"), SAPbouiCOM.GridColumn).Visible = False
-            CType(Mtx.Columns.Item("Rep"), SAPbouiCOM.GridColumn).Visible = False
+            Mtx.Columns.Item("Nom du fichier").Visible = False
+            Mtx.Columns.Item("extension").Visible = False
+            Mtx.Columns.Item("Rep").Visible = False
             Mtx.AutoResizeColumns()
 
         Catch ex As Exception
@@ -335,13 +335,13 @@ Public Class frmAssistantFactAchPJ
                         ' becomes "scan_" followed by yyyyMMddHHmm.
                         Lines.FileName = oGridPJ.DataTable.GetValue("Nom du fichier", Line) + "_" + Format(Now, "yyyyMMddHHmm")
                         ' The extension is kept without its dot: ".pdf" becomes "pdf".
-                        Lines.FileExtension = CType(oGridPJ.DataTable.GetValue("extension", Line), Object).replace(".", "")
+                        Lines.FileExtension = oGridPJ.DataTable.GetValue("extension", Line).replace(".", "")
                         Lines.SourcePath = My.Computer.FileSystem.SpecialDirectories.Temp
                         ' The file is copied to the temp folder under the new name, because
                         ' SourcePath, FileName and FileExtension together give the path the
                         ' attachment is read from. An existing temp file with that name is
                         ' overwritten.
-                        IO.File.Copy(CType(oGridPJ.DataTable.GetValue("Fichier", Line), Object), My.Computer.FileSystem.SpecialDirectories.Temp & "\" & Lines.FileName & "." & Lines.FileExtension, True)
+                        IO.File.Copy(oGridPJ.DataTable.GetValue("Fichier", Line), My.Computer.FileSystem.SpecialDirectories.Temp & "\" & Lines.FileName & "." & Lines.FileExtension, True)
                     Next
                     If oAttachments2.Add() <> 0 Then
                         SBOTools.SetStatusBarMessage("SD-One : GenereDoc : erreur a la création de la pièce jointe (" & SBOcomp.GetLastErrorDescription & ")", SAPbouiCOM.BoMessageTime.bmt_Short, True)
@@ -365,7 +365,7 @@ Public Class frmAssistantFactAchPJ
             Else
                 For Seldoc As Integer = 0 To oGridPJ.Rows.SelectedRows.Count - 1
                     Dim Line As Integer = oGridPJ.GetDataTableRowIndex(oGridPJ.Rows.SelectedRows.Item(Seldoc, SAPbouiCOM.BoOrderType.ot_RowOrder))
-                    IO.File.Delete(CType(oGridPJ.DataTable.GetValue("Fichier", Line), Object))
+                    IO.File.Delete(oGridPJ.DataTable.GetValue("Fichier", Line))
                 Next
                 ' Reloads the list so the deleted files no longer show.
                 LoadFiles(pformUID)
