@@ -17,8 +17,6 @@ Partial Public Class frmAssistantFacturation
     ''' all forms and only increases.
     ''' </summary>
     Private Shared IXVINOR_AssFactu As Integer = 0
-    Private Shared LastLoaded As New Hashtable
-    Private Shared inLostFocus As Boolean = False
     Private Shared lRetCode As Integer = 0       'Retour d'utilisation des fonctions SBO
     Private Shared sErr As String = ""           'Message d'Erreur SBO
 
@@ -370,13 +368,9 @@ Partial Public Class frmAssistantFacturation
         Try
             Dim oForm As SAPbouiCOM.Form = SBOforms.Item(sFormUID)
 
-            Dim iNbDocs As Integer = 0 'Nombre de Factures à créer
-
             '***
             Dim oGActivites As SAPbouiCOM.Grid = oForm.Items.Item(sGActivites).Specific
             Dim sSQL As String = ""
-            Dim rsetSL As SAPbobsCOM.Recordset
-            rsetSL = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
             'Déclaration du code de définition de la série de facture comptable
             Dim sSerieDownPay As String = clsParamGeneraux.SerieModele
@@ -394,7 +388,6 @@ Partial Public Class frmAssistantFacturation
                 ' Key and value are identical, so ContainsValue works as a key lookup. Rows with
                 ' no positive quantity never create a document.
                 If htDocClient.ContainsValue(sDocClient) = False And oGActivites.DataTable.GetValue("Qté à facturer", iCpt) > 0 Then
-                    iNbDocs += 1
                     htDocClient.Add(sDocClient, sDocClient)
                 End If
             Next iCpt
@@ -525,7 +518,6 @@ Partial Public Class frmAssistantFacturation
                         ' 60 give a quantity of 3.5 and a total of 210.
                         oCurrentLine.Quantity = dQuantiteLigneFacture
                         oCurrentLine.LineTotal = dMontantLigneFacture
-                        Dim iNumLine As Integer = oCurrentLine.LineNum
                         ' Add appends a new empty line and moves the cursor onto it, so the line
                         ' just filled sits at index Count - 2. For example, after the first Add,
                         ' Count is 2 and the filled line is index 0.
@@ -578,7 +570,7 @@ Partial Public Class frmAssistantFacturation
     ''' ByRef totals, so callers must pass zeroes. It returns the text lines joined by newlines, or
     ''' "" when nothing matches.
     ''' </summary>
-    Private Shared Function generationTxt(ByRef gActivites As SAPbouiCOM.Grid, ByRef totalQuantite As Double, ByRef totalPrix As Double, ByVal sItemCode As String, ByVal sNumCommande As Integer, ByVal iNumLigne As Integer, ByRef line As SAPbobsCOM.Document_Lines, ByRef waiter As IXVINOR_Waiter.clsWaiter) As String
+    Private Shared Function generationTxt(ByRef gActivites As SAPbouiCOM.Grid, ByRef totalQuantite As Double, ByRef totalPrix As Double, ByVal sItemCode As String, ByVal iNumCommande As Integer, ByVal iNumLigne As Integer, ByRef line As SAPbobsCOM.Document_Lines, ByRef waiter As IXVINOR_Waiter.clsWaiter) As String
         '+++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
         'Création du texte pour la ligne de facture avec les résumés associés
 
@@ -588,7 +580,6 @@ Partial Public Class frmAssistantFacturation
         Dim iNbLignes As Integer = 0
 
         For iCpt = 0 To gActivites.DataTable.Rows.Count - 1
-            Dim gLigneActivites As SAPbouiCOM.Grid = gActivites
             Dim sItem As String = gActivites.DataTable.GetValue("Article", iCpt)
             Dim iDoc As Integer = gActivites.DataTable.GetValue("Document", iCpt)
             Dim iLigne As Integer = gActivites.DataTable.GetValue("Ligne", iCpt)
@@ -596,9 +587,9 @@ Partial Public Class frmAssistantFacturation
 
             ' A row matches only when item, document and line all agree with the current order
             ' line.
-            If sItemCode = sItem And sNumCommande = iDoc And iNumLigne = iLigne Then
-                Dim dQuantite As Double = gLigneActivites.DataTable.GetValue("Qté à facturer", iCpt)
-                Dim dPrix As Double = gLigneActivites.DataTable.GetValue("Facturation HT", iCpt)
+            If sItemCode = sItem And iNumCommande = iDoc And iNumLigne = iLigne Then
+                Dim dQuantite As Double = gActivites.DataTable.GetValue("Qté à facturer", iCpt)
+                Dim dPrix As Double = gActivites.DataTable.GetValue("Facturation HT", iCpt)
                 If dQuantite > 0 Then
                     '+++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
                     'Chargement du recordset
@@ -626,7 +617,7 @@ Partial Public Class frmAssistantFacturation
                     sLignes &= " de " & gActivites.DataTable.GetValue("Traité par", iCpt).ToString
 
                     'le xx/xx/xxxx
-                    Dim dDate As Date = gLigneActivites.DataTable.GetValue("Date", iCpt)
+                    Dim dDate As Date = gActivites.DataTable.GetValue("Date", iCpt)
                     ' Day and month are not zero-padded; for example, day 5 of month 3 gives
                     ' "5/3/" followed by the year.
                     sLignes &= " le " & dDate.Day.ToString & "/" & dDate.Month.ToString & "/" & dDate.Year.ToString
@@ -667,7 +658,6 @@ Partial Public Class frmAssistantFacturation
                     End If
                 End If
             End If
-            gLigneActivites = Nothing
         Next iCpt
         Return sLignes
     End Function
@@ -893,7 +883,7 @@ Partial Public Class frmAssistantFacturation
             Dim sResp As String
             Dim sCardName As String
             Dim sDossier As String
-            Dim sSlpCode As String
+            Dim sEmpId As String
             Dim sCardCode As String
             For Each oRow In oData.Rows
                 sLib = oRow.Item("Libelle")
@@ -903,8 +893,8 @@ Partial Public Class frmAssistantFacturation
                 End If
                 sResp = oRow.Item("Responsable")
                 If htRes.ContainsKey(sResp) = False Then
-                    sSlpCode = oRow.Item("empId")
-                    htRes.Add(sResp, sSlpCode)
+                    sEmpId = oRow.Item("empId")
+                    htRes.Add(sResp, sEmpId)
                 End If
                 sCardName = oRow.Item("CardName")
                 If htCli.ContainsKey(sCardName) = False Then
@@ -963,7 +953,7 @@ Partial Public Class frmAssistantFacturation
             Dim sSQLDef As String = sSQL
 
             'Grille des activités
-            Dim oCategorieActivite As SAPbouiCOM.Grid
+            Dim oGActivites As SAPbouiCOM.Grid
 
             'Choix de la requête de chargement de la grille des activités
             If estFiltrer = True Then
@@ -996,21 +986,21 @@ Partial Public Class frmAssistantFacturation
                 oUserDataSources = Nothing
             End If
 
-            oCategorieActivite = SBOforms.Item(sFormUID).Items.Item(sGActivites).Specific
-            oCategorieActivite.SelectionMode = SAPbouiCOM.BoMatrixSelect.ms_None
+            oGActivites = SBOforms.Item(sFormUID).Items.Item(sGActivites).Specific
+            oGActivites.SelectionMode = SAPbouiCOM.BoMatrixSelect.ms_None
 
             '*** Chargement de la table avec le bon type de Select
-            oCategorieActivite.DataTable.ExecuteQuery(sSQL & vbNewLine & "ORDER BY 1, 2, 3, 4, 5, 9")
+            oGActivites.DataTable.ExecuteQuery(sSQL & vbNewLine & "ORDER BY 1, 2, 3, 4, 5, 9")
 
             ' An empty result is detected by an empty Dossier on the first row. The filter is then
             ' cleared and the unfiltered query, kept in sSQLDef, is run again.
-            If oCategorieActivite.DataTable.GetValue("Dossier", 0) = "" Then
+            If oGActivites.DataTable.GetValue("Dossier", 0) = "" Then
                 'Aucun résultat
                 initFiltre(sFormUID)
                 SBOapp.MessageBox("Le filtre a été désactivé car il n'y a pas de résultat", 1, "Ok")
 
                 'Rechargement de la liste sans filtre
-                oCategorieActivite.DataTable.ExecuteQuery(sSQLDef & vbNewLine & "ORDER BY 1, 2, 3, 4, 5, 9")
+                oGActivites.DataTable.ExecuteQuery(sSQLDef & vbNewLine & "ORDER BY 1, 2, 3, 4, 5, 9")
 
                 'Initialisation des icones de lecture & Couleuts & Dates
                 initGridColonne(sFormUID, sGActivites)
