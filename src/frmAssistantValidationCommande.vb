@@ -251,7 +251,6 @@ Partial Public Class frmAssistantValidationCommande
         ' entries.
         SBOforms.Item(pFormUid).Items.Item("cProjet").DisplayDesc = True
         cbo = SBOforms.Item(pFormUid).Items.Item("cProjet").Specific
-        Dim VV As SAPbouiCOM.ValidValue
 
         If cbo.ValidValues.Count > 0 Then
             Do While cbo.ValidValues.Count > 0
