@@ -306,7 +306,7 @@ Partial Public Class frmAssistantValidationCommande
         Dim XMLListe As New ArrayList
         Dim retour As Integer
         Dim oDoc As Documents
-        Dim oQuoteDoc As Documents
+        Dim oOrderDoc As Documents
 
         Dim positionDepenseDivise As Integer = 0
 
@@ -315,22 +315,22 @@ Partial Public Class frmAssistantValidationCommande
         SBOcomp.XMLAsString = True
 
         oDoc = SBOcomp.GetBusinessObject(BoObjectTypes.oQuotations)
-        oQuoteDoc = SBOcomp.GetBusinessObject(BoObjectTypes.oOrders)
+        oOrderDoc = SBOcomp.GetBusinessObject(BoObjectTypes.oOrders)
 
         If oDoc.GetByKey(CInt(docEntry)) Then
-            SBOTools.DI.UserFieldsCopy(oDoc, oQuoteDoc, True)
+            SBOTools.DI.UserFieldsCopy(oDoc, oOrderDoc, True)
 
             Dim i As Integer
             For i = 0 To oDoc.Lines.Count - 1
                 oDoc.Lines.SetCurrentLine(i)
                 ' Base type, entry and line link each order line to its quotation line, so the DI
                 ' API copies the line data from the quotation.
-                oQuoteDoc.Lines.BaseType = BoObjectTypes.oQuotations
-                oQuoteDoc.Lines.BaseLine = oDoc.Lines.LineNum
-                oQuoteDoc.Lines.BaseEntry = oDoc.DocEntry
-                oQuoteDoc.Lines.Quantity = oDoc.Lines.Quantity
+                oOrderDoc.Lines.BaseType = BoObjectTypes.oQuotations
+                oOrderDoc.Lines.BaseLine = oDoc.Lines.LineNum
+                oOrderDoc.Lines.BaseEntry = oDoc.DocEntry
+                oOrderDoc.Lines.Quantity = oDoc.Lines.Quantity
 
-                SBOTools.DI.UserFieldsCopy(oDoc.Lines, oQuoteDoc.Lines, True)
+                SBOTools.DI.UserFieldsCopy(oDoc.Lines, oOrderDoc.Lines, True)
 
                 'Gestion des divisions de frais appliqués sur la ligne
                 positionDepenseDivise = 0
@@ -342,29 +342,29 @@ Partial Public Class frmAssistantValidationCommande
                         ' The first expense row already exists on the line, so Add is called only
                         ' for the second and later rows.
                         If positionDepenseDivise <> 0 Then
-                            oQuoteDoc.Lines.Expenses.Add()
+                            oOrderDoc.Lines.Expenses.Add()
                         End If
-                        oQuoteDoc.Lines.Expenses.LineNumber = oQuoteDoc.Lines.LineNum
-                        oQuoteDoc.Lines.Expenses.BaseGroup = oDoc.Lines.Expenses.GroupCode
-                        oQuoteDoc.Lines.Expenses.GroupCode = oDoc.Lines.Expenses.GroupCode
+                        oOrderDoc.Lines.Expenses.LineNumber = oOrderDoc.Lines.LineNum
+                        oOrderDoc.Lines.Expenses.BaseGroup = oDoc.Lines.Expenses.GroupCode
+                        oOrderDoc.Lines.Expenses.GroupCode = oDoc.Lines.Expenses.GroupCode
 
                         positionDepenseDivise += 1
                     End If
                 Next
 
-                If oQuoteDoc.Lines.Count <> oDoc.Lines.Count Then
-                    oQuoteDoc.Lines.Add()
+                If oOrderDoc.Lines.Count <> oDoc.Lines.Count Then
+                    oOrderDoc.Lines.Add()
                 End If
             Next
 
             'Copie des lignes spéciales de la commande.
             For i = 0 To oDoc.SpecialLines.Count - 1
                 oDoc.SpecialLines.SetCurrentLine(i)
-                oQuoteDoc.SpecialLines.LineType = oDoc.SpecialLines.LineType
-                oQuoteDoc.SpecialLines.LineText = oDoc.SpecialLines.LineText
-                oQuoteDoc.SpecialLines.AfterLineNumber = oDoc.SpecialLines.AfterLineNumber
-                If oQuoteDoc.SpecialLines.Count <> oDoc.SpecialLines.Count Then
-                    oQuoteDoc.SpecialLines.Add()
+                oOrderDoc.SpecialLines.LineType = oDoc.SpecialLines.LineType
+                oOrderDoc.SpecialLines.LineText = oDoc.SpecialLines.LineText
+                oOrderDoc.SpecialLines.AfterLineNumber = oDoc.SpecialLines.AfterLineNumber
+                If oOrderDoc.SpecialLines.Count <> oDoc.SpecialLines.Count Then
+                    oOrderDoc.SpecialLines.Add()
                 End If
             Next
 
@@ -374,42 +374,42 @@ Partial Public Class frmAssistantValidationCommande
                 oDoc.Expenses.SetCurrentLine(i)
                 If oDoc.Expenses.ExpenseCode <> 0 Then
                     If positionDepenseDivise <> 0 Then
-                        oQuoteDoc.Expenses.Add()
+                        oOrderDoc.Expenses.Add()
                     End If
                     ' Header expenses are linked back to the quotation through the base
                     ' references, not copied field by field.
-                    oQuoteDoc.Expenses.BaseDocEntry = oDoc.DocEntry
-                    oQuoteDoc.Expenses.BaseDocLine = oDoc.Expenses.LineNum
-                    oQuoteDoc.Expenses.BaseDocType = oDoc.DocObjectCode
+                    oOrderDoc.Expenses.BaseDocEntry = oDoc.DocEntry
+                    oOrderDoc.Expenses.BaseDocLine = oDoc.Expenses.LineNum
+                    oOrderDoc.Expenses.BaseDocType = oDoc.DocObjectCode
 
                     positionDepenseDivise += 1
                 End If
             Next
-            oQuoteDoc.DocDate = Now
-            oQuoteDoc.TaxDate = Now
-            oQuoteDoc.DocDueDate = DueDate
-            oQuoteDoc.CardCode = oDoc.CardCode
-            oQuoteDoc.PayToCode = oDoc.PayToCode
-            oQuoteDoc.DocumentsOwner = oDoc.DocumentsOwner
+            oOrderDoc.DocDate = Now
+            oOrderDoc.TaxDate = Now
+            oOrderDoc.DocDueDate = DueDate
+            oOrderDoc.CardCode = oDoc.CardCode
+            oOrderDoc.PayToCode = oDoc.PayToCode
+            oOrderDoc.DocumentsOwner = oDoc.DocumentsOwner
 
             ' With no series given, the order keeps the default series.
             If souche IsNot Nothing Then
-                oQuoteDoc.Series = CInt(souche)
+                oOrderDoc.Series = CInt(souche)
             End If
 
             ' The DI API returns 0 on success and a nonzero error code otherwise. The caller must
             ' check it, because no exception is raised.
-            retour = oQuoteDoc.Add
+            retour = oOrderDoc.Add
         Else
             ' A quotation that cannot be read throws, whereas a failed Add only returns a code.
-            Throw New Exception("Entry devis " & docEntry.ToString & " inaccessible")
+            Throw New Exception("Entry devis " & docEntry & " inaccessible")
         End If
 
         Return retour
     End Function
 
     Private Shared Function CheckRestrictionsQuotation(ByVal pQUTDocEntry As Integer) As Boolean
-        Dim licQry As String
+        Dim qry As String
         Dim adminInfos As SAPbobsCOM.AdminInfo = SBOcomp.GetCompanyService.GetAdminInfo
 
         ' Limits are checked only when order restriction is enabled in the company administration
@@ -419,11 +419,11 @@ Partial Public Class frmAssistantValidationCommande
             Dim checkDebt As Boolean = adminInfos.CommitmentRestriction = SAPbobsCOM.BoYesNoEnum.tYES
             ' A negative CalculCredit or CalculDebt means the limit is exceeded. Its absolute
             ' value is what appears in the message.
-            licQry = "SELECT ""CardCode"", ""CardName"", COALESCE(""CalculCredit"", 0) AS ""CalculCredit"", COALESCE(""CalculDebt"", 0) AS ""CalculDebt"" FROM ""OPT1_fn_SD1_AssValidationCmd_MsgRestrictions""(" & ValClean(pQUTDocEntry, False, True, True) & ")"
-            Dim restrictionsInfo As System.Data.DataTable = ADOTools.QueryToDataTable(ADOcnSBO, licQry, "")
+            qry = "SELECT ""CardCode"", ""CardName"", COALESCE(""CalculCredit"", 0) AS ""CalculCredit"", COALESCE(""CalculDebt"", 0) AS ""CalculDebt"" FROM ""OPT1_fn_SD1_AssValidationCmd_MsgRestrictions""(" & ValClean(pQUTDocEntry, False, True, True) & ")"
+            Dim restrictionsInfo As System.Data.DataTable = ADOTools.QueryToDataTable(ADOcnSBO, qry, "")
 
-            licQry = "SELECT ""CardCode"", ""CardName"", ""DocCur"" FROM ""OQUT"" WHERE ""DocEntry"" = " & ValClean(pQUTDocEntry, False, True, True)
-            Dim quotationInfos As System.Data.DataTable = ADOTools.QueryToDataTable(ADOcnSBO, licQry, "")
+            qry = "SELECT ""CardCode"", ""CardName"", ""DocCur"" FROM ""OQUT"" WHERE ""DocEntry"" = " & ValClean(pQUTDocEntry, False, True, True)
+            Dim quotationInfos As System.Data.DataTable = ADOTools.QueryToDataTable(ADOcnSBO, qry, "")
 
             ' The check applies only when the function returns exactly one row. In every other
             ' case the order goes ahead.
