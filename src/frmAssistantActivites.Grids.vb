@@ -92,7 +92,7 @@ Partial Public Class frmAssistantActivites
 
         If sansTache Then
             If oForm.DataSources.UserDataSources.Item("ptEntree").ValueEx = "dossier" Then
-                For Each code As String In oForm.DataSources.UserDataSources.Item("codeDoss").ValueEx.Split(CType(";", Char))
+                For Each code As String In oForm.DataSources.UserDataSources.Item("codeDoss").ValueEx.Split(";"c)
                     AjoutActiviteGR_3(pFormUID, code, "")
                 Next
             Else

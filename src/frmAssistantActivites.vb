@@ -476,7 +476,7 @@ Partial Public Class frmAssistantActivites
                 itemCode = ""
                 Dim iA As Integer = 0
                 With oGrid.DataTable
-                    oActivity.Activity = 1
+                    oActivity.Activity = SAPbobsCOM.BoActivities.cn_Meeting
                     oActivity.UserFields.Fields.Item("U_IXVINOR_Dossier").Value = .GetValue("Dossier", i)
 
                     ' recuperation code tache
@@ -679,10 +679,6 @@ Partial Public Class frmAssistantActivites
             .Width = w - 2 * bord
         End With
 
-        If oform.PaneLevel = 4 Then
-            Dim oGrid As SAPbouiCOM.Grid = oform.Items.Item("GR_4").Specific
-        End If
-
         With oform.Items.Item("sGR_5")
             .Left = bord
             .Top = CType(tSGR_56 * h / 100, Integer)
@@ -759,32 +755,32 @@ Partial Public Class frmAssistantActivites
             Exit Sub
         End If
 
-        Dim oGridGRID4 As SAPbouiCOM.Grid = SBOforms.Item(sFormUID).Items.Item(pEvent.ItemUID).Specific
+        Dim oGridGR_56 As SAPbouiCOM.Grid = SBOforms.Item(sFormUID).Items.Item(pEvent.ItemUID).Specific
 
         ' Negative indexes are group header rows and are ignored.
-        If oGridGRID4.GetDataTableRowIndex(pEvent.Row) >= 0 Then
+        If oGridGR_56.GetDataTableRowIndex(pEvent.Row) >= 0 Then
 
             Dim oGridGRID3 As SAPbouiCOM.Grid = SBOforms.Item(sFormUID).Items.Item("GR_3").Specific
 
-            Dim row As Integer = oGridGRID4.GetDataTableRowIndex(pEvent.Row)
+            Dim row As Integer = oGridGR_56.GetDataTableRowIndex(pEvent.Row)
 
-            Dim factuHT As Double = oGridGRID4.DataTable.GetValue("Facturation HT", row)
+            Dim factuHT As Double = oGridGR_56.DataTable.GetValue("Facturation HT", row)
 
-            If oGridGRID4.DataTable.GetValue("Facturation HT", row) Is Nothing Then
-                oGridGRID4.DataTable.SetValue("Facturation HT", row, 0)
+            If oGridGR_56.DataTable.GetValue("Facturation HT", row) Is Nothing Then
+                oGridGR_56.DataTable.SetValue("Facturation HT", row, 0)
             End If
 
             ' A filled index points to a GR_3 row not yet created, and that row takes the amount.
             ' Otherwise the existing activity is updated immediately, outside any transaction.
-            If oGridGRID4.DataTable.GetValue("Index nouvelle activité", row).ToString() <> "" Then
-                oGridGRID3.DataTable.SetValue("Facturation HT", CInt(oGridGRID4.DataTable.GetValue("Index nouvelle activité", row)), oGridGRID4.DataTable.GetValue("Facturation HT", row))
+            If oGridGR_56.DataTable.GetValue("Index nouvelle activité", row).ToString() <> "" Then
+                oGridGRID3.DataTable.SetValue("Facturation HT", CInt(oGridGR_56.DataTable.GetValue("Index nouvelle activité", row)), oGridGR_56.DataTable.GetValue("Facturation HT", row))
             Else
                 Dim oActivity As SAPbobsCOM.Contacts = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oContacts)
-                If oActivity.GetByKey(CInt(oGridGRID4.DataTable.GetValue("Code activité", row))) Then
-                    oActivity.UserFields.Fields.Item("U_IXVINOR_FactuHT").Value = oGridGRID4.DataTable.GetValue("Facturation HT", row)
+                If oActivity.GetByKey(CInt(oGridGR_56.DataTable.GetValue("Code activité", row))) Then
+                    oActivity.UserFields.Fields.Item("U_IXVINOR_FactuHT").Value = oGridGR_56.DataTable.GetValue("Facturation HT", row)
                     lRetCode = oActivity.Update()
                     If lRetCode <> 0 Then
-                        SBOTools.StatusBarSetText("Mise à jour de l'activité " & oGridGRID4.DataTable.GetValue("Code activité", row) & " impossible", SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Success)
+                        SBOTools.StatusBarSetText("Mise à jour de l'activité " & oGridGR_56.DataTable.GetValue("Code activité", row) & " impossible", SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Success)
                     End If
                 End If
                 oActivity = Nothing
@@ -831,7 +827,7 @@ Partial Public Class frmAssistantActivites
 
             Dim oRespCombo As SAPbouiCOM.ComboBox = SBOforms.Item(sFormUID).Items.Item("cbResp").Specific
             SBOforms.Item(sFormUID).Items.Item("cbResp").DisplayDesc = True
-            If SBOcomp.Version >= CType("882000", Double) Then
+            If SBOcomp.Version >= 882000 Then
                 oRespCombo.ExpandType = SAPbouiCOM.BoExpandType.et_DescriptionOnly
             End If
             oRespCombo.ValidValues.Add("", "")
@@ -841,7 +837,7 @@ Partial Public Class frmAssistantActivites
 
             Dim oClientCombo As SAPbouiCOM.ComboBox = CType(SBOforms.Item(sFormUID).Items.Item("cbClient").Specific, SAPbouiCOM.ComboBox)
             SBOforms.Item(sFormUID).Items.Item("cbClient").DisplayDesc = True
-            If SBOcomp.Version >= CType("882000", Double) Then
+            If SBOcomp.Version >= 882000 Then
                 oClientCombo.ExpandType = SAPbouiCOM.BoExpandType.et_DescriptionOnly
             End If
             oClientCombo.ValidValues.Add("", "")
@@ -886,7 +882,7 @@ Partial Public Class frmAssistantActivites
             oGridGR_1 = SBOforms.Item(pStrFormUID).Items.Item("GR_1").Specific
             ' Codes are split on ";". Codes missing from GR_1 are ignored, and for each code
             ' found, the first matching row is selected.
-            Dim codeDoss() As String = SBOforms.Item(pStrFormUID).DataSources.UserDataSources.Item("codeDoss").ValueEx.Split(CType(";", Char))
+            Dim codeDoss() As String = SBOforms.Item(pStrFormUID).DataSources.UserDataSources.Item("codeDoss").ValueEx.Split(";"c)
             Dim str As String
             For Each str In codeDoss
                 Dim row As Integer = -1
@@ -1159,10 +1155,6 @@ Partial Public Class frmAssistantActivites
 
         SBOforms.Item(pFormUID).Freeze(True)
 
-        Dim p As Double = 0
-        Dim px As Double = 0
-        Dim j As Double = 0
-
         ' On the same date with the start time after the end time, the time that was not edited is
         ' moved onto the edited one. Example: editing the end to 0800 while the start is 0900 sets
         ' the start to 0800.
@@ -1199,8 +1191,6 @@ Partial Public Class frmAssistantActivites
             Try
                 oParamsH = New SD_One_Tools.clsParamHoraires(startDate.DayOfWeek)
             Catch ex As Exception
-                j += 8
-                p += 1
                 If Debut And IsDate Then
                     oGrid3.DataTable.SetValue("Heure de début", indexRow, 900)
                     Debut = False
@@ -1211,9 +1201,6 @@ Partial Public Class frmAssistantActivites
                 End If
             End Try
             If oParamsH IsNot Nothing Then
-                j += oParamsH.Effectif
-                p += oParamsH.Pause
-                px += oParamsH.Trajet
                 If Debut And IsDate Then
                     oGrid3.DataTable.SetValue("Heure de début", indexRow, oParamsH.HeureDebut)
                     Debut = False
@@ -1249,8 +1236,8 @@ Partial Public Class frmAssistantActivites
     ''' </summary>
     Private Shared Function getValue(ByVal type As String, ByVal StartDate As DateTime, ByVal hrDeb As Integer, ByVal EndDate As DateTime, ByVal hrFin As Integer) As Double
         Dim h As Double = 0
-        Dim px As Double = 0
-        Dim p As Double = 0
+        Dim pause As Double = 0
+        Dim trajet As Double = 0
         Dim d As DateTime = StartDate
         ' Both ends are inclusive, so a start and end on the same date runs the loop once.
         Do While d <= EndDate
@@ -1270,12 +1257,12 @@ Partial Public Class frmAssistantActivites
                     mDtFin = EndDate.AddHours(hrFin \ 100)
                     mDtFin = mDtFin.AddMinutes(hrFin Mod 100)
                     Dim x As Double = DateDiff(DateInterval.Minute, mDtDeb, mDtFin) / 60
-                    If x <= CType(oParamsH.Effectif / 2, Double) Then
+                    If x <= oParamsH.Effectif / 2 Then
                         h = x
                     Else
-                        px += oParamsH.Pause
-                        p += oParamsH.Trajet
-                        h = x - px - p
+                        pause += oParamsH.Pause
+                        trajet += oParamsH.Trajet
+                        h = x - pause - trajet
                     End If
 
                     Exit Do
@@ -1285,8 +1272,8 @@ Partial Public Class frmAssistantActivites
                 ' Every day first adds its full scheduled effective, pause and travel hours. The
                 ' first and last day are then trimmed below.
                 h += oParamsH.Effectif
-                px += oParamsH.Pause
-                p += oParamsH.Trajet
+                pause += oParamsH.Pause
+                trajet += oParamsH.Trajet
                 Dim Pbis As Double = 0
                 ' Starting later than the schedule takes the gap off the effective hours. Example:
                 ' schedule 0900 and hrDeb 1100 give minute = 2. When the gap is more than half the
@@ -1331,7 +1318,7 @@ Partial Public Class frmAssistantActivites
                     End If
                     h -= minute
                 End If
-                px -= Pbis
+                pause -= Pbis
 
                 d = d.AddDays(1)
             Catch ex As Exception
@@ -1343,9 +1330,9 @@ Partial Public Class frmAssistantActivites
             Case "Effectif"
                 Return h
             Case "Trajet"
-                Return p
+                Return trajet
             Case "Pause"
-                Return px
+                Return pause
         End Select
     End Function
 
