@@ -23,7 +23,7 @@ Public Class frmCbLigne
             SBOapp.LoadBatchActions(oXml.InnerXml)
             With SBOforms.Item(sTempFormUID)
                 ' The copy count defaults to 1.
-                .DataSources.UserDataSources.Item("Cb").ValueEx = CStr(1)
+                .DataSources.UserDataSources.Item("Cb").ValueEx = "1"
                 ' The dialog keeps the calling form's UID and the row index only in these data
                 ' sources. itemEvent reads them back to find the grid and the source row.
                 .DataSources.UserDataSources.Item("FormUID").ValueEx = sFormUID
@@ -50,7 +50,7 @@ Public Class frmCbLigne
     Public Shared Sub itemEvent(ByVal pFormUID As String, ByRef pEvent As SAPbouiCOM.ItemEvent)
         Dim sName As String
         Dim sFile As String
-        Dim sTmp As String
+        Dim sTacheLiee As String
 
         Try
             Select Case pEvent.EventType
@@ -62,79 +62,79 @@ Public Class frmCbLigne
                             ' Catch unfreezes it too.
                             SBOforms.Item(SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("FormUID").ValueEx).Freeze(True)
                             Dim igRow As Integer = CInt(SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("Row").ValueEx)
-                            Dim igButtonGrid As SAPbouiCOM.Grid = SBOforms.Item(SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("FormUID").ValueEx).Items.Item("GR_3").Specific
+                            Dim oGrid3 As SAPbouiCOM.Grid = SBOforms.Item(SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("FormUID").ValueEx).Items.Item("GR_3").Specific
                             ' Every source value is read before any row is added. If a value
                             ' cannot be converted by CInt, CDbl or CDate, the error is thrown
                             ' here, before any row is added, so the grid is left unchanged.
-                            sFile = CStr(igButtonGrid.DataTable.GetValue("Dossier", igRow))
-                            sName = CStr(igButtonGrid.DataTable.GetValue("Libelle", igRow))
-                            sTmp = CStr(igButtonGrid.DataTable.GetValue("Tâche liée", igRow))
-                            Dim TypeDocLie As String = CStr(igButtonGrid.DataTable.GetValue("Type de document", igRow))
+                            sFile = CStr(oGrid3.DataTable.GetValue("Dossier", igRow))
+                            sName = CStr(oGrid3.DataTable.GetValue("Libelle", igRow))
+                            sTacheLiee = CStr(oGrid3.DataTable.GetValue("Tâche liée", igRow))
+                            Dim TypeDocLie As String = CStr(oGrid3.DataTable.GetValue("Type de document", igRow))
                             Dim DocLie As Integer = -1
                             Dim LigneDocLie As Integer = -1
                             ' The three linked-document columns are copied only when "Document
                             ' lié" is non-empty. Otherwise DocLie stays at -1 and the copies leave
                             ' those columns at their defaults.
-                            If igButtonGrid.DataTable.GetValue("Document lié", igRow) <> "" Then
-                                DocLie = CInt(igButtonGrid.DataTable.GetValue("Document lié", igRow))
-                                LigneDocLie = CInt(igButtonGrid.DataTable.GetValue("Ligne de document", igRow))
+                            If oGrid3.DataTable.GetValue("Document lié", igRow) <> "" Then
+                                DocLie = CInt(oGrid3.DataTable.GetValue("Document lié", igRow))
+                                LigneDocLie = CInt(oGrid3.DataTable.GetValue("Ligne de document", igRow))
                             End If
-                            Dim sITSustTrait As String = CStr(igButtonGrid.DataTable.GetValue("Traité par", igRow))
-                            Dim dbITSustHTaux As Double = CDbl(igButtonGrid.DataTable.GetValue("Taux horaire", igRow))
-                            Dim sITSustRemarques As String = CStr(igButtonGrid.DataTable.GetValue("Remarques", igRow))
-                            Dim sITBillP As String = CStr(igButtonGrid.DataTable.GetValue("Partenaire", igRow))
-                            Dim sITBillC As String = CStr(igButtonGrid.DataTable.GetValue("Nom", igRow))
-                            Dim sITBillCo As String = CStr(igButtonGrid.DataTable.GetValue("Contact", igRow))
-                            Dim sITTyp As String = CStr(igButtonGrid.DataTable.GetValue("Type", igRow))
-                            Dim sITTitl As String = CStr(igButtonGrid.DataTable.GetValue("Sujet", igRow))
-                            Dim dtITStartD As Date = CDate(igButtonGrid.DataTable.GetValue("Date de début", igRow))
-                            Dim sITStartH As String = CStr(igButtonGrid.DataTable.GetValue("Heure de début", igRow))
-                            Dim dtITEndD As Date = CDate(igButtonGrid.DataTable.GetValue("Date de fin", igRow))
-                            Dim sITEndH As String = CStr(igButtonGrid.DataTable.GetValue("Heure de fin", igRow))
-                            Dim dbITHeures As Double = CDbl(igButtonGrid.DataTable.GetValue("Heures effectives", igRow))
-                            Dim dbITTrav As Double = CDbl(igButtonGrid.DataTable.GetValue("Heures de déplacement", igRow))
-                            Dim dbITPers As Double = CDbl(igButtonGrid.DataTable.GetValue("Heures de pause", igRow))
-                            Dim dbITtotal As Double = CDbl(igButtonGrid.DataTable.GetValue("Total", igRow))
-                            Dim sITLocal As String = CStr(igButtonGrid.DataTable.GetValue("Lieu", igRow))
-                            Dim sITCont As String = CStr(igButtonGrid.DataTable.GetValue("Contenus", igRow))
-                            Dim sITFact As String = CStr(igButtonGrid.DataTable.GetValue("Facturable", igRow))
-                            Dim dbITFactHT As Double = CDbl(igButtonGrid.DataTable.GetValue("Facturation HT", igRow))
+                            Dim sITSustTrait As String = CStr(oGrid3.DataTable.GetValue("Traité par", igRow))
+                            Dim dbITSustHTaux As Double = CDbl(oGrid3.DataTable.GetValue("Taux horaire", igRow))
+                            Dim sITSustRemarques As String = CStr(oGrid3.DataTable.GetValue("Remarques", igRow))
+                            Dim sITBillP As String = CStr(oGrid3.DataTable.GetValue("Partenaire", igRow))
+                            Dim sITBillC As String = CStr(oGrid3.DataTable.GetValue("Nom", igRow))
+                            Dim sITBillCo As String = CStr(oGrid3.DataTable.GetValue("Contact", igRow))
+                            Dim sITTyp As String = CStr(oGrid3.DataTable.GetValue("Type", igRow))
+                            Dim sITTitl As String = CStr(oGrid3.DataTable.GetValue("Sujet", igRow))
+                            Dim dtITStartD As Date = CDate(oGrid3.DataTable.GetValue("Date de début", igRow))
+                            Dim sITStartH As String = CStr(oGrid3.DataTable.GetValue("Heure de début", igRow))
+                            Dim dtITEndD As Date = CDate(oGrid3.DataTable.GetValue("Date de fin", igRow))
+                            Dim sITEndH As String = CStr(oGrid3.DataTable.GetValue("Heure de fin", igRow))
+                            Dim dbITHeures As Double = CDbl(oGrid3.DataTable.GetValue("Heures effectives", igRow))
+                            Dim dbITTrav As Double = CDbl(oGrid3.DataTable.GetValue("Heures de déplacement", igRow))
+                            Dim dbITPers As Double = CDbl(oGrid3.DataTable.GetValue("Heures de pause", igRow))
+                            Dim dbITtotal As Double = CDbl(oGrid3.DataTable.GetValue("Total", igRow))
+                            Dim sITLocal As String = CStr(oGrid3.DataTable.GetValue("Lieu", igRow))
+                            Dim sITCont As String = CStr(oGrid3.DataTable.GetValue("Contenus", igRow))
+                            Dim sITFact As String = CStr(oGrid3.DataTable.GetValue("Facturable", igRow))
+                            Dim dbITFactHT As Double = CDbl(oGrid3.DataTable.GetValue("Facturation HT", igRow))
                             ' Cb holds the number of copies. For example, "3" makes the loop run
                             ' from 0 to 2 and adds three rows. A value of 0 or less adds none.
                             ' CDbl runs first so that decimal text parses, and CInt then rounds
                             ' the result.
                             For i As Integer = 0 To CInt(CDbl(SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("Cb").ValueEx) - 1)
-                                igButtonGrid.DataTable.Rows.Add()
+                                oGrid3.DataTable.Rows.Add()
                                 ' Rows.Add appends at the end, so Rows.Count - 1 is always the row
                                 ' just added. The source row index igRow is not shifted.
-                                igButtonGrid.DataTable.SetValue("Dossier", igButtonGrid.DataTable.Rows.Count - 1, CStr(sFile))
-                                igButtonGrid.DataTable.SetValue("Libelle", igButtonGrid.DataTable.Rows.Count - 1, CStr(sName))
-                                igButtonGrid.DataTable.SetValue("Tâche liée", igButtonGrid.DataTable.Rows.Count - 1, CStr(sTmp))
+                                oGrid3.DataTable.SetValue("Dossier", oGrid3.DataTable.Rows.Count - 1, sFile)
+                                oGrid3.DataTable.SetValue("Libelle", oGrid3.DataTable.Rows.Count - 1, sName)
+                                oGrid3.DataTable.SetValue("Tâche liée", oGrid3.DataTable.Rows.Count - 1, sTacheLiee)
                                 If DocLie <> -1 Then
-                                    igButtonGrid.DataTable.SetValue("Type de document", igButtonGrid.DataTable.Rows.Count - 1, CStr(TypeDocLie))
-                                    igButtonGrid.DataTable.SetValue("Document lié", igButtonGrid.DataTable.Rows.Count - 1, CInt(DocLie))
-                                    igButtonGrid.DataTable.SetValue("Ligne de document", igButtonGrid.DataTable.Rows.Count - 1, CInt(LigneDocLie))
+                                    oGrid3.DataTable.SetValue("Type de document", oGrid3.DataTable.Rows.Count - 1, TypeDocLie)
+                                    oGrid3.DataTable.SetValue("Document lié", oGrid3.DataTable.Rows.Count - 1, DocLie)
+                                    oGrid3.DataTable.SetValue("Ligne de document", oGrid3.DataTable.Rows.Count - 1, LigneDocLie)
                                 End If
-                                igButtonGrid.DataTable.SetValue("Traité par", igButtonGrid.DataTable.Rows.Count - 1, CStr(sITSustTrait))
-                                igButtonGrid.DataTable.SetValue("Taux horaire", igButtonGrid.DataTable.Rows.Count - 1, CDbl(dbITSustHTaux))
-                                igButtonGrid.DataTable.SetValue("Remarques", igButtonGrid.DataTable.Rows.Count - 1, CStr(sITSustRemarques))
-                                igButtonGrid.DataTable.SetValue("Partenaire", igButtonGrid.DataTable.Rows.Count - 1, CStr(sITBillP))
-                                igButtonGrid.DataTable.SetValue("Nom", igButtonGrid.DataTable.Rows.Count - 1, CStr(sITBillC))
-                                igButtonGrid.DataTable.SetValue("Contact", igButtonGrid.DataTable.Rows.Count - 1, CStr(sITBillCo))
-                                igButtonGrid.DataTable.SetValue("Type", igButtonGrid.DataTable.Rows.Count - 1, CStr(sITTyp))
-                                igButtonGrid.DataTable.SetValue("Sujet", igButtonGrid.DataTable.Rows.Count - 1, CStr(sITTitl))
-                                igButtonGrid.DataTable.SetValue("Date de début", igButtonGrid.DataTable.Rows.Count - 1, CDate(dtITStartD))
-                                igButtonGrid.DataTable.SetValue("Heure de début", igButtonGrid.DataTable.Rows.Count - 1, CStr(sITStartH))
-                                igButtonGrid.DataTable.SetValue("Date de fin", igButtonGrid.DataTable.Rows.Count - 1, CDate(dtITEndD))
-                                igButtonGrid.DataTable.SetValue("Heure de fin", igButtonGrid.DataTable.Rows.Count - 1, CStr(sITEndH))
-                                igButtonGrid.DataTable.SetValue("Heures effectives", igButtonGrid.DataTable.Rows.Count - 1, CDbl(dbITHeures))
-                                igButtonGrid.DataTable.SetValue("Heures de déplacement", igButtonGrid.DataTable.Rows.Count - 1, CDbl(dbITTrav))
-                                igButtonGrid.DataTable.SetValue("Heures de pause", igButtonGrid.DataTable.Rows.Count - 1, CDbl(dbITPers))
-                                igButtonGrid.DataTable.SetValue("Total", igButtonGrid.DataTable.Rows.Count - 1, CDbl(dbITtotal))
-                                igButtonGrid.DataTable.SetValue("Lieu", igButtonGrid.DataTable.Rows.Count - 1, CStr(sITLocal))
-                                igButtonGrid.DataTable.SetValue("Contenus", igButtonGrid.DataTable.Rows.Count - 1, CStr(sITCont))
-                                igButtonGrid.DataTable.SetValue("Facturable", igButtonGrid.DataTable.Rows.Count - 1, CStr(sITFact))
-                                igButtonGrid.DataTable.SetValue("Facturation HT", igButtonGrid.DataTable.Rows.Count - 1, CDbl(dbITFactHT))
+                                oGrid3.DataTable.SetValue("Traité par", oGrid3.DataTable.Rows.Count - 1, sITSustTrait)
+                                oGrid3.DataTable.SetValue("Taux horaire", oGrid3.DataTable.Rows.Count - 1, dbITSustHTaux)
+                                oGrid3.DataTable.SetValue("Remarques", oGrid3.DataTable.Rows.Count - 1, sITSustRemarques)
+                                oGrid3.DataTable.SetValue("Partenaire", oGrid3.DataTable.Rows.Count - 1, sITBillP)
+                                oGrid3.DataTable.SetValue("Nom", oGrid3.DataTable.Rows.Count - 1, sITBillC)
+                                oGrid3.DataTable.SetValue("Contact", oGrid3.DataTable.Rows.Count - 1, sITBillCo)
+                                oGrid3.DataTable.SetValue("Type", oGrid3.DataTable.Rows.Count - 1, sITTyp)
+                                oGrid3.DataTable.SetValue("Sujet", oGrid3.DataTable.Rows.Count - 1, sITTitl)
+                                oGrid3.DataTable.SetValue("Date de début", oGrid3.DataTable.Rows.Count - 1, dtITStartD)
+                                oGrid3.DataTable.SetValue("Heure de début", oGrid3.DataTable.Rows.Count - 1, sITStartH)
+                                oGrid3.DataTable.SetValue("Date de fin", oGrid3.DataTable.Rows.Count - 1, dtITEndD)
+                                oGrid3.DataTable.SetValue("Heure de fin", oGrid3.DataTable.Rows.Count - 1, sITEndH)
+                                oGrid3.DataTable.SetValue("Heures effectives", oGrid3.DataTable.Rows.Count - 1, dbITHeures)
+                                oGrid3.DataTable.SetValue("Heures de déplacement", oGrid3.DataTable.Rows.Count - 1, dbITTrav)
+                                oGrid3.DataTable.SetValue("Heures de pause", oGrid3.DataTable.Rows.Count - 1, dbITPers)
+                                oGrid3.DataTable.SetValue("Total", oGrid3.DataTable.Rows.Count - 1, dbITtotal)
+                                oGrid3.DataTable.SetValue("Lieu", oGrid3.DataTable.Rows.Count - 1, sITLocal)
+                                oGrid3.DataTable.SetValue("Contenus", oGrid3.DataTable.Rows.Count - 1, sITCont)
+                                oGrid3.DataTable.SetValue("Facturable", oGrid3.DataTable.Rows.Count - 1, sITFact)
+                                oGrid3.DataTable.SetValue("Facturation HT", oGrid3.DataTable.Rows.Count - 1, dbITFactHT)
                             Next
                             SBOforms.Item(SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("FormUID").ValueEx).Freeze(False)
                             ' The dialog closes only after a successful copy. If an error occurs,
