@@ -39,7 +39,7 @@ Public Class frmCommandeAchat
                 oContacts.CardCode = CType(oForm.Items.Item("4").Specific, SAPbouiCOM.EditText).Value.ToString
                 oContacts.ContactPersonCode = CInt(oForm.DataSources.DBDataSources.Item("OPOR").GetValue("CntctCode", 0))
 
-                oContacts.UserFields.Fields.Item("U_IXVINOR_Dossier").Value = oForm.DataSources.DBDataSources.Item("OPOR").GetValue("U_IXVINOR_Dossier", 0).ToString
+                oContacts.UserFields.Fields.Item("U_IXVINOR_Dossier").Value = oForm.DataSources.DBDataSources.Item("OPOR").GetValue("U_IXVINOR_Dossier", 0)
 
                 ' Any error in the address lookup is ignored, and the activity is created without
                 ' an address.
@@ -47,7 +47,7 @@ Public Class frmCommandeAchat
 
                     ' Takes the ship-to ('S') address whose code and partner both come from the
                     ' header's case file record.
-                    oRs.DoQuery("Select * from CRD1 where ""Address""=(select ""U_CodeAdresse"" from ""@IXVINOR_DOSSIER"" where Code='" & oForm.DataSources.DBDataSources.Item("OPOR").GetValue("U_IXVINOR_Dossier", 0).ToString.Replace("'", "''") & "') and ""CardCode""=(select ""U_CardCode"" from ""@IXVINOR_DOSSIER"" where ""Code""='" & oForm.DataSources.DBDataSources.Item("OPOR").GetValue("U_IXVINOR_Dossier", 0).ToString.Replace("'", "''") & "') and ""AdresType""='S'")
+                    oRs.DoQuery("Select * from CRD1 where ""Address""=(select ""U_CodeAdresse"" from ""@IXVINOR_DOSSIER"" where Code='" & oForm.DataSources.DBDataSources.Item("OPOR").GetValue("U_IXVINOR_Dossier", 0).Replace("'", "''") & "') and ""CardCode""=(select ""U_CardCode"" from ""@IXVINOR_DOSSIER"" where ""Code""='" & oForm.DataSources.DBDataSources.Item("OPOR").GetValue("U_IXVINOR_Dossier", 0).Replace("'", "''") & "') and ""AdresType""='S'")
                     If Not oRs.EoF Then
                         oContacts.Street = oRs.Fields.Item("Street").Value.ToString
                         oContacts.City = oRs.Fields.Item("City").Value.ToString
