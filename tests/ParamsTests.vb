@@ -75,7 +75,7 @@ Public Class ParamsTests
             IO.File.WriteAllText(IO.Path.Combine(src, n), "x")
         Next
         IXVINOR_ClassLib.Objets.LocalSaveSetting("SD-One", "Config", "RepertoireEtat", src)
-        Dim o = F.Run("menu " & PG, $"set {PG} tCheminRpt {dir}", $"check {PG} cRechAv", $"set {PG} tNbNiv 2", $"press {PG} 1")
+        Dim o = F.Run("menu " & PG, $"set {PG} tCheminRpt {dir}", $"set {PG} cRechAv Y", $"set {PG} tNbNiv 2", $"press {PG} 1")
         Assert.Contains("importés", o)
         Assert.Equal(dir & "|Y|2", F.Scalar("SELECT CONCAT(""U_CheminRpt"", '|', ""U_RechAv"", '|', ""U_NbNiveau"") FROM ""@IXVINOR_PARAMGENERAUX"""))
         Assert.True(IO.File.Exists(IO.Path.Combine(dir, "ListeDossiers.rpt")))
