@@ -167,8 +167,6 @@ Public Class FrmLiensTaches
         Dim myCombo As SAPbouiCOM.ComboBox
         Dim rset3 As SAPbobsCOM.Recordset
         Dim sVal As String
-        Dim item As SAPbouiCOM.ValidValue
-        Dim item2 As SAPbouiCOM.ValidValue
         Try
             rset3 = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 

@@ -15,8 +15,6 @@ Partial Public Class FrmTaches
         Try
             Dim FormUID As String
             Dim oform As SAPbouiCOM.Form
-            Dim oItem As SAPbouiCOM.Item
-            Dim oComboBox As SAPbouiCOM.ComboBox
 
             ' The UID is built before the increment, so the first form is "IXVINOR_Tac0", the next
             ' "IXVINOR_Tac1".
