@@ -92,7 +92,7 @@ Partial Public Class FrmSaisieTempsRapide
                         Try
                             ' The value at focus time is kept so LOST_FOCUS can tell whether the
                             ' cell really changed. An unreadable cell counts as "".
-                            ValOnGetFocus = CType(CType(CType(SBOforms.Item(pFormUID).Items.Item("ZeGrid").Specific, SAPbouiCOM.Grid).DataTable, SAPbouiCOM.DataTable).GetValue(pEvent.ColUID, pEvent.Row), String)
+                            ValOnGetFocus = CType(CType(SBOforms.Item(pFormUID).Items.Item("ZeGrid").Specific, SAPbouiCOM.Grid).DataTable.GetValue(pEvent.ColUID, pEvent.Row), String)
                         Catch ex As Exception
                             ValOnGetFocus = ""
                         End Try
@@ -100,7 +100,7 @@ Partial Public Class FrmSaisieTempsRapide
                 Case SAPbouiCOM.BoEventTypes.et_LOST_FOCUS
                     If pEvent.ItemUID = "ZeGrid" Then
                         Try
-                            ValOnLostFocus = CType(CType(CType(SBOforms.Item(pFormUID).Items.Item("ZeGrid").Specific, SAPbouiCOM.Grid).DataTable, SAPbouiCOM.DataTable).GetValue(pEvent.ColUID, pEvent.Row), String)
+                            ValOnLostFocus = CType(CType(SBOforms.Item(pFormUID).Items.Item("ZeGrid").Specific, SAPbouiCOM.Grid).DataTable.GetValue(pEvent.ColUID, pEvent.Row), String)
                         Catch ex As Exception
                             ValOnLostFocus = ""
                         End Try
@@ -195,11 +195,11 @@ Partial Public Class FrmSaisieTempsRapide
         ' default value is read from CUFD for table OCLG.
         Dim oFields As Dictionary(Of String, clsOptSaisie) = clsOptSaisie.OptSaisies(True)
         For Each oField As clsOptSaisie In oFields.Values
-            If CType(oContact.UserFields.Fields.Item("U_" & oField.FieldID), SAPbobsCOM.Field).ValidValues.Count > 0 Then
-                CType(oGrid.Columns.Item(oField.Description), SAPbouiCOM.GridColumn).Type = SAPbouiCOM.BoGridColumnType.gct_ComboBox
+            If oContact.UserFields.Fields.Item("U_" & oField.FieldID).ValidValues.Count > 0 Then
+                oGrid.Columns.Item(oField.Description).Type = SAPbouiCOM.BoGridColumnType.gct_ComboBox
                 oRecord.DoQuery("SELECT COALESCE(""Dflt"", '') FROM CUFD WHERE ""TableId"" = 'OCLG' AND ""AliasID"" = '" & Objets.StrClean(oField.FieldID) & "'")
                 If Not oRecord.EoF Then
-                    oGrid.DataTable.SetValue(oField.Description, Row, CType(oRecord.Fields.Item(0), SAPbobsCOM.Field).Value.ToString())
+                    oGrid.DataTable.SetValue(oField.Description, Row, oRecord.Fields.Item(0).Value.ToString())
                 End If
             End If
         Next
@@ -238,8 +238,8 @@ Partial Public Class FrmSaisieTempsRapide
 
             Select Case pEvent.MenuUID
                 Case "1292"
-                    CType(oGrid.DataTable, SAPbouiCOM.DataTable).Rows.Add(1)
-                    LoadDefault(SBOTools.SboActiveForm.UniqueID, CType(oGrid.DataTable, SAPbouiCOM.DataTable).Rows.Count - 1)
+                    oGrid.DataTable.Rows.Add(1)
+                    LoadDefault(SBOTools.SboActiveForm.UniqueID, oGrid.DataTable.Rows.Count - 1)
                 Case "1293"
                     If oGrid.Rows.SelectedRows.Count = 0 Then
                         SBOTools.SboActiveForm.Freeze(False)
@@ -251,8 +251,8 @@ Partial Public Class FrmSaisieTempsRapide
                     ' Deleting the last remaining row first adds a fresh default row, so the grid
                     ' is never left empty.
                     If oGrid.Rows.Count = 1 Then
-                        CType(oGrid.DataTable, SAPbouiCOM.DataTable).Rows.Add(1)
-                        LoadDefault(SBOTools.SboActiveForm.UniqueID, CType(oGrid.DataTable, SAPbouiCOM.DataTable).Rows.Count - 1)
+                        oGrid.DataTable.Rows.Add(1)
+                        LoadDefault(SBOTools.SboActiveForm.UniqueID, oGrid.DataTable.Rows.Count - 1)
                     End If
                     ' A saved activity is not deleted in the ERP; RemoveActivity marks it
                     ' "SUPPRIME". It reads SelectedRows, so it must run before the selection is
@@ -261,7 +261,7 @@ Partial Public Class FrmSaisieTempsRapide
                         RemoveActivity(SBOTools.SboActiveForm.UniqueID)
                     End If
                     oGrid.Rows.SelectedRows.Clear()
-                    CType(oGrid.DataTable, SAPbouiCOM.DataTable).Rows.Remove(id)
+                    oGrid.DataTable.Rows.Remove(id)
                     ' Stops the default delete.
                     pBubbleEvent = False
             End Select
@@ -279,7 +279,7 @@ Partial Public Class FrmSaisieTempsRapide
     Private Shared Sub Validation(ByVal pFormUID As String)
         Dim oActivity As Contacts
         Dim oRecord As Recordset
-        Dim ActivityID As Integer
+        Dim RetCode As Integer
         Dim oGrid As SAPbouiCOM.Grid
         Dim FilterSave As SAPbouiCOM.EventFilters = SBOapp.GetFilter()
         Dim SendMessage As Boolean = False
@@ -324,12 +324,12 @@ Partial Public Class FrmSaisieTempsRapide
                     oActivity.Subject = SubjectId.ToString()
                 End If
 
-                CType(oActivity.UserFields.Fields.Item("U_IXVINOR_Dossier"), SAPbobsCOM.Field).Value = oGrid.DataTable.GetValue("Dossier", RowId).ToString()
+                oActivity.UserFields.Fields.Item("U_IXVINOR_Dossier").Value = oGrid.DataTable.GetValue("Dossier", RowId).ToString()
 
                 ' The address comes from the ship-to address chosen in cAdresDos. Any failure here
                 ' only skips the address.
                 Try
-                    oRecord.DoQuery("Select * from CRD1 where Address='" & Replace(CType(CType(SBOforms.Item(pFormUID).Items.Item("cAdresDos").Specific, SAPbouiCOM.ComboBox).Selected, SAPbouiCOM.ValidValue).Value, "'", "''") & "' and CardCode='" & Replace(oActivity.CardCode, "'", "''") & "' and AdresType='S'")
+                    oRecord.DoQuery("Select * from CRD1 where Address='" & Replace(CType(SBOforms.Item(pFormUID).Items.Item("cAdresDos").Specific, SAPbouiCOM.ComboBox).Selected.Value, "'", "''") & "' and CardCode='" & Replace(oActivity.CardCode, "'", "''") & "' and AdresType='S'")
                     If Not oRecord.EoF Then
                         oActivity.Street = oRecord.Fields.Item("Street").Value.ToString()
                         oActivity.City = oRecord.Fields.Item("City").Value.ToString()
@@ -342,7 +342,7 @@ Partial Public Class FrmSaisieTempsRapide
                 ' save stops at this row.
                 If Not oRecord.EoF Then
                     oActivity.HandledBy = CType(oRecord.Fields.Item("UserId").Value, Integer)
-                    CType(oActivity.UserFields.Fields.Item("U_IXVINOR_Taux"), SAPbobsCOM.Field).Value = oGrid.DataTable.GetValue("Taux horaire", RowId)
+                    oActivity.UserFields.Fields.Item("U_IXVINOR_Taux").Value = oGrid.DataTable.GetValue("Taux horaire", RowId)
                 Else
                     oGrid.Rows.SelectedRows.Add(i)
                     SBOapp.MessageBox("Le salarié n'est pas lié à un utilisateur. Impossible de créer l'actitvité.")
@@ -350,9 +350,9 @@ Partial Public Class FrmSaisieTempsRapide
                     Exit Sub
                 End If
 
-                CType(oActivity.UserFields.Fields.Item("U_IXVINOR_Trajet"), SAPbobsCOM.Field).Value = oGrid.DataTable.GetValue("Trajet (Hr)", RowId)
-                CType(oActivity.UserFields.Fields.Item("U_IXVINOR_Pause"), SAPbobsCOM.Field).Value = oGrid.DataTable.GetValue("Pause (Hr)", RowId)
-                CType(oActivity.UserFields.Fields.Item("U_IXVINOR_Effectif"), SAPbobsCOM.Field).Value = oGrid.DataTable.GetValue("Effectif (Hr)", RowId)
+                oActivity.UserFields.Fields.Item("U_IXVINOR_Trajet").Value = oGrid.DataTable.GetValue("Trajet (Hr)", RowId)
+                oActivity.UserFields.Fields.Item("U_IXVINOR_Pause").Value = oGrid.DataTable.GetValue("Pause (Hr)", RowId)
+                oActivity.UserFields.Fields.Item("U_IXVINOR_Effectif").Value = oGrid.DataTable.GetValue("Effectif (Hr)", RowId)
 
                 oActivity.Recontact = CType(oGrid.DataTable.GetValue("Date début", RowId), Date)
                 oActivity.EndDuedate = CType(oGrid.DataTable.GetValue("Date fin", RowId), Date)
@@ -377,22 +377,22 @@ Partial Public Class FrmSaisieTempsRapide
                 ' U_Description into the user field U_<FieldId>.
                 oRecord.DoQuery("Select U_FieldId, U_Description from [@IXVINOR_OptSaisie] where U_IsDisplayed = 'Y'")
                 While Not oRecord.EoF
-                    CType(oActivity.UserFields.Fields.Item("U_" & CType(oRecord.Fields.Item(0), SAPbobsCOM.Field).Value.ToString()), SAPbobsCOM.Field).Value = oGrid.DataTable.GetValue(CType(oRecord.Fields.Item(1), SAPbobsCOM.Field).Value.ToString(), RowId)
+                    oActivity.UserFields.Fields.Item("U_" & oRecord.Fields.Item(0).Value.ToString()).Value = oGrid.DataTable.GetValue(oRecord.Fields.Item(1).Value.ToString(), RowId)
                     oRecord.MoveNext()
                 End While
 
                 If oGrid.DataTable.GetValue("Activité", RowId).ToString().Length > 0 Then
-                    ActivityID = oActivity.Update()
+                    RetCode = oActivity.Update()
                 Else
                     ' Add and Update return 0 on success. The new key is written to Activité, so a
                     ' later save updates this activity instead of adding it again.
-                    ActivityID = oActivity.Add()
-                    If ActivityID = 0 Then
+                    RetCode = oActivity.Add()
+                    If RetCode = 0 Then
                         oGrid.DataTable.SetValue("Activité", RowId, SBOcomp.GetNewObjectKey())
                     End If
                 End If
 
-                If ActivityID <> 0 Then
+                If RetCode <> 0 Then
                     oGrid.Rows.SelectedRows.Add(i)
                     SBOapp.MessageBox("Impossible de créer l'activité : " & SBOcomp.GetLastErrorDescription)
                     SBOapp.SetFilter(FilterSave)
@@ -427,12 +427,12 @@ Partial Public Class FrmSaisieTempsRapide
 
 
                     For i As Integer = 0 To CType(pevent, SAPbouiCOM.ChooseFromListEvent).SelectedObjects.Rows.Count - 1
-                        CType(oGrid.DataTable, SAPbouiCOM.DataTable).SetValue("Partenaire", oGrid.GetDataTableRowIndex(pevent.Row), pevent.SelectedObjects.GetValue(0, i))
-                        CType(oGrid.DataTable, SAPbouiCOM.DataTable).SetValue("Nom", oGrid.GetDataTableRowIndex(pevent.Row), pevent.SelectedObjects.GetValue("CardName", i))
+                        oGrid.DataTable.SetValue("Partenaire", oGrid.GetDataTableRowIndex(pevent.Row), pevent.SelectedObjects.GetValue(0, i))
+                        oGrid.DataTable.SetValue("Nom", oGrid.GetDataTableRowIndex(pevent.Row), pevent.SelectedObjects.GetValue("CardName", i))
 
                         oRecordset.DoQuery("Select cntctprsn from OCRD where cardCode='" & Replace(pevent.SelectedObjects.GetValue(0, i), "'", "''") & "'")
                         If Not oRecordset.EoF Then
-                            oGrid.DataTable.SetValue("Contact", oGrid.GetDataTableRowIndex(pevent.Row), CType(oRecordset.Fields.Item(0), SAPbobsCOM.Field).Value.ToString())
+                            oGrid.DataTable.SetValue("Contact", oGrid.GetDataTableRowIndex(pevent.Row), oRecordset.Fields.Item(0).Value.ToString())
                         End If
 
                     Next
@@ -455,7 +455,6 @@ Partial Public Class FrmSaisieTempsRapide
         Dim oGrid As SAPbouiCOM.Grid = SBOforms.Item(pFormUID).Items.Item("ZeGrid").Specific
         Dim DateStart As Date = oGrid.DataTable.GetValue("Date début", oGrid.GetDataTableRowIndex(Row))
         Dim DateEnd As Date = oGrid.DataTable.GetValue("Date fin", oGrid.GetDataTableRowIndex(Row))
-        Dim oRecord As Recordset = SBOcomp.GetBusinessObject(BoObjectTypes.BoRecordset)
         SBOforms.Item(pFormUID).Freeze(True)
         Dim pause As Double = 0
         Dim effectif As Double = 0
@@ -644,7 +643,7 @@ Partial Public Class FrmSaisieTempsRapide
         Dim oActivity As Contacts = SBOcomp.GetBusinessObject(BoObjectTypes.oContacts)
 
         If oActivity.GetByKey(CInt(oGrid.DataTable.GetValue("Activité", oGrid.GetDataTableRowIndex(oGrid.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString())) Then
-            CType(oActivity.UserFields.Fields.Item("U_IXVINOR_Dossier"), SAPbobsCOM.Field).Value = "SUPPRIME"
+            oActivity.UserFields.Fields.Item("U_IXVINOR_Dossier").Value = "SUPPRIME"
             If oActivity.Update() <> 0 Then
                 Throw New Exception(SBOcomp.GetLastErrorDescription)
             End If
@@ -661,7 +660,6 @@ Partial Public Class FrmSaisieTempsRapide
         Dim Effectif As Double = 0
         Dim Trajet As Double = 0
         Dim Pause As Double = 0
-        Dim oRecord As Recordset = SBOcomp.GetBusinessObject(BoObjectTypes.BoRecordset)
 
         oDate = StartDate
 
