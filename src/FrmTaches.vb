@@ -291,7 +291,7 @@ Partial Public Class FrmTaches
             ' Employees from OHEM, shown as first name followed by the last name in capitals.
             rs.DoQuery("select ""empID"", ""firstName"",""lastName"" from OHEM")
             Do While Not rs.EoF
-                oComboColumn.ValidValues.Add(CType(rs.Fields.Item(0).Value, Object).ToString, CType(rs.Fields.Item(1).Value, Object).ToString + " " + CType(rs.Fields.Item(2).Value, Object).ToString.ToUpper)
+                oComboColumn.ValidValues.Add(rs.Fields.Item(0).Value.ToString, rs.Fields.Item(1).Value.ToString + " " + rs.Fields.Item(2).Value.ToString.ToUpper)
                 rs.MoveNext()
             Loop
 
@@ -443,7 +443,7 @@ Partial Public Class FrmTaches
 
             Do While Not rs.EoF
 
-                ocombobox.ValidValues.Add(CType(rs.Fields.Item(0).Value, Object).ToString, CType(rs.Fields.Item(1).Value, Object).ToString)
+                ocombobox.ValidValues.Add(rs.Fields.Item(0).Value.ToString, rs.Fields.Item(1).Value.ToString)
                 rs.MoveNext()
             Loop
             ' The empty entry means no parent, that is, a top-level task.
@@ -466,7 +466,7 @@ Partial Public Class FrmTaches
 
             Do While Not rs.EoF
 
-                ocombobox.ValidValues.Add(CType(rs.Fields.Item(0).Value, Object).ToString, CType(rs.Fields.Item(1).Value, Object).ToString)
+                ocombobox.ValidValues.Add(rs.Fields.Item(0).Value.ToString, rs.Fields.Item(1).Value.ToString)
                 rs.MoveNext()
             Loop
 
