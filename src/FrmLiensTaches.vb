@@ -165,12 +165,12 @@ Public Class FrmLiensTaches
     Private Shared Sub LoadComboInfos(ByVal pformuid As String)
         Dim sSql As String = "Select * FROM ""@IXVINOR_DOSSIERSTYPE""  T0"
         Dim myCombo As SAPbouiCOM.ComboBox
-        Dim rset3 As SAPbobsCOM.Recordset
+        Dim rsetCombo As SAPbobsCOM.Recordset
         Dim sVal As String
         Try
-            rset3 = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+            rsetCombo = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
-            rset3.DoQuery(sSql)
+            rsetCombo.DoQuery(sSql)
             ' The selected case type is kept and restored after the combo is refilled, because
             ' clearing the valid values can drop the selection.
             sVal = SBOforms.Item(pformuid).DataSources.UserDataSources.Item("TypeDoss").ValueEx
@@ -183,9 +183,9 @@ Public Class FrmLiensTaches
                     myCombo.ValidValues.Remove(iVV, SAPbouiCOM.BoSearchKey.psk_Index)
                 Next
             End If
-            While rset3.EoF = False
-                myCombo.ValidValues.Add(rset3.Fields.Item("Code").Value, rset3.Fields.Item("Name").Value)
-                rset3.MoveNext()
+            While rsetCombo.EoF = False
+                myCombo.ValidValues.Add(rsetCombo.Fields.Item("Code").Value, rsetCombo.Fields.Item("Name").Value)
+                rsetCombo.MoveNext()
             End While
 
             SBOforms.Item(pformuid).DataSources.UserDataSources.Item("TypeDoss").ValueEx = sVal
@@ -194,7 +194,7 @@ Public Class FrmLiensTaches
             sSql = "Select * from ""@IXVINOR_TACHE"" where (""U_TacheSup"" is null or ""U_TacheSup""='') and ""Code"" not in (Select Case when T1.""U_TacheSup"" is null or T1.""U_TacheSup"" ='' then T1.""Code"" else T1.""U_TacheSup"" end  from ""@IXVINOR_TACHE"" T1 inner join ""@IXVINOR_TACHESDOSSIERS"" T2 on T2.""U_IdTache""=T1.""Code"" where T2.""U_TypeDossier""='" & Replace(SBOforms.Item(pformuid).DataSources.UserDataSources.Item("TypeDoss").ValueEx, "'", "''") & "') "
 
             sVal = SBOforms.Item(pformuid).DataSources.UserDataSources.Item("TacheSup").ValueEx
-            rset3.DoQuery(sSql)
+            rsetCombo.DoQuery(sSql)
             myCombo = SBOforms.Item(pformuid).Items.Item("cTacheSup").Specific
             SBOforms.Item(pformuid).Items.Item("cTacheSup").DisplayDesc = True
             If myCombo.ValidValues.Count > 0 Then
@@ -202,22 +202,22 @@ Public Class FrmLiensTaches
                     myCombo.ValidValues.Remove(iVV, SAPbouiCOM.BoSearchKey.psk_Index)
                 Next
             End If
-            While rset3.EoF = False
-                myCombo.ValidValues.Add(rset3.Fields.Item("Code").Value, rset3.Fields.Item("U_Description").Value)
+            While rsetCombo.EoF = False
+                myCombo.ValidValues.Add(rsetCombo.Fields.Item("Code").Value, rsetCombo.Fields.Item("U_Description").Value)
 
                 ' The previous selection is set again only when its code is still in the new list.
-                If rset3.Fields.Item("Code").Value = sVal Then
+                If rsetCombo.Fields.Item("Code").Value = sVal Then
                     SBOforms.Item(pformuid).DataSources.UserDataSources.Item("TacheSup").ValueEx = sVal
                 End If
 
-                rset3.MoveNext()
+                rsetCombo.MoveNext()
             End While
 
             ' This lists subtasks that are not yet linked to this case type.
             sSql = "Select * from ""@IXVINOR_TACHE"" where ""U_TacheSup"" is not null and COALESCE(""U_TacheSup"",'')<>'' and ""Code"" not in (Select ""U_IdTache"" from ""@IXVINOR_TACHESDOSSIERS"" where ""U_TypeDossier""='" & Replace(SBOforms.Item(pformuid).DataSources.UserDataSources.Item("TypeDoss").ValueEx, "'", "''") & "')"
 
             sVal = SBOforms.Item(pformuid).DataSources.UserDataSources.Item("Tache").ValueEx
-            rset3.DoQuery(sSql)
+            rsetCombo.DoQuery(sSql)
             myCombo = SBOforms.Item(pformuid).Items.Item("cTache").Specific
             If myCombo.ValidValues.Count > 0 Then
                 For iVV As Integer = myCombo.ValidValues.Count - 1 To 0 Step -1
@@ -225,14 +225,14 @@ Public Class FrmLiensTaches
                 Next
             End If
             SBOforms.Item(pformuid).Items.Item("cTache").DisplayDesc = True
-            While rset3.EoF = False
-                myCombo.ValidValues.Add(rset3.Fields.Item("Code").Value, rset3.Fields.Item("U_Description").Value)
+            While rsetCombo.EoF = False
+                myCombo.ValidValues.Add(rsetCombo.Fields.Item("Code").Value, rsetCombo.Fields.Item("U_Description").Value)
 
-                If rset3.Fields.Item("Code").Value = sVal Then
+                If rsetCombo.Fields.Item("Code").Value = sVal Then
                     SBOforms.Item(pformuid).DataSources.UserDataSources.Item("Tache").ValueEx = sVal
                 End If
 
-                rset3.MoveNext()
+                rsetCombo.MoveNext()
             End While
 
         Catch ex As System.Exception
