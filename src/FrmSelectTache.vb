@@ -78,14 +78,14 @@ Public Class FrmSelectTache
         Try
 
             'Declaration and initialization
-            Dim MatrixSBO As SAPbouiCOM.Grid = Form.Items.Item("ZeGrid").Specific
+            Dim oGrid As SAPbouiCOM.Grid = Form.Items.Item("ZeGrid").Specific
 
             ' With "SousTache" at "Y", only subtasks whose parent task is already on the case are
             ' listed. Otherwise top-level tasks are listed, whose U_TacheSup is empty or null.
             ' Either way, tasks already on the case are left out.
             If SBOforms.Item(ParentForm).DataSources.UserDataSources.Item("SousTache").ValueEx = "Y" Then
                 ' Il faut traiter l'ajout des sous-taches
-                MatrixSBO.DataTable.ExecuteQuery("SELECT T0.""Code"", T0.""U_Description"" AS ""Tache"" FROM ""@IXVINOR_TACHE"" T0 " &
+                oGrid.DataTable.ExecuteQuery("SELECT T0.""Code"", T0.""U_Description"" AS ""Tache"" FROM ""@IXVINOR_TACHE"" T0 " &
                                                  "WHERE T0.""U_TacheSup"" <> '' " &
                                                  "AND T0.""U_TacheSup"" IN (SELECT T2.""U_Tache"" FROM ""@IXVINOR_SUIVITACHE"" T2 WHERE T2.""U_Dossier"" = '" &
                                                  SqlValue(SBOforms.Item(ParentForm).DataSources.UserDataSources.Item("CodeDos").ValueEx) &
@@ -96,12 +96,12 @@ Public Class FrmSelectTache
 
             Else    ' Il faut traiter les Groupes de taches
 
-                MatrixSBO.DataTable.ExecuteQuery("Select ""Code"", ""U_Description"" as ""Groupe"" from ""@IXVINOR_TACHE"" where ""Code"" not in(Select ""U_Tache"" from ""@IXVINOR_SUIVITACHE"" where ""U_Dossier""='" & SqlValue(SBOforms.Item(ParentForm).DataSources.UserDataSources.Item("CodeDos").ValueEx) & "') and (""U_TacheSup""='' or ""U_TacheSup"" is null )")
+                oGrid.DataTable.ExecuteQuery("Select ""Code"", ""U_Description"" as ""Groupe"" from ""@IXVINOR_TACHE"" where ""Code"" not in(Select ""U_Tache"" from ""@IXVINOR_SUIVITACHE"" where ""U_Dossier""='" & SqlValue(SBOforms.Item(ParentForm).DataSources.UserDataSources.Item("CodeDos").ValueEx) & "') and (""U_TacheSup""='' or ""U_TacheSup"" is null )")
             End If
 
 
-            MatrixSBO.Columns.Item(0).Editable = False
-            MatrixSBO.Columns.Item(1).Editable = False
+            oGrid.Columns.Item(0).Editable = False
+            oGrid.Columns.Item(1).Editable = False
 
         Catch ex As Exception
             LogError("FrmSelectTache.LoadSelect", ex, "")

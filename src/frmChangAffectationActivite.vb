@@ -83,7 +83,7 @@ Partial Public Class frmChangAffectationActivite
 
                         Case "grCmd"
 
-                            Dim oMatrix As SAPbouiCOM.Grid = SBOforms.Item(sFormUID).Items.Item(pEvent.ItemUID).Specific
+                            Dim oGrid As SAPbouiCOM.Grid = SBOforms.Item(sFormUID).Items.Item(pEvent.ItemUID).Specific
 
                             Select Case pEvent.ColUID
 
@@ -91,12 +91,12 @@ Partial Public Class frmChangAffectationActivite
                                     ' The default link action is cancelled and the sales order
                                     ' (object 17) is opened from the value in the clicked cell.
                                     pBubbleEvent = False
-                                    SBOapp.OpenForm(BoFormObjectEnum.fo_Order, "", GetObjectKeyFromStrings("17", CStr(oMatrix.DataTable.GetValue(pEvent.ColUID, pEvent.Row))))
+                                    SBOapp.OpenForm(BoFormObjectEnum.fo_Order, "", GetObjectKeyFromStrings("17", CStr(oGrid.DataTable.GetValue(pEvent.ColUID, pEvent.Row))))
 
                                 Case "Facture de prépaiement"
                                     ' Same for the prepayment invoice, opened as object 13.
                                     pBubbleEvent = False
-                                    SBOapp.OpenForm(BoFormObjectEnum.fo_Invoice, "", GetObjectKeyFromStrings("13", CStr(oMatrix.DataTable.GetValue(pEvent.ColUID, pEvent.Row))))
+                                    SBOapp.OpenForm(BoFormObjectEnum.fo_Invoice, "", GetObjectKeyFromStrings("13", CStr(oGrid.DataTable.GetValue(pEvent.ColUID, pEvent.Row))))
 
                             End Select
 
@@ -207,12 +207,12 @@ Partial Public Class frmChangAffectationActivite
                 Exit Sub
             End If
 
-            Dim oMatrix As SAPbouiCOM.Grid = SBOforms.Item(sFormUID).Items.Item("grCmd").Specific
+            Dim oGrid As SAPbouiCOM.Grid = SBOforms.Item(sFormUID).Items.Item("grCmd").Specific
             ' Built-in selection is off; clicks toggle rows through GridSelect.
-            oMatrix.SelectionMode = BoMatrixSelect.ms_None
+            oGrid.SelectionMode = BoMatrixSelect.ms_None
             ' The grid runs the query again itself; the recordset above is only used to detect an
             ' empty result.
-            oMatrix.DataTable.ExecuteQuery(sqlQuery)
+            oGrid.DataTable.ExecuteQuery(sqlQuery)
 
             initGridColonne(sFormUID, "grCmd")
 

@@ -173,9 +173,9 @@ Public Class frmMoreTab
                     ' selection.
                     If pevent.ItemUID = "ZeGrid" AndAlso pevent.Row >= 0 Then
 
-                        Dim oMatrix As Grid = CType(SBOforms.Item(pFormUID).Items.Item("ZeGrid").Specific, SAPbouiCOM.Grid)
-                        oMatrix.Rows.SelectedRows.Clear()
-                        oMatrix.Rows.SelectedRows.Add(pevent.Row)
+                        Dim oGrid As Grid = CType(SBOforms.Item(pFormUID).Items.Item("ZeGrid").Specific, SAPbouiCOM.Grid)
+                        oGrid.Rows.SelectedRows.Clear()
+                        oGrid.Rows.SelectedRows.Add(pevent.Row)
 
                         ' Pour ne pas déclencher le tri sur la grid si clic sur le header
                         If pevent.colUID = "RowsHeader" Then
@@ -233,16 +233,16 @@ Public Class frmMoreTab
 
                         Case "bRemove"
 
-                            Dim oMatrix As Grid = CType(SBOforms.Item(pFormUID).Items.Item("ZeGrid").Specific, SAPbouiCOM.Grid)
+                            Dim oGrid As Grid = CType(SBOforms.Item(pFormUID).Items.Item("ZeGrid").Specific, SAPbouiCOM.Grid)
                             Dim selIdx As Integer
                             Dim oRows As SAPbouiCOM.SelectedRows
 
-                            oRows = oMatrix.Rows.SelectedRows
+                            oRows = oGrid.Rows.SelectedRows
                             If oRows.Count > 0 Then
                                 ' Converts the selected grid row to its DataTable index, which can
                                 ' differ from the row shown.
-                                selIdx = oMatrix.GetDataTableRowIndex(oRows.Item(0, BoOrderType.ot_RowOrder))
-                                oMatrix.DataTable.Rows.Remove(selIdx)
+                                selIdx = oGrid.GetDataTableRowIndex(oRows.Item(0, BoOrderType.ot_RowOrder))
+                                oGrid.DataTable.Rows.Remove(selIdx)
                                 ' Marks the form as changed so "1" triggers the save.
                                 SBOforms.Item(pFormUID).Mode = BoFormMode.fm_UPDATE_MODE
                             End If
