@@ -267,7 +267,7 @@ Partial Public Class frmChangAffectationActivite
             Dim oGrid As SAPbouiCOM.Grid = SBOforms.Item(sFormUID).Items.Item("grCmd").Specific
             Dim oSelectedRows As SelectedRows = oGrid.Rows.SelectedRows
 
-            Dim sCodeComm As String = ""
+            Dim sqlQuery As String = ""
 
             For i As Integer = 0 To oSelectedRows.Count - 1
 
@@ -275,7 +275,7 @@ Partial Public Class frmChangAffectationActivite
 
                 ' The row's order and invoice filter the activities, with the listing's case
                 ' condition. They are compared as integers, so CInt throws if a cell is not numeric.
-                sCodeComm = "SELECT" & _
+                sqlQuery = "SELECT" & _
                                 " Act.ClgCode, Cmd.DocEntry AS 'CmdDocEntry', Cmd.DocNum AS 'CmdDocNum', lCmd.LineNum AS 'CmdLineNum'," & _
                                 " Fac.DocEntry AS 'FacDocEntry', Fac.DocNum AS 'FacDocNum', lFac.LineNum AS 'FacLineNum'" & _
                             " FROM" & _
@@ -285,7 +285,7 @@ Partial Public Class frmChangAffectationActivite
                                 " INNER JOIN INV1 lFac ON lFac.BaseEntry = lCmd.DocEntry AND lFac.BaseLine = lCmd.LineNum AND lFac.BaseType = 17 AND lFac.U_IXVINOR_Dossier = lCmd.U_IXVINOR_Dossier AND lFac.LineStatus <> 'C'" & _
                                 " INNER JOIN OINV Fac ON Fac.DocEntry = lFac.DocEntry AND Fac.isIns = 'Y' AND Fac.DocStatus <> 'C' AND Fac.DocNum = " & CInt(oGrid.DataTable.GetValue("Facture de prépaiement", oSelectedRows.Item(i, BoOrderType.ot_SelectionOrder)))
 
-                oRecordSet.DoQuery(sCodeComm)
+                oRecordSet.DoQuery(sqlQuery)
                 While Not oRecordSet.EoF
 
                     Dim oActivite As SAPbobsCOM.Contacts = SBOcomp.GetBusinessObject(BoObjectTypes.oContacts)
