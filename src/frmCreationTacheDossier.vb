@@ -29,8 +29,7 @@ Public Class frmCreationTacheDossier
             ' The code and card fields are resized before loading, so the user data sources accept
             ' codes up to the configured lengths.
             For Each nodes In xmlDoc.SelectSingleNode("/Application/forms/action/form/datasources/userdatasources/action").ChildNodes
-                Dim sValue As String = nodes.Attributes("uid").Value
-                Select Case sValue
+                Select Case nodes.Attributes("uid").Value
                     Case "IdTache", "TacheSup"
                         nodes.Attributes("size").Value = SizeOfCodeTU
                     Case "Partenaire"
@@ -154,9 +153,9 @@ Public Class frmCreationTacheDossier
 
         ' As for the lists below, it is filled only when empty, since cFiltre calls this again.
         If oCombo.ValidValues.Count = 0 Then
-            While Not rs.EoF
+            While Not Rs.EoF
                 oCombo.ValidValues.Add(Rs.Fields.Item("Tache").Value.ToString(), Rs.Fields.Item("Description").Value.ToString())
-                rs.MoveNext()
+                Rs.MoveNext()
             End While
         End If
         oCombo = Nothing
@@ -167,11 +166,10 @@ Public Class frmCreationTacheDossier
         If oCombo.ValidValues.Count = 0 Then
             While Not Rs.EoF
                 oCombo.ValidValues.Add(Rs.Fields.Item("Code").Value, Rs.Fields.Item("Name").Value.ToString)
-                rs.MoveNext()
+                Rs.MoveNext()
             End While
         End If
 
-        Dim datenow As DateTime = Now
         'Defaut nouveau service et responsable
 
         Dim rs2 As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
@@ -394,7 +392,7 @@ Public Class frmCreationTacheDossier
 
     Private Shared Sub LoadSujet(ByVal sFormUID As String)
         SBOforms.Item(sFormUID).Items.Item("cbSujet").DisplayDesc = True
-        Dim oCombo As SAPbouiCOM.Combobox = SBOforms.Item(sFormUID).Items.Item("cbSujet").Specific
+        Dim oCombo As SAPbouiCOM.ComboBox = SBOforms.Item(sFormUID).Items.Item("cbSujet").Specific
         ' The subject list depends on the selected activity type, so it is rebuilt whenever cbType
         ' changes.
         OCLSToComboBoxWithType(oCombo, SBOforms.Item(sFormUID).DataSources.UserDataSources.Item("Type").ValueEx)
