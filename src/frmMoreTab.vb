@@ -37,8 +37,7 @@ Public Class frmMoreTab
             xmldoc = IXVINOR_SBOClass.SBOTools.LoadAndCleanSRF(AppPath + "frmMoreTab.srf")
             ' Taille du champ dossier
             For Each actionnode As XmlNode In xmldoc.SelectSingleNode("/Application/forms/action/form/datasources/userdatasources/action").ChildNodes
-                Dim sNodeName = actionnode.Attributes("uid").Value
-                Select Case sNodeName
+                Select Case actionnode.Attributes("uid").Value
                     Case "Dossier"
                         ' Sizes the Dossier source to the case code length so the value is not
                         ' cut.
@@ -122,7 +121,7 @@ Public Class frmMoreTab
                             ' The LEFT JOIN returns one row per valid value, or a single row with
                             ' empty value columns, so the first row carries the title.
                             If Not oRs.EoF Then
-                                CType(dbCol.TitleObject, SAPbouiCOM.ColumnTitle).Caption = oRs.Fields.Item(0).Value.ToString()
+                                dbCol.TitleObject.Caption = oRs.Fields.Item(0).Value.ToString()
                                 ' A linked table takes priority over a list of valid values.
                                 If oRs.Fields.Item("RTable").Value.ToString() <> "" Then
                                     dbCol.Type = SAPbouiCOM.BoGridColumnType.gct_ComboBox
@@ -228,7 +227,7 @@ Public Class frmMoreTab
                         Case "bAdd"
 
                             ' Adds one empty row and marks the form as changed so "1" saves it.
-                            CType(CType(SBOforms.Item(pFormUID).Items.Item("ZeGrid").Specific, SAPbouiCOM.Grid).DataTable, SAPbouiCOM.DataTable).Rows.Add(1)
+                            CType(SBOforms.Item(pFormUID).Items.Item("ZeGrid").Specific, SAPbouiCOM.Grid).DataTable.Rows.Add(1)
                             SBOforms.Item(pFormUID).Mode = BoFormMode.fm_UPDATE_MODE
 
                         Case "bRemove"
