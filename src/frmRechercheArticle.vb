@@ -70,7 +70,7 @@ Public Class frmRechercheArticle
         Dim oForm As SAPbouiCOM.Form
         Dim oXmlDoc As New XmlDocument
         Dim oGrid As SAPbouiCOM.Grid
-        Dim oTexte As String, oCode As String
+        Dim sCode As String, sName As String
 
         Dim RSArt As SAPbobsCOM.Recordset
         Try
@@ -81,41 +81,41 @@ Public Class frmRechercheArticle
             ParentformUID = pformUID
             CFLType = pType
             ParentColUid = pColUid
-            ' Code searches put the caller's text into oTexte, the code filter; Name searches put
-            ' it into oCode, which holds the name. The other variable stays "", so only one filter
+            ' Code searches put the caller's text into sCode, the code filter; Name searches put
+            ' it into sName, which holds the name. The other variable stays "", so only one filter
             ' is active.
             If pType = "Code" Then
-                oCode = ""
+                sName = ""
                 If IsMatrix Then
-                    oTexte = CType(CType(CType(SBOforms.Item(pformUID).Items.Item(pItemUid).Specific, SAPbouiCOM.Matrix).Columns.Item(ParentColUid).Cells.Item(rowNum).Specific, SAPbouiCOM.EditText).Value, String)
+                    sCode = CType(CType(CType(SBOforms.Item(pformUID).Items.Item(pItemUid).Specific, SAPbouiCOM.Matrix).Columns.Item(ParentColUid).Cells.Item(rowNum).Specific, SAPbouiCOM.EditText).Value, String)
                 Else
-                    oTexte = CType(CType(SBOforms.Item(pformUID).Items.Item(pItemUid).Specific, SAPbouiCOM.EditText).Value, String)
+                    sCode = CType(CType(SBOforms.Item(pformUID).Items.Item(pItemUid).Specific, SAPbouiCOM.EditText).Value, String)
                 End If
             Else
-                oTexte = ""
+                sCode = ""
                 If IsMatrix Then
-                    oCode = CType(CType(CType(SBOforms.Item(pformUID).Items.Item(pItemUid).Specific, SAPbouiCOM.Matrix).Columns.Item(ParentColUid).Cells.Item(rowNum).Specific, SAPbouiCOM.EditText).Value, String)
+                    sName = CType(CType(CType(SBOforms.Item(pformUID).Items.Item(pItemUid).Specific, SAPbouiCOM.Matrix).Columns.Item(ParentColUid).Cells.Item(rowNum).Specific, SAPbouiCOM.EditText).Value, String)
                 Else
-                    oCode = CType(CType(SBOforms.Item(pformUID).Items.Item(pItemUid).Specific, SAPbouiCOM.EditText).Value, String)
+                    sName = CType(CType(SBOforms.Item(pformUID).Items.Item(pItemUid).Specific, SAPbouiCOM.EditText).Value, String)
                 End If
             End If
             Dim trouveExact As Boolean = False
             RSArt = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oRecordSet)
-            If oTexte <> "" Then
+            If sCode <> "" Then
                 ' Exact lookup first, with every "*" removed. Only an exact hit sets trouveExact;
                 ' a LIKE hit never does.
-                RSArt.DoQuery("SELECT 1 FROM OITM WHERE ""ItemCode"" = '" & SqlEscape(oTexte.Replace("*", "")) & "'")
+                RSArt.DoQuery("SELECT 1 FROM OITM WHERE ""ItemCode"" = '" & SqlEscape(sCode.Replace("*", "")) & "'")
                 If RSArt.EoF Then
                     ' Prefix search where "*" becomes a wildcard. Example: "AB*12" finds nothing
                     ' exactly as "AB12", then runs LIKE 'AB%12%'.
-                    RSArt.DoQuery("SELECT 1 FROM OITM WHERE ""ItemCode"" LIKE '" & SqlEscape(oTexte.Replace("*", "%")) & "%'")
+                    RSArt.DoQuery("SELECT 1 FROM OITM WHERE ""ItemCode"" LIKE '" & SqlEscape(sCode.Replace("*", "%")) & "%'")
                 Else
                     trouveExact = True
                 End If
             Else
-                RSArt.DoQuery("SELECT 1 FROM OITM WHERE ""ItemName"" = '" & SqlEscape(oCode.Replace("*", "")) & "'")
+                RSArt.DoQuery("SELECT 1 FROM OITM WHERE ""ItemName"" = '" & SqlEscape(sName.Replace("*", "")) & "'")
                 If RSArt.EoF Then
-                    RSArt.DoQuery("SELECT 1 FROM OITM WHERE ""ItemName"" LIKE '" & SqlEscape(oCode.Replace("*", "%")) & "%'")
+                    RSArt.DoQuery("SELECT 1 FROM OITM WHERE ""ItemName"" LIKE '" & SqlEscape(sName.Replace("*", "%")) & "%'")
                 Else
                     trouveExact = True
                 End If
@@ -168,8 +168,8 @@ Public Class frmRechercheArticle
                 LoadComboInfos(Me.formUID)
 
                 'Recherche des articles 
-                oForm.DataSources.UserDataSources.Item("ItemCode").ValueEx = oTexte
-                oForm.DataSources.UserDataSources.Item("ItemName").ValueEx = oCode
+                oForm.DataSources.UserDataSources.Item("ItemCode").ValueEx = sCode
+                oForm.DataSources.UserDataSources.Item("ItemName").ValueEx = sName
                 ' bSelect stays disabled until a grid row is selected in gSelection_ItemPressed.
                 SBOforms.Item(formUID).Items.Item("bSelect").Enabled = False
                 ' One row with a non-empty first column closes the window at once and lets the
@@ -412,7 +412,6 @@ Public Class frmRechercheArticle
                     End If
                     'ajout sur le bouton de validation
                     If pEvent.EventType = SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED AndAlso pEvent.ItemUID = "bSelect" Then
-                        Dim oDate As Date = Now
                         ' Event filters are emptied while the chosen rows are written, and the
                         ' saved filters are put back after either branch.
                         Dim oFilters As SAPbouiCOM.EventFilters = SBOapp.GetFilter
@@ -432,10 +431,9 @@ Public Class frmRechercheArticle
         End Try
     End Sub
     Public Sub gSelection_ItemPressed(ByVal pEvent As SAPbouiCOM.ItemEvent)
-        Dim oGrid As SAPbouiCOM.Grid, rsInfos As SAPbobsCOM.Recordset
+        Dim oGrid As SAPbouiCOM.Grid
         Try
             oGrid = SBOforms.Item(formUID).Items.Item("ZeGrid").Specific
-            rsInfos = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oRecordSet)
             ' A click on a header (Row -1) reloads the grid keyed on that column instead of
             ' selecting a row. Clicks on RowsHeader only refresh the button state.
             If pEvent.ColUID <> "RowsHeader" Then
