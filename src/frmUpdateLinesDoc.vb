@@ -7,7 +7,6 @@ Public Class frmUpdateLinesDoc
 
     Public Shared Sub Load()
         Dim IDH_FORM As String
-        Dim DateDeb As DateTime = Now
         Dim oXmlDoc As New XmlDocument
         Dim oFP As SAPbouiCOM.FormCreationParams
 
