@@ -31,7 +31,7 @@ Class frmAskForParams
 
     Public FormUID As String
     Private ParamList As Hashtable         'liste des paramétres
-    Private ParamValidValues As Hashtable  'Liste des valeurs valides
+    Private ParamDataTypes As Hashtable  'Types des paramètres
     Private SBOForm As SAPbouiCOM.Form
     Private CodeDossier As String           'Dossier de la fiche appelante, passé en CodeDos
 
@@ -46,7 +46,7 @@ Class frmAskForParams
         IXVINOR_ParamForImp += 1
 
         SBOapp.LoadBatchActions(CreateFormFP_XML(SBOcomp.CompanyDB & "_" & SBOcomp.UserSignature & "_" & rptFile, FormUID, CDbl(Width_for_Calc), Height_for_Calc, title))
-        SBOForm = CType(SBOforms.Item(FormUID), SAPbouiCOM.Form)
+        SBOForm = SBOforms.Item(FormUID)
         SBOForm.DataSources.UserDataSources.Item("RPT").ValueEx = rptFile
         CodeDossier = dossier
         ListenItemPressed(SBOForm.TypeEx)
@@ -57,12 +57,12 @@ Class frmAskForParams
         ' names are trimmed and upper-cased. The type field is converted with CType to BoDataType,
         ' so it must be the numeric enum value. A duplicate name makes Add throw, and only the
         ' entries read before it are kept.
-        ParamValidValues = LoadValidValues(paramFile)
+        ParamDataTypes = LoadParamDataTypes(paramFile)
         Dim ParamLabelList As Hashtable = LoadEtiquettes(paramFile)
         ' Labels sit at Select0's left edge, with edits 150 further right. Rows are 16 apart from
         ' top 8, and the form is 24 taller than the next free row. Example: 3 parameters give tops
         ' 8, 24, 40 and height 80.
-        Dim leftposcombo As Integer = CInt(SBOForm.Items.Item("Select0").Left)
+        Dim leftposcombo As Integer = SBOForm.Items.Item("Select0").Left
         Dim leftposedit As Integer = leftposcombo + 150
         Dim toppos As Integer = 8
         Dim BaseName As String = SBOForm.Items.Item("Select0").UniqueID
@@ -84,7 +84,7 @@ Class frmAskForParams
             newitem.Width = 120
             ' The user data source is named after the parameter, and Print later finds it through
             ' DataBind.Alias.
-            Dim tmpDS As SAPbouiCOM.UserDataSource = SBOForm.DataSources.UserDataSources.Add(_param, CType(ParamValidValues.Item(_param.ToUpper), SAPbouiCOM.BoDataType))
+            SBOForm.DataSources.UserDataSources.Add(_param, CType(ParamDataTypes.Item(_param.ToUpper), SAPbouiCOM.BoDataType))
             CType(newitem.Specific, EditText).DataBind.SetBound(True, "", _param)
             ParamList.Add(newitem.UniqueID, _param)
 
@@ -178,7 +178,7 @@ Class frmAskForParams
                         Dim Cri As New ClsImpressions
                         ' The report file name comes from the "RPT" data source carried by the
                         ' form.
-                        Cri.Rpt = rptFile & "\" & CType(SBOForm.DataSources.UserDataSources.Item("RPT"), UserDataSource).ValueEx
+                        Cri.Rpt = rptFile & "\" & SBOForm.DataSources.UserDataSources.Item("RPT").ValueEx
                         Cri.Params = _ParamList
                         If CodeDossier <> "" Then Cri.Params.Add("CodeDos", CodeDossier)
                         Dim myThread As New Thread(AddressOf Cri.Print)
@@ -194,8 +194,8 @@ Class frmAskForParams
         End Try
     End Sub
 
-    'Traitement de chargement des valeurs valides
-    Private Function LoadValidValues(ByVal paramFile As String) As Hashtable
+    'Traitement de chargement des types des paramètres
+    Private Function LoadParamDataTypes(ByVal paramFile As String) As Hashtable
         Dim tmpReturn As New Hashtable
         Dim sr As StreamReader
         Try
