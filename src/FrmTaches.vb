@@ -15,8 +15,6 @@ Partial Public Class FrmTaches
         Try
             Dim FormUID As String
             Dim oform As SAPbouiCOM.Form
-            Dim oItem As SAPbouiCOM.Item
-            Dim oComboBox As SAPbouiCOM.ComboBox
 
             ' The UID is built before the increment, so the first form is "IXVINOR_Tac0", the next
             ' "IXVINOR_Tac1".
@@ -293,7 +291,7 @@ Partial Public Class FrmTaches
             ' Employees from OHEM, shown as first name followed by the last name in capitals.
             rs.DoQuery("select ""empID"", ""firstName"",""lastName"" from OHEM")
             Do While Not rs.EoF
-                oComboColumn.ValidValues.Add(CType(rs.Fields.Item(0).Value, Object).ToString, CType(rs.Fields.Item(1).Value, Object).ToString + " " + CType(rs.Fields.Item(2).Value, Object).ToString.ToUpper)
+                oComboColumn.ValidValues.Add(rs.Fields.Item(0).Value.ToString, rs.Fields.Item(1).Value.ToString + " " + rs.Fields.Item(2).Value.ToString.ToUpper)
                 rs.MoveNext()
             Loop
 
@@ -445,7 +443,7 @@ Partial Public Class FrmTaches
 
             Do While Not rs.EoF
 
-                ocombobox.ValidValues.Add(CType(rs.Fields.Item(0).Value, Object).ToString, CType(rs.Fields.Item(1).Value, Object).ToString)
+                ocombobox.ValidValues.Add(rs.Fields.Item(0).Value.ToString, rs.Fields.Item(1).Value.ToString)
                 rs.MoveNext()
             Loop
             ' The empty entry means no parent, that is, a top-level task.
@@ -468,7 +466,7 @@ Partial Public Class FrmTaches
 
             Do While Not rs.EoF
 
-                ocombobox.ValidValues.Add(CType(rs.Fields.Item(0).Value, Object).ToString, CType(rs.Fields.Item(1).Value, Object).ToString)
+                ocombobox.ValidValues.Add(rs.Fields.Item(0).Value.ToString, rs.Fields.Item(1).Value.ToString)
                 rs.MoveNext()
             Loop
 

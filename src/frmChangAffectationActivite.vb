@@ -83,7 +83,7 @@ Partial Public Class frmChangAffectationActivite
 
                         Case "grCmd"
 
-                            Dim oMatrix As SAPbouiCOM.Grid = SBOforms.Item(sFormUID).Items.Item(pEvent.ItemUID).Specific
+                            Dim oGrid As SAPbouiCOM.Grid = SBOforms.Item(sFormUID).Items.Item(pEvent.ItemUID).Specific
 
                             Select Case pEvent.ColUID
 
@@ -91,12 +91,12 @@ Partial Public Class frmChangAffectationActivite
                                     ' The default link action is cancelled and the sales order
                                     ' (object 17) is opened from the value in the clicked cell.
                                     pBubbleEvent = False
-                                    SBOapp.OpenForm(BoFormObjectEnum.fo_Order, "", GetObjectKeyFromStrings("17", CStr(oMatrix.DataTable.GetValue(pEvent.ColUID, pEvent.Row))))
+                                    SBOapp.OpenForm(BoFormObjectEnum.fo_Order, "", GetObjectKeyFromStrings("17", CStr(oGrid.DataTable.GetValue(pEvent.ColUID, pEvent.Row))))
 
                                 Case "Facture de prépaiement"
                                     ' Same for the prepayment invoice, opened as object 13.
                                     pBubbleEvent = False
-                                    SBOapp.OpenForm(BoFormObjectEnum.fo_Invoice, "", GetObjectKeyFromStrings("13", CStr(oMatrix.DataTable.GetValue(pEvent.ColUID, pEvent.Row))))
+                                    SBOapp.OpenForm(BoFormObjectEnum.fo_Invoice, "", GetObjectKeyFromStrings("13", CStr(oGrid.DataTable.GetValue(pEvent.ColUID, pEvent.Row))))
 
                             End Select
 
@@ -207,12 +207,12 @@ Partial Public Class frmChangAffectationActivite
                 Exit Sub
             End If
 
-            Dim oMatrix As SAPbouiCOM.Grid = SBOforms.Item(sFormUID).Items.Item("grCmd").Specific
+            Dim oGrid As SAPbouiCOM.Grid = SBOforms.Item(sFormUID).Items.Item("grCmd").Specific
             ' Built-in selection is off; clicks toggle rows through GridSelect.
-            oMatrix.SelectionMode = BoMatrixSelect.ms_None
+            oGrid.SelectionMode = BoMatrixSelect.ms_None
             ' The grid runs the query again itself; the recordset above is only used to detect an
             ' empty result.
-            oMatrix.DataTable.ExecuteQuery(sqlQuery)
+            oGrid.DataTable.ExecuteQuery(sqlQuery)
 
             initGridColonne(sFormUID, "grCmd")
 
@@ -267,7 +267,7 @@ Partial Public Class frmChangAffectationActivite
             Dim oGrid As SAPbouiCOM.Grid = SBOforms.Item(sFormUID).Items.Item("grCmd").Specific
             Dim oSelectedRows As SelectedRows = oGrid.Rows.SelectedRows
 
-            Dim sCodeComm As String = ""
+            Dim sqlQuery As String = ""
 
             For i As Integer = 0 To oSelectedRows.Count - 1
 
@@ -275,7 +275,7 @@ Partial Public Class frmChangAffectationActivite
 
                 ' The row's order and invoice filter the activities, with the listing's case
                 ' condition. They are compared as integers, so CInt throws if a cell is not numeric.
-                sCodeComm = "SELECT" & _
+                sqlQuery = "SELECT" & _
                                 " Act.ClgCode, Cmd.DocEntry AS 'CmdDocEntry', Cmd.DocNum AS 'CmdDocNum', lCmd.LineNum AS 'CmdLineNum'," & _
                                 " Fac.DocEntry AS 'FacDocEntry', Fac.DocNum AS 'FacDocNum', lFac.LineNum AS 'FacLineNum'" & _
                             " FROM" & _
@@ -285,7 +285,7 @@ Partial Public Class frmChangAffectationActivite
                                 " INNER JOIN INV1 lFac ON lFac.BaseEntry = lCmd.DocEntry AND lFac.BaseLine = lCmd.LineNum AND lFac.BaseType = 17 AND lFac.U_IXVINOR_Dossier = lCmd.U_IXVINOR_Dossier AND lFac.LineStatus <> 'C'" & _
                                 " INNER JOIN OINV Fac ON Fac.DocEntry = lFac.DocEntry AND Fac.isIns = 'Y' AND Fac.DocStatus <> 'C' AND Fac.DocNum = " & CInt(oGrid.DataTable.GetValue("Facture de prépaiement", oSelectedRows.Item(i, BoOrderType.ot_SelectionOrder)))
 
-                oRecordSet.DoQuery(sCodeComm)
+                oRecordSet.DoQuery(sqlQuery)
                 While Not oRecordSet.EoF
 
                     Dim oActivite As SAPbobsCOM.Contacts = SBOcomp.GetBusinessObject(BoObjectTypes.oContacts)

@@ -37,8 +37,7 @@ Public Class frmMoreTab
             xmldoc = IXVINOR_SBOClass.SBOTools.LoadAndCleanSRF(AppPath + "frmMoreTab.srf")
             ' Taille du champ dossier
             For Each actionnode As XmlNode In xmldoc.SelectSingleNode("/Application/forms/action/form/datasources/userdatasources/action").ChildNodes
-                Dim sNodeName = actionnode.Attributes("uid").Value
-                Select Case sNodeName
+                Select Case actionnode.Attributes("uid").Value
                     Case "Dossier"
                         ' Sizes the Dossier source to the case code length so the value is not
                         ' cut.
@@ -122,7 +121,7 @@ Public Class frmMoreTab
                             ' The LEFT JOIN returns one row per valid value, or a single row with
                             ' empty value columns, so the first row carries the title.
                             If Not oRs.EoF Then
-                                CType(dbCol.TitleObject, SAPbouiCOM.ColumnTitle).Caption = oRs.Fields.Item(0).Value.ToString()
+                                dbCol.TitleObject.Caption = oRs.Fields.Item(0).Value.ToString()
                                 ' A linked table takes priority over a list of valid values.
                                 If oRs.Fields.Item("RTable").Value.ToString() <> "" Then
                                     dbCol.Type = SAPbouiCOM.BoGridColumnType.gct_ComboBox
@@ -173,9 +172,9 @@ Public Class frmMoreTab
                     ' selection.
                     If pevent.ItemUID = "ZeGrid" AndAlso pevent.Row >= 0 Then
 
-                        Dim oMatrix As Grid = CType(SBOforms.Item(pFormUID).Items.Item("ZeGrid").Specific, SAPbouiCOM.Grid)
-                        oMatrix.Rows.SelectedRows.Clear()
-                        oMatrix.Rows.SelectedRows.Add(pevent.Row)
+                        Dim oGrid As Grid = CType(SBOforms.Item(pFormUID).Items.Item("ZeGrid").Specific, SAPbouiCOM.Grid)
+                        oGrid.Rows.SelectedRows.Clear()
+                        oGrid.Rows.SelectedRows.Add(pevent.Row)
 
                         ' Pour ne pas déclencher le tri sur la grid si clic sur le header
                         If pevent.colUID = "RowsHeader" Then
@@ -228,21 +227,21 @@ Public Class frmMoreTab
                         Case "bAdd"
 
                             ' Adds one empty row and marks the form as changed so "1" saves it.
-                            CType(CType(SBOforms.Item(pFormUID).Items.Item("ZeGrid").Specific, SAPbouiCOM.Grid).DataTable, SAPbouiCOM.DataTable).Rows.Add(1)
+                            CType(SBOforms.Item(pFormUID).Items.Item("ZeGrid").Specific, SAPbouiCOM.Grid).DataTable.Rows.Add(1)
                             SBOforms.Item(pFormUID).Mode = BoFormMode.fm_UPDATE_MODE
 
                         Case "bRemove"
 
-                            Dim oMatrix As Grid = CType(SBOforms.Item(pFormUID).Items.Item("ZeGrid").Specific, SAPbouiCOM.Grid)
+                            Dim oGrid As Grid = CType(SBOforms.Item(pFormUID).Items.Item("ZeGrid").Specific, SAPbouiCOM.Grid)
                             Dim selIdx As Integer
                             Dim oRows As SAPbouiCOM.SelectedRows
 
-                            oRows = oMatrix.Rows.SelectedRows
+                            oRows = oGrid.Rows.SelectedRows
                             If oRows.Count > 0 Then
                                 ' Converts the selected grid row to its DataTable index, which can
                                 ' differ from the row shown.
-                                selIdx = oMatrix.GetDataTableRowIndex(oRows.Item(0, BoOrderType.ot_RowOrder))
-                                oMatrix.DataTable.Rows.Remove(selIdx)
+                                selIdx = oGrid.GetDataTableRowIndex(oRows.Item(0, BoOrderType.ot_RowOrder))
+                                oGrid.DataTable.Rows.Remove(selIdx)
                                 ' Marks the form as changed so "1" triggers the save.
                                 SBOforms.Item(pFormUID).Mode = BoFormMode.fm_UPDATE_MODE
                             End If
