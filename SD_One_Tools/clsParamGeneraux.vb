@@ -55,7 +55,7 @@ Public Class clsParamGeneraux
         Return Value("MsgHdrLine") = "Y"
     End Function
     ''' <summary>Case codes of sales documents must belong to the document's customer (unless set to N).</summary>
-    Public Shared Function isContoleVente() As Boolean
+    Public Shared Function isControleVente() As Boolean
         Return Value("CtrVente") <> "N"
     End Function
     Public Shared Function SpecRegrZU() As String

@@ -849,7 +849,7 @@ Partial Public Class frmAssistantActivites
             oGrid1 = CType(SBOforms.Item(sFormUID).Items.Item("GR_1").Specific, SAPbouiCOM.Grid)
             Dim cpt As Integer = 0
             For cpt = 0 To oGrid1.DataTable.Rows.Count - 1
-                Dim req As String = modSDOne.TransformReqForCompatibiliy(My.Resources.res_AssistantActivites.Req_LoadChampFiltre.Replace(My.Resources.res_AssistantActivites.StrReplace_DossierCode, oGrid1.DataTable.GetValue("Dossier", cpt).ToString()), True, False, False)
+                Dim req As String = modSDOne.TransformReqForCompatibility(My.Resources.res_AssistantActivites.Req_LoadChampFiltre.Replace(My.Resources.res_AssistantActivites.StrReplace_DossierCode, oGrid1.DataTable.GetValue("Dossier", cpt).ToString()), True, False, False)
 
                 ' Only the first row of each result is read.
                 oRecordSet.DoQuery(req)

@@ -175,7 +175,7 @@ Public Class frmAssistantFactAchPJ
             Mtx.SelectionMode = SAPbouiCOM.BoMatrixSelect.ms_Single
             ' This query returns no rows but fixes the column names and types. The file rows from
             ' ScanDir are appended to it with UNION ALL.
-            Dim DefaultReq As String = TransformReqForCompatibiliy("SELECT CAST('' AS NVARCHAR(4000)) AS ""Fichier"", CAST('' AS NVARCHAR(4000)) AS ""Nom du fichier"", CAST('' AS NVARCHAR(50)) AS ""extension"", CAST('' AS NCLOB) AS ""Rep"" FROM DUMMY WHERE 1 = 2", False, True, True)
+            Dim DefaultReq As String = TransformReqForCompatibility("SELECT CAST('' AS NVARCHAR(4000)) AS ""Fichier"", CAST('' AS NVARCHAR(4000)) AS ""Nom du fichier"", CAST('' AS NVARCHAR(50)) AS ""extension"", CAST('' AS NCLOB) AS ""Rep"" FROM DUMMY WHERE 1 = 2", False, True, True)
 
             Dim RepScan As String = clsParamGeneraux.RepScan
             ' With no scan folder set, only the empty template query runs and the grid stays
@@ -221,7 +221,7 @@ Public Class frmAssistantFactAchPJ
         For i As Integer = 0 To di.GetDirectories().Length - 1
             RetourReq = RetourReq & ScanDir(di.GetDirectories()(i).FullName)
         Next
-        Return TransformReqForCompatibiliy(RetourReq, False, False, True)
+        Return TransformReqForCompatibility(RetourReq, False, False, True)
     End Function
 
     Private Shared Sub GenereDoc(ByVal pformUID As String)

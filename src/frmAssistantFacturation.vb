@@ -875,7 +875,7 @@ Partial Public Class frmAssistantFacturation
             Dim htCli As New Generic.SortedList(Of String, String)
 
             'Chargement de la liste pour trouver tous les dossiers, responsables et clients
-            Dim sSQL As String = TransformReqForCompatibiliy(My.Resources.res_AssistantFacturation.Req_LoadActivites.Replace(My.Resources.res_AssistantFacturation.StrRemplace_Select, My.Resources.res_AssistantFacturation.StrSelect_LoadChampFiltre), True, False, False)
+            Dim sSQL As String = TransformReqForCompatibility(My.Resources.res_AssistantFacturation.Req_LoadActivites.Replace(My.Resources.res_AssistantFacturation.StrRemplace_Select, My.Resources.res_AssistantFacturation.StrSelect_LoadChampFiltre), True, False, False)
 
             Dim oData As DataTable = ADOTools.QueryToDataTable(ADOcnSBO, sSQL, "")
             Dim oRow As DataRow
@@ -939,7 +939,7 @@ Partial Public Class frmAssistantFacturation
         '*** Chargement de la SQL commune des activités
         SBOforms.Item(sFormUID).Freeze(True)
         Try
-            Dim sSQL As String = TransformReqForCompatibiliy(My.Resources.res_AssistantFacturation.Req_LoadActivites.Replace(My.Resources.res_AssistantFacturation.StrRemplace_Select, My.Resources.res_AssistantFacturation.StrSelect_LoadGRActivites), True, False, False)
+            Dim sSQL As String = TransformReqForCompatibility(My.Resources.res_AssistantFacturation.Req_LoadActivites.Replace(My.Resources.res_AssistantFacturation.StrRemplace_Select, My.Resources.res_AssistantFacturation.StrSelect_LoadGRActivites), True, False, False)
 
             '*** Test de l'existance de lignes à facturer sur base des activités
             Dim rsetTmp As SAPbobsCOM.Recordset
@@ -1077,7 +1077,7 @@ Partial Public Class frmAssistantFacturation
         '+++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
         'Req_ActivitesExistant est une requête spéciale qui rend 1 ligne pour chaque ligne de document non clôturée
         '+++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
-        Dim sSQL As String = TransformReqForCompatibiliy(My.Resources.res_AssistantFacturation.Req_ActivitesExistantes, True, False, False)
+        Dim sSQL As String = TransformReqForCompatibility(My.Resources.res_AssistantFacturation.Req_ActivitesExistantes, True, False, False)
 
         Dim rtmp As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
@@ -1102,7 +1102,7 @@ Partial Public Class frmAssistantFacturation
         '***************************************************************************************************************
         SBOforms.Item(sFormUID).Freeze(True)
 
-        Dim sSQL As String = TransformReqForCompatibiliy(My.Resources.res_AssistantFacturation.Req_GLineModel, True, False, False) & " WHERE "
+        Dim sSQL As String = TransformReqForCompatibility(My.Resources.res_AssistantFacturation.Req_GLineModel, True, False, False) & " WHERE "
 
         Dim first As Integer = 0
         For Each sLine As String In htLines.Values
@@ -1175,7 +1175,7 @@ Partial Public Class frmAssistantFacturation
 
         SBOforms.Item(sFormUID).Freeze(True)
 
-        Dim sSQL As String = TransformReqForCompatibiliy(My.Resources.res_AssistantFacturation.Req_GText, True, False, False) & " WHERE ("
+        Dim sSQL As String = TransformReqForCompatibility(My.Resources.res_AssistantFacturation.Req_GText, True, False, False) & " WHERE ("
 
         Dim oGActivites As SAPbouiCOM.Grid = SBOforms.Item(sFormUID).Items.Item(sGActivites).Specific
 

@@ -153,7 +153,7 @@ Partial Public Class frmDossier
                 RcSet = SBOcomp.GetBusinessObject(BoObjectTypes.BoRecordset)
                 Try
                     'check if dossier Code is Valid code
-                    If clsParamGeneraux.isContoleVente Then
+                    If clsParamGeneraux.isControleVente Then
                         ' Single quotes are doubled so a quote in the code cannot end the SQL
                         ' literal.
                         RcSet.DoQuery("SELECT ""U_CardCode"" FROM ""@IXVINOR_DOSSIER"" WHERE ""Code"" = '" & sCodeDossier.Replace("'", "''") & "'")

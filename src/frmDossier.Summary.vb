@@ -388,8 +388,8 @@ Partial Public Class frmDossier
             oRSC = Nothing
 
             ' Bold is set on every load. The init path leaves the style as it was.
-            oItms.Item("tResult").TextStyle = BoTextStyle.bots_Bold
-            oItms.Item("tIndSup").TextStyle = BoTextStyle.bots_Bold
+            oItms.Item("tResult").TextStyle = BoTextStyle.ts_BOLD
+            oItms.Item("tIndSup").TextStyle = BoTextStyle.ts_BOLD
             ' A loss turns the result and the margin red. -1 restores the default colour, so a job
             ' that later shows a profit loses the red.
             If totCdes - TotAchat - TotProdu < 0 Then

@@ -37,7 +37,7 @@ Public Class frmParamGeneraux
             ' The UID is written into the form XML before loading, so the lookup below finds this
             ' instance.
             oXMLDoc.SelectSingleNode("/Application/forms/action/form/@uid").Value = sFrmUID
-            SBOapp.LoadBatchActions(TransformReqForCompatibiliy(oXMLDoc.InnerXml, False, False, True))
+            SBOapp.LoadBatchActions(TransformReqForCompatibility(oXMLDoc.InnerXml, False, False, True))
 
             oForm = SBOforms.Item(sFrmUID)
             ' 320-0225 : Correctif AffectsFormMode
@@ -96,7 +96,7 @@ Public Class frmParamGeneraux
             ' 2015-1216 : Mult-Serie
             Dim oCB As SAPbouiCOM.ComboBox = DirectCast(oForm.Items.Item("cbSerie").Specific, SAPbouiCOM.ComboBox)
             ' Description-value display is used only from version 882000 on.
-            If SBOcomp.Version >= "882000" Then oCB.ExpandType = SAPbouiCOM.BoExpandType.et_DescriptionValue
+            If SBOcomp.Version >= "882000" Then oCB.ExpandType = SAPbouiCOM.BoExpandType.et_ValueDescription
             ' Each series is added with the same text as value and description.
             For Each sItem As String In clsNNM1.Series(17) '17 -> Devis
                 oCB.ValidValues.Add(sItem, sItem)
@@ -368,7 +368,7 @@ Public Class frmParamGeneraux
 
             ' While the standard pack is not yet installed, this call installs it and returns True
             ' without writing either grid, so grid edits are not saved by this call.
-            If ImportStandartRpt() = True Then
+            If ImportStandardRpt() = True Then
                 SBOapp.MessageBox("Les paramétres standards d'impressions ont été importés")
                 Return True
             Else
@@ -657,7 +657,7 @@ Public Class frmParamGeneraux
     ''' Installs the standard report pack once: it backs up the report folder, unzips the pack and
     ''' runs its setup SQL.
     ''' </summary>
-    Public Shared Function ImportStandartRpt() As Boolean
+    Public Shared Function ImportStandardRpt() As Boolean
         Try
             Dim QR As SAPbobsCOM.Recordset
             QR = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
@@ -769,7 +769,7 @@ Public Class frmParamGeneraux
         Catch ex As Exception
             ' After an exception the function returns the default False, so the caller goes on
             ' with a normal save.
-            LogError("frmParamGeneraux.ImportStandartRpt", ex)
+            LogError("frmParamGeneraux.ImportStandardRpt", ex)
         End Try
     End Function
 

@@ -100,7 +100,7 @@ Public Class frmRechercheArticle
                 End If
             End If
             Dim trouveExact As Boolean = False
-            RSArt = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oRecordSet)
+            RSArt = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             If sCode <> "" Then
                 ' Exact lookup first, with every "*" removed. Only an exact hit sets trouveExact;
                 ' a LIKE hit never does.
@@ -194,7 +194,7 @@ Public Class frmRechercheArticle
         Dim sValue, oSQL As String
         Dim oActivite As String = "ALL"
         Try
-            growsinfos = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oRecordSet)
+            growsinfos = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
             oSQL = "SELECT T0.""ItmsGrpCod"", T0.""ItmsGrpNam"" FROM OITB T0 INNER JOIN ""@IXVINOR_ACTIVITE"" T1 ON T0.""U_IXVINOR_Activite"" = T1.""Code"" WHERE T1.""Name"" = (SELECT OUDP.""Name"" FROM OUSR INNER JOIN OUDP ON ""Department"" = ""Code"" WHERE ""USER_CODE"" = '" & SqlEscape(SBOcomp.UserName) & "') OR (SELECT ""U_IXVINOR_AllDossier"" FROM OUSR WHERE ""USER_CODE"" = '" & SqlEscape(SBOcomp.UserName) & "' ) = 'Y'"
 

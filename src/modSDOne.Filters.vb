@@ -24,7 +24,7 @@ Partial Module modSDOne
         Dim objCompBob As SAPbobsCOM.SBObob
         Dim objCompRS As SAPbobsCOM.Recordset
         Dim Level As Integer
-        objCompBob = SBOcomp.GetBusinessObject(BoObjectTypes.oBridge)
+        objCompBob = SBOcomp.GetBusinessObject(BoObjectTypes.BoBridge)
 
         ' ListObjAccess always starts with '-2','-3'. '-1' is added only for users with full
         ' IXVINOR_Achat_Valo rights.
@@ -144,7 +144,7 @@ Partial Module modSDOne
 
         ' {{TABLE}} becomes "O" plus the table name. For example, "INV" gives "OINV". The line
         ' query at 162 uses the name without the "O".
-        ReqInit = TransformReqForCompatibiliy(ReqInit.Replace("{{TABLE}}", "O" & Table))
+        ReqInit = TransformReqForCompatibility(ReqInit.Replace("{{TABLE}}", "O" & Table))
 
         'insetion à partir de la requette principale
         If CheckFormatedSearch(QueryCategorieID, qName, _
@@ -156,7 +156,7 @@ Partial Module modSDOne
 
         If HasLine Then
             'construction de la requète de ligne
-            ReqSelect = TransformReqForCompatibiliy(My.Resources.resSQL_HANA. _
+            ReqSelect = TransformReqForCompatibility(My.Resources.resSQL_HANA. _
                         FMS_LoadRecherche_DossierLigne.Replace("{{TABLE}}", Table), False, , True)
 
 
@@ -338,7 +338,7 @@ Partial Module modSDOne
     Private Sub UpdateDurationOnActivity(ByVal pformUID As String)
         Try
             Dim objCompBob As SAPbobsCOM.SBObob
-            objCompBob = SBOcomp.GetBusinessObject(BoObjectTypes.oBridge)
+            objCompBob = SBOcomp.GetBusinessObject(BoObjectTypes.BoBridge)
 
             Dim StartDate As Date = objCompBob.Format_StringToDate(SBOforms.Item(pformUID).Items.Item("23").specific.string).Fields.Item(0).Value
             Dim hrDeb As Integer = 0
@@ -487,7 +487,7 @@ Partial Module modSDOne
         Return CInt(lResult)
     End Function
 
-    Public Function TransformReqForCompatibiliy(ByVal pReq As String, Optional ByVal pReplaceDoublePipeToPlus As Boolean = True, Optional ByVal pReplaceNCLOBToNTEXT As Boolean = False, Optional ByVal pReplaceFROMDUMMYToNothing As Boolean = False) As String
+    Public Function TransformReqForCompatibility(ByVal pReq As String, Optional ByVal pReplaceDoublePipeToPlus As Boolean = True, Optional ByVal pReplaceNCLOBToNTEXT As Boolean = False, Optional ByVal pReplaceFROMDUMMYToNothing As Boolean = False) As String
         Dim lResult As String = pReq
 
         ' On HANA the text is returned unchanged. Otherwise "a || b" becomes "a + b", and the

@@ -241,8 +241,8 @@ Partial Module modSDOne
         oRs = Nothing
         oRs2 = Nothing
 
-        If frmParamGeneraux.ImportStandartRpt() Then
-            ' Shown only when ImportStandartRpt returns True.
+        If frmParamGeneraux.ImportStandardRpt() Then
+            ' Shown only when ImportStandardRpt returns True.
             SBOapp.MessageBox("Les paramètres standard d'impressions de SD-One ont été rétablis. Les états modifiés spécifiquement ont été sauvegardés dans le repertoire " & "SaveReport_" & StdReportVersion, 1, "Ok", "", "")
         End If
     End Sub

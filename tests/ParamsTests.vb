@@ -27,7 +27,7 @@ Public Class ParamsTests
         Dim first = Not IO.Directory.Exists(Rpt)
         If first Then
             IO.Directory.CreateDirectory(Rpt)
-            Assert.True(frmParamGeneraux.ImportStandartRpt())
+            Assert.True(frmParamGeneraux.ImportStandardRpt())
         End If
         For Each n In {"Cmd1", "Cmd2"}
             IO.File.WriteAllText(IO.Path.Combine(Rpt, n & ".rpt"), "Commande " & n & vbLf & "Societe;STRING;N" & vbLf)

@@ -5,7 +5,7 @@ Namespace SAPbobsCOM
         oOrders = 17 : oPurchaseInvoices = 18 : oPurchaseCreditNotes = 19 : oPurchaseDeliveryNotes = 20 : oPurchaseReturns = 21
         oPurchaseOrders = 22 : oQuotations = 23 : oIncomingPayments = 24 : oContacts = 33 : oVendorPayments = 46 : oInventoryGenEntry = 59
         oInventoryGenExit = 60 : oStockTransfer = 67 : oDrafts = 112 : oUserFields = 152 : oUserTables = 153 : oDownPayments = 203
-        oUserQueries = 110 : oQueryCategories = 134 : oPurchaseDownPayments = 204 : oAttachments2 = 221 : oRecordSet = 300 : BoRecordset = 300 : oBridge = 305 : BoBridge = 305
+        oUserQueries = 110 : oQueryCategories = 134 : oPurchaseDownPayments = 204 : oAttachments2 = 221 : BoRecordset = 300 : BoBridge = 305
         oReturnRequest = 234000031 : oGoodsReturnRequest = 234000032 : oPurchaseQuotations = 540000006 : oPurchaseRequest = 1470000113
     End Enum
     Public Enum BoDataServerTypes

@@ -53,7 +53,7 @@ Namespace SAPbouiCOM
         gct_EditText = 16 : gct_ComboBox = 113 : gct_CheckBox = 121 : gct_Picture = 117
     End Enum
     Public Enum BoExpandType
-        et_ValueDescription = 0 : et_ValueOnly = 1 : et_DescriptionOnly = 2 : et_DescriptionValue = 0
+        et_ValueDescription = 0 : et_ValueOnly = 1 : et_DescriptionOnly = 2
     End Enum
     Public Enum BoComboDisplayType
         cdt_Value = 0 : cdt_Description = 1 : cdt_both = 2
@@ -90,7 +90,7 @@ Namespace SAPbouiCOM
         sf_View = 0 : sf_Add = 1
     End Enum
     Public Enum BoTextStyle
-        ts_PLAIN_FONT = 0 : ts_BOLD = 1 : bots_Bold = 1 : ts_ITALIC = 2 : ts_UNDERLINE = 4
+        ts_PLAIN_FONT = 0 : ts_BOLD = 1 : ts_ITALIC = 2 : ts_UNDERLINE = 4
     End Enum
     Public Enum BoModifiersEnum
         mt_None = 0 : mt_SHIFT = 1 : mt_CTRL = 2 : mt_ALT = 4
