@@ -17,8 +17,6 @@ Partial Public Class frmAssistantActivites
     ''' Incremented on each Load and never reset, so UIDs stay unique for the session.
     ''' </summary>
     Private Shared IXVINOR_AssAct As Integer = 0
-    Private Shared LastLoaded As New Hashtable
-    Private Shared inLostFocus As Boolean = False
     Private Shared lRetCode As Integer = 0
     Private Shared sErr As String = ""
     Private Shared resizable As Boolean = False

@@ -11,8 +11,6 @@ Partial Public Class frmAssistantValidationCommande
     ''' then IXVINOR_VCom1, so several wizards can be open at once.
     ''' </summary>
     Private Shared IXVINOR_AssComVal As Integer = 0
-    Private Shared LastLoaded As New Hashtable
-    Private Shared inLostFocus As Boolean = False
     Public Shared OpeningBP As Boolean = False
     Public Shared SavingBP As Boolean = False
 
