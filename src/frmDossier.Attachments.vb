@@ -33,17 +33,17 @@ Partial Public Class frmDossier
                 Threading.Thread.Sleep(10)
             Next
 
-            Dim SelectExport As OpenFileDialog = New OpenFileDialog
-            SelectExport.Title = "Sélection de la pièce jointe"
-            SelectExport.InitialDirectory = LocalGetSetting("SD-One", "Config", "RepertoireEtat", System.Windows.Forms.Application.StartupPath)
-            SelectExport.Filter = "Tous les fichiers (*.*)|*.*"
-            SelectExport.AutoUpgradeEnabled = False
+            Dim SelectPJ As OpenFileDialog = New OpenFileDialog
+            SelectPJ.Title = "Sélection de la pièce jointe"
+            SelectPJ.InitialDirectory = LocalGetSetting("SD-One", "Config", "RepertoireEtat", System.Windows.Forms.Application.StartupPath)
+            SelectPJ.Filter = "Tous les fichiers (*.*)|*.*"
+            SelectPJ.AutoUpgradeEnabled = False
 
             Dim FilePath As String
             Dim FileExt As String
             Dim FileName As String
-            If SelectExport.ShowDialog = Windows.Forms.DialogResult.OK Then
-                FilePath = SelectExport.FileName
+            If SelectPJ.ShowDialog = Windows.Forms.DialogResult.OK Then
+                FilePath = SelectPJ.FileName
                 ' The extension is what follows the last dot, and the name is what follows the
                 ' last backslash. For example, "C:\Docs\rapport.v2.pdf" gives "pdf" and
                 ' "rapport.v2.pdf". A path with no dot gives the whole path as the extension.
@@ -52,11 +52,11 @@ Partial Public Class frmDossier
                 ' The chosen folder becomes the dialog's starting folder next time.
                 LocalSaveSetting("SD-One", "Config", "RepertoireEtat", FilePath.Substring(0, FilePath.LastIndexOf("\")))
             Else
-                SelectExport.Dispose()
+                SelectPJ.Dispose()
                 frmProg.Close()
                 Exit Sub
             End If
-            SelectExport.Dispose()
+            SelectPJ.Dispose()
 
             Dim tmpCode As Integer = clsDossierPJ.GetNextCode
 

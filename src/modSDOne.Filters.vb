@@ -143,7 +143,7 @@ Partial Module modSDOne
         End If
 
         ' {{TABLE}} becomes "O" plus the table name. For example, "INV" gives "OINV". The line
-        ' query at 162 uses the name without the "O".
+        ' query below uses the name without the "O".
         ReqInit = TransformReqForCompatibility(ReqInit.Replace("{{TABLE}}", "O" & Table))
 
         'insetion à partir de la requette principale
