@@ -114,15 +114,33 @@ Namespace StandIn
                 Thread.Sleep(100) : dlg = FileDialogForm()
             End While
             If dlg Is Nothing Then Show("[error] no file dialog") : Return
-            dlg.Invoke(Sub()
-                           Dim all As New List(Of System.Windows.Forms.Control), todo As New Queue(Of System.Windows.Forms.Control)({dlg})
-                           While todo.Count > 0
-                               Dim c = todo.Dequeue : all.Add(c)
-                               For Each k As System.Windows.Forms.Control In c.Controls : todo.Enqueue(k) : Next
-                           End While
-                           all.OfType(Of System.Windows.Forms.ComboBox).First(Function(c) c.GetType Is GetType(System.Windows.Forms.ComboBox) AndAlso c.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDown).Text = path
-                           all.OfType(Of System.Windows.Forms.Button).First(Function(c) c.Text = "Open").PerformClick()
-                       End Sub)
+            ' Mono's dialog makes the thumbnails of its folder's images on a thread that calls the UI thread under a lock, and
+            ' Open stops that thread under the same lock: Open is pressed only while that lock is free, and holding it.
+            Dim pressed = False, hidden = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+            Do
+                dlg.Invoke(Sub()
+                               Dim all As New List(Of System.Windows.Forms.Control), todo As New Queue(Of System.Windows.Forms.Control)({dlg})
+                               While todo.Count > 0
+                                   Dim c = todo.Dequeue : all.Add(c)
+                                   For Each k As System.Windows.Forms.Control In c.Controls : todo.Enqueue(k) : Next
+                               End While
+                               Dim view = all.First(Function(c) c.GetType.Name = "MWFFileView")
+                               Dim maker = view.GetType.GetField("thumbCreator", hidden).GetValue(view)
+                               Dim makerLock = If(maker Is Nothing, New Object, maker.GetType.GetField("lockobject", hidden).GetValue(maker))
+                               If Not Monitor.TryEnter(makerLock) Then Return
+                               Try
+                                   all.OfType(Of System.Windows.Forms.ComboBox).First(Function(c) c.GetType Is GetType(System.Windows.Forms.ComboBox) AndAlso c.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDown).Text = path
+                                   all.OfType(Of System.Windows.Forms.Button).First(Function(c) c.Text = "Open").PerformClick()
+                                   pressed = True
+                               Finally
+                                   Monitor.Exit(makerLock)
+                               End Try
+                           End Sub)
+                If pressed Then Exit Do
+                Thread.Sleep(50)
+                ' On the UI thread (Execute), the client serves that thread's call itself.
+                If Not dlg.InvokeRequired Then System.Windows.Forms.Application.DoEvents()
+            Loop
             Show("[file] " & path)
         End Sub
 
